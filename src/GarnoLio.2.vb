@@ -9,10 +9,6 @@ Imports System.Text.RegularExpressions
 Imports onco.business
 
 Partial Module GarnoLio
-    ''' <summary>
-    ''' Seconds passed to Wait between deadlock retries, also shown in the retry log message.
-    ''' </summary>
-    Public Const DEFAULTDEADLOCKWAIT As Double = 20.0
 
     ''' <summary>
     ''' Returns Nothing when deadlocks persist past three retries. Any other error is logged and

@@ -99,7 +99,7 @@ Partial Module GarnoLio
             End Using
 
             ' Statements are committed ten per batch.
-            SQLCommitInBatches(, lst_sql_inserts, 10)
+            SQLCommitInBatches(enumDatabaseRef.ONCO, lst_sql_inserts, 10)
 
             ' The capture date only moves after the commit succeeds. On any error the old date
             ' stays, so the next run pulls the same range again. pTableName must match a

@@ -58,6 +58,7 @@ Public Class clsSettings
     Private m_blnAllowBlock As Boolean?
     Private m_blnAllowBID As Boolean?
     Private m_blnAllowElectron As Boolean?
+    Private m_blnExportEcart As Boolean?
     Private m_blnAllowSBRT As Boolean?
     Private m_blnAllowIsodose As Boolean?
     Private m_blnAllowProton As Boolean?
@@ -818,6 +819,15 @@ Public Class clsSettings
         Get
             If m_blnAllowElectron Is Nothing Then m_blnAllowElectron = GarnolioReadINI_RV_Boolean("AllowElectron", pblnDefault, RVID)
             Return CBool(m_blnAllowElectron)
+        End Get
+    End Property
+    ''' <summary>
+    ''' As with AllowElectron, only the first caller's default can take effect.
+    ''' </summary>
+    Public ReadOnly Property ExportEcart(Optional pblnDefault As Boolean = False) As Boolean
+        Get
+            If m_blnExportEcart Is Nothing Then m_blnExportEcart = GarnolioReadINI_RV_Boolean("ExportEcart", pblnDefault, RVID)
+            Return CBool(m_blnExportEcart)
         End Get
     End Property
 
@@ -2005,6 +2015,7 @@ Public Class clsSettings
         m_blnAllowPort = Nothing
         m_blnAllowBID = Nothing
         m_blnAllowElectron = Nothing
+        m_blnExportEcart = Nothing
         m_blnAllowIsodose = Nothing
         m_blnAllowProton = Nothing
         m_blnAllowSBRT = Nothing

@@ -322,7 +322,7 @@ Partial Module modChargePull
                         GarnolioLog_Format("Could not find patient (PatientSer: {0}), skipping this CPT ({1} on {2})", CLngNull(row("PatientSer")), CPT, lCompleteDate.ToShortDateString)
                         Continue For
                     End If
-                    lngPhysID = get_VarisFamilyOncochartPhysicianID(CIntNull(row("StaffSer")), CStrNull(row("StaffDoctorId")), _
+                    lngPhysID = VarisFamilyOncochartPhysicianID(CIntNull(row("StaffSer")), CStrNull(row("StaffDoctorId")), _
                                                                     lPat.CurrentCourse.PhysicianID)
 
                     ' The check is per lookup ID and calendar day. The search window always starts

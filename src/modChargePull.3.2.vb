@@ -47,7 +47,7 @@ Partial Friend Module modChargePull
             GarnolioLog(String.Format("ProcessCPTCode_ImpacFamily: Provided the pRVStaffKey:" & pRVStaffKey), "", "")
             If pRVStaffKey <> 0 Then
                 ' If no staff mapping is found for the RV staff key, the course physician is used.
-                ocStaffKey = CIntNull(GetOCStaffKey(pRVStaffKey, , Settings), pCourse.PhysicianID)
+                ocStaffKey = CIntNull(GetOCStaffKey(pRVStaffKey, "", Settings), pCourse.PhysicianID)
             Else
                 ocStaffKey = pCourse.PhysicianID
             End If
@@ -235,7 +235,7 @@ Partial Friend Module modChargePull
                 Return False
             End If
             If Not oPat Is Nothing Then oCourse = oPat.CourseManager.Course(StageID)
-            ocStaffKey = GetOCStaffKey(pRVStaffID, , Settings, oCourse.PhysicianID)
+            ocStaffKey = GetOCStaffKey(pRVStaffID, "", Settings, oCourse.PhysicianID)
 
             ' Pull User defined field
             FoundUDPRows = clsOncomaint.clsOncomaint.tblCPTCode.Select(String.Format("strCPT='{0}'", If(pstrCPT, "").Replace("'", "''")))

@@ -159,10 +159,10 @@ Partial Module modChargePull
                 PrintVarisFamilyChargePullHeader(mLngSessionSerID, mStrUID, mStrCPT, mDteTreatment)
 
                 'Get the center ID.
-                mIntCourseID = get_VarisFamilyCenterID(CIntNull(mDrPatientTreatment("DepartmentSer"), 0), mCurrentCourse.CenterID)
+                mIntCourseID = VarisFamilyCenterID(CIntNull(mDrPatientTreatment("DepartmentSer"), 0), mCurrentCourse.CenterID)
                 ' mIntCourseID holds the center ID returned above. It is what CheckTx_VarisFamily
                 ' and AddPatientEvent receive as the center.
-                mIntUserID = get_VarisFamilyTeltebexPhysicianID(CIntNull(mDrPatientTreatment("AttendingOncologistSer"), 0), CStrNull(mDrPatientTreatment("DoctorId"), ""), mCurrentCourse.PhysicianID)
+                mIntUserID = VarisFamilyOncochartPhysicianID(CIntNull(mDrPatientTreatment("AttendingOncologistSer"), 0), CStrNull(mDrPatientTreatment("DoctorId"), ""), mCurrentCourse.PhysicianID)
 
                 'OK. We want to capture this charge. The rest of the process is adding it.
                 Upd_Tx_CourseWithStageId(mIntStageID, mLngCourseSerID)

@@ -174,7 +174,7 @@ Partial Module modChargePull
                                     ' The center comes from the row's department. When
                                     ' DepartmentSer is null it falls back to the course center.
                                     ' lngCenterID is reassigned for every row.
-                                    lngCenterID = get_VarisFamilyCenterID(CIntNull(dr("DepartmentSer"), 0), pCourse.CenterID)
+                                    lngCenterID = VarisFamilyCenterID(CIntNull(dr("DepartmentSer"), 0), pCourse.CenterID)
                                     PrintCenterWTMSettingsTestingMessage(lngCenterID)
                                     intStaffID = CIntNull(dr("Staff_ID"), 0)
                                     ' Maps the source oncologist serial to the practice staff key.

@@ -5,6 +5,7 @@ Imports onco.data.components
 Imports onco.business.Narratives
 
 Partial Module modChargePull
+    Private dctSessions As Generic.Dictionary(Of Int64, DateTime)
 
 #Region "DECLARATIONS"
 

@@ -145,8 +145,8 @@ dtmVari)
                             ' a source name that translates to the stored value does not count
                             ' as a change.
                             If blnAdd Or (Not blnAdd And CStrNull(drVau("StateOrProvince"), "") <> "" _
-                        And CStrNull(.Item("strState"), "") <> TranslateStateNameToAbbreviation(CStrNull(drVau("StateOrProvince"), "").Trim, False, False)) Then
-                                Dim pstrState As String = TranslateStateNameToAbbreviation(CStrNull(drVau("StateOrProvince"), "").Trim, False, True)
+                        And CStrNull(.Item("strState"), "") <> TranslateStateNameToAbbr(CStrNull(drVau("StateOrProvince"), "").Trim)) Then
+                                Dim pstrState As String = TranslateStateNameToAbbr(CStrNull(drVau("StateOrProvince"), "").Trim)
                                 PrintAddressUpdateMessage(.Item("strState"), pstrState, "State", blnAdd)
                                 .Item("strState") = pstrState
                                 blnRecord = True

@@ -511,7 +511,7 @@ Partial Module modPatientPull
                 Dim pzip As String = CStrNull(pDR.Item("Zip")).Trim
 
                 ' ensure that state has an abbreviation
-                If pstate.Length > 2 Then pstate = TranslateStateNameToAbbreviation(pstate, True)
+                If pstate.Length > 2 Then pstate = TranslateStateNameToAbbr(pstate)
 
 
                 ' Overflow Check
@@ -541,4 +541,29 @@ Partial Module modPatientPull
 
 #End Region
 
+
+    Private Function TranslateStateNameToAbbr(ByVal pStateName As String) As String
+        Try
+
+            Dim l_strStateAbbr As String = ""
+            ' A null name or a name containing a single quote makes this throw. The catch then
+            ' logs the error and returns an empty string.
+            Dim strSelect As String = String.Format("strState='{0}'", pStateName.ToLower)
+
+            If Datatable_States.Select(strSelect) Is Nothing = False Then
+                Dim dr() As System.Data.DataRow = Datatable_States.Select(strSelect)
+                If dr.Length > 0 Then
+                    l_strStateAbbr = clsSharedMethod.CStrNull(dr(0).Item("strStateAbbr"), "")
+
+                End If
+            End If
+
+            ' Returns an empty string when no state matches, never the original name.
+            Return l_strStateAbbr
+
+        Catch ex As Exception
+            LogError(ex, "modPatientPull", "TranslateStateNameToAbbr", "", "")
+            Return ""
+        End Try
+    End Function
 End Module

@@ -291,7 +291,7 @@ Partial Friend Module modTXLog
    ''' <summary>
    ''' Lists the source tables to read for the configured family.
    ''' </summary>
-   Private Function GetTxLogTables() As List(Of String)
+   Friend Function GetTxLogTables() As List(Of String)
       Dim lstTables As New List(Of String)
 
       With lstTables

@@ -9,7 +9,7 @@ Imports onco.business
 Imports onco.data.components
 
 Partial Module modTXLog
-    Private Sub SynchAria11TreatmentLog(ByVal pTables As List(Of String))
+    Friend Sub SynchAria11TreatmentLog(ByVal pTables As List(Of String))
         Dim loShared As RvOverlapContext = Nothing
         Dim loTable As TxLogTableState = Nothing
         Dim loSpecData As TableSyncState = Nothing

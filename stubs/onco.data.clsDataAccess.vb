@@ -5,6 +5,8 @@ Option Explicit On
 Namespace onco.data
     Public Module clsDataAccess
         Public Property WriteSQLToApp As Boolean
+        ''' <summary>Stand-in only: the RV database ([garnolio-rvdb&lt;n&gt;]) that an RV reference opens; the cycle sets it.</summary>
+        Public Property CurrentRVID As Integer = 1
         Public ReadOnly Property DatabaseName_Oncochart As String
         Public Function GetFieldValue(pField As String, Optional pDatabase As enumDatabaseRef = enumDatabaseRef.Oncochart, Optional pSQL As String = "") As Object : End Function
         Public Function GetFieldValue(Of T)(pField As String, Optional pDatabase As enumDatabaseRef = enumDatabaseRef.Oncochart, Optional pSQL As String = "") As T : End Function
@@ -25,16 +27,21 @@ Namespace onco.data
         Public Sub DataTable_RecordChanges(Optional pDatabase As enumDatabaseRef = enumDatabaseRef.Oncochart, Optional pTable As DataTable = Nothing, Optional pTableName As String = "", Optional pKeyField As String = "", Optional pFlag As Boolean = False) : End Sub
         Public Class OCDataReader
         End Class
+        ''' <summary>
+        ''' The names of one family's RV software share one value, so each RV name that clsSettings.GetRVSystem accepts reaches
+        ''' GetRVDT: the Varis family (ARIA, ARIA10, ARIA11, ARIA15, VARIS) is Varis, the Impac family (IMPAC, LANTIS, MOSAIQ) is IMPAC,
+        ''' and so are the branch names of each family's Aria-shaped or Mosaiq-shaped SQL.
+        ''' </summary>
         Public Enum enumDatabaseRef
             PrognoCIS
             IMPAC
             Oncochart
-            VARIAN_SQL_ARIA
-            VARIAN_SQL_ARIA10
-            VARIAN_SQL_VARIS
-            Impac_SQL
-            LANTIS_SQL
-            MOSAIQ
+            VARIAN_SQL_ARIA = Varis
+            VARIAN_SQL_ARIA10 = Varis
+            VARIAN_SQL_VARIS = Varis
+            Impac_SQL = IMPAC
+            LANTIS_SQL = IMPAC
+            MOSAIQ = IMPAC
             Elekta
             Accuray
             OncoData
@@ -45,7 +52,7 @@ Namespace onco.data
             VARIAN_IMPAC
             Meditech
             Varis
-            VARIAN_SQL_ARIA11
+            VARIAN_SQL_ARIA11 = Varis
             ARIAORACLE
             ONCO
             treatmentDose
@@ -66,16 +73,16 @@ Namespace onco.data
             ImpacRx
             ImpacMed
             VariansEclipse
-            VariansMosaiq
-            VariansARIA
+            VariansMosaiq = IMPAC
+            VariansARIA = Varis
             RV
             VariSeed_RaySearch
             HIE
             Impac_bridge_SQLServer
             LANTIS_Bridge
-            MOSAIQ_Bridge
-            Circadiance
-            Varian
+            MOSAIQ_Bridge = IMPAC
+            Circadiance = IMPAC
+            Varian = Varis
             Varian_EMR
             eBilling
             Circadiance_Web
@@ -86,7 +93,7 @@ Namespace onco.data
             VarisVision
             VarisSQL
             VarisAria
-            RadOnc
+            RadOnc = IMPAC
             RadOncTX
             Varis_Web
             Primary
@@ -102,8 +109,8 @@ Namespace onco.data
             SQL
             ImpacNET
             Sunquest
-            MosaiqSQL
-            RVMOSAIQ
+            MosaiqSQL = IMPAC
+            RVMOSAIQ = IMPAC
             RVLANTIS
             RVMOSAIQ_12
             OC

@@ -1,4 +1,4 @@
-' Stand-in for the rest of onco.data: globals, maintenance tables, centre, contacts, addresses, schedules (the vendor library cannot be had here).
+' Stand-in for the rest of onco.data: globals, maintenance tables, centre, modules, events (the vendor library cannot be had here).
 Option Strict Off
 Option Explicit On
 
@@ -75,97 +75,6 @@ Namespace onco.data
             Oncology
         End Enum
     End Class
-    Public Class clsContacts
-        Public ReadOnly Property contactList As clsContactList
-        Public ReadOnly Property DataTable_tblContact As DataTable
-        Public Function AddNew() As clsContacts.clsContactsView : End Function
-        Public ReadOnly Property HasContacts As Boolean
-        Public Sub RecordChanges() : End Sub
-        Public Enum eContactType
-            Patient
-            EmergencyContact
-            TelephoneNumber
-        End Enum
-        Public Class clsContactsView
-            Public Property TypeCode As String
-            Public Property UseCode As String
-            Public Property PhoneNumber As String
-            Public ReadOnly Property ContactID As Object
-            Public Property ContactType As clsContacts.eContactType
-            Public Property Email As String
-            Public Property Extension As String
-        End Class
-        Public Class clsContactList
-            Inherits List(Of clsContacts.clsContactsView)
-            Public Function Find(pCriteria As KeyValuePair(Of String, Object)()) As clsContactsView : End Function
-        End Class
-    End Class
-    Public Class clsPatientAddresses
-        Public Enum enumAddressType
-            Home
-            Patient
-            RefPhy
-        End Enum
-    End Class
-    Public Class clsAddress
-        Public ReadOnly Property Address As DataTable
-        Public ReadOnly Property BindingSource_tblAddress As System.Windows.Forms.BindingSource
-        Public Sub New(pType As clsPatientAddresses.enumAddressType, Optional pReferenceID As Long = 0) : End Sub
-        Public Function AddNew() As DataRowView : End Function
-        Public Function RecordChanges() As DataTable : End Function
-        Public ReadOnly Property Key As Object
-        Public ReadOnly Property HasAddress As Boolean
-        Public Property Address1 As String
-        Public Property Address2 As String
-        Public Property City As String
-        Public Property State As String
-        Public Property Zip As String
-        Public Property Country As String
-        Public Property EmailPrimary As String
-        Public Property WorkOther As String
-        Public Property ReferenceID As Integer
-        Public ReadOnly Property Phone As Object
-    End Class
-    Public Class clsScheduleManager
-        Public Shared Function FindAppointmentByID(p1 As Integer) As clsScheduleManager.clsAppointment : End Function
-        Public Shared Function AddNew() As clsScheduleManager.clsAppointment : End Function
-        Public Shared Function GetScheduleManager(p1 As String) As clsScheduleManager : End Function
-        Public Class clsAppointment
-            Public ReadOnly Property ScheduledProcedures As List(Of Object)
-            Public Property Canceled As Boolean
-            Public Property CanceledUserID As Integer
-            Public Property CanceledDate As Date
-            Public Property CancelReason As String
-            Public Property StartDate As Date
-            Public Property EndDate As Date
-            Public Property Note As String
-            Public Property EditedDate As Date
-            Public Property EditedUserID As Integer
-            Public Property ResourceID As Integer
-            Public Sub AddAdditionalResource(p1 As Integer, p2 As Integer) : End Sub
-            Public Function RecordChanges(p1 As Boolean, p2 As Boolean, p3 As Boolean, p4 As Object, p5 As List(Of KeyValuePair(Of clsScheduleManager.clsAppointment, DataRow)), p6 As Boolean) As Boolean : End Function
-            Public Property PatientID As Long
-            Public Property PatientName As Object
-            Public Property StageID As Integer
-            Public Property PhysicianID As Long
-            Public Property PhysicianName As String
-            Public Property CenterID As Long
-            Public Property IsWaiting As Boolean
-            Public Property PickedUp As Boolean
-            Public Property Complete As Boolean
-            Public Property CreatedUserID As Integer
-            Public Property Specialty As Integer
-            Public Property ScheduledActivitySer As Long
-            Public Property ActivityInstanceSer As Long
-            Public Property OutageID As Integer
-            Public Sub CancelAppointment(p1 As String, p2 As Boolean) : End Sub
-            Public Property CreatedDate As Date
-            Public Property SubCategoryID As Integer
-            Public Property Sch_Id As Integer
-            Public Property Sch_Set_Id As Integer
-            Public ReadOnly Property ScheduleID As Object
-        End Class
-    End Class
     Public Class clsModular
         Public Shared Function Expired(p1 As clsModular.eComponentType) As Boolean : End Function
         Public Enum eComponentType
@@ -212,19 +121,20 @@ Namespace onco.data.clsOncomaint
             Breast_Regional_Node_Irradiation
         End Enum
     End Module
-End Namespace
 
+End Namespace
 Namespace onco.data.components
     Public Class Placeholder_components
     End Class
-End Namespace
 
+End Namespace
 Namespace onco.data.constants
     Public Class Placeholder_constants
     End Class
-End Namespace
 
+End Namespace
 Namespace onco.data.businessobjects
     Public Class Placeholder_businessobjects
     End Class
+
 End Namespace

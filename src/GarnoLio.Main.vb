@@ -1,0 +1,14 @@
+Partial Module GarnoLio
+
+    ''' <summary>
+    ''' The start: the instance checks and globals, the sign-in, the RV databases of the INI, then the main window.
+    ''' </summary>
+    Public Sub Main()
+        Application.EnableVisualStyles()
+        PreLaunch()
+        LaunchApplication()
+        LoadBridgeSettings()
+        Application.Run(MDIMain)
+    End Sub
+
+End Module

@@ -1,0 +1,57 @@
+Imports System.ComponentModel
+Imports Mono.Data.Sqlite
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' A test's own folder: an INI written by the test, its chart database (made by the stand-in from ChartSchema.sql)
+''' and RV databases made from the shipped sample scripts or the test's own SQL.
+''' </summary>
+Public Class TestEnv
+    Implements IDisposable
+
+    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "garnolio-test-" & Guid.NewGuid.ToString("N"))
+
+    ''' <summary>Writes the INI; "{dir}" in it stands for the test's folder. Then loads the RV databases as the start does.</summary>
+    Public Sub New(pIni As String)
+        Directory.CreateDirectory(Folder)
+        File.WriteAllText(Path.Combine(Folder, "ONCOchart.ini"), pIni.Replace("{dir}", Folder))
+        clsSharedMethod.IniFile = Path.Combine(Folder, "ONCOchart.ini")
+        GarnoLio.LoadBridgeSettings()
+    End Sub
+
+    ''' <summary>An RV database file in the folder, from a shipped script (e.g. "SampleAria.sql") and/or SQL of the test.</summary>
+    Public Function MakeRV(pFile As String, ParamArray pScripts() As String) As String
+        Dim strConn As String = "Data Source=" & Path.Combine(Folder, pFile)
+        Using oConn As New SqliteConnection(strConn)
+            oConn.Open()
+            For Each strScript As String In pScripts
+                Dim strShipped As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, strScript)
+                Using oCmd As New SqliteCommand(If(File.Exists(strShipped), File.ReadAllText(strShipped), strScript), oConn)
+                    oCmd.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+        Return strConn
+    End Function
+
+    ''' <summary>Runs the program's cycle once, as the main window's worker does.</summary>
+    Public Sub RunCycle()
+        MDIMain.RunCycle(New BackgroundWorker With {.WorkerSupportsCancellation = True})
+    End Sub
+
+    Public Function Chart(pSQL As String) As DataTable
+        Return clsDataAccess.GetDT(clsDataAccess.enumDatabaseRef.Oncochart, pSQL)
+    End Function
+
+    Public Function Log() As String
+        Return If(File.Exists(clsSharedMethod.LogFile), File.ReadAllText(clsSharedMethod.LogFile), "")
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            Directory.Delete(Folder, True)
+        Catch
+        End Try
+    End Sub
+End Class

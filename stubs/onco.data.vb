@@ -24,7 +24,13 @@ Namespace onco.data
         Public Property MyGlobals As clsGlobals
     End Module
     Public Class clsErrorLog
-        Public Shared Sub WriteErrorLog(p1 As Exception, p2 As Boolean) : End Sub
+        ''' <summary>Appends the exception to the error log, garnolio_errors.log beside the INI.</summary>
+        Public Shared Sub WriteErrorLog(pEx As Exception, pShowMessage As Boolean)
+            Try
+                File.AppendAllText(Path.Combine(clsSharedMethod.IniFolder, "garnolio_errors.log"), Now.ToString("yyyy-MM-dd HH:mm:ss") & vbTab & pEx.ToString & Environment.NewLine)
+            Catch
+            End Try
+        End Sub
     End Class
     Public Class clsApp
     End Class

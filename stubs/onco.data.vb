@@ -9,10 +9,28 @@ Namespace onco.data
         Public Property MDI_Client As Object
         Public ReadOnly Property Path As clsPath
         Public ReadOnly Property GlobalEvents As clsGlobalEvents
+        ''' <summary>The signed-in centre (the sign-in stand-in signs in to the chart's first centre).</summary>
         Public ReadOnly Property Center As clsCenter
+            Get
+                Return clsCenter.GetCenter(CenterID)
+            End Get
+        End Property
+        ''' <summary>The signed-in user; the sign-in stand-in has no user store, so 0.</summary>
         Public ReadOnly Property UserID As Integer
         Public ReadOnly Property CenterAbbr As String
+            Get
+                Return CStrNull(Center.CenterAbbr, "")
+            End Get
+        End Property
         Public ReadOnly Property CenterID As Integer
+            Get
+                Return DefaultCenterID()
+            End Get
+        End Property
+        ''' <summary>Stand-in only: the chart's first centre (tblCenter), 0 when there is none.</summary>
+        Friend Shared Function DefaultCenterID() As Integer
+            Return CIntNull(onco.business.ChartSql.Scalar("SELECT MIN(lngCenterID) FROM tblCenter"), 0)
+        End Function
         Public Enum eProgram
             GARNOLIO
         End Enum
@@ -46,7 +64,12 @@ Namespace onco.data
         End Enum
     End Class
     Public Class clsModular
-        Public Shared Function Expired(p1 As clsModular.eComponentType) As Boolean : End Function
+        ''' <summary>Stand-in only: the paid components; none unless a test licenses one.</summary>
+        Public Shared ReadOnly Property Licensed As New HashSet(Of eComponentType)
+        ''' <summary>A component not paid for counts as expired.</summary>
+        Public Shared Function Expired(p1 As clsModular.eComponentType) As Boolean
+            Return Not Licensed.Contains(p1)
+        End Function
         Public Enum eComponentType
             HybridCodeSetsEnabled
             ChargePullForSBRTCodes
@@ -61,7 +84,9 @@ Namespace onco.data
     End Class
     Public Class clsDataStageSP
         Public Enum eSpecialty
-            Radiation
+            ' A stage kind of its own that the program's course query (COALESCE(lngSpecialty, 0) <> Radiation) passes over;
+            ' courses written here carry their clsSpecialty.eSpecialtyFlag (0-2) in tblStage.lngSpecialty.
+            Radiation = 3
         End Enum
     End Class
 End Namespace

@@ -4,8 +4,8 @@ Partial Module GarnoLio
     ''' The start: the instance checks and globals, the sign-in, the RV databases of the INI, then the main window.
     ''' </summary>
     Public Sub Main()
-        Application.EnableVisualStyles()
         PreLaunch()
+        Application.EnableVisualStyles()
         LaunchApplication()
         LoadBridgeSettings()
         Application.Run(MDIMain)

@@ -27,24 +27,26 @@ Namespace onco.data
         End Property
 
         Private Function OtherInstances(pSameDirectory As Boolean) As Integer
-            Dim oMe As Process = Process.GetCurrentProcess()
+            Dim intMe As Integer = Process.GetCurrentProcess().Id
             Dim strExe As String = Reflection.Assembly.GetEntryAssembly()?.Location
             If String.IsNullOrEmpty(strExe) Then Return 0
+            If Not Directory.Exists("/proc") Then Return Process.GetProcessesByName(Process.GetCurrentProcess().ProcessName).Length - 1
+            ' Under Mono every program runs as "mono": tell them apart by the assembly on the command line.
             Dim intCount As Integer = 0
-            For Each p As Process In Process.GetProcessesByName(oMe.ProcessName)
-                If p.Id = oMe.Id Then Continue For
-                Dim strCmd As String = "/proc/" & p.Id & "/cmdline"
-                If File.Exists(strCmd) Then
-                    ' Under Mono every program runs as "mono": tell them apart by the assembly on the command line.
-                    Dim strArgs As String = ""
-                    Try
-                        strArgs = File.ReadAllText(strCmd).Replace(ChrW(0), " ")
-                    Catch
-                    End Try
-                    If Not strArgs.Contains(Path.GetFileName(strExe)) Then Continue For
-                    ' A copy started from another folder names its own full path.
-                    If pSameDirectory AndAlso strArgs.Contains("/") AndAlso Not strArgs.Contains(strExe) Then Continue For
-                End If
+            For Each strDir As String In Directory.GetDirectories("/proc")
+                Dim intPid As Integer
+                If Not Integer.TryParse(Path.GetFileName(strDir), intPid) OrElse intPid = intMe Then Continue For
+                Dim lstArgs() As String
+                Try
+                    lstArgs = File.ReadAllText(Path.Combine(strDir, "cmdline")).Split(ChrW(0))
+                Catch
+                    Continue For
+                End Try
+                If lstArgs.Length < 2 OrElse Not Path.GetFileName(lstArgs(0)).StartsWith("mono") Then Continue For
+                Dim strArg As String = lstArgs.FirstOrDefault(Function(a) Path.GetFileName(a) = Path.GetFileName(strExe))
+                If strArg Is Nothing Then Continue For
+                ' A copy started from another folder names another full path.
+                If pSameDirectory AndAlso strArg.Contains("/") AndAlso strArg <> strExe Then Continue For
                 intCount += 1
             Next
             Return intCount

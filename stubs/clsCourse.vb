@@ -13,7 +13,10 @@ Namespace onco.business
         Friend Function Open() As SqliteConnection
             ' A first read through the data access stand-in creates a missing chart database from its script.
             clsDataAccess.GetEOF(clsDataAccess.enumDatabaseRef.Oncochart, "SELECT 1")
-            Dim cn As New SqliteConnection(clsDataAccess.GetConnStr(clsDataAccess.enumDatabaseRef.Oncochart))
+            Dim oBuilder As New SqliteConnectionStringBuilder(clsDataAccess.GetConnStr(clsDataAccess.enumDatabaseRef.Oncochart))
+            ' A relative data source lies beside the INI, as for the data access stand-in.
+            If Not Path.IsPathRooted(oBuilder.DataSource) Then oBuilder.DataSource = Path.Combine(clsSharedMethod.IniFolder, oBuilder.DataSource)
+            Dim cn As New SqliteConnection(oBuilder.ConnectionString)
             cn.Open()
             Return cn
         End Function
@@ -66,33 +69,6 @@ Namespace onco.business
             End Using
         End Function
 
-        ''' <summary>Writes the added, changed and deleted rows of a table read from pTableName back to it, keyed by pKey.</summary>
-        Friend Sub SaveChanges(pTable As DataTable, pTableName As String, pKey As String)
-            Dim dtChanges As DataTable = pTable.GetChanges()
-            If dtChanges Is Nothing Then Return
-            For Each dr As DataRow In dtChanges.Rows
-                Select Case dr.RowState
-                    Case DataRowState.Deleted
-                        Exec(String.Format("DELETE FROM {0} WHERE {1} = @p0", pTableName, pKey), dr(pKey, DataRowVersion.Original))
-                    Case DataRowState.Added, DataRowState.Modified
-                        Dim lstCols As New List(Of String), lstArgs As New List(Of Object)
-                        For Each col As DataColumn In pTable.Columns
-                            If col.ColumnName = pKey Then Continue For
-                            lstCols.Add(col.ColumnName)
-                            lstArgs.Add(dr(col.ColumnName))
-                        Next
-                        If dr.RowState = DataRowState.Added Then
-                            Exec(String.Format("INSERT INTO {0} ({1}) VALUES ({2})", pTableName, String.Join(", ", lstCols),
-                                               String.Join(", ", lstCols.Select(Function(c, i) "@p" & i))), lstArgs.ToArray)
-                        Else
-                            lstArgs.Add(dr(pKey))
-                            Exec(String.Format("UPDATE {0} SET {1} WHERE {2} = @p{3}", pTableName,
-                                               String.Join(", ", lstCols.Select(Function(c, i) c & " = @p" & i)), pKey, lstCols.Count), lstArgs.ToArray)
-                        End If
-                End Select
-            Next
-            pTable.AcceptChanges()
-        End Sub
     End Module
 
     Public Class clsCourse

@@ -95,7 +95,7 @@ Namespace onco.business
             End Get
         End Property
         Public Sub RecordChanges_ProcedureLog()
-            If m_dtProcedureLog IsNot Nothing Then ChartSql.SaveChanges(m_dtProcedureLog, "tblProcedureLog", "lngProcLogID")
+            If m_dtProcedureLog IsNot Nothing Then clsDataAccess.DataTable_RecordChanges(clsDataAccess.enumDatabaseRef.Oncochart, m_dtProcedureLog, "tblProcedureLog", "lngProcLogID")
         End Sub
         ''' <summary>Whether the patient is already marked inpatient on pDate's day.</summary>
         Public Function GetTreatmentInpatient(p1 As Date) As Boolean
@@ -112,7 +112,7 @@ Namespace onco.business
             End Get
         End Property
         Public Sub RecordChanges_InpatientLocation()
-            If m_dtInpatientLocation IsNot Nothing Then ChartSql.SaveChanges(m_dtInpatientLocation, "tblInpatientLocation", "lngInpatientLocationID")
+            If m_dtInpatientLocation IsNot Nothing Then clsDataAccess.DataTable_RecordChanges(clsDataAccess.enumDatabaseRef.Oncochart, m_dtInpatientLocation, "tblInpatientLocation", "lngInpatientLocationID")
         End Sub
         ''' <summary>Moves the patient's charges of pDate's day to the inpatient hospital p2.</summary>
         Public Sub AdjustInpatientBilling(p1 As Date, p2 As Integer)
@@ -134,7 +134,7 @@ Namespace onco.business
             End Get
         End Property
         Public Sub RecordChanges_BillingLog()
-            If m_dtBillingLog IsNot Nothing Then ChartSql.SaveChanges(m_dtBillingLog, "tblBillingLog", "lngBillingLogID")
+            If m_dtBillingLog IsNot Nothing Then clsDataAccess.DataTable_RecordChanges(clsDataAccess.enumDatabaseRef.Oncochart, m_dtBillingLog, "tblBillingLog", "lngBillingLogID")
         End Sub
         ''' <summary>Procedure IDs of the chart (tblProcedureLog.lngProcedureID); 29, 39 and 47 are the IDs the program also writes as numbers.</summary>
         Public Enum eProcedureLookupID

@@ -77,7 +77,10 @@ Namespace onco.data
         End Enum
     End Class
     Public Class clsUserSettings
-        Public Shared Function ReadEnvSetting(Of T)(p1 As clsUserSettings.eUserSettings) As T : End Function
+        ''' <summary>The user's environment setting, read from the INI's [Settings] section under its name.</summary>
+        Public Shared Function ReadEnvSetting(Of T)(p1 As clsUserSettings.eUserSettings) As T
+            Return CTNull(Of T)(ReadIniValue("Settings", p1.ToString, "", ""), Nothing)
+        End Function
         Public Enum eUserSettings
             DefaultCPTCodeSet
         End Enum

@@ -353,7 +353,7 @@ Partial Module GarnoLio
                                 "FROM Admin"
                     Case "dose_hst"
                         strSQL = "SELECT CRC,DHS_ID,Pat_ID1,Course_ID,Site_ID,IF (CONVERT(Create_Date,SQL_VARCHAR)='0000-00-00','1900-01-01',CONVERT(Create_Date,SQL_VARCHAR)) AS Create_Date,CONVERT(Create_Time,SQL_VARCHAR) AS Create_Time,Create_ID," & _
-                                "CONVERT(Edit_Date,SQL_VARCHAR) AS Edit_Date,CONVERT(Edit_Time,SQL_VARCHAR) AS Edit_Time,Edit_ID,Status,Inst_ID,Note_ID,SIT_ID,FLD_SET_ID,FLD_ID,Field_ID,IF (CONVERT(Tx_Date,SQL_VARCHAR)='000-00-00','1900-01-01',CONVERT(Tx_Date,SQL_VARCHAR)) AS Tx_Date," & _
+                                "CONVERT(Edit_Date,SQL_VARCHAR) AS Edit_Date,CONVERT(Edit_Time,SQL_VARCHAR) AS Edit_Time,Edit_ID,Status,Inst_ID,Note_ID,SIT_ID,FLD_SET_ID,FLD_ID,Field_ID,IF (CONVERT(Tx_Date,SQL_VARCHAR)='0000-00-00','1900-01-01',CONVERT(Tx_Date,SQL_VARCHAR)) AS Tx_Date," & _
                                 "CONVERT(Tx_Time,SQL_VARCHAR) AS Tx_Time, Fractions_Tx,Mu,Mu_Cgray,Verified,Modality,Energy,Type,PIAcqDevice,Fx_Number_InEffect,Dose_Ttl_Cum_Act,Dose_Ttl_Act,Dose_Tx_Act,Dose_Addtl_Projected,Cum_Addtl_Projected,Staff_ID,Staff_ID2,Machine_ID,Notes,PCI_ID,PTC_ID,CHG_ID,PrevDelivered,MAC_ID,SIS_ID FROM Dose_Hst "
                     Case "fld_hst"
                         strSQL = "SELECT CRC,FHS_ID,Pat_ID1,Field_ID,IF (CONVERT(Create_Date,SQL_VARCHAR)='0000-00-00','1900-01-01',CONVERT(Create_Date,SQL_VARCHAR)) AS Create_Date,CONVERT(Create_Time,SQL_VARCHAR) AS Create_Time,Create_ID," & _

@@ -4,10 +4,66 @@ Partial Module GarnoLio
 
     ''' <summary>
     ''' The statement that writes one row of an Impac table into its clone in the chart database: an update of the
-    ''' clone's row when it is there, else an insert.
+    ''' clone's row when it is there, else an insert. The clone has the table's name and the columns of the row (the
+    ''' select list of GetCloneImportSQL_ForTable); the row is found by the table's own ID column.
     ''' </summary>
     Public Function GetClone_InsertUpdateStatement_ForTable(pRow As DataRow, pTableName As String) As String
-        Return ""
+        Dim strKey As String = GetCloneKeyColumn(pTableName)
+        If strKey = "" OrElse Not pRow.Table.Columns.Contains(strKey) Then
+            Throw New ArgumentException(String.Format("No clone key known for the table {0}.", pTableName))
+        End If
+
+        Dim lstColumns As New List(Of String), lstValues As New List(Of String), lstSets As New List(Of String)
+        For Each oColumn As DataColumn In pRow.Table.Columns
+            Dim strValue As String = CloneSQLValue(pRow(oColumn))
+            lstColumns.Add("[" & oColumn.ColumnName & "]")
+            lstValues.Add(strValue)
+            If Not String.Equals(oColumn.ColumnName, strKey, StringComparison.OrdinalIgnoreCase) Then
+                lstSets.Add(String.Format("[{0}] = {1}", oColumn.ColumnName, strValue))
+            End If
+        Next
+
+        Dim strWhere As String = String.Format("[{0}] = {1}", strKey, CloneSQLValue(pRow(strKey)))
+        Return BuildSQL(String.Format("IF NOT EXISTS(SELECT [{0}] FROM [{1}] WHERE {2}) BEGIN ", strKey, pTableName, strWhere),
+                        String.Format("   INSERT INTO [{0}] ({1}) VALUES ({2}) END ", pTableName, String.Join(",", lstColumns), String.Join(",", lstValues)),
+                        "ELSE BEGIN ",
+                        String.Format("   UPDATE [{0}] SET {1} WHERE {2} END ", pTableName, String.Join(",", lstSets), strWhere))
+    End Function
+
+    ''' <summary>The ID column that names one row of each Impac table that GetCloneImportSQL_ForTable reads.</summary>
+    Private Function GetCloneKeyColumn(pTableName As String) As String
+        Select Case pTableName.Trim.ToLower
+            Case "admdept" : Return "ADE_ID"
+            Case "admin" : Return "ADM_ID"
+            Case "dose_hst" : Return "DHS_ID"
+            Case "fld_hst" : Return "FHS_ID"
+            Case "patient" : Return "Pat_ID1"
+            Case "ident" : Return "IDENT_ID"
+            Case "machine" : Return "MAC_ID"
+            Case "staff" : Return "Staff_ID"
+            Case "site" : Return "SIT_ID"
+            Case "txfield" : Return "FLD_ID"
+            Case Else : Return ""
+        End Select
+    End Function
+
+    ''' <summary>A value as a SQL literal: NULL, a number in invariant form, a quoted date, 0x bytes, or quoted text with its quotes doubled.</summary>
+    Private Function CloneSQLValue(pValue As Object) As String
+        If pValue Is Nothing OrElse IsDBNull(pValue) Then Return "NULL"
+        Select Case Type.GetTypeCode(pValue.GetType)
+            Case TypeCode.Boolean
+                Return If(CBool(pValue), "1", "0")
+            Case TypeCode.Byte, TypeCode.SByte, TypeCode.Int16, TypeCode.UInt16, TypeCode.Int32, TypeCode.UInt32, TypeCode.Int64, TypeCode.UInt64, TypeCode.Decimal
+                Return Convert.ToString(pValue, Globalization.CultureInfo.InvariantCulture)
+            Case TypeCode.Single, TypeCode.Double
+                Dim dblValue As Double = Convert.ToDouble(pValue)
+                If Double.IsNaN(dblValue) OrElse Double.IsInfinity(dblValue) Then Return "NULL"
+                Return dblValue.ToString("R", Globalization.CultureInfo.InvariantCulture)
+            Case TypeCode.DateTime
+                Return "'" & CDate(pValue).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "'"
+        End Select
+        If TypeOf pValue Is Byte() Then Return "0x" & BitConverter.ToString(DirectCast(pValue, Byte())).Replace("-", "")
+        Return "'" & pValue.ToString.Replace("'", "''") & "'"
     End Function
 
 End Module

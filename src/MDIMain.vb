@@ -14,7 +14,7 @@ Public Class MDIMain
     Private WithEvents tmrStatus As New Timer With {.Interval = 1000}
     Private ReadOnly lvwDatabases As New ListView With {.Dock = DockStyle.Top, .View = View.Details, .Height = 120, .FullRowSelect = True}
     Private ReadOnly lblStatus As New ToolStripStatusLabel
-    Private Shared m_dteLastImport As Date = Date.MinValue
+    Private Shared ReadOnly m_dctLastImport As New Dictionary(Of Integer, Date)
 
     Public Sub New()
         Text = "GARNOLIO"
@@ -94,10 +94,12 @@ Public Class MDIMain
             ' The Impac tables are cloned between the first and last import times, at most once per ImportTimeBuffer
             ' minutes; the first import of the day looks back a day (p_blnAMSynch).
             Dim tsNow As TimeSpan = clsSharedMethod.SysNow.TimeOfDay
-            If oSet.ImportTableNames.Count > 0 AndAlso Not oSet.SuppressImport AndAlso tsNow >= oSet.FirstImportTimeStart _
-                AndAlso tsNow <= oSet.LastImportTimeStart AndAlso clsSharedMethod.SysNow >= m_dteLastImport.AddMinutes(oSet.ImportTimeBuffer) Then
-                Dim blnAMSynch As Boolean = m_dteLastImport.Date < Today
-                m_dteLastImport = clsSharedMethod.SysNow
+            ' (An empty ImportTableNames is one "" entry; each RV database keeps its own last import time.)
+            Dim dteLastImport As Date = If(m_dctLastImport.ContainsKey(oSet.RVID), m_dctLastImport(oSet.RVID), Date.MinValue)
+            If oSet.ImportTableNames.Exists(Function(s) s.Trim <> "") AndAlso Not oSet.SuppressImport AndAlso tsNow >= oSet.FirstImportTimeStart _
+                AndAlso tsNow <= oSet.LastImportTimeStart AndAlso clsSharedMethod.SysNow >= dteLastImport.AddMinutes(oSet.ImportTimeBuffer) Then
+                Dim blnAMSynch As Boolean = dteLastImport.Date < Today
+                m_dctLastImport(oSet.RVID) = clsSharedMethod.SysNow
                 RunJob(oSet, "Impac table import", True, Sub() GarnoLio.StartImpacTableImport(blnAMSynch))
             End If
         Next

@@ -75,8 +75,8 @@ Module modFilePull
 
 			Dim sqlString As String = String.Format("SELECT DISTINCT Pat_ID1 {0}" &
 					   "FROM           [Object] o {0}" &
-					   "WHERE           EncounterDtTm>='{1}' {0}" &
-					   "AND             EncounterDtTm<='{2}' {0}" &
+					   "WHERE           Encounter_DtTm>='{1}' {0}" &
+					   "AND             Encounter_DtTm<='{2}' {0}" &
 					   "AND             Version = 0",
 					   vbCrLf, dateras(0).Replace("'", "''"), dateras(1).Replace("'", "''"))
 

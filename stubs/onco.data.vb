@@ -8,7 +8,12 @@ Namespace onco.data
         Public Property Parent As System.Windows.Forms.Form
         Public Property MDI_Client As Object
         Public ReadOnly Property Path As clsPath
+        ''' <summary>The program's one global-events object.</summary>
         Public ReadOnly Property GlobalEvents As clsGlobalEvents
+            Get
+                Return clsGlobalEvents.GetGlobalEvents
+            End Get
+        End Property
         ''' <summary>The signed-in centre (the sign-in stand-in signs in to the chart's first centre).</summary>
         Public ReadOnly Property Center As clsCenter
             Get

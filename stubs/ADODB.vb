@@ -1,4 +1,6 @@
-' Stand-in for ADODB: connection, command and recordset, handed on to the SQLite engine (the vendor library cannot be had here).
+' Stand-in for ADODB (the COM library cannot be had here): connection, command and recordset, handed on to the SQLite
+' database stand-in; the connection string must name a SQLite database (Data Source=<file>). Note: the program fills its
+' DataTable from the recordset with OleDbDataAdapter.Fill(DataTable, recordset), which Mono does not implement.
 Option Strict Off
 Option Explicit On
 
@@ -9,16 +11,40 @@ Namespace ADODB
         Public Property CursorLocation As CursorLocationEnum
         Public Property CursorType As CursorTypeEnum
         Public Property LockType As LockTypeEnum
-        Public Sub Open(p1 As CommandClass) : End Sub
+        ''' <summary>Stand-in only: the rows the command returned.</summary>
+        Public ReadOnly Property Table As DataTable
+        ''' <summary>Runs the command on its connection's database.</summary>
+        Public Sub Open(p1 As CommandClass)
+            If p1.ActiveConnection Is Nothing OrElse p1.ActiveConnection.State <> 1 Then Throw New InvalidOperationException("The connection is not open.")
+            _Table = onco.data.clsDataAccess.GetDT_ByConnectionString(p1.ActiveConnection.ConnectionString, p1.CommandText, p1.CommandTimeout)
+        End Sub
+        ''' <summary>0 closed, 1 open (adStateClosed/adStateOpen).</summary>
         Public ReadOnly Property State As Object
-        Public Sub Close() : End Sub
+            Get
+                Return If(_Table Is Nothing, 0, 1)
+            End Get
+        End Property
+        Public Sub Close()
+            _Table = Nothing
+        End Sub
     End Class
     Public Class ConnectionClass
+        Private m_intState As Integer = 0
         Public Property ConnectionString As String
         Public Property CommandTimeout As Integer
-        Public Sub Open() : End Sub
+        Public Sub Open()
+            onco.data.clsDataAccess.CheckConnectionString(ConnectionString)
+            m_intState = 1
+        End Sub
+        ''' <summary>0 closed, 1 open (adStateClosed/adStateOpen).</summary>
         Public ReadOnly Property State As Object
-        Public Sub Close() : End Sub
+            Get
+                Return m_intState
+            End Get
+        End Property
+        Public Sub Close()
+            m_intState = 0
+        End Sub
     End Class
     Public Class CommandClass
         Public Property ActiveConnection As ConnectionClass
@@ -27,15 +53,15 @@ Namespace ADODB
         Public Property CommandTimeout As Integer
     End Class
     Public Enum CommandTypeEnum
-        adCmdText
+        adCmdText = 1
     End Enum
     Public Enum CursorLocationEnum
-        adUseClient
+        adUseClient = 3
     End Enum
     Public Enum CursorTypeEnum
-        adOpenForwardOnly
+        adOpenForwardOnly = 0
     End Enum
     Public Enum LockTypeEnum
-        adLockReadOnly
+        adLockReadOnly = 1
     End Enum
 End Namespace

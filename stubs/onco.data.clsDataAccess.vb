@@ -1,32 +1,713 @@
-' Stand-in for onco.data.clsDataAccess: the data access, on SQLite (the vendor library cannot be had here).
+' Stand-in for onco.data.clsDataAccess (the vendor library cannot be had here): the program's data access, done on
+' SQLite through Mono.Data.Sqlite. Every chart name of enumDatabaseRef (Oncochart, Main, Primary, ...) opens the one
+' chart database: the INI's [oncochart] string, by default oncochart.db beside the INI, made from ChartSchema.sql when
+' it does not exist yet. Any other name is an RV reference and opens [garnolio-rvdb<CurrentRVID>] string. SqlDialect
+' turns the program's SQL Server/Pervasive statements into SQLite.
 Option Strict Off
 Option Explicit On
 
+Imports System.Data.Common
+Imports System.Globalization
+Imports Mono.Data.Sqlite
+
 Namespace onco.data
     Public Module clsDataAccess
+        ''' <summary>When True, the SQL of a statement that fails is written to the program's log as well.</summary>
         Public Property WriteSQLToApp As Boolean
-        ''' <summary>Stand-in only: the RV database ([garnolio-rvdb&lt;n&gt;]) that an RV reference opens; the cycle sets it.</summary>
+
+        ''' <summary>Stand-in only: the RVID of the settings in use; an RV reference opens [garnolio-rvdb&lt;CurrentRVID&gt;] string.</summary>
         Public Property CurrentRVID As Integer = 1
+
+        ''' <summary>The chart database's name, as the program puts it before ".dbo.table" (the stand-in drops such prefixes).</summary>
         Public ReadOnly Property DatabaseName_Oncochart As String
-        Public Function GetFieldValue(pField As String, Optional pDatabase As enumDatabaseRef = enumDatabaseRef.Oncochart, Optional pSQL As String = "") As Object : End Function
-        Public Function GetFieldValue(Of T)(pField As String, Optional pDatabase As enumDatabaseRef = enumDatabaseRef.Oncochart, Optional pSQL As String = "") As T : End Function
-        Public Sub SQLExecCmd(Optional pDatabase As enumDatabaseRef = enumDatabaseRef.Oncochart, Optional pSQL As String = "", Optional pExecType As SQLExecutionType = SQLExecutionType.NonQuery, Optional pTimeout As Integer = -1, Optional pFlag1 As Boolean = True, Optional pFlag2 As Boolean = False) : End Sub
-        Public Sub SQLExecCmd(pDatabase As enumDatabaseRef, pSQL As List(Of String), Optional pExecType As SQLExecutionType = SQLExecutionType.NonQuery, Optional pTimeout As Integer = -1, Optional pFlag1 As Boolean = True, Optional pFlag2 As Boolean = False) : End Sub
-        Public Function GetDT(Optional pDatabase As enumDatabaseRef = enumDatabaseRef.Oncochart, Optional pSQL As String = "", Optional pTimeout As Integer = -1) As DataTable : End Function
-        Public Function GetDR(pDatabase As enumDatabaseRef, pSQL As String, pFlag As Boolean) As DataRow : End Function
-        Public Function GetEOF(pDatabase As enumDatabaseRef, pSQL As String) As Boolean : End Function
-        Public Function DoesFldExist(pDatabase As enumDatabaseRef, pTable As String, pField As String) As Boolean : End Function
-        Public Function ColMaxLength(pDatabase As enumDatabaseRef, pTable As String, pField As String) As Integer? : End Function
-        Public Function IsRVDatatabase(pDatabase As enumDatabaseRef) As Boolean : End Function
-        Public Function GetConnStr(pDatabase As enumDatabaseRef) As String : End Function
-        Public Function GetPervasive_Dt(pSQL As String, pDatabase As enumDatabaseRef, pTimeout As Integer, pConnectionString As String, pRVID As Integer) As DataTable : End Function
-        Public Sub ExecuteDataReader(pDatabase As enumDatabaseRef, pSQL As String, pHandler As clsSharedMethod.DelegateInvoker(Of OCDataReader), pTimeout As Integer) : End Sub
-        Public Sub DataTable_RecordChanges(pTable As DataTable, pTableName As String, pKeyField As String, pFlag As Boolean, pExcludeColumns As String()) : End Sub
-        Public Function DataTable_RecordChanges_ReturnList(pTable As DataTable, pTableName As String, pKeyField As String, pFlag As Boolean, ParamArray pColumns() As String) As List(Of String) : End Function
-        Public Function DataRow_RecordChanges(pRow As DataRow, pTableName As String, pKeyField As String, pFlag As Boolean, pExcludeColumns As String()) As String : End Function
-        Public Sub DataTable_RecordChanges(Optional pDatabase As enumDatabaseRef = enumDatabaseRef.Oncochart, Optional pTable As DataTable = Nothing, Optional pTableName As String = "", Optional pKeyField As String = "", Optional pFlag As Boolean = False) : End Sub
-        Public Class OCDataReader
+            Get
+                Dim strFile As String = DataSourceOf(GetConnStr(enumDatabaseRef.Oncochart))
+                Return If(strFile = "", "ONCOCHART", Path.GetFileNameWithoutExtension(strFile))
+            End Get
+        End Property
+
+#Region "Connections"
+        Private ReadOnly m_objCreateLock As New Object
+        Private ReadOnly m_dctTextColumns As New Dictionary(Of String, Dictionary(Of String, Boolean))(StringComparer.OrdinalIgnoreCase)
+
+        ''' <summary>True for the names the program uses for the chart database.</summary>
+        Private Function IsChart(pDatabase As enumDatabaseRef) As Boolean
+            Select Case pDatabase
+                Case enumDatabaseRef.Oncochart, enumDatabaseRef.Main, enumDatabaseRef.Primary, enumDatabaseRef.OncoData, enumDatabaseRef.Oncology,
+                     enumDatabaseRef.ChargeCapture, enumDatabaseRef.treatmentDose, enumDatabaseRef.ONCOLOG_DAT, enumDatabaseRef.LPConnect,
+                     enumDatabaseRef.HIE, enumDatabaseRef.eBilling, enumDatabaseRef.ONCO, enumDatabaseRef.SQL, enumDatabaseRef.OC,
+                     enumDatabaseRef.ONCOCHARTReadOnly, enumDatabaseRef.tblOncoDB, enumDatabaseRef.RVDatabase, enumDatabaseRef.RV
+                    Return True
+            End Select
+            Return False
+        End Function
+
+        Private Function IniFolder() As String
+            Dim strIni As String = clsSharedMethod.IniFile
+            If String.IsNullOrEmpty(strIni) Then Return AppDomain.CurrentDomain.BaseDirectory
+            Return Path.GetDirectoryName(Path.GetFullPath(strIni))
+        End Function
+
+        Private Function ChartConnectionString() As String
+            Dim strConn As String = clsSharedMethod.ReadIniValue("oncochart", "string", "", "")
+            If String.IsNullOrEmpty(strConn) Then strConn = "Data Source=" & Path.Combine(IniFolder(), "oncochart.db")
+            Return strConn
+        End Function
+
+        Private Function RVConnectionString(pRVID As Integer) As String
+            Dim strConn As String = clsSharedMethod.ReadIniValue("garnolio-rvdb" & pRVID, "string", "", "")
+            If String.IsNullOrEmpty(strConn) AndAlso pRVID <= 1 Then strConn = clsSharedMethod.ReadIniValue("garnolio-rvdb", "string", "", "")
+            If String.IsNullOrEmpty(strConn) Then Throw New InvalidOperationException(String.Format("SQLite stand-in: the INI has no [garnolio-rvdb{0}] string for RV database {0}.", pRVID))
+            Return strConn
+        End Function
+
+        Private Function DataSourceKey(pBuilder As DbConnectionStringBuilder) As String
+            For Each strKey As String In {"Data Source", "DataSource", "URI"}
+                If pBuilder.ContainsKey(strKey) Then Return strKey
+            Next
+            Return Nothing
+        End Function
+
+        Private Function DataSourceOf(pConnectionString As String) As String
+            Dim oBuilder As New DbConnectionStringBuilder With {.ConnectionString = pConnectionString}
+            Dim strKey As String = DataSourceKey(oBuilder)
+            If strKey Is Nothing Then Return ""
+            Dim strFile As String = CStr(oBuilder(strKey))
+            If strFile.StartsWith("file:", StringComparison.OrdinalIgnoreCase) Then strFile = strFile.Substring(5)
+            Return strFile
+        End Function
+
+        ''' <summary>
+        ''' The connection string with its data source made absolute (a relative one is taken from the INI's folder). A
+        ''' database file that does not exist yet is made from its script: the chart database from ChartSchema.sql beside
+        ''' the program, any other from the .sql file of the same name beside it or beside the program.
+        ''' </summary>
+        Private Function Prepare(pConnectionString As String, pChart As Boolean) As String
+            Dim oBuilder As New DbConnectionStringBuilder
+            Try
+                oBuilder.ConnectionString = pConnectionString
+            Catch ex As ArgumentException
+                Throw New InvalidOperationException("SQLite stand-in: the connection string is not a key=value list: " & pConnectionString, ex)
+            End Try
+            Dim strKey As String = DataSourceKey(oBuilder)
+            If strKey Is Nothing Then Throw New InvalidOperationException("SQLite stand-in: the connection string names no SQLite database file (Data Source=...): " & pConnectionString)
+            Dim strFile As String = DataSourceOf(pConnectionString)
+            If strFile = ":memory:" Then Return pConnectionString
+            If Not Path.IsPathRooted(strFile) Then strFile = Path.GetFullPath(Path.Combine(IniFolder(), strFile))
+            oBuilder.Remove(strKey)
+            oBuilder("Data Source") = strFile
+            Dim strConn As String = oBuilder.ConnectionString
+            SqlDialect.RegisterFunctions()
+            If Not File.Exists(strFile) Then
+                SyncLock m_objCreateLock
+                    If Not File.Exists(strFile) Then
+                        Dim strScript As String
+                        If pChart Then
+                            strScript = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ChartSchema.sql")
+                        Else
+                            strScript = Path.ChangeExtension(strFile, ".sql")
+                            If Not File.Exists(strScript) Then strScript = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Path.GetFileNameWithoutExtension(strFile) & ".sql")
+                        End If
+                        If Not File.Exists(strScript) Then Throw New FileNotFoundException("SQLite stand-in: the database " & strFile & " does not exist and there is no script " & strScript & " to make it from.", strFile)
+                        CreateDatabase(strConn, strFile, File.ReadAllText(strScript))
+                    End If
+                End SyncLock
+            End If
+            Return strConn
+        End Function
+
+        Private Sub CreateDatabase(pConnectionString As String, pFile As String, pScript As String)
+            Dim strFolder As String = Path.GetDirectoryName(pFile)
+            If strFolder <> "" AndAlso Not Directory.Exists(strFolder) Then Directory.CreateDirectory(strFolder)
+            Try
+                Using oConn As New SqliteConnection(pConnectionString)
+                    oConn.Open()
+                    Using oTrans As SqliteTransaction = oConn.BeginTransaction
+                        Using oCmd As SqliteCommand = oConn.CreateCommand
+                            oCmd.Transaction = oTrans
+                            oCmd.CommandText = pScript
+                            oCmd.ExecuteNonQuery()
+                        End Using
+                        oTrans.Commit()
+                    End Using
+                End Using
+            Catch
+                SqliteConnection.ClearAllPools()
+                If File.Exists(pFile) Then File.Delete(pFile)
+                Throw
+            End Try
+        End Sub
+
+        Private Function ConnectionFor(pDatabase As enumDatabaseRef) As String
+            If IsChart(pDatabase) Then Return Prepare(ChartConnectionString(), True)
+            Return Prepare(RVConnectionString(CurrentRVID), False)
+        End Function
+
+        Private Function OpenConnection(pConnectionString As String) As SqliteConnection
+            Dim oConn As New SqliteConnection(pConnectionString)
+            oConn.Open()
+            Return oConn
+        End Function
+
+        ''' <summary>Whether a column name holds text in this database (for T-SQL "+" on strings); cached per database.</summary>
+        Private Function TextColumns(pConn As SqliteConnection, pKey As String) As Dictionary(Of String, Boolean)
+            SyncLock m_dctTextColumns
+                Dim dct As Dictionary(Of String, Boolean) = Nothing
+                If m_dctTextColumns.TryGetValue(pKey, dct) Then Return dct
+                dct = New Dictionary(Of String, Boolean)(StringComparer.OrdinalIgnoreCase)
+                Using oCmd As SqliteCommand = pConn.CreateCommand
+                    oCmd.CommandText = "SELECT c.name, c.type FROM sqlite_master m, pragma_table_info(m.name) c WHERE m.type IN ('table','view')"
+                    Using oReader As SqliteDataReader = oCmd.ExecuteReader
+                        While oReader.Read
+                            Dim strType As String = Convert.ToString(oReader.GetValue(1)).ToUpperInvariant
+                            Dim blnText As Boolean = strType.Contains("CHAR") OrElse strType.Contains("TEXT") OrElse strType.Contains("CLOB")
+                            Dim strName As String = oReader.GetString(0)
+                            Dim blnOld As Boolean
+                            If dct.TryGetValue(strName, blnOld) Then dct(strName) = blnOld AndAlso blnText Else dct(strName) = blnText
+                        End While
+                    End Using
+                End Using
+                m_dctTextColumns(pKey) = dct
+                Return dct
+            End SyncLock
+        End Function
+
+        Private Sub ForgetTextColumns(pKey As String)
+            SyncLock m_dctTextColumns
+                m_dctTextColumns.Remove(pKey)
+            End SyncLock
+        End Sub
+#End Region
+
+#Region "Running SQL"
+        ''' <summary>Runs the statements of one T-SQL batch in order; keeps the first result set.</summary>
+        Private Class BatchRunner
+            Private ReadOnly m_oConn As SqliteConnection
+            Private ReadOnly m_oTrans As SqliteTransaction
+            Private ReadOnly m_intTimeout As Integer
+            Private ReadOnly m_strKey As String
+            Private ReadOnly m_dctVars As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+            Private m_strOriginal As String
+            Public Result As DataTable
+            Public RowsAffected As Integer
+
+            Public Sub New(pConn As SqliteConnection, pTrans As SqliteTransaction, pTimeout As Integer, pKey As String)
+                m_oConn = pConn : m_oTrans = pTrans : m_intTimeout = pTimeout : m_strKey = pKey
+            End Sub
+
+            Public Sub RunBatch(pSQL As String)
+                m_strOriginal = pSQL
+                m_dctVars.Clear()
+                For Each oNode As SqlNode In SqlDialect.ParseBatch(pSQL)
+                    Run(oNode)
+                Next
+            End Sub
+
+            Private Function IsTextColumn(pName As String) As Boolean
+                Dim bln As Boolean
+                Return TextColumns(m_oConn, m_strKey).TryGetValue(pName, bln) AndAlso bln
+            End Function
+
+            Private Function Translate(pTokens As List(Of SqlToken)) As String
+                Return SqlDialect.Translate(pTokens, m_dctVars, AddressOf IsTextColumn, m_strOriginal)
+            End Function
+
+            Private Sub Run(pNode As SqlNode)
+                If TypeOf pNode Is SqlBlockNode Then
+                    For Each oItem As SqlNode In CType(pNode, SqlBlockNode).Items
+                        Run(oItem)
+                    Next
+                ElseIf TypeOf pNode Is SqlIfNode Then
+                    Dim oIf As SqlIfNode = CType(pNode, SqlIfNode)
+                    Dim oValue As Object = Scalar("SELECT CASE WHEN " & Translate(oIf.Condition) & " THEN 1 ELSE 0 END")
+                    If Convert.ToInt64(oValue) = 1 Then
+                        Run(oIf.ThenPart)
+                    ElseIf oIf.ElsePart IsNot Nothing Then
+                        Run(oIf.ElsePart)
+                    End If
+                ElseIf TypeOf pNode Is SqlSetNode Then
+                    Dim oSet As SqlSetNode = CType(pNode, SqlSetNode)
+                    m_dctVars(oSet.VarName) = Scalar("SELECT " & Translate(oSet.Expression))
+                Else
+                    Dim lst As List(Of SqlToken) = CType(pNode, SqlStatementNode).Tokens
+                    Dim strSQL As String = Translate(lst)
+                    Dim dt As DataTable = Execute(strSQL)
+                    If lst(0).IsWord("CREATE", "ALTER", "DROP") Then ForgetTextColumns(m_strKey)
+                    If dt IsNot Nothing AndAlso Result Is Nothing Then Result = dt
+                End If
+            End Sub
+
+            Private Function NewCommand(pSQL As String) As SqliteCommand
+                Dim oCmd As SqliteCommand = m_oConn.CreateCommand
+                oCmd.Transaction = m_oTrans
+                oCmd.CommandText = pSQL
+                If m_intTimeout > 0 Then oCmd.CommandTimeout = m_intTimeout
+                Return oCmd
+            End Function
+
+            Private Function Scalar(pSQL As String) As Object
+                Using oCmd As SqliteCommand = NewCommand(pSQL)
+                    Try
+                        Dim o As Object = oCmd.ExecuteScalar
+                        Return If(o Is Nothing OrElse IsDBNull(o), Nothing, o)
+                    Catch ex As SqliteException
+                        Throw Failure(ex, pSQL)
+                    End Try
+                End Using
+            End Function
+
+            ''' <summary>Runs one SQLite statement: a result set as a DataTable, Nothing when it returns none.</summary>
+            Private Function Execute(pSQL As String) As DataTable
+                Using oCmd As SqliteCommand = NewCommand(pSQL)
+                    Try
+                        Using oReader As SqliteDataReader = oCmd.ExecuteReader
+                            If oReader.FieldCount = 0 Then
+                                RowsAffected += Math.Max(0, oReader.RecordsAffected)
+                                Return Nothing
+                            End If
+                            Return ReadTable(oReader)
+                        End Using
+                    Catch ex As SqliteException
+                        Throw Failure(ex, pSQL)
+                    End Try
+                End Using
+            End Function
+
+            Private Function Failure(ex As Exception, pSQL As String) As Exception
+                Dim strMsg As String = ex.Message.Replace(vbCr, " ").Replace(vbLf, " ")
+                Dim strLower As String = strMsg.ToLowerInvariant
+                Dim strHead As String = "SQLite stand-in: "
+                If strLower.Contains("syntax error") OrElse strLower.Contains("no such function") OrElse strLower.Contains("unrecognized token") Then strHead = "not supported by the SQLite stand-in: "
+                Return New InvalidOperationException(strHead & strMsg & vbCrLf & "SQL: " & m_strOriginal & vbCrLf & "SQLite SQL: " & pSQL, ex)
+            End Function
         End Class
+
+        Private ReadOnly IsoDateTime As New Text.RegularExpressions.Regex("^\d{4}-\d{2}-\d{2} \d{2}:\d{2}:\d{2}(\.\d{1,7})?$")
+
+        ''' <summary>A result set as a DataTable, typed like SQL Server would type it (dates as Date, bits as Boolean).</summary>
+        Private Function ReadTable(pReader As SqliteDataReader) As DataTable
+            Dim n As Integer = pReader.FieldCount
+            Dim arrTypes(n - 1) As Type
+            Dim arrDeclared(n - 1) As String
+            Dim arrNames(n - 1) As String
+            Dim hshNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            For i As Integer = 0 To n - 1
+                Dim strName As String = pReader.GetName(i)
+                If String.IsNullOrEmpty(strName) Then strName = "Column"
+                Dim strUnique As String = strName
+                Dim intNo As Integer = 0
+                While hshNames.Contains(strUnique)
+                    intNo += 1 : strUnique = strName & intNo
+                End While
+                hshNames.Add(strUnique)
+                arrNames(i) = strUnique
+                arrDeclared(i) = If(pReader.GetDataTypeName(i), "")
+                Try
+                    arrTypes(i) = If(arrDeclared(i) = "", Nothing, pReader.GetFieldType(i))
+                Catch
+                    arrTypes(i) = Nothing
+                End Try
+            Next
+            Dim lstRows As New List(Of Object())
+            While pReader.Read
+                Dim arr(n - 1) As Object
+                For i As Integer = 0 To n - 1
+                    If pReader.IsDBNull(i) Then
+                        arr(i) = DBNull.Value
+                        Continue For
+                    End If
+                    Try
+                        arr(i) = pReader.GetValue(i)
+                    Catch ex As FormatException
+                        ' e.g. '' in a date column: SQL Server reads it as 1900-01-01.
+                        Dim o As Date? = SqlDialect.ToDate(pReader.GetString(i))
+                        arr(i) = If(o.HasValue, CObj(o.Value), DBNull.Value)
+                    End Try
+                Next
+                lstRows.Add(arr)
+            End While
+
+            Dim dt As New DataTable
+            For i As Integer = 0 To n - 1
+                Dim oType As Type = arrTypes(i)
+                Dim oSeen As Type = Nothing
+                Dim blnMixed As Boolean = False
+                Dim blnAllDates As Boolean = True
+                For Each arr As Object() In lstRows
+                    If IsDBNull(arr(i)) Then Continue For
+                    If oSeen Is Nothing Then
+                        oSeen = arr(i).GetType
+                    ElseIf oSeen IsNot arr(i).GetType Then
+                        blnMixed = True
+                    End If
+                    If blnAllDates AndAlso Not (TypeOf arr(i) Is String AndAlso IsoDateTime.IsMatch(CStr(arr(i)))) Then blnAllDates = False
+                Next
+                If oType Is Nothing OrElse oType Is GetType(Object) Then
+                    ' A computed column: the type of its values (a full date text, e.g. GETDATE(), is a Date as on SQL Server).
+                    If oSeen Is Nothing Then
+                        oType = GetType(Object)
+                    ElseIf blnMixed Then
+                        oType = GetType(Object)
+                    ElseIf oSeen Is GetType(String) AndAlso blnAllDates Then
+                        oType = GetType(Date)
+                        For Each arr As Object() In lstRows
+                            If Not IsDBNull(arr(i)) Then arr(i) = SqlDialect.ToDate(arr(i)).Value
+                        Next
+                    Else
+                        oType = oSeen
+                    End If
+                ElseIf blnMixed OrElse (oSeen IsNot Nothing AndAlso oSeen IsNot oType) Then
+                    oType = GetType(Object)
+                End If
+                dt.Columns.Add(arrNames(i), oType)
+            Next
+            dt.BeginLoadData()
+            For Each arr As Object() In lstRows
+                dt.Rows.Add(arr)
+            Next
+            dt.EndLoadData()
+            dt.AcceptChanges()
+            Return dt
+        End Function
+
+        ''' <summary>Runs the SQL texts on one connection in one transaction; the first result set, or an empty table.</summary>
+        Private Function RunSQL(pConnectionString As String, pSQL As IEnumerable(Of String), pTimeout As Integer, Optional ByRef pRowsAffected As Integer = 0) As DataTable
+            Dim oResult As DataTable = Nothing
+            Dim strCurrent As String = ""
+            Try
+                Using oConn As SqliteConnection = OpenConnection(pConnectionString)
+                    Using oTrans As SqliteTransaction = oConn.BeginTransaction
+                        Dim oRunner As New BatchRunner(oConn, oTrans, pTimeout, pConnectionString)
+                        For Each strSQL As String In pSQL
+                            strCurrent = strSQL
+                            If String.IsNullOrWhiteSpace(strSQL) Then Continue For
+                            oRunner.RunBatch(strSQL)
+                        Next
+                        oTrans.Commit()
+                        oResult = oRunner.Result
+                        pRowsAffected = oRunner.RowsAffected
+                    End Using
+                End Using
+            Catch ex As Exception
+                If WriteSQLToApp Then
+                    Try
+                        clsSharedMethod.GarnolioLog("SQL error: " & ex.Message & If(ex.Message.Contains(strCurrent), "", vbCrLf & "SQL: " & strCurrent), "", "")
+                    Catch
+                    End Try
+                End If
+                If TypeOf ex Is SqliteException Then Throw New InvalidOperationException("SQLite stand-in: " & ex.Message & vbCrLf & "SQL: " & strCurrent, ex)
+                Throw
+            End Try
+            Return If(oResult, New DataTable)
+        End Function
+
+        ''' <summary>Stand-in only: runs SQL on the database of a connection string (for the Sybase and ADODB stand-ins).</summary>
+        Friend Function GetDT_ByConnectionString(pConnectionString As String, pSQL As String, pTimeout As Integer) As DataTable
+            Return RunSQL(Prepare(pConnectionString, False), {pSQL}, pTimeout)
+        End Function
+
+        ''' <summary>Stand-in only: checks that the database of a connection string can be opened (made from its script if needed).</summary>
+        Friend Sub CheckConnectionString(pConnectionString As String)
+            Using oConn As SqliteConnection = OpenConnection(Prepare(pConnectionString, False))
+            End Using
+        End Sub
+#End Region
+
+#Region "The program's calls"
+        Public Function GetDT(Optional pDatabase As enumDatabaseRef = enumDatabaseRef.Oncochart, Optional pSQL As String = "", Optional pTimeout As Integer = -1) As DataTable
+            Return RunSQL(ConnectionFor(pDatabase), {pSQL}, pTimeout)
+        End Function
+
+        Public Sub SQLExecCmd(Optional pDatabase As enumDatabaseRef = enumDatabaseRef.Oncochart, Optional pSQL As String = "", Optional pExecType As SQLExecutionType = SQLExecutionType.NonQuery, Optional pTimeout As Integer = -1, Optional pFlag1 As Boolean = True, Optional pFlag2 As Boolean = False)
+            RunSQL(ConnectionFor(pDatabase), {pSQL}, pTimeout)
+        End Sub
+
+        ''' <summary>Runs every statement of the list in one transaction: all or none.</summary>
+        Public Sub SQLExecCmd(pDatabase As enumDatabaseRef, pSQL As List(Of String), Optional pExecType As SQLExecutionType = SQLExecutionType.NonQuery, Optional pTimeout As Integer = -1, Optional pFlag1 As Boolean = True, Optional pFlag2 As Boolean = False)
+            If pSQL Is Nothing OrElse pSQL.Count = 0 Then Return
+            RunSQL(ConnectionFor(pDatabase), pSQL, pTimeout)
+        End Sub
+
+        ''' <summary>The named column of the first row; Nothing when there is no row, no such column, or NULL.</summary>
+        Public Function GetFieldValue(pField As String, Optional pDatabase As enumDatabaseRef = enumDatabaseRef.Oncochart, Optional pSQL As String = "") As Object
+            Using dt As DataTable = GetDT(pDatabase, pSQL)
+                If dt.Rows.Count = 0 OrElse Not dt.Columns.Contains(pField) Then Return Nothing
+                Dim o As Object = dt.Rows(0)(pField)
+                Return If(IsDBNull(o), Nothing, o)
+            End Using
+        End Function
+
+        Public Function GetFieldValue(Of T)(pField As String, Optional pDatabase As enumDatabaseRef = enumDatabaseRef.Oncochart, Optional pSQL As String = "") As T
+            Dim o As Object = GetFieldValue(pField, pDatabase, pSQL)
+            If o Is Nothing Then Return Nothing
+            Return CType(ConvertValue(o, GetType(T)), T)
+        End Function
+
+        Private Function ConvertValue(pValue As Object, pType As Type) As Object
+            Dim oType As Type = If(Nullable.GetUnderlyingType(pType), pType)
+            If oType.IsInstanceOfType(pValue) Then Return pValue
+            If oType Is GetType(Date) Then
+                Dim d As Date? = SqlDialect.ToDate(pValue)
+                If d.HasValue Then Return d.Value
+                Throw New InvalidCastException("SQLite stand-in: '" & Convert.ToString(pValue) & "' is no date.")
+            End If
+            If oType Is GetType(Boolean) AndAlso TypeOf pValue Is String Then
+                Dim dbl As Double
+                If Double.TryParse(CStr(pValue), NumberStyles.Float, CultureInfo.InvariantCulture, dbl) Then Return dbl <> 0
+                Return Boolean.Parse(CStr(pValue))
+            End If
+            If oType.IsEnum Then Return [Enum].ToObject(oType, Convert.ToInt64(pValue, CultureInfo.InvariantCulture))
+            If oType Is GetType(String) Then Return If(TypeOf pValue Is Date, SqlDialect.FormatDate(CDate(pValue)), Convert.ToString(pValue, CultureInfo.InvariantCulture))
+            Return Convert.ChangeType(pValue, oType, CultureInfo.InvariantCulture)
+        End Function
+
+        ''' <summary>The first row, or Nothing when the query returns none.</summary>
+        Public Function GetDR(pDatabase As enumDatabaseRef, pSQL As String, pFlag As Boolean) As DataRow
+            Dim dt As DataTable = GetDT(pDatabase, pSQL)
+            If dt.Rows.Count = 0 Then Return Nothing
+            Return dt.Rows(0)
+        End Function
+
+        ''' <summary>True when the query returns no row.</summary>
+        Public Function GetEOF(pDatabase As enumDatabaseRef, pSQL As String) As Boolean
+            Using dt As DataTable = GetDT(pDatabase, pSQL)
+                Return dt.Rows.Count = 0
+            End Using
+        End Function
+
+        Private Function BareTableName(pTable As String) As String
+            Dim strName As String = pTable.Split("."c).Last.Trim
+            Return strName.Trim("["c, "]"c, """"c)
+        End Function
+
+        ''' <summary>The declared type of a column, or Nothing when the table has no such column.</summary>
+        Private Function ColumnType(pDatabase As enumDatabaseRef, pTable As String, pField As String) As String
+            Using oConn As SqliteConnection = OpenConnection(ConnectionFor(pDatabase))
+                Using oCmd As SqliteCommand = oConn.CreateCommand
+                    oCmd.CommandText = "SELECT type FROM pragma_table_info(@t) WHERE name = @f COLLATE NOCASE"
+                    oCmd.Parameters.AddWithValue("@t", BareTableName(pTable))
+                    oCmd.Parameters.AddWithValue("@f", pField)
+                    Dim o As Object = oCmd.ExecuteScalar
+                    If o Is Nothing OrElse IsDBNull(o) Then Return Nothing
+                    Return CStr(o)
+                End Using
+            End Using
+        End Function
+
+        Public Function DoesFldExist(pDatabase As enumDatabaseRef, pTable As String, pField As String) As Boolean
+            Return ColumnType(pDatabase, pTable, pField) IsNot Nothing
+        End Function
+
+        ''' <summary>The declared length of a text column (VARCHAR(n)); Nothing when the column has none or does not exist.</summary>
+        Public Function ColMaxLength(pDatabase As enumDatabaseRef, pTable As String, pField As String) As Integer?
+            Dim strType As String = ColumnType(pDatabase, pTable, pField)
+            If strType Is Nothing Then Return Nothing
+            Dim o As Object = SqlDialect.FnTypeLength(strType)
+            If IsDBNull(o) Then Return Nothing
+            Return CInt(o)
+        End Function
+
+        Public Function IsRVDatatabase(pDatabase As enumDatabaseRef) As Boolean
+            Return Not IsChart(pDatabase)
+        End Function
+
+        Public Function GetConnStr(pDatabase As enumDatabaseRef) As String
+            If IsChart(pDatabase) Then Return ChartConnectionString()
+            Return RVConnectionString(CurrentRVID)
+        End Function
+
+        ''' <summary>Runs the SQL on the given connection string (the RV database of pRVID when it is empty).</summary>
+        Public Function GetPervasive_Dt(pSQL As String, pDatabase As enumDatabaseRef, pTimeout As Integer, pConnectionString As String, pRVID As Integer) As DataTable
+            If String.IsNullOrEmpty(pConnectionString) Then pConnectionString = RVConnectionString(pRVID)
+            Return RunSQL(Prepare(pConnectionString, False), {pSQL}, pTimeout)
+        End Function
+
+        ''' <summary>Calls pHandler once per row of the query's result.</summary>
+        Public Sub ExecuteDataReader(pDatabase As enumDatabaseRef, pSQL As String, pHandler As clsSharedMethod.DelegateInvoker(Of OCDataReader), pTimeout As Integer)
+            Using dt As DataTable = RunSQL(ConnectionFor(pDatabase), {pSQL}, pTimeout)
+                Using oReader As DataTableReader = dt.CreateDataReader
+                    While oReader.Read
+                        pHandler(New OCDataReader(oReader))
+                    End While
+                End Using
+            End Using
+        End Sub
+
+#Region "Saving DataTables"
+        Private Function DbValue(pValue As Object) As Object
+            If pValue Is Nothing OrElse IsDBNull(pValue) Then Return DBNull.Value
+            If TypeOf pValue Is Date Then Return SqlDialect.FormatDate(CDate(pValue))
+            If TypeOf pValue Is Boolean Then Return If(CBool(pValue), 1L, 0L)
+            If TypeOf pValue Is [Enum] Then Return Convert.ToInt64(pValue, CultureInfo.InvariantCulture)
+            Return pValue
+        End Function
+
+        Private Function IsNewKey(pValue As Object) As Boolean
+            If pValue Is Nothing OrElse IsDBNull(pValue) Then Return True
+            Dim dbl As Double
+            If Double.TryParse(Convert.ToString(pValue, CultureInfo.InvariantCulture), NumberStyles.Float, CultureInfo.InvariantCulture, dbl) Then Return dbl <= 0
+            Return Convert.ToString(pValue) = ""
+        End Function
+
+        ''' <summary>
+        ''' Writes the added, modified and deleted rows back to pTableName (a "db.dbo." prefix is dropped), matching rows
+        ''' by pKeyField. Only columns the table has are written, less pExclude. An added row with no key of its own (empty,
+        ''' 0 or negative, or an AutoIncrement column) gets the new key written back into it. Returns "oldKey=newKey" per row.
+        ''' </summary>
+        Private Function SaveRows(pRows As IEnumerable(Of DataRow), pTableName As String, pKeyField As String, pExclude As IEnumerable(Of String)) As List(Of String)
+            Dim lstResult As New List(Of String)
+            Dim lstRows As List(Of DataRow) = pRows.Where(Function(r) r.RowState = DataRowState.Added OrElse r.RowState = DataRowState.Modified OrElse r.RowState = DataRowState.Deleted).ToList
+            If lstRows.Count = 0 Then Return lstResult
+            Dim strTable As String = BareTableName(pTableName)
+            Dim hshExclude As New HashSet(Of String)(If(pExclude, New String() {}), StringComparer.OrdinalIgnoreCase)
+            Dim strConn As String = ConnectionFor(enumDatabaseRef.Oncochart)
+            Using oConn As SqliteConnection = OpenConnection(strConn)
+                Dim hshColumns As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+                Using oCmd As SqliteCommand = oConn.CreateCommand
+                    oCmd.CommandText = "SELECT name FROM pragma_table_info(@t)"
+                    oCmd.Parameters.AddWithValue("@t", strTable)
+                    Using oReader As SqliteDataReader = oCmd.ExecuteReader
+                        While oReader.Read
+                            hshColumns.Add(oReader.GetString(0))
+                        End While
+                    End Using
+                End Using
+                If hshColumns.Count = 0 Then Throw New InvalidOperationException("SQLite stand-in: the chart database has no table " & strTable & ".")
+                Dim strKey As String = pKeyField
+                Dim blnKeyInTable As Boolean = hshColumns.Contains(strKey)
+                Dim lstDone As New List(Of DataRow)
+                Using oTrans As SqliteTransaction = oConn.BeginTransaction
+                    For Each oRow As DataRow In lstRows
+                        Dim dt As DataTable = oRow.Table
+                        Dim blnRowHasKey As Boolean = dt.Columns.Contains(strKey)
+                        Using oCmd As SqliteCommand = oConn.CreateCommand
+                            oCmd.Transaction = oTrans
+                            Select Case oRow.RowState
+                                Case DataRowState.Added
+                                    Dim oOldKey As Object = If(blnRowHasKey, oRow(strKey), DBNull.Value)
+                                    Dim blnNewKey As Boolean = Not blnRowHasKey OrElse dt.Columns(strKey).AutoIncrement OrElse IsNewKey(oOldKey)
+                                    Dim lstCols As New List(Of String)
+                                    For Each oCol As DataColumn In dt.Columns
+                                        If Not hshColumns.Contains(oCol.ColumnName) OrElse hshExclude.Contains(oCol.ColumnName) Then Continue For
+                                        If blnNewKey AndAlso String.Equals(oCol.ColumnName, strKey, StringComparison.OrdinalIgnoreCase) Then Continue For
+                                        oCmd.Parameters.AddWithValue("@p" & lstCols.Count, DbValue(oRow(oCol)))
+                                        lstCols.Add(oCol.ColumnName)
+                                    Next
+                                    If lstCols.Count = 0 Then
+                                        oCmd.CommandText = String.Format("INSERT INTO [{0}] DEFAULT VALUES", strTable)
+                                    Else
+                                        oCmd.CommandText = String.Format("INSERT INTO [{0}] ([{1}]) VALUES ({2})", strTable, String.Join("], [", lstCols),
+                                                                         String.Join(", ", Enumerable.Range(0, lstCols.Count).Select(Function(x) "@p" & x)))
+                                    End If
+                                    oCmd.ExecuteNonQuery()
+                                    Dim oNewKey As Object = oOldKey
+                                    If blnNewKey AndAlso blnKeyInTable Then
+                                        oCmd.Parameters.Clear()
+                                        oCmd.CommandText = String.Format("SELECT [{0}] FROM [{1}] WHERE rowid = last_insert_rowid()", strKey, strTable)
+                                        oNewKey = oCmd.ExecuteScalar
+                                        If blnRowHasKey Then
+                                            Dim oCol As DataColumn = dt.Columns(strKey)
+                                            Dim blnReadOnly As Boolean = oCol.ReadOnly
+                                            oCol.ReadOnly = False
+                                            oRow(strKey) = ConvertValue(oNewKey, oCol.DataType)
+                                            oCol.ReadOnly = blnReadOnly
+                                        End If
+                                    End If
+                                    lstResult.Add(Convert.ToString(oOldKey, CultureInfo.InvariantCulture) & "=" & Convert.ToString(oNewKey, CultureInfo.InvariantCulture))
+                                Case DataRowState.Modified
+                                    If Not blnRowHasKey OrElse Not blnKeyInTable Then Throw New InvalidOperationException("SQLite stand-in: cannot update " & strTable & " without its key " & strKey & ".")
+                                    Dim lstSet As New List(Of String)
+                                    For Each oCol As DataColumn In dt.Columns
+                                        If Not hshColumns.Contains(oCol.ColumnName) OrElse hshExclude.Contains(oCol.ColumnName) Then Continue For
+                                        If String.Equals(oCol.ColumnName, strKey, StringComparison.OrdinalIgnoreCase) Then Continue For
+                                        oCmd.Parameters.AddWithValue("@p" & lstSet.Count, DbValue(oRow(oCol)))
+                                        lstSet.Add(String.Format("[{0}] = @p{1}", oCol.ColumnName, lstSet.Count))
+                                    Next
+                                    Dim oKey As Object = oRow(strKey, DataRowVersion.Original)
+                                    oCmd.Parameters.AddWithValue("@key", DbValue(oKey))
+                                    If lstSet.Count > 0 Then
+                                        oCmd.CommandText = String.Format("UPDATE [{0}] SET {1} WHERE [{2}] = @key", strTable, String.Join(", ", lstSet), strKey)
+                                        oCmd.ExecuteNonQuery()
+                                    End If
+                                    lstResult.Add(Convert.ToString(oKey, CultureInfo.InvariantCulture) & "=" & Convert.ToString(oRow(strKey), CultureInfo.InvariantCulture))
+                                Case DataRowState.Deleted
+                                    If Not blnRowHasKey OrElse Not blnKeyInTable Then Throw New InvalidOperationException("SQLite stand-in: cannot delete from " & strTable & " without its key " & strKey & ".")
+                                    Dim oKey As Object = oRow(strKey, DataRowVersion.Original)
+                                    oCmd.Parameters.AddWithValue("@key", DbValue(oKey))
+                                    oCmd.CommandText = String.Format("DELETE FROM [{0}] WHERE [{1}] = @key", strTable, strKey)
+                                    oCmd.ExecuteNonQuery()
+                                    lstResult.Add(Convert.ToString(oKey, CultureInfo.InvariantCulture) & "=")
+                            End Select
+                        End Using
+                        lstDone.Add(oRow)
+                    Next
+                    oTrans.Commit()
+                End Using
+                For Each oRow As DataRow In lstDone
+                    oRow.AcceptChanges()
+                Next
+            End Using
+            Return lstResult
+        End Function
+
+        Public Sub DataTable_RecordChanges(pTable As DataTable, pTableName As String, pKeyField As String, pFlag As Boolean, pExcludeColumns As String())
+            SaveRows(pTable.Rows.Cast(Of DataRow).ToList, pTableName, pKeyField, pExcludeColumns)
+        End Sub
+
+        Public Sub DataTable_RecordChanges(Optional pDatabase As enumDatabaseRef = enumDatabaseRef.Oncochart, Optional pTable As DataTable = Nothing, Optional pTableName As String = "", Optional pKeyField As String = "", Optional pFlag As Boolean = False)
+            If pTable Is Nothing Then Return
+            SaveRows(pTable.Rows.Cast(Of DataRow).ToList, If(pTableName = "", pTable.TableName, pTableName), pKeyField, Nothing)
+        End Sub
+
+        ''' <summary>Saves like DataTable_RecordChanges, leaving out the columns pColumns names; returns "oldKey=newKey" per saved row.</summary>
+        Public Function DataTable_RecordChanges_ReturnList(pTable As DataTable, pTableName As String, pKeyField As String, pFlag As Boolean, ParamArray pColumns() As String) As List(Of String)
+            Return SaveRows(pTable.Rows.Cast(Of DataRow).ToList, pTableName, pKeyField, pColumns)
+        End Function
+
+        ''' <summary>Saves one row; returns "oldKey=newKey".</summary>
+        Public Function DataRow_RecordChanges(pRow As DataRow, pTableName As String, pKeyField As String, pFlag As Boolean, pExcludeColumns As String()) As String
+            Dim lst As List(Of String) = SaveRows({pRow}, pTableName, pKeyField, pExcludeColumns)
+            If lst.Count = 0 Then Return ""
+            Return lst(0)
+        End Function
+#End Region
+#End Region
+
+        ''' <summary>One row of a query's result, handed to the ExecuteDataReader delegate.</summary>
+        Public Class OCDataReader
+            Private ReadOnly m_oRecord As IDataRecord
+            Friend Sub New(pRecord As IDataRecord)
+                m_oRecord = pRecord
+            End Sub
+            Default Public ReadOnly Property Item(pName As String) As Object
+                Get
+                    Return m_oRecord(pName)
+                End Get
+            End Property
+            Default Public ReadOnly Property Item(pIndex As Integer) As Object
+                Get
+                    Return m_oRecord(pIndex)
+                End Get
+            End Property
+            Public ReadOnly Property FieldCount As Integer
+                Get
+                    Return m_oRecord.FieldCount
+                End Get
+            End Property
+            Public Function GetName(pIndex As Integer) As String
+                Return m_oRecord.GetName(pIndex)
+            End Function
+            Public Function GetOrdinal(pName As String) As Integer
+                Return m_oRecord.GetOrdinal(pName)
+            End Function
+            Public Function GetValue(pIndex As Integer) As Object
+                Return m_oRecord.GetValue(pIndex)
+            End Function
+            Public Function IsDBNull(pIndex As Integer) As Boolean
+                Return m_oRecord.IsDBNull(pIndex)
+            End Function
+        End Class
+
         ''' <summary>
         ''' The names of one family's RV software share one value, so each RV name that clsSettings.GetRVSystem accepts reaches
         ''' GetRVDT: the Varis family (ARIA, ARIA10, ARIA11, ARIA15, VARIS) is Varis, the Impac family (IMPAC, LANTIS, MOSAIQ) is IMPAC,

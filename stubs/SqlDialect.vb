@@ -1,0 +1,1345 @@
+' Stand-in helper for onco.data.clsDataAccess (no vendor counterpart): the dialect layer of the SQLite database
+' stand-in. It turns the SQL Server and Pervasive forms that the program's own statements use into SQLite, runs
+' T-SQL batches (IF [NOT] EXISTS ... BEGIN ... END ELSE ..., DECLARE/SET @x, several statements in one text) one
+' statement at a time, and registers the T-SQL/Pervasive functions as SQLite functions.
+Option Strict Off
+Option Explicit On
+
+Imports System.Globalization
+Imports System.Text
+Imports System.Text.RegularExpressions
+Imports Mono.Data.Sqlite
+
+Namespace onco.data
+
+    Friend Enum SqlTokenKind
+        Word
+        Number
+        Str
+        QIdent
+        Var
+        Punct
+    End Enum
+
+    Friend Class SqlToken
+        Public ReadOnly Kind As SqlTokenKind
+        Public ReadOnly Text As String
+        Public ReadOnly Space As Boolean
+        Public Sub New(pKind As SqlTokenKind, pText As String, Optional pSpace As Boolean = True)
+            Kind = pKind : Text = pText : Space = pSpace
+        End Sub
+        Public ReadOnly Property Upper As String
+            Get
+                Return Text.ToUpperInvariant
+            End Get
+        End Property
+        Public Function IsWord(ParamArray pNames() As String) As Boolean
+            If Kind <> SqlTokenKind.Word Then Return False
+            For Each s As String In pNames
+                If String.Equals(Text, s, StringComparison.OrdinalIgnoreCase) Then Return True
+            Next
+            Return False
+        End Function
+        Public Function IsPunct(pText As String) As Boolean
+            Return Kind = SqlTokenKind.Punct AndAlso Text = pText
+        End Function
+        ''' <summary>Identifier text without [brackets] or "quotes".</summary>
+        Public ReadOnly Property Name As String
+            Get
+                If Kind = SqlTokenKind.QIdent Then Return Text.Substring(1, Text.Length - 2)
+                Return Text
+            End Get
+        End Property
+    End Class
+
+    Friend Class SqlNotSupportedException
+        Inherits Exception
+        Public Sub New(pWhat As String, pSQL As String)
+            MyBase.New("not supported by the SQLite stand-in: " & pWhat & vbCrLf & "SQL: " & pSQL)
+        End Sub
+    End Class
+
+#Region "Batch tree"
+    Friend MustInherit Class SqlNode
+    End Class
+    Friend Class SqlStatementNode
+        Inherits SqlNode
+        Public Tokens As List(Of SqlToken)
+    End Class
+    Friend Class SqlIfNode
+        Inherits SqlNode
+        Public Condition As List(Of SqlToken)
+        Public ThenPart As SqlNode
+        Public ElsePart As SqlNode
+    End Class
+    Friend Class SqlBlockNode
+        Inherits SqlNode
+        Public ReadOnly Items As New List(Of SqlNode)
+    End Class
+    Friend Class SqlSetNode
+        Inherits SqlNode
+        Public VarName As String
+        Public Expression As List(Of SqlToken)
+    End Class
+#End Region
+
+    Friend Module SqlDialect
+        Private ReadOnly StatementWords As New HashSet(Of String)({"SELECT", "INSERT", "UPDATE", "DELETE", "IF", "BEGIN", "END", "ELSE",
+            "DECLARE", "SET", "CREATE", "DROP", "ALTER", "TRUNCATE", "PRINT", "RETURN", "EXEC", "EXECUTE", "MERGE", "WHILE"}, StringComparer.OrdinalIgnoreCase)
+        Private ReadOnly TypeWords As New HashSet(Of String)({"VARCHAR", "NVARCHAR", "CHAR", "NCHAR", "VARBINARY", "BINARY", "DATETIME", "DATE",
+            "SMALLDATETIME", "DATETIME2", "TIME", "INT", "INTEGER", "BIGINT", "SMALLINT", "TINYINT", "FLOAT", "REAL", "DECIMAL", "NUMERIC", "MONEY",
+            "BIT", "TEXT", "NTEXT"}, StringComparer.OrdinalIgnoreCase)
+        ' Types whose CAST SQLite would get silently wrong (affinity): they go to TSQL_CONVERT.
+        Private ReadOnly CastToConvert As New HashSet(Of String)({"DATETIME", "DATE", "SMALLDATETIME", "DATETIME2", "TIME", "FLOAT", "REAL",
+            "DECIMAL", "NUMERIC", "MONEY", "BIT"}, StringComparer.OrdinalIgnoreCase)
+        ' Words after which "IF(" is the Pervasive function and not a T-SQL statement.
+        Private ReadOnly ExpressionWords As New HashSet(Of String)({"SELECT", "DISTINCT", "THEN", "ELSE", "WHEN", "AND", "OR", "NOT", "ON",
+            "WHERE", "BY", "IN", "IS", "LIKE", "HAVING", "SET", "VALUES", "RETURN"}, StringComparer.OrdinalIgnoreCase)
+        ' Words that follow a table reference and so are not its alias.
+        Private ReadOnly NotAliasWords As New HashSet(Of String)({"WHERE", "JOIN", "INNER", "LEFT", "RIGHT", "FULL", "CROSS", "OUTER", "ON",
+            "GROUP", "ORDER", "UNION", "HAVING", "LIMIT", "EXCEPT", "INTERSECT", "SET", "VALUES", "USING", "NATURAL"}, StringComparer.OrdinalIgnoreCase)
+        ' Functions whose result is text, for the "+" concatenation rule.
+        Private ReadOnly TextFunctions As New HashSet(Of String)({"STR", "CONCAT", "LTRIM", "RTRIM", "TRIM", "UPPER", "LOWER", "SUBSTR",
+            "SUBSTRING", "TSQL_LEFT", "TSQL_RIGHT", "REPLACE", "SPACE", "REPLICATE", "CHAR", "NCHAR"}, StringComparer.OrdinalIgnoreCase)
+
+        Friend Const DATEFORMAT As String = "yyyy-MM-dd HH:mm:ss"
+
+#Region "Tokens"
+        Friend Function Tokenize(pSQL As String) As List(Of SqlToken)
+            Dim lst As New List(Of SqlToken)
+            Dim n As Integer = pSQL.Length
+            Dim i As Integer = 0
+            Dim blnSpace As Boolean = False
+            While i < n
+                Dim c As Char = pSQL(i)
+                If Char.IsWhiteSpace(c) Then
+                    blnSpace = True : i += 1 : Continue While
+                End If
+                If c = "-"c AndAlso i + 1 < n AndAlso pSQL(i + 1) = "-"c Then
+                    Dim j As Integer = pSQL.IndexOf(ChrW(10), i)
+                    i = If(j < 0, n, j + 1) : blnSpace = True : Continue While
+                End If
+                If c = "/"c AndAlso i + 1 < n AndAlso pSQL(i + 1) = "*"c Then
+                    Dim j As Integer = pSQL.IndexOf("*/", i + 2, StringComparison.Ordinal)
+                    i = If(j < 0, n, j + 2) : blnSpace = True : Continue While
+                End If
+                Dim intStart As Integer = i
+                Dim eKind As SqlTokenKind
+                If c = "'"c OrElse ((c = "N"c OrElse c = "n"c) AndAlso i + 1 < n AndAlso pSQL(i + 1) = "'"c) Then
+                    If c <> "'"c Then i += 1 : intStart = i
+                    i += 1
+                    Dim blnClosed As Boolean = False
+                    While i < n
+                        If pSQL(i) = "'"c Then
+                            If i + 1 < n AndAlso pSQL(i + 1) = "'"c Then
+                                i += 2 : Continue While
+                            End If
+                            i += 1 : blnClosed = True : Exit While
+                        End If
+                        i += 1
+                    End While
+                    If Not blnClosed Then Throw New SqlNotSupportedException("an unterminated string literal", pSQL)
+                    eKind = SqlTokenKind.Str
+                ElseIf c = "["c OrElse c = """"c Then
+                    Dim j As Integer = pSQL.IndexOf(If(c = "["c, "]"c, """"c), i + 1)
+                    If j < 0 Then Throw New SqlNotSupportedException("an unterminated quoted name", pSQL)
+                    i = j + 1 : eKind = SqlTokenKind.QIdent
+                ElseIf c = "@"c Then
+                    i += 1
+                    If i < n AndAlso pSQL(i) = "@"c Then i += 1
+                    While i < n AndAlso (Char.IsLetterOrDigit(pSQL(i)) OrElse pSQL(i) = "_"c)
+                        i += 1
+                    End While
+                    eKind = SqlTokenKind.Var
+                ElseIf Char.IsDigit(c) OrElse (c = "."c AndAlso i + 1 < n AndAlso Char.IsDigit(pSQL(i + 1))) Then
+                    While i < n AndAlso (Char.IsDigit(pSQL(i)) OrElse pSQL(i) = "."c)
+                        i += 1
+                    End While
+                    If i + 1 < n AndAlso (pSQL(i) = "e"c OrElse pSQL(i) = "E"c) AndAlso (Char.IsDigit(pSQL(i + 1)) OrElse ((pSQL(i + 1) = "-"c OrElse pSQL(i + 1) = "+"c) AndAlso i + 2 < n AndAlso Char.IsDigit(pSQL(i + 2)))) Then
+                        i += 2
+                        While i < n AndAlso Char.IsDigit(pSQL(i))
+                            i += 1
+                        End While
+                    End If
+                    eKind = SqlTokenKind.Number
+                ElseIf Char.IsLetter(c) OrElse c = "_"c OrElse c = "#"c Then
+                    While i < n AndAlso (Char.IsLetterOrDigit(pSQL(i)) OrElse pSQL(i) = "_"c OrElse pSQL(i) = "$"c OrElse pSQL(i) = "#"c)
+                        i += 1
+                    End While
+                    eKind = SqlTokenKind.Word
+                Else
+                    Dim strTwo As String = If(i + 1 < n, pSQL.Substring(i, 2), "")
+                    If Array.IndexOf({"<=", ">=", "<>", "!=", "||", "!<", "!>", "=="}, strTwo) >= 0 Then i += 2 Else i += 1
+                    eKind = SqlTokenKind.Punct
+                End If
+                lst.Add(New SqlToken(eKind, pSQL.Substring(intStart, i - intStart), blnSpace))
+                blnSpace = False
+            End While
+            Return lst
+        End Function
+
+        Friend Function Render(pTokens As IEnumerable(Of SqlToken)) As String
+            Dim sb As New StringBuilder
+            Dim oPrev As SqlToken = Nothing
+            For Each t As SqlToken In pTokens
+                If oPrev IsNot Nothing AndAlso (t.Space OrElse (oPrev.Kind <> SqlTokenKind.Punct AndAlso t.Kind <> SqlTokenKind.Punct)) Then sb.Append(" "c)
+                sb.Append(t.Text)
+                oPrev = t
+            Next
+            Return sb.ToString
+        End Function
+
+        Private Function W(pText As String) As SqlToken
+            Return New SqlToken(SqlTokenKind.Word, pText)
+        End Function
+        Private Function P(pText As String, Optional pSpace As Boolean = False) As SqlToken
+            Return New SqlToken(SqlTokenKind.Punct, pText, pSpace)
+        End Function
+        Friend Function Quote(pText As String) As String
+            Return "'" & pText.Replace("'", "''") & "'"
+        End Function
+        Private Function Unquote(pText As String) As String
+            Return pText.Substring(1, pText.Length - 2).Replace("''", "'")
+        End Function
+        Private Function S(pText As String) As SqlToken
+            Return New SqlToken(SqlTokenKind.Str, Quote(pText))
+        End Function
+
+        Private Function FindClose(pList As List(Of SqlToken), pOpen As Integer) As Integer
+            Dim intDepth As Integer = 0
+            For i As Integer = pOpen To pList.Count - 1
+                If pList(i).IsPunct("(") Then intDepth += 1
+                If pList(i).IsPunct(")") Then
+                    intDepth -= 1
+                    If intDepth = 0 Then Return i
+                End If
+            Next
+            Throw New SqlNotSupportedException("unbalanced parentheses", Render(pList))
+        End Function
+
+        Private Function FindOpen(pList As List(Of SqlToken), pClose As Integer) As Integer
+            Dim intDepth As Integer = 0
+            For i As Integer = pClose To 0 Step -1
+                If pList(i).IsPunct(")") Then intDepth += 1
+                If pList(i).IsPunct("(") Then
+                    intDepth -= 1
+                    If intDepth = 0 Then Return i
+                End If
+            Next
+            Throw New SqlNotSupportedException("unbalanced parentheses", Render(pList))
+        End Function
+
+        ''' <summary>The arguments between pFrom and pTo (inclusive), split at the commas of that level.</summary>
+        Private Function SplitArgs(pList As List(Of SqlToken), pFrom As Integer, pTo As Integer) As List(Of List(Of SqlToken))
+            Dim lst As New List(Of List(Of SqlToken))
+            Dim cur As New List(Of SqlToken)
+            Dim intDepth As Integer = 0
+            For i As Integer = pFrom To pTo
+                Dim t As SqlToken = pList(i)
+                If t.IsPunct("(") Then intDepth += 1
+                If t.IsPunct(")") Then intDepth -= 1
+                If intDepth = 0 AndAlso t.IsPunct(",") Then
+                    lst.Add(cur) : cur = New List(Of SqlToken)
+                Else
+                    cur.Add(t)
+                End If
+            Next
+            If cur.Count > 0 OrElse lst.Count > 0 Then lst.Add(cur)
+            Return lst
+        End Function
+#End Region
+
+#Region "Batch parser"
+        Friend Function ParseBatch(pSQL As String) As List(Of SqlNode)
+            Return New BatchParser(Tokenize(pSQL), pSQL).ParseAll()
+        End Function
+
+        Private Class BatchParser
+            Private ReadOnly m_lst As List(Of SqlToken)
+            Private ReadOnly m_strSQL As String
+            Private m_intPos As Integer
+
+            Public Sub New(pTokens As List(Of SqlToken), pSQL As String)
+                m_lst = pTokens : m_strSQL = pSQL
+            End Sub
+
+            Private Function Unsupported(pWhat As String) As Exception
+                Return New SqlNotSupportedException(pWhat, m_strSQL)
+            End Function
+
+            Private Sub SkipSemicolons()
+                While m_intPos < m_lst.Count AndAlso m_lst(m_intPos).IsPunct(";")
+                    m_intPos += 1
+                End While
+            End Sub
+
+            Private Function At(pWord As String) As Boolean
+                Return m_intPos < m_lst.Count AndAlso m_lst(m_intPos).IsWord(pWord)
+            End Function
+
+            Public Function ParseAll() As List(Of SqlNode)
+                Dim lst As New List(Of SqlNode)
+                SkipSemicolons()
+                While m_intPos < m_lst.Count
+                    lst.Add(ParseStatement())
+                    SkipSemicolons()
+                End While
+                Return lst
+            End Function
+
+            Private Function ParseStatement() As SqlNode
+                Dim t As SqlToken = m_lst(m_intPos)
+                If t.Kind = SqlTokenKind.Word Then
+                    Select Case t.Upper
+                        Case "BEGIN"
+                            m_intPos += 1
+                            If At("TRAN") OrElse At("TRANSACTION") Then Throw Unsupported("BEGIN TRANSACTION")
+                            Dim oBlock As New SqlBlockNode
+                            Do
+                                SkipSemicolons()
+                                If m_intPos >= m_lst.Count Then Throw Unsupported("BEGIN without END")
+                                If At("END") Then
+                                    m_intPos += 1 : Exit Do
+                                End If
+                                oBlock.Items.Add(ParseStatement())
+                            Loop
+                            Return oBlock
+                        Case "IF"
+                            m_intPos += 1
+                            Dim oIf As New SqlIfNode With {.Condition = Collect(True)}
+                            If oIf.Condition.Count = 0 Then Throw Unsupported("IF without a condition")
+                            SkipSemicolons()
+                            If m_intPos >= m_lst.Count Then Throw Unsupported("IF without a statement")
+                            oIf.ThenPart = ParseStatement()
+                            Dim intSave As Integer = m_intPos
+                            SkipSemicolons()
+                            If At("ELSE") Then
+                                m_intPos += 1
+                                SkipSemicolons()
+                                If m_intPos >= m_lst.Count Then Throw Unsupported("ELSE without a statement")
+                                oIf.ElsePart = ParseStatement()
+                            Else
+                                m_intPos = intSave
+                            End If
+                            Return oIf
+                        Case "DECLARE"
+                            m_intPos += 1
+                            Dim oBlock As New SqlBlockNode
+                            Dim lstDecl As List(Of SqlToken) = Collect(False)
+                            ' @a type [= expr] [, @b type [= expr]]: each becomes a SET (NULL when no value)
+                            For Each lstPart As List(Of SqlToken) In SplitArgs(lstDecl, 0, lstDecl.Count - 1)
+                                If lstPart.Count = 0 OrElse lstPart(0).Kind <> SqlTokenKind.Var Then Throw Unsupported("this DECLARE form")
+                                Dim oSet As New SqlSetNode With {.VarName = lstPart(0).Text, .Expression = New List(Of SqlToken) From {W("NULL")}}
+                                Dim intEq As Integer = lstPart.FindIndex(Function(x) x.IsPunct("="))
+                                If intEq > 0 Then oSet.Expression = lstPart.GetRange(intEq + 1, lstPart.Count - intEq - 1)
+                                oBlock.Items.Add(oSet)
+                            Next
+                            Return oBlock
+                        Case "SET"
+                            m_intPos += 1
+                            Dim lstSet As List(Of SqlToken) = Collect(False)
+                            If lstSet.Count > 0 AndAlso lstSet(0).Kind = SqlTokenKind.Var Then
+                                If lstSet.Count < 3 OrElse Not lstSet(1).IsPunct("=") Then Throw Unsupported("this SET form")
+                                Return New SqlSetNode With {.VarName = lstSet(0).Text, .Expression = lstSet.GetRange(2, lstSet.Count - 2)}
+                            End If
+                            ' SET NOCOUNT ON and the like: nothing to do here
+                            Return New SqlBlockNode
+                        Case "ELSE", "END"
+                            Throw Unsupported(t.Upper & " without IF/BEGIN")
+                        Case "WHILE", "EXEC", "EXECUTE", "MERGE", "PRINT", "RETURN"
+                            Throw Unsupported(t.Upper)
+                    End Select
+                End If
+                Return New SqlStatementNode With {.Tokens = Collect(False)}
+            End Function
+
+            ''' <summary>Tokens up to the start of the next statement (T-SQL needs no ";" between statements).</summary>
+            Private Function Collect(pCondition As Boolean) As List(Of SqlToken)
+                Dim lst As New List(Of SqlToken)
+                Dim intDepth As Integer = 0
+                Dim intCase As Integer = 0
+                Dim blnValues As Boolean = False, blnSelect As Boolean = False, blnSet As Boolean = False
+                While m_intPos < m_lst.Count
+                    Dim t As SqlToken = m_lst(m_intPos)
+                    If t.Kind = SqlTokenKind.Punct Then
+                        If t.Text = "(" Then intDepth += 1
+                        If t.Text = ")" Then
+                            intDepth -= 1
+                            If intDepth < 0 Then Throw Unsupported("unbalanced parentheses")
+                        End If
+                        If t.Text = ";" AndAlso intDepth = 0 Then Exit While
+                    ElseIf t.Kind = SqlTokenKind.Word Then
+                        Dim u As String = t.Upper
+                        If u = "CASE" Then
+                            intCase += 1
+                        ElseIf u = "END" AndAlso intCase > 0 Then
+                            intCase -= 1
+                        ElseIf intDepth = 0 AndAlso intCase = 0 AndAlso lst.Count > 0 AndAlso StatementWords.Contains(u) AndAlso IsBoundary(lst, u, pCondition, blnValues, blnSelect, blnSet) Then
+                            Exit While
+                        End If
+                        If intDepth = 0 Then
+                            If u = "VALUES" Then blnValues = True
+                            If u = "SELECT" Then blnSelect = True
+                            If u = "SET" Then blnSet = True
+                        End If
+                    End If
+                    lst.Add(t)
+                    m_intPos += 1
+                End While
+                If intDepth > 0 Then Throw Unsupported("unbalanced parentheses")
+                Return lst
+            End Function
+
+            Private Function IsBoundary(pStatement As List(Of SqlToken), pWord As String, pCondition As Boolean, pValues As Boolean, pSelect As Boolean, pSet As Boolean) As Boolean
+                If pCondition Then Return True
+                Dim strFirst As String = pStatement(0).Upper
+                Dim oPrev As SqlToken = pStatement(pStatement.Count - 1)
+                Select Case pWord
+                    Case "SELECT"
+                        If oPrev.IsWord("UNION", "ALL", "EXCEPT", "INTERSECT", "AS") Then Return False
+                        If strFirst = "INSERT" AndAlso Not pValues AndAlso Not pSelect Then Return False
+                    Case "SET"
+                        If strFirst = "UPDATE" AndAlso Not pSet Then Return False
+                    Case "IF"
+                        ' The Pervasive IF(c, a, b) function inside an expression.
+                        If m_intPos + 1 < m_lst.Count AndAlso m_lst(m_intPos + 1).IsPunct("(") Then
+                            If oPrev.Kind = SqlTokenKind.Punct AndAlso oPrev.Text <> ")" Then Return False
+                            If oPrev.Kind = SqlTokenKind.Word AndAlso ExpressionWords.Contains(oPrev.Text) Then Return False
+                        End If
+                    Case "DELETE", "UPDATE"
+                        If oPrev.IsWord("ON") Then Return False
+                End Select
+                Return True
+            End Function
+        End Class
+#End Region
+
+#Region "Statement rewriting"
+        ''' <summary>
+        ''' Turns one statement (or an IF condition, or a SET expression) into SQLite. pVars gives the values of the batch's
+        ''' @variables; pIsTextColumn tells whether a column name holds text (for "+" on strings).
+        ''' </summary>
+        Friend Function Translate(pTokens As List(Of SqlToken), pVars As IDictionary(Of String, Object), pIsTextColumn As Func(Of String, Boolean), pOriginal As String) As String
+            Dim lst As New List(Of SqlToken)
+            For Each t As SqlToken In pTokens
+                If t.Kind = SqlTokenKind.Var Then
+                    Select Case t.Upper
+                        Case "@@IDENTITY"
+                            lst.AddRange({W("last_insert_rowid"), P("("), P(")")})
+                        Case Else
+                            If pVars Is Nothing OrElse Not pVars.ContainsKey(t.Text) Then Throw New SqlNotSupportedException("the variable " & t.Text & " (not declared in the batch)", pOriginal)
+                            lst.Add(LiteralToken(pVars(t.Text), t.Space))
+                    End Select
+                Else
+                    lst.Add(t)
+                End If
+            Next
+            StripOwnerNames(lst)
+            RewriteCatalog(lst)
+            RewriteValuesAlias(lst)
+            RemoveNoLock(lst)
+            RewriteTop(lst, pOriginal)
+            lst = RewriteFunctions(lst, pOriginal)
+            RewriteConcatenation(lst, pIsTextColumn)
+            NormaliseDateLiterals(lst)
+            Return Render(lst)
+        End Function
+
+        Friend Function LiteralToken(pValue As Object, Optional pSpace As Boolean = True) As SqlToken
+            If pValue Is Nothing OrElse IsDBNull(pValue) Then Return New SqlToken(SqlTokenKind.Word, "NULL", pSpace)
+            If TypeOf pValue Is String Then Return New SqlToken(SqlTokenKind.Str, Quote(CStr(pValue)), pSpace)
+            If TypeOf pValue Is Date Then Return New SqlToken(SqlTokenKind.Str, Quote(CDate(pValue).ToString(DATEFORMAT, CultureInfo.InvariantCulture)), pSpace)
+            If TypeOf pValue Is Boolean Then Return New SqlToken(SqlTokenKind.Number, If(CBool(pValue), "1", "0"), pSpace)
+            If TypeOf pValue Is Byte() Then Return New SqlToken(SqlTokenKind.Word, "X'" & BitConverter.ToString(CType(pValue, Byte())).Replace("-", "") & "'", pSpace)
+            Return New SqlToken(SqlTokenKind.Number, Convert.ToString(pValue, CultureInfo.InvariantCulture), pSpace)
+        End Function
+
+        ''' <summary>dbo.t, [dbo].[t], db.dbo.t and db..t become t (one database per file here).</summary>
+        Private Sub StripOwnerNames(pList As List(Of SqlToken))
+            Dim i As Integer = 0
+            While i < pList.Count - 1
+                Dim t As SqlToken = pList(i)
+                If (t.Kind = SqlTokenKind.Word OrElse t.Kind = SqlTokenKind.QIdent) AndAlso String.Equals(t.Name, "dbo", StringComparison.OrdinalIgnoreCase) AndAlso pList(i + 1).IsPunct(".") AndAlso i + 2 < pList.Count Then
+                    Dim intFrom As Integer = i
+                    If i >= 2 AndAlso pList(i - 1).IsPunct(".") AndAlso (pList(i - 2).Kind = SqlTokenKind.Word OrElse pList(i - 2).Kind = SqlTokenKind.QIdent) Then intFrom = i - 2
+                    Dim blnSpace As Boolean = pList(intFrom).Space
+                    pList.RemoveRange(intFrom, i + 2 - intFrom)
+                    pList(intFrom) = New SqlToken(pList(intFrom).Kind, pList(intFrom).Text, blnSpace)
+                    i = intFrom
+                ElseIf (t.Kind = SqlTokenKind.Word OrElse t.Kind = SqlTokenKind.QIdent) AndAlso pList(i + 1).IsPunct(".") AndAlso i + 3 < pList.Count AndAlso pList(i + 2).IsPunct(".") AndAlso Not (i > 0 AndAlso pList(i - 1).IsPunct(".")) Then
+                    Dim blnSpace As Boolean = t.Space
+                    pList.RemoveRange(i, 3)
+                    pList(i) = New SqlToken(pList(i).Kind, pList(i).Text, blnSpace)
+                Else
+                    i += 1
+                End If
+            End While
+        End Sub
+
+#Region "Catalog"
+        Private Const SQL_SYS_OBJECTS As String = "SELECT m.name COLLATE NOCASE AS name, m.name COLLATE NOCASE AS object_id, m.name COLLATE NOCASE AS id, " &
+            "CASE m.type WHEN 'table' THEN 'U' WHEN 'view' THEN 'V' ELSE m.type END AS type, CASE m.type WHEN 'table' THEN 'U' WHEN 'view' THEN 'V' ELSE m.type END AS xtype, " &
+            "CASE m.type WHEN 'table' THEN 'USER_TABLE' ELSE 'VIEW' END AS type_desc, 1 AS schema_id FROM sqlite_master m WHERE m.type IN ('table','view')"
+        Private Const SQL_SYS_TABLES As String = "SELECT m.name COLLATE NOCASE AS name, m.name COLLATE NOCASE AS object_id, 'U' AS type, 'USER_TABLE' AS type_desc, 1 AS schema_id FROM sqlite_master m WHERE m.type = 'table'"
+        Private Const SQL_SYS_COLUMNS As String = "SELECT m.name COLLATE NOCASE AS object_id, m.name COLLATE NOCASE AS id, c.name COLLATE NOCASE AS name, c.cid + 1 AS column_id, c.cid + 1 AS colid, " &
+            "c.type AS system_type_name, COALESCE(SQL_TYPE_LENGTH(c.type), 8) AS max_length, COALESCE(SQL_TYPE_LENGTH(c.type), 8) AS length, " &
+            "CASE c.""notnull"" WHEN 1 THEN 0 ELSE 1 END AS is_nullable FROM sqlite_master m, pragma_table_info(m.name) c WHERE m.type IN ('table','view')"
+        Private Const SQL_IS_COLUMNS As String = "SELECT 'main' AS TABLE_CATALOG, 'dbo' AS TABLE_SCHEMA, m.name COLLATE NOCASE AS TABLE_NAME, c.name COLLATE NOCASE AS COLUMN_NAME, " &
+            "c.cid + 1 AS ORDINAL_POSITION, c.dflt_value AS COLUMN_DEFAULT, CASE c.""notnull"" WHEN 1 THEN 'NO' ELSE 'YES' END AS IS_NULLABLE, " &
+            "lower(trim(CASE WHEN instr(c.type, '(') > 0 THEN substr(c.type, 1, instr(c.type, '(') - 1) ELSE c.type END)) AS DATA_TYPE, " &
+            "SQL_TYPE_LENGTH(c.type) AS CHARACTER_MAXIMUM_LENGTH FROM sqlite_master m, pragma_table_info(m.name) c WHERE m.type IN ('table','view')"
+        Private Const SQL_IS_TABLES As String = "SELECT 'main' AS TABLE_CATALOG, 'dbo' AS TABLE_SCHEMA, m.name COLLATE NOCASE AS TABLE_NAME, " &
+            "CASE m.type WHEN 'table' THEN 'BASE TABLE' ELSE 'VIEW' END AS TABLE_TYPE FROM sqlite_master m WHERE m.type IN ('table','view')"
+
+        ''' <summary>sys.objects/columns/tables, INFORMATION_SCHEMA.COLUMNS/TABLES and sysobjects/syscolumns become subqueries over sqlite_master.</summary>
+        Private Sub RewriteCatalog(pList As List(Of SqlToken))
+            Dim i As Integer = 0
+            While i < pList.Count
+                Dim t As SqlToken = pList(i)
+                Dim strSub As String = Nothing, strAlias As String = Nothing, intLen As Integer = 0
+                If t.Kind = SqlTokenKind.Word AndAlso Not (i > 0 AndAlso pList(i - 1).IsPunct(".")) Then
+                    If (t.IsWord("sys") OrElse t.IsWord("INFORMATION_SCHEMA")) AndAlso i + 2 < pList.Count AndAlso pList(i + 1).IsPunct(".") Then
+                        Dim strName As String = pList(i + 2).Name.ToUpperInvariant
+                        intLen = 3
+                        strAlias = pList(i + 2).Name
+                        If t.IsWord("sys") Then
+                            If strName = "OBJECTS" OrElse strName = "ALL_OBJECTS" Then strSub = SQL_SYS_OBJECTS
+                            If strName = "TABLES" Then strSub = SQL_SYS_TABLES
+                            If strName = "COLUMNS" OrElse strName = "ALL_COLUMNS" Then strSub = SQL_SYS_COLUMNS
+                        Else
+                            If strName = "COLUMNS" Then strSub = SQL_IS_COLUMNS
+                            If strName = "TABLES" Then strSub = SQL_IS_TABLES
+                        End If
+                    ElseIf t.IsWord("sysobjects") OrElse t.IsWord("syscolumns") Then
+                        intLen = 1 : strAlias = t.Text
+                        strSub = If(t.IsWord("sysobjects"), SQL_SYS_OBJECTS, SQL_SYS_COLUMNS)
+                    End If
+                End If
+                If strSub Is Nothing Then
+                    i += 1 : Continue While
+                End If
+                Dim intNext As Integer = i + intLen
+                Dim lstNew As New List(Of SqlToken)
+                If intNext < pList.Count AndAlso pList(intNext).IsPunct(".") Then
+                    ' sys.objects.name: a column qualifier, which is the subquery's alias.
+                    lstNew.Add(New SqlToken(SqlTokenKind.Word, strAlias, t.Space))
+                Else
+                    lstNew.Add(P("(", t.Space))
+                    lstNew.AddRange(Tokenize(strSub))
+                    lstNew.Add(P(")"))
+                    Dim blnHasAlias As Boolean = intNext < pList.Count AndAlso (pList(intNext).IsWord("AS") OrElse
+                        ((pList(intNext).Kind = SqlTokenKind.Word OrElse pList(intNext).Kind = SqlTokenKind.QIdent) AndAlso Not NotAliasWords.Contains(pList(intNext).Text)))
+                    If Not blnHasAlias Then lstNew.AddRange({W("AS"), W(strAlias)})
+                End If
+                pList.RemoveRange(i, intLen)
+                pList.InsertRange(i, lstNew)
+                i += lstNew.Count
+            End While
+        End Sub
+#End Region
+
+        ''' <summary>(VALUES (a),(b)) AS x(c) becomes (SELECT column1 AS c FROM (VALUES (a),(b))) AS x.</summary>
+        Private Sub RewriteValuesAlias(pList As List(Of SqlToken))
+            For i As Integer = pList.Count - 2 To 0 Step -1
+                If pList(i).IsPunct("(") AndAlso pList(i + 1).IsWord("VALUES") Then
+                    Dim intClose As Integer = FindClose(pList, i)
+                    Dim m As Integer = intClose + 1
+                    If m < pList.Count AndAlso pList(m).IsWord("AS") Then m += 1
+                    If m + 1 < pList.Count AndAlso (pList(m).Kind = SqlTokenKind.Word OrElse pList(m).Kind = SqlTokenKind.QIdent) AndAlso pList(m + 1).IsPunct("(") Then
+                        Dim intColClose As Integer = FindClose(pList, m + 1)
+                        Dim lstNew As New List(Of SqlToken) From {P("(", pList(i).Space), W("SELECT")}
+                        Dim intCol As Integer = 0
+                        For Each lstCol As List(Of SqlToken) In SplitArgs(pList, m + 2, intColClose - 1)
+                            intCol += 1
+                            If intCol > 1 Then lstNew.Add(P(","))
+                            lstNew.AddRange({W("column" & intCol), W("AS"), lstCol(0)})
+                        Next
+                        lstNew.AddRange({W("FROM"), P("(", True)})
+                        lstNew.AddRange(pList.GetRange(i + 1, intClose - i))
+                        lstNew.AddRange({P(")"), W("AS"), pList(m)})
+                        pList.RemoveRange(i, intColClose - i + 1)
+                        pList.InsertRange(i, lstNew)
+                    End If
+                End If
+            Next
+        End Sub
+
+        Private Sub RemoveNoLock(pList As List(Of SqlToken))
+            For i As Integer = pList.Count - 4 To 0 Step -1
+                If pList(i).IsWord("WITH") AndAlso pList(i + 1).IsPunct("(") AndAlso pList(i + 2).IsWord("NOLOCK", "READUNCOMMITTED", "ROWLOCK") AndAlso pList(i + 3).IsPunct(")") Then pList.RemoveRange(i, 4)
+            Next
+        End Sub
+
+        ''' <summary>SELECT [DISTINCT] TOP n ... becomes SELECT [DISTINCT] ... LIMIT n, at the end of that SELECT's parentheses.</summary>
+        Private Sub RewriteTop(pList As List(Of SqlToken), pOriginal As String)
+            For i As Integer = 0 To pList.Count - 1
+                If Not pList(i).IsWord("SELECT") Then Continue For
+                Dim j As Integer = i + 1
+                If j < pList.Count AndAlso pList(j).IsWord("DISTINCT", "ALL") Then j += 1
+                If j >= pList.Count OrElse Not pList(j).IsWord("TOP") Then Continue For
+                Dim lstLimit As List(Of SqlToken)
+                Dim k As Integer
+                If j + 1 < pList.Count AndAlso pList(j + 1).IsPunct("(") Then
+                    Dim intClose As Integer = FindClose(pList, j + 1)
+                    lstLimit = pList.GetRange(j + 1, intClose - j)
+                    k = intClose + 1
+                ElseIf j + 1 < pList.Count AndAlso pList(j + 1).Kind = SqlTokenKind.Number Then
+                    lstLimit = New List(Of SqlToken) From {pList(j + 1)}
+                    k = j + 2
+                Else
+                    Throw New SqlNotSupportedException("this TOP form", pOriginal)
+                End If
+                If k < pList.Count AndAlso pList(k).IsWord("PERCENT", "WITH") Then Throw New SqlNotSupportedException("TOP ... PERCENT/WITH TIES", pOriginal)
+                Dim intEnd As Integer = pList.Count
+                Dim intDepth As Integer = 0
+                For m As Integer = k To pList.Count - 1
+                    If pList(m).IsPunct("(") Then intDepth += 1
+                    If pList(m).IsPunct(")") Then
+                        If intDepth = 0 Then
+                            intEnd = m : Exit For
+                        End If
+                        intDepth -= 1
+                    End If
+                Next
+                pList.Insert(intEnd, W("LIMIT"))
+                pList.InsertRange(intEnd + 1, lstLimit.Select(Function(x, idx) New SqlToken(x.Kind, x.Text, idx = 0 OrElse x.Space)))
+                pList.RemoveRange(j, k - j)
+            Next
+        End Sub
+
+        Private Function IsTypeSpec(pArg As List(Of SqlToken)) As Boolean
+            If pArg.Count = 0 OrElse pArg(0).Kind <> SqlTokenKind.Word OrElse Not TypeWords.Contains(pArg(0).Text) Then Return False
+            Return pArg.Count = 1 OrElse (pArg(1).IsPunct("(") AndAlso pArg(pArg.Count - 1).IsPunct(")"))
+        End Function
+
+        Private Function TypeText(pArg As List(Of SqlToken)) As String
+            Return String.Concat(pArg.Select(Function(x) x.Text)).ToUpperInvariant.Replace("MAX", "-1")
+        End Function
+
+        ''' <summary>Rewrites the function calls SQLite lacks or spells otherwise; arguments are rewritten first.</summary>
+        Private Function RewriteFunctions(pList As List(Of SqlToken), pOriginal As String) As List(Of SqlToken)
+            Dim lstOut As New List(Of SqlToken)
+            Dim i As Integer = 0
+            While i < pList.Count
+                Dim t As SqlToken = pList(i)
+                If t.Kind = SqlTokenKind.Word AndAlso i + 1 < pList.Count AndAlso pList(i + 1).IsPunct("(") AndAlso Not (i > 0 AndAlso pList(i - 1).IsPunct(".")) Then
+                    Dim intClose As Integer = FindClose(pList, i + 1)
+                    Dim lstNew As List(Of SqlToken) = RewriteCall(t, SplitArgs(pList, i + 2, intClose - 1), pOriginal)
+                    If lstNew IsNot Nothing Then
+                        lstOut.AddRange(lstNew)
+                        i = intClose + 1
+                        Continue While
+                    End If
+                End If
+                If t.IsWord("CURRENT_TIMESTAMP") Then
+                    lstOut.AddRange({New SqlToken(SqlTokenKind.Word, "GETDATE", t.Space), P("("), P(")")})
+                Else
+                    lstOut.Add(t)
+                End If
+                i += 1
+            End While
+            Return lstOut
+        End Function
+
+        Private Function CallTokens(pName As String, pSpace As Boolean, pArgs As IEnumerable(Of List(Of SqlToken)), pOriginal As String) As List(Of SqlToken)
+            Dim lst As New List(Of SqlToken) From {New SqlToken(SqlTokenKind.Word, pName, pSpace), P("(")}
+            Dim blnFirst As Boolean = True
+            For Each a As List(Of SqlToken) In pArgs
+                If Not blnFirst Then lst.Add(P(","))
+                lst.AddRange(RewriteFunctions(a, pOriginal))
+                blnFirst = False
+            Next
+            lst.Add(P(")"))
+            Return lst
+        End Function
+
+        Private Function RewriteCall(pName As SqlToken, pArgs As List(Of List(Of SqlToken)), pOriginal As String) As List(Of SqlToken)
+            Dim sp As Boolean = pName.Space
+            Select Case pName.Upper
+                Case "CONVERT"
+                    If pArgs.Count >= 2 AndAlso IsTypeSpec(pArgs(0)) Then
+                        ' T-SQL CONVERT(type, expr[, style])
+                        Dim lst As New List(Of List(Of SqlToken)) From {New List(Of SqlToken) From {S(TypeText(pArgs(0)))}}
+                        lst.AddRange(pArgs.Skip(1))
+                        Return CallTokens("TSQL_CONVERT", sp, lst, pOriginal)
+                    End If
+                    If pArgs.Count = 2 AndAlso pArgs(1).Count = 1 AndAlso pArgs(1)(0).Upper.StartsWith("SQL_") Then
+                        ' Pervasive CONVERT(expr, SQL_type)
+                        Return CallTokens("PSQL_CONVERT", sp, {pArgs(0), New List(Of SqlToken) From {S(pArgs(1)(0).Upper)}}, pOriginal)
+                    End If
+                    Throw New SqlNotSupportedException("this CONVERT form", pOriginal)
+                Case "CAST"
+                    If pArgs.Count <> 1 Then Throw New SqlNotSupportedException("this CAST form", pOriginal)
+                    Dim a As List(Of SqlToken) = pArgs(0)
+                    Dim intAs As Integer = -1, intDepth As Integer = 0
+                    For k As Integer = 0 To a.Count - 1
+                        If a(k).IsPunct("(") Then intDepth += 1
+                        If a(k).IsPunct(")") Then intDepth -= 1
+                        If intDepth = 0 AndAlso a(k).IsWord("AS") Then intAs = k
+                    Next
+                    If intAs < 1 OrElse intAs = a.Count - 1 Then Throw New SqlNotSupportedException("this CAST form", pOriginal)
+                    Dim lstType As List(Of SqlToken) = a.GetRange(intAs + 1, a.Count - intAs - 1)
+                    Dim lstExpr As List(Of SqlToken) = a.GetRange(0, intAs)
+                    If CastToConvert.Contains(lstType(0).Text) Then
+                        Return CallTokens("TSQL_CONVERT", sp, {New List(Of SqlToken) From {S(TypeText(lstType))}, lstExpr}, pOriginal)
+                    End If
+                    Dim lstOut As New List(Of SqlToken) From {New SqlToken(SqlTokenKind.Word, "CAST", sp), P("(")}
+                    lstOut.AddRange(RewriteFunctions(lstExpr, pOriginal))
+                    lstOut.Add(W("AS"))
+                    lstOut.AddRange(lstType)
+                    lstOut.Add(P(")"))
+                    Return lstOut
+                Case "ISNULL"
+                    Return CallTokens("IFNULL", sp, pArgs, pOriginal)
+                Case "IF"
+                    ' Pervasive IF(condition, a, b); statement-level IF never reaches here.
+                    Return CallTokens("iif", sp, pArgs, pOriginal)
+                Case "LEFT"
+                    Return CallTokens("TSQL_LEFT", sp, pArgs, pOriginal)
+                Case "RIGHT"
+                    Return CallTokens("TSQL_RIGHT", sp, pArgs, pOriginal)
+                Case "SUBSTRING"
+                    Return CallTokens("substr", sp, pArgs, pOriginal)
+                Case "NOW", "SYSDATETIME", "CURDATE"
+                    Return CallTokens(If(pName.Upper = "CURDATE", "TSQL_CURDATE", "GETDATE"), sp, pArgs, pOriginal)
+                Case "SCOPE_IDENTITY", "IDENT_CURRENT"
+                    Return New List(Of SqlToken) From {New SqlToken(SqlTokenKind.Word, "last_insert_rowid", sp), P("("), P(")")}
+                Case "NEWID"
+                    Return Tokenize("lower(hex(randomblob(16)))")
+                Case "DATEADD", "DATEDIFF", "DATEPART", "DATENAME"
+                    If pArgs.Count >= 2 AndAlso pArgs(0).Count = 1 AndAlso pArgs(0)(0).Kind = SqlTokenKind.Word Then
+                        Dim lst As New List(Of List(Of SqlToken)) From {New List(Of SqlToken) From {S(pArgs(0)(0).Upper)}}
+                        lst.AddRange(pArgs.Skip(1))
+                        Return CallTokens(If(pName.Upper = "DATENAME", "DATEPART", pName.Upper), sp, lst, pOriginal)
+                    End If
+                    Return Nothing
+            End Select
+            Return Nothing
+        End Function
+
+#Region "+ on strings"
+        Private Function IsOperandEnd(t As SqlToken) As Boolean
+            Return t.Kind <> SqlTokenKind.Punct OrElse t.Text = ")"
+        End Function
+
+        Private Function OperandStart(pList As List(Of SqlToken), pEnd As Integer) As Integer
+            Dim s As Integer = pEnd
+            If pList(s).IsPunct(")") Then
+                s = FindOpen(pList, s)
+                If s > 0 AndAlso pList(s - 1).Kind = SqlTokenKind.Word AndAlso Not StatementWords.Contains(pList(s - 1).Text) AndAlso Not ExpressionWords.Contains(pList(s - 1).Text) AndAlso Not pList(s - 1).IsWord("EXISTS", "FROM", "JOIN", "AS") Then s -= 1
+            ElseIf pList(s).IsWord("END") Then
+                Dim intDepth As Integer = 0
+                For k As Integer = s To 0 Step -1
+                    If pList(k).IsWord("END") Then intDepth += 1
+                    If pList(k).IsWord("CASE") Then
+                        intDepth -= 1
+                        If intDepth = 0 Then Return k
+                    End If
+                Next
+            End If
+            While s >= 2 AndAlso pList(s - 1).IsPunct(".") AndAlso (pList(s - 2).Kind = SqlTokenKind.Word OrElse pList(s - 2).Kind = SqlTokenKind.QIdent)
+                s -= 2
+            End While
+            Return s
+        End Function
+
+        Private Function OperandEnd(pList As List(Of SqlToken), pStart As Integer) As Integer
+            If pStart >= pList.Count Then Return -1
+            Dim t As SqlToken = pList(pStart)
+            If t.IsPunct("(") Then Return FindClose(pList, pStart)
+            If t.IsWord("CASE") Then
+                Dim intDepth As Integer = 0
+                For k As Integer = pStart To pList.Count - 1
+                    If pList(k).IsWord("CASE") Then intDepth += 1
+                    If pList(k).IsWord("END") Then
+                        intDepth -= 1
+                        If intDepth = 0 Then Return k
+                    End If
+                Next
+                Return -1
+            End If
+            If t.Kind = SqlTokenKind.Punct Then Return -1
+            If t.Kind = SqlTokenKind.Word AndAlso pStart + 1 < pList.Count AndAlso pList(pStart + 1).IsPunct("(") Then Return FindClose(pList, pStart + 1)
+            Dim e As Integer = pStart
+            While e + 2 < pList.Count AndAlso pList(e + 1).IsPunct(".") AndAlso (pList(e + 2).Kind = SqlTokenKind.Word OrElse pList(e + 2).Kind = SqlTokenKind.QIdent)
+                e += 2
+            End While
+            Return e
+        End Function
+
+        Private Function IsTextOperand(pList As List(Of SqlToken), pStart As Integer, pEnd As Integer, pIsTextColumn As Func(Of String, Boolean)) As Boolean
+            Dim t As SqlToken = pList(pStart)
+            If pStart = pEnd Then
+                If t.Kind = SqlTokenKind.Str Then
+                    Dim d As Double
+                    Return Not Double.TryParse(Unquote(t.Text), NumberStyles.Float, CultureInfo.InvariantCulture, d)
+                End If
+                If t.Kind = SqlTokenKind.Word OrElse t.Kind = SqlTokenKind.QIdent Then Return pIsTextColumn IsNot Nothing AndAlso pIsTextColumn(t.Name)
+                Return False
+            End If
+            If pList(pEnd).Kind = SqlTokenKind.Word OrElse pList(pEnd).Kind = SqlTokenKind.QIdent Then
+                ' alias.column
+                If pList(pEnd - 1).IsPunct(".") Then Return pIsTextColumn IsNot Nothing AndAlso pIsTextColumn(pList(pEnd).Name)
+            End If
+            If t.IsPunct("(") Then
+                Dim lstInner As List(Of SqlToken) = pList.GetRange(pStart + 1, pEnd - pStart - 1)
+                If lstInner.Any(Function(x) x.IsPunct("||")) Then Return True
+                If lstInner.Count > 0 AndAlso OperandEnd(lstInner, 0) = lstInner.Count - 1 Then Return IsTextOperand(lstInner, 0, lstInner.Count - 1, pIsTextColumn)
+                Return False
+            End If
+            If t.Kind = SqlTokenKind.Word AndAlso pList(pStart + 1).IsPunct("(") Then
+                Dim lstArgs As List(Of List(Of SqlToken)) = SplitArgs(pList, pStart + 2, pEnd - 1)
+                Select Case t.Upper
+                    Case "TSQL_CONVERT"
+                        Dim strType As String = If(lstArgs.Count > 0 AndAlso lstArgs(0).Count = 1, lstArgs(0)(0).Text.ToUpperInvariant, "")
+                        Return strType.Contains("CHAR") OrElse strType.Contains("TEXT")
+                    Case "PSQL_CONVERT"
+                        Return lstArgs.Count = 2 AndAlso lstArgs(1).Count = 1 AndAlso lstArgs(1)(0).Text.ToUpperInvariant.Contains("CHAR")
+                    Case "CAST"
+                        Dim strAll As String = Render(pList.GetRange(pStart, pEnd - pStart + 1)).ToUpperInvariant
+                        Return Regex.IsMatch(strAll, "\bAS\s+N?(VAR)?CHAR\b|\bAS\s+N?TEXT\b")
+                    Case "IFNULL", "COALESCE", "IIF"
+                        For Each a As List(Of SqlToken) In lstArgs.Skip(If(t.Upper = "IIF", 1, 0))
+                            If a.Count > 0 AndAlso OperandEnd(a, 0) = a.Count - 1 AndAlso IsTextOperand(a, 0, a.Count - 1, pIsTextColumn) Then Return True
+                        Next
+                        Return False
+                    Case Else
+                        Return TextFunctions.Contains(t.Text)
+                End Select
+            End If
+            Return False
+        End Function
+
+        ''' <summary>
+        ''' T-SQL "+" joins strings when one side is text; SQLite's "+" always adds numbers. A "+" becomes "||" when one of its
+        ''' operands is a string literal, a text function or a text column, or when the expression to its left already is text.
+        ''' </summary>
+        Private Sub RewriteConcatenation(pList As List(Of SqlToken), pIsTextColumn As Func(Of String, Boolean))
+            For k As Integer = 1 To pList.Count - 2
+                If Not pList(k).IsPunct("+") OrElse Not IsOperandEnd(pList(k - 1)) Then Continue For
+                Dim intLeft As Integer = OperandStart(pList, k - 1)
+                Dim intRightEnd As Integer = OperandEnd(pList, k + 1)
+                If intRightEnd < 0 Then Continue For
+                Dim blnText As Boolean = (intLeft > 0 AndAlso pList(intLeft - 1).IsPunct("||")) OrElse
+                    IsTextOperand(pList, intLeft, k - 1, pIsTextColumn) OrElse IsTextOperand(pList, k + 1, intRightEnd, pIsTextColumn)
+                If blnText Then pList(k) = New SqlToken(SqlTokenKind.Punct, "||", True)
+            Next
+        End Sub
+#End Region
+
+#Region "Date literals"
+        Private ReadOnly DateLike As New Regex("^\s*\d{1,4}[-/.]\d{1,2}[-/.]\d{1,4}(?:[ T]+\d{1,2}:\d{2}(?::\d{2}(?:[.,]\d{1,7})?)?(?:\s*[AaPp]\.?[Mm]\.?)?)?\s*$", RegexOptions.Compiled)
+        Private ReadOnly TimeLike As New Regex("^\s*\d{1,2}:\d{2}(?::\d{2}(?:\.\d{1,7})?)?\s*$", RegexOptions.Compiled)
+        Private ReadOnly IsoDate As New Regex("^\d{4}-\d{2}-\d{2}(?:[ T]\d{2}:\d{2}(?::\d{2}(?:\.\d{1,7})?)?)?$", RegexOptions.Compiled)
+
+        ''' <summary>
+        ''' A date literal written with the culture's Date.ToString (e.g. '8/25/2021 3:00:00 PM') becomes 'yyyy-MM-dd HH:mm:ss'
+        ''' ('yyyy-MM-dd' without a time), the form the stand-in stores dates in. A literal compared with a CONVERT to text
+        ''' (e.g. CONVERT(VARCHAR(10), d, 101) = '...') is text and stays as it is.
+        ''' </summary>
+        Private Sub NormaliseDateLiterals(pList As List(Of SqlToken))
+            For k As Integer = 0 To pList.Count - 1
+                If pList(k).Kind <> SqlTokenKind.Str Then Continue For
+                Dim strText As String = Unquote(pList(k).Text)
+                If Not DateLike.IsMatch(strText) Then Continue For
+                If ComparedWithText(pList, k) Then Continue For
+                Dim strNew As String = NormaliseDateText(strText)
+                If strNew IsNot Nothing AndAlso strNew <> strText Then pList(k) = New SqlToken(SqlTokenKind.Str, Quote(strNew), pList(k).Space)
+            Next
+        End Sub
+
+        Friend Function NormaliseDateText(pText As String) As String
+            Dim strText As String = pText.Trim
+            If IsoDate.IsMatch(strText) Then Return strText.Replace("T"c, " "c)
+            Dim d As Date
+            If Date.TryParse(strText, CultureInfo.CurrentCulture, DateTimeStyles.AllowWhiteSpaces, d) OrElse
+               Date.TryParse(strText, CultureInfo.InvariantCulture, DateTimeStyles.AllowWhiteSpaces, d) Then
+                Return d.ToString(If(strText.Contains(":"), DATEFORMAT, "yyyy-MM-dd"), CultureInfo.InvariantCulture)
+            End If
+            Return Nothing
+        End Function
+
+        Private Function IsTextConvert(pList As List(Of SqlToken), pStart As Integer, pEnd As Integer) As Boolean
+            If pStart < 0 OrElse pEnd >= pList.Count OrElse pEnd <= pStart + 2 Then Return False
+            If Not pList(pStart).IsWord("TSQL_CONVERT") Then Return False
+            Dim lstArgs As List(Of List(Of SqlToken)) = SplitArgs(pList, pStart + 2, pEnd - 1)
+            Return lstArgs.Count >= 3 AndAlso lstArgs(0).Count = 1 AndAlso lstArgs(0)(0).Text.ToUpperInvariant.Contains("CHAR")
+        End Function
+
+        Private Function ComparedWithText(pList As List(Of SqlToken), k As Integer) As Boolean
+            Dim ops As String() = {"=", "<>", "!=", "<", ">", "<=", ">="}
+            If k >= 2 AndAlso pList(k - 1).Kind = SqlTokenKind.Punct AndAlso ops.Contains(pList(k - 1).Text) AndAlso IsOperandEnd(pList(k - 2)) Then
+                Dim s As Integer = OperandStart(pList, k - 2)
+                If IsTextConvert(pList, s, k - 2) Then Return True
+            End If
+            If k + 2 < pList.Count AndAlso pList(k + 1).Kind = SqlTokenKind.Punct AndAlso ops.Contains(pList(k + 1).Text) Then
+                Dim e As Integer = OperandEnd(pList, k + 2)
+                If e > 0 AndAlso IsTextConvert(pList, k + 2, e) Then Return True
+            End If
+            Return False
+        End Function
+#End Region
+#End Region
+
+#Region "Values"
+        Private ReadOnly DateFormats As String() = {"yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd HH:mm:ss.FFFFFFF", "yyyy-MM-dd HH:mm", "yyyy-MM-dd",
+            "yyyy-MM-ddTHH:mm:ss", "yyyy-MM-ddTHH:mm:ss.FFFFFFF", "yyyy-MM-ddTHH:mm", "yyyyMMdd", "HH:mm:ss", "HH:mm:ss.FFFFFFF", "HH:mm"}
+
+        ''' <summary>A stored date (text, DateTime, or a T-SQL day number counted from 1900-01-01) as a Date; Nothing when it is none.</summary>
+        Friend Function ToDate(pValue As Object) As Date?
+            If pValue Is Nothing OrElse IsDBNull(pValue) Then Return Nothing
+            If TypeOf pValue Is Date Then Return CDate(pValue)
+            If TypeOf pValue Is Long OrElse TypeOf pValue Is Integer OrElse TypeOf pValue Is Double OrElse TypeOf pValue Is Decimal Then
+                Return #1/1/1900#.AddDays(Convert.ToDouble(pValue, CultureInfo.InvariantCulture))
+            End If
+            Dim strText As String = Convert.ToString(pValue, CultureInfo.InvariantCulture).Trim
+            If strText = "" Then Return #1/1/1900#
+            Dim d As Date
+            If Date.TryParseExact(strText, DateFormats, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then
+                If d.Date = Date.Today AndAlso Not strText.Contains("-") Then d = #1/1/1900#.Add(d.TimeOfDay)
+                Return d
+            End If
+            If Date.TryParse(strText, CultureInfo.CurrentCulture, DateTimeStyles.None, d) OrElse Date.TryParse(strText, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return d
+            Return Nothing
+        End Function
+
+        Friend Function FormatDate(pDate As Date) As String
+            Return pDate.ToString(DATEFORMAT, CultureInfo.InvariantCulture)
+        End Function
+
+        Private Function ToText(pValue As Object) As String
+            If TypeOf pValue Is Date Then Return FormatDate(CDate(pValue))
+            Return Convert.ToString(pValue, CultureInfo.InvariantCulture)
+        End Function
+
+        Private Function IsNull(pValue As Object) As Boolean
+            Return pValue Is Nothing OrElse IsDBNull(pValue)
+        End Function
+
+        Private Function ToNumber(pValue As Object) As Object
+            If TypeOf pValue Is Long OrElse TypeOf pValue Is Double Then Return pValue
+            Dim d As Double
+            If Double.TryParse(ToText(pValue).Trim, NumberStyles.Float, CultureInfo.InvariantCulture, d) Then Return d
+            Dim dte As Date? = ToDate(pValue)
+            If dte.HasValue Then Return (dte.Value - #1/1/1900#).TotalDays
+            Return DBNull.Value
+        End Function
+
+        Private Function DatePartOf(pPart As String, pDate As Date) As Long
+            Select Case pPart.ToUpperInvariant
+                Case "YEAR", "YY", "YYYY" : Return pDate.Year
+                Case "QUARTER", "QQ", "Q" : Return (pDate.Month - 1) \ 3 + 1
+                Case "MONTH", "MM", "M" : Return pDate.Month
+                Case "DAYOFYEAR", "DY", "Y" : Return pDate.DayOfYear
+                Case "DAY", "DD", "D" : Return pDate.Day
+                Case "WEEKDAY", "DW", "W" : Return CInt(pDate.DayOfWeek) + 1
+                Case "WEEK", "WK", "WW" : Return CultureInfo.InvariantCulture.Calendar.GetWeekOfYear(pDate, CalendarWeekRule.FirstDay, DayOfWeek.Sunday)
+                Case "HOUR", "HH" : Return pDate.Hour
+                Case "MINUTE", "MI", "N" : Return pDate.Minute
+                Case "SECOND", "SS", "S" : Return pDate.Second
+                Case "MILLISECOND", "MS" : Return pDate.Millisecond
+            End Select
+            Throw New ArgumentException("Unknown date part " & pPart)
+        End Function
+
+        Friend Function FnDateAdd(pPart As Object, pNumber As Object, pDate As Object) As Object
+            Dim dte As Date? = ToDate(pDate)
+            If Not dte.HasValue OrElse IsNull(pNumber) Then Return DBNull.Value
+            Dim dbl As Double = Convert.ToDouble(ToNumber(pNumber), CultureInfo.InvariantCulture)
+            Dim n As Integer = CInt(Math.Truncate(dbl))
+            Dim d As Date = dte.Value
+            Select Case CStr(pPart).ToUpperInvariant
+                Case "YEAR", "YY", "YYYY" : d = d.AddYears(n)
+                Case "QUARTER", "QQ", "Q" : d = d.AddMonths(3 * n)
+                Case "MONTH", "MM", "M" : d = d.AddMonths(n)
+                Case "DAYOFYEAR", "DY", "Y", "DAY", "DD", "D", "WEEKDAY", "DW", "W" : d = d.AddDays(n)
+                Case "WEEK", "WK", "WW" : d = d.AddDays(7 * n)
+                Case "HOUR", "HH" : d = d.AddHours(n)
+                Case "MINUTE", "MI", "N" : d = d.AddMinutes(n)
+                Case "SECOND", "SS", "S" : d = d.AddSeconds(n)
+                Case "MILLISECOND", "MS" : d = d.AddMilliseconds(n)
+                Case Else : Throw New ArgumentException("Unknown date part " & CStr(pPart))
+            End Select
+            Return FormatDate(d)
+        End Function
+
+        Friend Function FnDateDiff(pPart As Object, pFrom As Object, pTo As Object) As Object
+            Dim a As Date? = ToDate(pFrom), b As Date? = ToDate(pTo)
+            If Not a.HasValue OrElse Not b.HasValue Then Return DBNull.Value
+            Dim x As Date = a.Value, y As Date = b.Value
+            ' T-SQL counts the boundaries crossed.
+            Select Case CStr(pPart).ToUpperInvariant
+                Case "YEAR", "YY", "YYYY" : Return CLng(y.Year - x.Year)
+                Case "QUARTER", "QQ", "Q" : Return CLng((y.Year - x.Year) * 4 + ((y.Month - 1) \ 3 - (x.Month - 1) \ 3))
+                Case "MONTH", "MM", "M" : Return CLng((y.Year - x.Year) * 12 + y.Month - x.Month)
+                Case "WEEK", "WK", "WW" : Return CLng((y.Date.AddDays(-CInt(y.DayOfWeek)) - x.Date.AddDays(-CInt(x.DayOfWeek))).TotalDays / 7)
+                Case "HOUR", "HH" : Return CLng(Math.Floor((y - x.Date).TotalHours) - Math.Floor((x - x.Date).TotalHours))
+                Case "MINUTE", "MI", "N" : Return CLng((New Date(y.Year, y.Month, y.Day, y.Hour, y.Minute, 0) - New Date(x.Year, x.Month, x.Day, x.Hour, x.Minute, 0)).TotalMinutes)
+                Case "SECOND", "SS", "S" : Return CLng((New Date(y.Year, y.Month, y.Day, y.Hour, y.Minute, y.Second) - New Date(x.Year, x.Month, x.Day, x.Hour, x.Minute, x.Second)).TotalSeconds)
+                Case Else : Return CLng((y.Date - x.Date).TotalDays)
+            End Select
+        End Function
+
+        Friend Function FnDatePart(pPart As Object, pDate As Object) As Object
+            Dim d As Date? = ToDate(pDate)
+            If Not d.HasValue Then Return DBNull.Value
+            Return DatePartOf(CStr(pPart), d.Value)
+        End Function
+
+        ''' <summary>T-SQL CONVERT(type, value[, style]) and CAST(value AS type), on values as the stand-in stores them.</summary>
+        Friend Function FnConvert(pArgs() As Object) As Object
+            Dim strType As String = CStr(pArgs(0)).ToUpperInvariant
+            Dim oValue As Object = If(pArgs.Length > 1, pArgs(1), DBNull.Value)
+            If IsNull(oValue) Then Return DBNull.Value
+            Dim intStyle As Integer = If(pArgs.Length > 2 AndAlso Not IsNull(pArgs(2)), CInt(pArgs(2)), -1)
+            Dim intLen As Integer = -1
+            Dim m As Match = Regex.Match(strType, "\((-?\d+)")
+            If m.Success Then intLen = CInt(m.Groups(1).Value)
+            Dim strBase As String = Regex.Replace(strType, "\(.*$", "").Trim
+            Select Case strBase
+                Case "VARCHAR", "NVARCHAR", "CHAR", "NCHAR", "TEXT", "NTEXT"
+                    ' A style formats a date (stored as text here); without one the value's text is kept.
+                    Dim dte As Date? = Nothing
+                    If intStyle >= 0 Then
+                        If TypeOf oValue Is Date Then
+                            dte = CDate(oValue)
+                        ElseIf TypeOf oValue Is String AndAlso (DateLike.IsMatch(CStr(oValue)) OrElse TimeLike.IsMatch(CStr(oValue))) Then
+                            dte = ToDate(oValue)
+                        End If
+                    End If
+                    Dim strText As String = If(dte.HasValue, FormatStyle(dte.Value, intStyle), ToText(oValue))
+                    If (strBase = "CHAR" OrElse strBase = "NCHAR") AndAlso intLen > 0 Then strText = strText.PadRight(intLen)
+                    If intLen > 0 AndAlso strText.Length > intLen Then strText = strText.Substring(0, intLen)
+                    Return strText
+                Case "DATETIME", "SMALLDATETIME", "DATETIME2"
+                    Dim dte As Date? = ToDate(oValue)
+                    If Not dte.HasValue Then Throw New FormatException("Conversion failed when converting '" & ToText(oValue) & "' to datetime.")
+                    Return FormatDate(dte.Value)
+                Case "DATE"
+                    Dim dte As Date? = ToDate(oValue)
+                    If Not dte.HasValue Then Throw New FormatException("Conversion failed when converting '" & ToText(oValue) & "' to date.")
+                    Return dte.Value.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
+                Case "TIME"
+                    Dim dte As Date? = ToDate(oValue)
+                    If Not dte.HasValue Then Return DBNull.Value
+                    Return dte.Value.ToString("HH:mm:ss", CultureInfo.InvariantCulture)
+                Case "INT", "INTEGER", "BIGINT", "SMALLINT", "TINYINT"
+                    Dim o As Object = ToNumber(oValue)
+                    If IsNull(o) Then Throw New FormatException("Conversion failed when converting '" & ToText(oValue) & "' to int.")
+                    Return CLng(Math.Truncate(Convert.ToDouble(o, CultureInfo.InvariantCulture)))
+                Case "FLOAT", "REAL", "DECIMAL", "NUMERIC", "MONEY"
+                    Dim o As Object = ToNumber(oValue)
+                    If IsNull(o) Then Return DBNull.Value
+                    Return Convert.ToDouble(o, CultureInfo.InvariantCulture)
+                Case "BIT"
+                    Dim o As Object = ToNumber(oValue)
+                    If IsNull(o) Then Return If(String.Equals(ToText(oValue), "true", StringComparison.OrdinalIgnoreCase), 1L, 0L)
+                    Return If(Convert.ToDouble(o, CultureInfo.InvariantCulture) <> 0, 1L, 0L)
+                Case "VARBINARY", "BINARY"
+                    If TypeOf oValue Is Long Then
+                        Dim arr As Byte() = BitConverter.GetBytes(CLng(oValue))
+                        Array.Reverse(arr)
+                        Dim n As Integer = If(intLen > 0, Math.Min(intLen, 8), 8)
+                        Return arr.Skip(8 - n).ToArray
+                    End If
+                    Return Encoding.Default.GetBytes(ToText(oValue))
+            End Select
+            Return oValue
+        End Function
+
+        Private Function FormatStyle(pDate As Date, pStyle As Integer) As String
+            Dim strFormat As String
+            Select Case pStyle
+                Case 1 : strFormat = "MM/dd/yy"
+                Case 101 : strFormat = "MM/dd/yyyy"
+                Case 2 : strFormat = "yy.MM.dd"
+                Case 102 : strFormat = "yyyy.MM.dd"
+                Case 3 : strFormat = "dd/MM/yy"
+                Case 103 : strFormat = "dd/MM/yyyy"
+                Case 4 : strFormat = "dd.MM.yy"
+                Case 104 : strFormat = "dd.MM.yyyy"
+                Case 5 : strFormat = "dd-MM-yy"
+                Case 105 : strFormat = "dd-MM-yyyy"
+                Case 8, 108, 24 : strFormat = "HH:mm:ss"
+                Case 10 : strFormat = "MM-dd-yy"
+                Case 110 : strFormat = "MM-dd-yyyy"
+                Case 11 : strFormat = "yy/MM/dd"
+                Case 111 : strFormat = "yyyy/MM/dd"
+                Case 12 : strFormat = "yyMMdd"
+                Case 112 : strFormat = "yyyyMMdd"
+                Case 20, 120 : strFormat = "yyyy-MM-dd HH:mm:ss"
+                Case 21, 121, 25 : strFormat = "yyyy-MM-dd HH:mm:ss.fff"
+                Case 23 : strFormat = "yyyy-MM-dd"
+                Case 126, 127 : strFormat = "yyyy-MM-ddTHH:mm:ss.fff"
+                Case Else : strFormat = "MMM dd yyyy h:mmtt"
+            End Select
+            Return pDate.ToString(strFormat, CultureInfo.InvariantCulture)
+        End Function
+
+        ''' <summary>Pervasive CONVERT(value, SQL_type).</summary>
+        Friend Function FnPervasiveConvert(pValue As Object, pType As Object) As Object
+            If IsNull(pValue) Then Return DBNull.Value
+            Select Case CStr(pType).ToUpperInvariant
+                Case "SQL_CHAR", "SQL_VARCHAR", "SQL_LONGVARCHAR", "SQL_WCHAR", "SQL_WVARCHAR"
+                    Return ToText(pValue)
+                Case "SQL_TIMESTAMP"
+                    Dim d As Date? = ToDate(pValue)
+                    Return If(d.HasValue, CObj(FormatDate(d.Value)), ToText(pValue))
+                Case "SQL_DATE"
+                    Dim d As Date? = ToDate(pValue)
+                    Return If(d.HasValue, CObj(d.Value.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)), ToText(pValue))
+                Case "SQL_TIME"
+                    Dim d As Date? = ToDate(pValue)
+                    Return If(d.HasValue, CObj(d.Value.ToString("HH:mm:ss", CultureInfo.InvariantCulture)), ToText(pValue))
+                Case "SQL_INTEGER", "SQL_BIGINT", "SQL_SMALLINT", "SQL_TINYINT", "SQL_BIT"
+                    Dim o As Object = ToNumber(pValue)
+                    Return If(IsNull(o), o, CObj(CLng(Math.Truncate(Convert.ToDouble(o, CultureInfo.InvariantCulture)))))
+                Case Else
+                    Return ToNumber(pValue)
+            End Select
+        End Function
+
+        Friend Function FnStr(pArgs() As Object) As Object
+            If IsNull(pArgs(0)) Then Return DBNull.Value
+            Dim intLen As Integer = If(pArgs.Length > 1, CInt(pArgs(1)), 10)
+            Dim intDec As Integer = If(pArgs.Length > 2, CInt(pArgs(2)), 0)
+            Dim dbl As Double = Convert.ToDouble(ToNumber(pArgs(0)), CultureInfo.InvariantCulture)
+            Dim strText As String = Math.Round(dbl, intDec, MidpointRounding.AwayFromZero).ToString("F" & intDec, CultureInfo.InvariantCulture)
+            If strText.Length > intLen Then Return New String("*"c, intLen)
+            Return strText.PadLeft(intLen)
+        End Function
+
+        Friend Function FnCharIndex(pArgs() As Object) As Object
+            If IsNull(pArgs(0)) OrElse IsNull(pArgs(1)) Then Return DBNull.Value
+            Dim intStart As Integer = If(pArgs.Length > 2 AndAlso Not IsNull(pArgs(2)), Math.Max(1, CInt(pArgs(2))), 1)
+            Dim strIn As String = ToText(pArgs(1))
+            If intStart > strIn.Length Then Return 0L
+            Return CLng(strIn.IndexOf(ToText(pArgs(0)), intStart - 1, StringComparison.OrdinalIgnoreCase) + 1)
+        End Function
+
+        Friend Function FnLeftRight(pValue As Object, pLength As Object, pLeft As Boolean) As Object
+            If IsNull(pValue) OrElse IsNull(pLength) Then Return DBNull.Value
+            Dim strText As String = ToText(pValue)
+            Dim n As Integer = Math.Max(0, Math.Min(CInt(pLength), strText.Length))
+            Return If(pLeft, strText.Substring(0, n), strText.Substring(strText.Length - n))
+        End Function
+
+        Friend Function FnLen(pValue As Object) As Object
+            If IsNull(pValue) Then Return DBNull.Value
+            Return CLng(ToText(pValue).TrimEnd(" "c).Length)
+        End Function
+
+        Friend Function FnConcat(pArgs() As Object) As Object
+            Return String.Concat(pArgs.Select(Function(x) If(IsNull(x), "", ToText(x))))
+        End Function
+
+        Friend Function FnTypeLength(pType As Object) As Object
+            If IsNull(pType) Then Return DBNull.Value
+            Dim m As Match = Regex.Match(CStr(pType), "\(\s*(\d+)")
+            If m.Success Then Return CLng(m.Groups(1).Value)
+            Return DBNull.Value
+        End Function
+
+        Friend Function FnPart(pPart As String, pValue As Object) As Object
+            Dim d As Date? = ToDate(pValue)
+            If Not d.HasValue Then Return DBNull.Value
+            Return DatePartOf(pPart, d.Value)
+        End Function
+#End Region
+
+#Region "SQLite functions"
+        Private m_blnRegistered As Boolean = False
+        Private ReadOnly m_objLock As New Object
+
+        ''' <summary>Registers the T-SQL/Pervasive functions; must run before the first connection opens.</summary>
+        Friend Sub RegisterFunctions()
+            SyncLock m_objLock
+                If m_blnRegistered Then Return
+                For Each t As Type In {GetType(SqlFnGetDate), GetType(SqlFnGetUtcDate), GetType(SqlFnCurDate), GetType(SqlFnLen), GetType(SqlFnDateAdd),
+                                       GetType(SqlFnDateDiff), GetType(SqlFnDatePart), GetType(SqlFnCharIndex), GetType(SqlFnLeft), GetType(SqlFnRight),
+                                       GetType(SqlFnYear), GetType(SqlFnMonth), GetType(SqlFnDay), GetType(SqlFnHour), GetType(SqlFnMinute), GetType(SqlFnSecond),
+                                       GetType(SqlFnStr), GetType(SqlFnConcat), GetType(SqlFnConvert), GetType(SqlFnPervasiveConvert), GetType(SqlFnTypeLength),
+                                       GetType(SqlFnSpace), GetType(SqlFnReplicate), GetType(SqlFnCeiling)}
+                    SqliteFunction.RegisterFunction(t)
+                Next
+                m_blnRegistered = True
+            End SyncLock
+        End Sub
+#End Region
+    End Module
+
+#Region "SQLite function classes"
+    <SqliteFunction(Name:="GETDATE", Arguments:=0, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnGetDate
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FormatDate(Date.Now)
+        End Function
+    End Class
+    <SqliteFunction(Name:="GETUTCDATE", Arguments:=0, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnGetUtcDate
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FormatDate(Date.UtcNow)
+        End Function
+    End Class
+    <SqliteFunction(Name:="TSQL_CURDATE", Arguments:=0, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnCurDate
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return Date.Today.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
+        End Function
+    End Class
+    <SqliteFunction(Name:="LEN", Arguments:=1, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnLen
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FnLen(args(0))
+        End Function
+    End Class
+    <SqliteFunction(Name:="DATEADD", Arguments:=3, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnDateAdd
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FnDateAdd(args(0), args(1), args(2))
+        End Function
+    End Class
+    <SqliteFunction(Name:="DATEDIFF", Arguments:=3, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnDateDiff
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FnDateDiff(args(0), args(1), args(2))
+        End Function
+    End Class
+    <SqliteFunction(Name:="DATEPART", Arguments:=2, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnDatePart
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FnDatePart(args(0), args(1))
+        End Function
+    End Class
+    <SqliteFunction(Name:="CHARINDEX", Arguments:=-1, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnCharIndex
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FnCharIndex(args)
+        End Function
+    End Class
+    <SqliteFunction(Name:="TSQL_LEFT", Arguments:=2, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnLeft
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FnLeftRight(args(0), args(1), True)
+        End Function
+    End Class
+    <SqliteFunction(Name:="TSQL_RIGHT", Arguments:=2, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnRight
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FnLeftRight(args(0), args(1), False)
+        End Function
+    End Class
+    <SqliteFunction(Name:="YEAR", Arguments:=1, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnYear
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FnPart("YEAR", args(0))
+        End Function
+    End Class
+    <SqliteFunction(Name:="MONTH", Arguments:=1, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnMonth
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FnPart("MONTH", args(0))
+        End Function
+    End Class
+    <SqliteFunction(Name:="DAY", Arguments:=1, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnDay
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FnPart("DAY", args(0))
+        End Function
+    End Class
+    <SqliteFunction(Name:="HOUR", Arguments:=1, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnHour
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FnPart("HOUR", args(0))
+        End Function
+    End Class
+    <SqliteFunction(Name:="MINUTE", Arguments:=1, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnMinute
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FnPart("MINUTE", args(0))
+        End Function
+    End Class
+    <SqliteFunction(Name:="SECOND", Arguments:=1, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnSecond
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FnPart("SECOND", args(0))
+        End Function
+    End Class
+    <SqliteFunction(Name:="STR", Arguments:=-1, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnStr
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FnStr(args)
+        End Function
+    End Class
+    <SqliteFunction(Name:="CONCAT", Arguments:=-1, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnConcat
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FnConcat(args)
+        End Function
+    End Class
+    <SqliteFunction(Name:="TSQL_CONVERT", Arguments:=-1, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnConvert
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FnConvert(args)
+        End Function
+    End Class
+    <SqliteFunction(Name:="PSQL_CONVERT", Arguments:=2, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnPervasiveConvert
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FnPervasiveConvert(args(0), args(1))
+        End Function
+    End Class
+    <SqliteFunction(Name:="SQL_TYPE_LENGTH", Arguments:=1, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnTypeLength
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return SqlDialect.FnTypeLength(args(0))
+        End Function
+    End Class
+    <SqliteFunction(Name:="SPACE", Arguments:=1, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnSpace
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            If IsDBNull(args(0)) Then Return DBNull.Value
+            Return New String(" "c, Math.Max(0, CInt(args(0))))
+        End Function
+    End Class
+    <SqliteFunction(Name:="REPLICATE", Arguments:=2, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnReplicate
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            If IsDBNull(args(0)) OrElse IsDBNull(args(1)) Then Return DBNull.Value
+            Return String.Concat(Enumerable.Repeat(Convert.ToString(args(0), CultureInfo.InvariantCulture), Math.Max(0, CInt(args(1)))))
+        End Function
+    End Class
+    <SqliteFunction(Name:="CEILING", Arguments:=1, FuncType:=FunctionType.Scalar)>
+    Public Class SqlFnCeiling
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            If IsDBNull(args(0)) Then Return DBNull.Value
+            Return Math.Ceiling(Convert.ToDouble(args(0), CultureInfo.InvariantCulture))
+        End Function
+    End Class
+#End Region
+
+End Namespace

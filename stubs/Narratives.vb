@@ -1,6 +1,6 @@
 ' Stand-in for onco.business.Narratives: narratives and their billing method (the vendor library cannot be had here).
 ' The chart tables: tblNarr_Type (a narrative type, its billing method lngBillMethod), tblNarrForm (its forms),
-' tblNarr_Plan (a narrative made for a patient's course).
+' tblNarr_Plan (a narrative made for a patient's course, signed by its physician).
 Option Strict Off
 Option Explicit On
 
@@ -38,8 +38,8 @@ Namespace onco.business.Narratives
             Dim intStageID As Integer = CIntNull(ChartSql.Scalar("SELECT lngStageID FROM tblStage WHERE lngPatientID = @p0 AND intCourseNumber = @p1", intPatientID, CIntNull(p5, 0)), 0)
             If intPatientID <= 0 OrElse intStageID <= 0 Then Return 0
             Dim intTypeID As Integer = CIntNull(ChartSql.Scalar("SELECT lngNarrTypeID FROM tblNarr_Type WHERE strNarrType = @p0", p2), 0)
-            Dim intFormID As Integer = CIntNull(ChartSql.Scalar("SELECT lngFormID FROM tblNarrForm WHERE strNarrForm = @p0 AND (lngNarrTypeID = @p1 OR @p1 = 0)", p3, intTypeID), 0)
-            Return CInt(ChartSql.Insert("INSERT INTO tblNarr_Plan (lngFormID, lngPatientID, lngStageID, lngNarrTypeID, lngProcedureID, lngPhysicianID, dteService, blnReadyForPhys, lngSpecialty, dteSysLog) " &
+            Dim intFormID As Integer = CIntNull(ChartSql.Scalar("SELECT lngNarrFormID FROM tblNarrForm WHERE strNarrForm = @p0 AND (lngNarrTypeID = @p1 OR @p1 = 0)", p3, intTypeID), 0)
+            Return CInt(ChartSql.Insert("INSERT INTO tblNarr_Plan (lngNarrFormID, lngPatientID, lngStageID, lngNarrTypeID, lngProcedureID, lngSignerID, dteService, blnReadyForPhys, lngSpecialty, dteSysLog) " &
                                         "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9)",
                                         intFormID, intPatientID, intStageID, intTypeID, p6, p7, p4.Date, p10, p9, Now))
         End Function

@@ -167,9 +167,10 @@ Namespace onco.business
                 Return m_dteEOT
             End Get
         End Property
+        ''' <summary>The course's diagnosis (tblStage.lngDiagnosisID), 0 when none is recorded.</summary>
         Public ReadOnly Property GetDiagnosisID As Object
             Get
-                Return If(IsDBNull(m_objDiagnosisID), Nothing, m_objDiagnosisID)
+                Return CIntNull(m_objDiagnosisID, 0)
             End Get
         End Property
         Public Property CenterID As Long
@@ -254,12 +255,19 @@ Namespace onco.business
 
         ''' <summary>Stand-in only: the owner (clsPatient) gives its patient ID and demographics.</summary>
         Public Sub New(pPatientID As Integer, Optional pPatientView As clsPatientView = Nothing)
-            PatientID = pPatientID
+            m_intPatientID = pPatientID
             PatientView = pPatientView
             Refresh(True)
         End Sub
 
+        Private ReadOnly m_intPatientID As Integer
+        ''' <summary>The patient's ID; that of its demographics once a new patient has been saved.</summary>
         Friend ReadOnly Property PatientID As Integer
+            Get
+                If PatientView IsNot Nothing AndAlso CIntNull(PatientView.PatientID, 0) > 0 Then Return CIntNull(PatientView.PatientID, 0)
+                Return m_intPatientID
+            End Get
+        End Property
         Friend ReadOnly Property PatientView As clsPatientView
 
         Public ReadOnly Property Courses As List(Of clsCourse)

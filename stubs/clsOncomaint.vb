@@ -35,10 +35,11 @@ Namespace onco.data.clsOncomaint
             If Not Regex.IsMatch(pName, "^\w+$") Then Throw New ArgumentException("Not a column name: " & pName)
             Return pName
         End Function
+        ''' <summary>Diagnosis IDs of the chart (tblStage.lngDiagnosisID); 0 is no diagnosis.</summary>
         Public Enum eDiagnosisType
-            Breast_External_Beam_With_SIB_or_Boost_DI
-            Breast_External_Beam_with_Accelerated_Partial_Breast_Irradiation
-            Breast_Regional_Node_Irradiation
+            Breast_External_Beam_With_SIB_or_Boost_DI = 31
+            Breast_External_Beam_with_Accelerated_Partial_Breast_Irradiation = 32
+            Breast_Regional_Node_Irradiation = 33
         End Enum
     End Module
 

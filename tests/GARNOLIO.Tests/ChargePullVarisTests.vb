@@ -1,0 +1,79 @@
+''' <summary>The charge pull of the Varis family (ARIA) and the non-delivered procedures, through the cycle on the sample RV database.</summary>
+Public Class ChargePullVarisTests
+
+    Private Const INI As String = "[garnolio]
+rvdbs=1
+EarliestCaptureDate=1/1/2020
+NonDeliveredProceduresStartTime=00:00:00
+[garnolio-rv1]
+RVSoftware=ARIA
+ID_Fld_RV=PatientId
+ID_Fld_OC=strPrimaryID
+ID_Fld_OC_Backup=strSecondaryID
+ProcessTXChargesFromRV={charges}
+NonDeliveredProcedures={nondelivered}
+[garnolio-rvdb1]
+string=Data Source={dir}/aria.db
+"
+
+    ''' <summary>The chart as the patient pull leaves it: Smith, Jones and Davis with an active course (Dr Gray, DRGRAY, is user 1).</summary>
+    Private Const CHART As String = "
+INSERT INTO tblPatient (lngPatientID, strPrimaryID, strSSN, strLastName, strFirstName) VALUES
+ (1, 'ARIA001', '123-45-6789', 'Smith', 'Anna'), (2, 'ARIA002', '234-56-7890', 'Jones', 'Bernard'), (4, 'ARIA004', '345-67-8901', 'Davis', 'Daniel');
+INSERT INTO tblStage (lngStageID, lngPatientID, intCourseNumber, strStatus, lngCenterID) VALUES (1, 1, 1, 'A', 1), (2, 2, 1, 'A', 1), (4, 4, 1, 'A', 1);"
+
+    Private Shared Function Start(pCharges As Boolean, pNonDelivered As String) As TestEnv
+        Dim env As New TestEnv(INI.Replace("{charges}", pCharges.ToString).Replace("{nondelivered}", pNonDelivered))
+        env.MakeRV("aria.db", "SampleAria.sql")
+        clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.Oncochart, CHART)
+        GarnoLio.MyGlobals = New clsGlobals(clsGlobals.eProgram.GARNOLIO)
+        onco.data.DllDeclarations.MyGlobals = GarnoLio.MyGlobals
+        Return env
+    End Function
+
+    Private Shared Function Count(env As TestEnv, pSQL As String) As Integer
+        Return CInt(env.Chart(pSQL).Rows(0)(0))
+    End Function
+
+    <Fact>
+    Public Sub SessionsBecomeTreatmentsAndEventsOnce()
+        Using env As TestEnv = Start(True, "")
+            env.RunCycle()
+
+            ' Smith: 77385 on days -3 and -1 and a port film on day -3; Jones: 77385 on days -2 and -1; all under Dr Gray.
+            Assert.Equal("1:-3,1:-1,2:-2,2:-1", String.Join(",", env.Chart(
+                "SELECT lngPatientID || ':' || CAST(julianday(date(dteTreatment)) - julianday(date('now', 'localtime')) AS INT) AS d FROM tblTreatmentDay " &
+                "WHERE strCPT = '77385' AND lngPhysicianID = 1 ORDER BY lngPatientID, dteTreatment").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))))
+            Assert.Equal("1:4,39:1", String.Join(",", env.Chart("SELECT lngProcedureID || ':' || COUNT(*) FROM tblProcedureLog WHERE lngPhysicianID = 1 GROUP BY lngProcedureID ORDER BY lngProcedureID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))))
+            Assert.Equal(5, Count(env, "SELECT COUNT(*) FROM tblProcedureLog"))
+            ' Marked once each; the cancelled session (UID-1004) and the unknown patient's (UID-1007) are not.
+            Assert.Equal("UID-1001,UID-1002,UID-1003,UID-1005,UID-1006", String.Join(",", env.Chart("SELECT strUID FROM tblVaris_Capture_CPT ORDER BY strUID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))))
+            Assert.False(IsDBNull(env.Chart("SELECT dteChargeCapture FROM tblTX_CaptureDate WHERE lngRVID = 1").Rows(0)(0)))
+
+            ' Again over the same window: the marked sessions add nothing.
+            clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.Oncochart, "UPDATE tblTX_CaptureDate SET dteChargeCapture = NULL")
+            env.RunCycle()
+            Assert.Equal(4, Count(env, "SELECT COUNT(*) FROM tblTreatmentDay"))
+            Assert.Equal(5, Count(env, "SELECT COUNT(*) FROM tblProcedureLog"))
+            Assert.Equal(5, Count(env, "SELECT COUNT(*) FROM tblVaris_Capture_CPT"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TodaysNonDeliveredActivityBecomesOneEvent()
+        Using env As TestEnv = Start(False, "99205^70")
+            env.RunCycle()
+            Const EVENTS As String = "SELECT COUNT(*) FROM tblProcedureLog WHERE lngPatientID = 4 AND lngStageID = 4 AND lngProcedureID = 70 AND strCPT = '99205' AND lngPhysicianID = 1 AND date(dteService) = date('now', 'localtime')"
+            Assert.Equal(1, Count(env, EVENTS))
+            Assert.Equal(1, Count(env, "SELECT COUNT(*) FROM tblTX_CaptureDate WHERE date(dteNonDeliveredProcedures) = date('now', 'localtime')"))
+
+            ' The next cycle of the day does not run it; run anyway, the event is not added twice.
+            env.RunCycle()
+            clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.Oncochart, "UPDATE tblTX_CaptureDate SET dteNonDeliveredProcedures = NULL")
+            env.RunCycle()
+            Assert.Equal(1, Count(env, EVENTS))
+            Assert.Equal(1, Count(env, "SELECT COUNT(*) FROM tblProcedureLog"))
+        End Using
+    End Sub
+
+End Class

@@ -67,6 +67,7 @@ dtmVari)
                             ' Edit existing address
                             objpataddress = pPat.Addresses
                             ppatadd = pPat.Addresses.BindingSource_tblAddress.Current
+                            blnEdit = True
                             GarnolioLog(String.Format("Processing ONCOCHART address entry {0} for edits.", CLngNull(ppatadd("lngAddressID"), 0)), "", "")
                         Else
                             objpataddress = New clsAddress(clsPatientAddresses.enumAddressType.Home)

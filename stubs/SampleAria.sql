@@ -90,7 +90,7 @@ CREATE TABLE ScheduledActivity (ScheduledActivitySer INTEGER PRIMARY KEY, Activi
     ScheduledActivityCode VARCHAR(32) COLLATE NOCASE, ObjectStatus VARCHAR(16) COLLATE NOCASE, ScheduledStartTime DATETIME,
     ScheduledEndTime DATETIME, ActualStartDate DATETIME, ActualEndDate DATETIME, ActivityNote VARCHAR(254), UID VARCHAR(64), HstryDateTime DATETIME);
 CREATE TABLE ActivitySession (ScheduledActivitySer INT, SessionSer INT);
-CREATE TABLE ActivityCapture (ActivityCaptureSer INTEGER PRIMARY KEY, ActivityInstanceSer INT, CourseSer INT, PatientSer INT,
+CREATE TABLE ActivityCapture (ActivityCaptureSer INTEGER PRIMARY KEY, ActivityInstanceSer INT, CourseSer INT,
     AttendingOncologistSer INT, ResourceSer INT, DepartmentSer INT, ObjectStatus VARCHAR(16), HstryDateTime DATETIME);
 CREATE TABLE ProcedureCode (ProcedureCodeSer INTEGER PRIMARY KEY, ProcedureCode VARCHAR(16), ObjectStatus VARCHAR(16));
 CREATE TABLE ActInstProcCode (ActInstProcCodeSer INTEGER PRIMARY KEY, ActivityInstanceSer INT, ProcedureCodeSer INT, FromDateOfService DATETIME,
@@ -232,12 +232,12 @@ INSERT INTO ScheduledActivity VALUES
  (1103, 1103, 4, 'Open', 'Active', datetime('now', 'localtime', '+1 days', 'start of day', '+11 hours'), datetime('now', 'localtime', '+1 days', 'start of day', '+12 hours'), NULL, NULL, 'New patient', 'UID-1103', datetime('now', 'localtime', '-1 days'));
 INSERT INTO ActivitySession VALUES (1001, 501), (1004, 502), (1002, 503), (1003, 504), (1005, 505), (1006, 501);
 INSERT INTO ActivityCapture VALUES
- (1201, 1001, 11, 1, 101, 201, 1, 'Active', datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+20 minutes')),
- (1202, 1002, 11, 1, 101, 201, 1, 'Active', datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours', '+20 minutes')),
- (1203, 1003, 12, 2, 101, 202, 1, 'Active', datetime('now', 'localtime', '-2 days', 'start of day', '+10 hours', '+25 minutes')),
- (1204, 1004, 11, 1, 101, 201, 1, 'Active', datetime('now', 'localtime', '-2 days', 'start of day', '+9 hours')),
- (1205, 1005, 12, 2, 101, 202, 1, 'Active', datetime('now', 'localtime', '-1 days', 'start of day', '+10 hours', '+25 minutes')),
- (1206, 1006, 11, 1, 101, 201, 1, 'Active', datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+25 minutes'));
+ (1201, 1001, 11, 101, 201, 1, 'Active', datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+20 minutes')),
+ (1202, 1002, 11, 101, 201, 1, 'Active', datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours', '+20 minutes')),
+ (1203, 1003, 12, 101, 202, 1, 'Active', datetime('now', 'localtime', '-2 days', 'start of day', '+10 hours', '+25 minutes')),
+ (1204, 1004, 11, 101, 201, 1, 'Active', datetime('now', 'localtime', '-2 days', 'start of day', '+9 hours')),
+ (1205, 1005, 12, 101, 202, 1, 'Active', datetime('now', 'localtime', '-1 days', 'start of day', '+10 hours', '+25 minutes')),
+ (1206, 1006, 11, 101, 201, 1, 'Active', datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+25 minutes'));
 INSERT INTO ActInstProcCode VALUES
  (1301, 1001, 921, datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+5 minutes'), NULL, 'rtt1', datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+20 minutes'), 'Active', datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+20 minutes')),
  (1302, 1002, 921, datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours', '+5 minutes'), NULL, 'rtt1', datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours', '+20 minutes'), 'Active', datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours', '+20 minutes')),
@@ -261,8 +261,8 @@ INSERT INTO ActivityInstance VALUES (1007, 911, 1, 'Active', datetime('now', 'lo
 INSERT INTO ScheduledActivity VALUES
  (1007, 1007, 3, 'Completed', 'Active', datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours'), datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+15 minutes'), datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+5 minutes'), datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+20 minutes'), NULL, 'UID-1007', datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+20 minutes'));
 INSERT INTO ActivitySession VALUES (1007, 506);
-INSERT INTO ActivityCapture VALUES (1207, 1007, 15, 3, 101, 201, 1, 'Active', datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+20 minutes')),
- (1208, 1008, 13, 4, 101, 101, 1, 'Active', datetime('now', 'localtime'));
+INSERT INTO ActivityCapture VALUES (1207, 1007, 15, 101, 201, 1, 'Active', datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+20 minutes')),
+ (1208, 1008, 13, 101, 101, 1, 'Active', datetime('now', 'localtime'));
 INSERT INTO ActInstProcCode VALUES
  (1307, 1007, 921, datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+5 minutes'), NULL, 'rtt1', datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+20 minutes'), 'Active', datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+20 minutes')),
  (1308, 1008, 923, datetime('now', 'localtime', 'start of day'), NULL, 'drgray', datetime('now', 'localtime'), 'Active', datetime('now', 'localtime'));

@@ -3,17 +3,90 @@ Option Strict Off
 Option Explicit On
 
 Namespace onco.data
+    ''' <summary>
+    ''' The chart's maintenance tables. Tables the program adds rows to and saves (tblPhysicianReferring,
+    ''' tblResource_Procedure) are read once and kept until refreshed; the look-up tables are read on each use.
+    ''' </summary>
     Public Class clsMaintTables
+        Private Shared ReadOnly m_dctKept As New Dictionary(Of String, DataTable)(StringComparer.OrdinalIgnoreCase)
+
+        Private Shared Function ReadTable(pTable As String) As DataTable
+            Dim dt As DataTable = onco.business.ChartSql.Table("SELECT * FROM " & pTable)
+            dt.TableName = pTable
+            Return dt
+        End Function
+        ''' <summary>The kept copy of a table of the chart database in use (one per chart database).</summary>
+        Private Shared Function KeptTable(pTable As String) As DataTable
+            Dim strKey As String = clsDataAccess.GetConnStr(clsDataAccess.enumDatabaseRef.Oncochart) & "|" & pTable
+            SyncLock m_dctKept
+                Dim dt As DataTable = Nothing
+                If Not m_dctKept.TryGetValue(strKey, dt) Then
+                    dt = ReadTable(pTable)
+                    m_dctKept(strKey) = dt
+                End If
+                Return dt
+            End SyncLock
+        End Function
+        Private Shared Function FirstRow(pSQL As String, ParamArray pArgs() As Object) As DataRow
+            Dim dt As DataTable = onco.business.ChartSql.Table(pSQL, pArgs)
+            Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0))
+        End Function
+
         Public Shared ReadOnly Property tblResource_Procedure As DataTable
+            Get
+                Return KeptTable("tblResource_Procedure")
+            End Get
+        End Property
         Public Shared ReadOnly Property tblInpatientHospital As DataTable
+            Get
+                Return ReadTable("tblInpatientHospital")
+            End Get
+        End Property
         Public Shared ReadOnly Property tblInsurance As DataTable
+            Get
+                Return ReadTable("tblInsurance")
+            End Get
+        End Property
+        ''' <summary>Kept: the program adds new physicians to it and saves it with DataTable_RecordChanges.</summary>
         Public Shared ReadOnly Property tblPhysicianReferring As DataTable
-        Public Shared Function tblUser_GetName(pUserID As Long, pNameType As clsSharedMethod.eNameType) As String : End Function
-        Public Shared Function tblCenter_GetValue(Of T)(pCenterID As Long, pField As String) As T : End Function
-        Public Shared Function tblInpatientHospital_FieldValue(pHospitalID As Integer, pField As String) As Object : End Function
-        Public Shared Function tblCenter_Row(pCenterKey As String) As DataRow : End Function
-        Public Shared Sub tblResource_Procedure_RecordChanges() : End Sub
-        Public Shared Sub tblResource_Procedure_Refresh() : End Sub
+            Get
+                Return KeptTable("tblPhysicianReferring")
+            End Get
+        End Property
+        ''' <summary>The user's name from tblUser: "First Last" (FirstMiddleLastAbbr adds the middle initial when there is one).</summary>
+        Public Shared Function tblUser_GetName(pUserID As Long, pNameType As clsSharedMethod.eNameType) As String
+            Dim dr As DataRow = FirstRow("SELECT * FROM tblUser WHERE lngUserID = @p0", pUserID)
+            If dr Is Nothing Then Return ""
+            Dim strMiddle As String = If(dr.Table.Columns.Contains("strMiddle"), CStrNull(dr("strMiddle"), "").Trim, "")
+            If pNameType = clsSharedMethod.eNameType.FirstMiddleLastAbbr AndAlso strMiddle <> "" Then
+                Return String.Format("{0} {1}. {2}", CStrNull(dr("strFirst"), ""), strMiddle.Substring(0, 1), CStrNull(dr("strLast"), "")).Trim
+            End If
+            Return (CStrNull(dr("strFirst"), "") & " " & CStrNull(dr("strLast"), "")).Trim
+        End Function
+        ''' <summary>A field of the centre's tblCenter row; the type's default when there is no such centre.</summary>
+        Public Shared Function tblCenter_GetValue(Of T)(pCenterID As Long, pField As String) As T
+            Dim dr As DataRow = FirstRow("SELECT * FROM tblCenter WHERE lngCenterID = @p0", pCenterID)
+            If dr Is Nothing Then Return Nothing
+            Return CTNull(Of T)(dr(pField), Nothing)
+        End Function
+        Public Shared Function tblInpatientHospital_FieldValue(pHospitalID As Integer, pField As String) As Object
+            Dim dr As DataRow = FirstRow("SELECT * FROM tblInpatientHospital WHERE lngHospitalID = @p0", pHospitalID)
+            If dr Is Nothing OrElse IsDBNull(dr(pField)) Then Return Nothing
+            Return dr(pField)
+        End Function
+        ''' <summary>The tblCenter row of the centre with this abbreviation (strCenterAbbr), Nothing when there is none.</summary>
+        Public Shared Function tblCenter_Row(pCenterKey As String) As DataRow
+            Return FirstRow("SELECT * FROM tblCenter WHERE strCenterAbbr = @p0", pCenterKey)
+        End Function
+        Public Shared Sub tblResource_Procedure_RecordChanges()
+            clsDataAccess.DataTable_RecordChanges(tblResource_Procedure, "tblResource_Procedure", "lngProcedureID", True, Nothing)
+        End Sub
+        ''' <summary>Reads tblResource_Procedure again at its next use.</summary>
+        Public Shared Sub tblResource_Procedure_Refresh()
+            SyncLock m_dctKept
+                m_dctKept.Remove(clsDataAccess.GetConnStr(clsDataAccess.enumDatabaseRef.Oncochart) & "|tblResource_Procedure")
+            End SyncLock
+        End Sub
         Public Shared Sub tblSchedule_Clean() : End Sub
     End Class
 End Namespace

@@ -747,7 +747,7 @@ Namespace onco.data
             Oncology
             tblOncoDB
             ONCOCHARTReadOnly
-            Aria
+            Aria = Varis
             Aria10
             Aria11
             Lantis
@@ -810,7 +810,7 @@ Namespace onco.data
             Main
             Varian_TempTest
             Varian_DRAVODEX_AZ
-            Varian_DRAVODEX
+            Varian_DRAVODEX = Varis
             Varian_DRAVODEX_E
         End Enum
         Public Enum SQLExecutionType

@@ -1,0 +1,94 @@
+''' <summary>The patient pull through the cycle, one test per RV family, on the shipped sample RV databases.</summary>
+Public Class PatientPullTests
+
+    Private Shared Function Ini(pRV As String, pKeys As String) As String
+        Return "[garnolio]" & vbLf & "rvdbs=1" & vbLf & "[garnolio-rv1]" & vbLf & "RVSoftware=" & pRV & vbLf & "GetPatientFromRV=TRUE" & vbLf &
+               "ID_Fld_OC=strPrimaryID" & vbLf & "ID_Fld_OC_Backup=strSecondaryID" & vbLf & pKeys & vbLf & "[garnolio-rvdb1]" & vbLf & "string=Data Source=rv.db" & vbLf
+    End Function
+
+    Private Shared Function Row(pEnv As TestEnv, pSQL As String) As DataRow
+        Dim dt As DataTable = pEnv.Chart(pSQL)
+        Assert.True(dt.Rows.Count > 0, "no row: " & pSQL)
+        Return dt.Rows(0)
+    End Function
+
+    ''' <summary>The patients of the chart by primary ID, and the capture date of the run, which must have moved.</summary>
+    Private Shared Sub AssertPulled(pEnv As TestEnv, pIDs As String(), pBefore As Date)
+        Dim dt As DataTable = pEnv.Chart("SELECT strPrimaryID FROM tblPatient ORDER BY strPrimaryID")
+        Assert.Equal(pIDs, dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray)
+        Dim dteCapture As Date = CDate(Row(pEnv, "SELECT dtePatientPull FROM tblTX_CaptureDate WHERE lngRVID = 1")(0))
+        Assert.InRange(dteCapture, pBefore.AddMinutes(-16), Now)
+    End Sub
+
+    <Fact>
+    Public Sub VarisFamilyPullAddsTheActivePatientsAndUpdatesThemAfterAnRVEdit()
+        Using env As New TestEnv(Ini("ARIA", "ID_Fld_RV=PatientId" & vbLf & "PrimaryID=PatientId" & vbLf & "SecondaryID=PatientId2"))
+            GarnoLio.MyGlobals = New clsGlobals(clsGlobals.eProgram.GARNOLIO)
+            env.MakeRV("rv.db", "SampleAria.sql")
+            Dim dteStart As Date = Now
+            env.RunCycle()
+
+            ' ARIA003 has a blank SSN and stays out.
+            AssertPulled(env, {"ARIA001", "ARIA002", "ARIA004"}, dteStart)
+            Dim dr As DataRow = Row(env, "SELECT * FROM tblPatient WHERE strPrimaryID = 'ARIA001'")
+            Assert.Equal({"123-45-6789", "Smith", "Anna", "L", "F", "MRN1001", "1", "M"},
+                         {dr("strSSN"), dr("strLastName"), dr("strFirstName"), dr("strMiddleName"), dr("strGender"), dr("strSecondaryID"), dr("strRVID"), dr("strMaritalStatus")})
+            Assert.Equal(#3/14/1955#, CDate(dr("dteDOB")))
+            Dim lngID As Long = CLng(dr("lngPatientID"))
+            Dim drAddress As DataRow = Row(env, "SELECT * FROM tblAddress WHERE lngReferenceID = " & lngID)
+            Assert.Equal({"12 Elm Street", "Apt 4", "Springfield", "IL", "62701"},
+                         {drAddress("strAddress1"), drAddress("strAddress2"), drAddress("strCity"), drAddress("strState"), drAddress("strZip")})
+            Assert.Equal("(555)201-1111", Row(env, "SELECT strPhoneNumber FROM tblContact WHERE strUserCode = 'PRN' AND intReferenceID = " & lngID)(0))
+            Assert.Equal("Medicare Part B", Row(env, "SELECT i.strExternalID FROM tblSubscriber s JOIN tblInsurance i ON i.lngInsuranceID = s.lngInsuranceID WHERE s.lngPatientID = " & lngID)(0))
+            Assert.Equal(1L, Row(env, "SELECT COUNT(*) FROM tblStage WHERE lngPatientID = " & lngID)(0))
+
+            env.MakeRV("rv.db", "UPDATE Patient SET LastName = 'Smith-Hall', HstryDateTime = datetime('now', 'localtime') WHERE PatientSer = 1;" &
+                               "UPDATE Address SET CityOrTownship = 'Chicago' WHERE AddressSer = 11;" &
+                               "UPDATE PatientAddress SET HstryDateTime = datetime('now', 'localtime') WHERE AddressSer = 11;")
+            env.RunCycle()
+
+            AssertPulled(env, {"ARIA001", "ARIA002", "ARIA004"}, dteStart)
+            Assert.Equal("Smith-Hall", Row(env, "SELECT strLastName FROM tblPatient WHERE lngPatientID = " & lngID)(0))
+            Assert.Equal({"Chicago"}, env.Chart("SELECT strCity FROM tblAddress WHERE lngReferenceID = " & lngID).Rows.Cast(Of DataRow).Select(Function(r) r(0)).ToArray)
+            Assert.Equal(1L, Row(env, "SELECT COUNT(*) FROM tblStage WHERE lngPatientID = " & lngID)(0))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImpacFamilyPullAddsThePatientsWithContactsAndUpdatesThemAfterAnRVEdit()
+        Using env As New TestEnv(Ini("MOSAIQ", "ID_Fld_RV=IDENT|IDA" & vbLf & "PrimaryID=C.IDA" & vbLf & "SecondaryID=C.IDB" & vbLf & "AcctNum=acc.Account_Number"))
+            env.MakeRV("rv.db", "SampleMosaiq.sql")
+            Dim dteStart As Date = Now
+            env.RunCycle()
+
+            ' MOS003 has a blank SSN and stays out.
+            AssertPulled(env, {"MOS001", "MOS002", "MOS004"}, dteStart)
+            Dim dr As DataRow = Row(env, "SELECT * FROM tblPatient WHERE strPrimaryID = 'MOS001'")
+            Assert.Equal({"456-78-9012", "Miller", "Grace", "A", "F", "H-88001", "A-10001", "1", "M"},
+                         {dr("strSSN"), dr("strLastName"), dr("strFirstName"), dr("strMiddleName"), dr("strGender"), dr("strSecondaryID"), dr("strAccountNum"), dr("strRVID"), dr("strMaritalStatus")})
+            Dim lngID As Long = CLng(dr("lngPatientID"))
+            Dim drAddress As DataRow = Row(env, "SELECT * FROM tblAddress WHERE lngReferenceType = 1 AND lngReferenceID = " & lngID)
+            Assert.Equal({"5 Maple Court", "Madison", "WI", "53703"}, {drAddress("strAddress1"), drAddress("strCity"), drAddress("strState"), drAddress("strZip")})
+            Assert.Equal({"PRN (555)401-1111", "WPN (555)401-2222", "PRN (555)401-3333", "NET grace.miller@example.org"},
+                         env.Chart("SELECT strUserCode || ' ' || COALESCE(NULLIF(strPhoneNumber, ''), strEmail) FROM tblContact WHERE intReferenceType = 0 AND intReferenceID = " & lngID & " ORDER BY lngContactID").
+                             Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray)
+            ' Next of kin and emergency contact are the same person: one contact, with its phone and address.
+            Dim drEmergency As DataRow = Row(env, "SELECT * FROM tblEmergencyContact WHERE lngPatientID = " & lngID)
+            Assert.Equal({"Miller", "Tom", "SPO"}, {drEmergency("strLastName"), drEmergency("strFirstName"), drEmergency("strRelationship")})
+            Assert.Equal("(555)401-1111", Row(env, "SELECT strPhoneNumber FROM tblContact WHERE intReferenceType = 1 AND intReferenceID = " & CLng(drEmergency("lngEmergencyContactID")))(0))
+            Assert.Equal("Madison", Row(env, "SELECT strCity FROM tblAddress WHERE lngReferenceType = 3 AND lngReferenceID = " & CLng(drEmergency("lngEmergencyContactID")))(0))
+            Dim lngRefPhys As Long = CLng(Row(env, "SELECT lngRefPhysicianID FROM tblStage WHERE lngPatientID = " & lngID)(0))
+            Assert.Equal("Baker", Row(env, "SELECT strLastName FROM tblPhysicianReferring WHERE lngRefPhysicianID = " & lngRefPhys)(0))
+
+            env.MakeRV("rv.db", "UPDATE Patient SET Last_Name = 'Miller-Stone', Edit_DtTm = datetime('now', 'localtime', '+1 minutes') WHERE Pat_ID1 = 1;")
+            env.RunCycle()
+
+            AssertPulled(env, {"MOS001", "MOS002", "MOS004"}, dteStart)
+            Assert.Equal("Miller-Stone", Row(env, "SELECT strLastName FROM tblPatient WHERE lngPatientID = " & lngID)(0))
+            Assert.Equal(1L, Row(env, "SELECT COUNT(*) FROM tblAddress WHERE lngReferenceType = 1 AND lngReferenceID = " & lngID)(0))
+            Assert.Equal(1L, Row(env, "SELECT COUNT(*) FROM tblEmergencyContact WHERE lngPatientID = " & lngID)(0))
+            Assert.Equal(4L, Row(env, "SELECT COUNT(*) FROM tblContact WHERE intReferenceType = 0 AND intReferenceID = " & lngID)(0))
+        End Using
+    End Sub
+
+End Class

@@ -101,7 +101,7 @@ CREATE TABLE PatientLocation (ScheduledActivitySer INT, ResourceSer INT, HstryDa
 -- The views the program reads under their vv_ names
 CREATE VIEW vv_Session AS SELECT * FROM Session;
 CREATE VIEW vv_TreatmentFieldHstry AS SELECT * FROM TreatmentFieldHstry;
-CREATE VIEW vv_RadiationHstry AS SELECT * FROM RadiationHstry;
+CREATE VIEW vv_RadiationHstry AS SELECT r.*, p.PatientId FROM RadiationHstry r LEFT JOIN Patient p ON p.PatientSer = r.PatientSer;
 CREATE VIEW vv_Radiation AS SELECT * FROM Radiation;
 CREATE VIEW vv_ExternalFieldCommon AS SELECT * FROM ExternalFieldCommon;
 CREATE VIEW vv_syTFHFull AS SELECT t.TreatmentFieldHstrySer AS TreatmentRecordSer, t.PatientSer, t.RadiationSer, t.RadiationHstrySer,

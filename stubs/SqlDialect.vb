@@ -417,9 +417,10 @@ Namespace onco.data
 #Region "Statement rewriting"
         ''' <summary>
         ''' Turns one statement (or an IF condition, or a SET expression) into SQLite. pVars gives the values of the batch's
-        ''' @variables; pIsTextColumn tells whether a column name holds text (for "+" on strings).
+        ''' @variables; pColumnType gives the kind of a column name in the database (TEXT, DATETIME, DATE, TIME or NUMBER; "" when
+        ''' unknown), for "+" on strings and for date literals.
         ''' </summary>
-        Friend Function Translate(pTokens As List(Of SqlToken), pVars As IDictionary(Of String, Object), pIsTextColumn As Func(Of String, Boolean), pOriginal As String) As String
+        Friend Function Translate(pTokens As List(Of SqlToken), pVars As IDictionary(Of String, Object), pColumnType As Func(Of String, String), pOriginal As String) As String
             Dim lst As New List(Of SqlToken)
             For Each t As SqlToken In pTokens
                 If t.Kind = SqlTokenKind.Var Then
@@ -440,8 +441,8 @@ Namespace onco.data
             RemoveNoLock(lst)
             RewriteTop(lst, pOriginal)
             lst = RewriteFunctions(lst, pOriginal)
-            RewriteConcatenation(lst, pIsTextColumn)
-            NormaliseDateLiterals(lst)
+            RewriteConcatenation(lst, pColumnType)
+            NormaliseDateLiterals(lst, pColumnType)
             Return Render(lst)
         End Function
 
@@ -717,6 +718,11 @@ Namespace onco.data
             Return Nothing
         End Function
 
+        Private Function ColumnKind(pColumnType As Func(Of String, String), pName As String) As String
+            If pColumnType Is Nothing Then Return ""
+            Return If(pColumnType(pName), "")
+        End Function
+
 #Region "+ on strings"
         Private Function IsOperandEnd(t As SqlToken) As Boolean
             Return t.Kind <> SqlTokenKind.Punct OrElse t.Text = ")"
@@ -767,24 +773,24 @@ Namespace onco.data
             Return e
         End Function
 
-        Private Function IsTextOperand(pList As List(Of SqlToken), pStart As Integer, pEnd As Integer, pIsTextColumn As Func(Of String, Boolean)) As Boolean
+        Private Function IsTextOperand(pList As List(Of SqlToken), pStart As Integer, pEnd As Integer, pColumnType As Func(Of String, String)) As Boolean
             Dim t As SqlToken = pList(pStart)
             If pStart = pEnd Then
                 If t.Kind = SqlTokenKind.Str Then
                     Dim d As Double
                     Return Not Double.TryParse(Unquote(t.Text), NumberStyles.Float, CultureInfo.InvariantCulture, d)
                 End If
-                If t.Kind = SqlTokenKind.Word OrElse t.Kind = SqlTokenKind.QIdent Then Return pIsTextColumn IsNot Nothing AndAlso pIsTextColumn(t.Name)
+                If t.Kind = SqlTokenKind.Word OrElse t.Kind = SqlTokenKind.QIdent Then Return ColumnKind(pColumnType, t.Name) = "TEXT"
                 Return False
             End If
             If pList(pEnd).Kind = SqlTokenKind.Word OrElse pList(pEnd).Kind = SqlTokenKind.QIdent Then
                 ' alias.column
-                If pList(pEnd - 1).IsPunct(".") Then Return pIsTextColumn IsNot Nothing AndAlso pIsTextColumn(pList(pEnd).Name)
+                If pList(pEnd - 1).IsPunct(".") Then Return ColumnKind(pColumnType, pList(pEnd).Name) = "TEXT"
             End If
             If t.IsPunct("(") Then
                 Dim lstInner As List(Of SqlToken) = pList.GetRange(pStart + 1, pEnd - pStart - 1)
                 If lstInner.Any(Function(x) x.IsPunct("||")) Then Return True
-                If lstInner.Count > 0 AndAlso OperandEnd(lstInner, 0) = lstInner.Count - 1 Then Return IsTextOperand(lstInner, 0, lstInner.Count - 1, pIsTextColumn)
+                If lstInner.Count > 0 AndAlso OperandEnd(lstInner, 0) = lstInner.Count - 1 Then Return IsTextOperand(lstInner, 0, lstInner.Count - 1, pColumnType)
                 Return False
             End If
             If t.Kind = SqlTokenKind.Word AndAlso pList(pStart + 1).IsPunct("(") Then
@@ -800,7 +806,7 @@ Namespace onco.data
                         Return Regex.IsMatch(strAll, "\bAS\s+N?(VAR)?CHAR\b|\bAS\s+N?TEXT\b")
                     Case "IFNULL", "COALESCE", "IIF"
                         For Each a As List(Of SqlToken) In lstArgs.Skip(If(t.Upper = "IIF", 1, 0))
-                            If a.Count > 0 AndAlso OperandEnd(a, 0) = a.Count - 1 AndAlso IsTextOperand(a, 0, a.Count - 1, pIsTextColumn) Then Return True
+                            If a.Count > 0 AndAlso OperandEnd(a, 0) = a.Count - 1 AndAlso IsTextOperand(a, 0, a.Count - 1, pColumnType) Then Return True
                         Next
                         Return False
                     Case Else
@@ -814,14 +820,14 @@ Namespace onco.data
         ''' T-SQL "+" joins strings when one side is text; SQLite's "+" always adds numbers. A "+" becomes "||" when one of its
         ''' operands is a string literal, a text function or a text column, or when the expression to its left already is text.
         ''' </summary>
-        Private Sub RewriteConcatenation(pList As List(Of SqlToken), pIsTextColumn As Func(Of String, Boolean))
+        Private Sub RewriteConcatenation(pList As List(Of SqlToken), pColumnType As Func(Of String, String))
             For k As Integer = 1 To pList.Count - 2
                 If Not pList(k).IsPunct("+") OrElse Not IsOperandEnd(pList(k - 1)) Then Continue For
                 Dim intLeft As Integer = OperandStart(pList, k - 1)
                 Dim intRightEnd As Integer = OperandEnd(pList, k + 1)
                 If intRightEnd < 0 Then Continue For
                 Dim blnText As Boolean = (intLeft > 0 AndAlso pList(intLeft - 1).IsPunct("||")) OrElse
-                    IsTextOperand(pList, intLeft, k - 1, pIsTextColumn) OrElse IsTextOperand(pList, k + 1, intRightEnd, pIsTextColumn)
+                    IsTextOperand(pList, intLeft, k - 1, pColumnType) OrElse IsTextOperand(pList, k + 1, intRightEnd, pColumnType)
                 If blnText Then pList(k) = New SqlToken(SqlTokenKind.Punct, "||", True)
             Next
         End Sub
@@ -837,13 +843,16 @@ Namespace onco.data
         ''' ('yyyy-MM-dd' without a time), the form the stand-in stores dates in. A literal compared with a CONVERT to text
         ''' (e.g. CONVERT(VARCHAR(10), d, 101) = '...') is text and stays as it is.
         ''' </summary>
-        Private Sub NormaliseDateLiterals(pList As List(Of SqlToken))
+        Private Sub NormaliseDateLiterals(pList As List(Of SqlToken), pColumnType As Func(Of String, String))
             For k As Integer = 0 To pList.Count - 1
                 If pList(k).Kind <> SqlTokenKind.Str Then Continue For
                 Dim strText As String = Unquote(pList(k).Text)
                 If Not DateLike.IsMatch(strText) Then Continue For
-                If ComparedWithText(pList, k) Then Continue For
+                Dim strPartner As String = ComparedWith(pList, k, pColumnType)
+                If strPartner = "TEXT" Then Continue For
                 Dim strNew As String = NormaliseDateText(strText)
+                ' A date without a time compared with a date-and-time means midnight, as SQL Server reads it.
+                If strNew IsNot Nothing AndAlso strNew.Length = 10 AndAlso strPartner = "DATETIME" Then strNew &= " 00:00:00"
                 If strNew IsNot Nothing AndAlso strNew <> strText Then pList(k) = New SqlToken(SqlTokenKind.Str, Quote(strNew), pList(k).Space)
             Next
         End Sub
@@ -859,24 +868,40 @@ Namespace onco.data
             Return Nothing
         End Function
 
-        Private Function IsTextConvert(pList As List(Of SqlToken), pStart As Integer, pEnd As Integer) As Boolean
-            If pStart < 0 OrElse pEnd >= pList.Count OrElse pEnd <= pStart + 2 Then Return False
-            If Not pList(pStart).IsWord("TSQL_CONVERT") Then Return False
-            Dim lstArgs As List(Of List(Of SqlToken)) = SplitArgs(pList, pStart + 2, pEnd - 1)
-            Return lstArgs.Count >= 3 AndAlso lstArgs(0).Count = 1 AndAlso lstArgs(0)(0).Text.ToUpperInvariant.Contains("CHAR")
+        '''<summary>The kind of an operand: TEXT (a CONVERT to text with a style), DATETIME, DATE or a column's kind; "" when unknown.</summary>
+        Private Function OperandKind(pList As List(Of SqlToken), pStart As Integer, pEnd As Integer, pColumnType As Func(Of String, String)) As String
+            If pStart < 0 OrElse pEnd >= pList.Count OrElse pEnd < pStart Then Return ""
+            Dim t As SqlToken = pList(pStart)
+            If pEnd > pStart + 2 AndAlso t.Kind = SqlTokenKind.Word AndAlso pList(pStart + 1).IsPunct("(") Then
+                Select Case t.Upper
+                    Case "TSQL_CONVERT"
+                        Dim lstArgs As List(Of List(Of SqlToken)) = SplitArgs(pList, pStart + 2, pEnd - 1)
+                        Dim strType As String = If(lstArgs.Count > 0 AndAlso lstArgs(0).Count = 1, Unquote(lstArgs(0)(0).Text).ToUpperInvariant, "")
+                        If strType.Contains("CHAR") Then Return If(lstArgs.Count >= 3, "TEXT", "")
+                        If strType.StartsWith("DATETIME") OrElse strType = "SMALLDATETIME" Then Return "DATETIME"
+                        If strType = "DATE" Then Return "DATE"
+                        Return ""
+                    Case "GETDATE", "GETUTCDATE", "DATEADD"
+                        Return "DATETIME"
+                End Select
+                Return ""
+            End If
+            If pList(pEnd).Kind = SqlTokenKind.Word OrElse pList(pEnd).Kind = SqlTokenKind.QIdent Then
+                If pStart = pEnd OrElse pList(pEnd - 1).IsPunct(".") Then Return ColumnKind(pColumnType, pList(pEnd).Name)
+            End If
+            Return ""
         End Function
 
-        Private Function ComparedWithText(pList As List(Of SqlToken), k As Integer) As Boolean
+        '''<summary>The kind of what the literal at k is compared with (=, <>, <, >, <=, >=).</summary>
+        Private Function ComparedWith(pList As List(Of SqlToken), k As Integer, pColumnType As Func(Of String, String)) As String
             Dim ops As String() = {"=", "<>", "!=", "<", ">", "<=", ">="}
             If k >= 2 AndAlso pList(k - 1).Kind = SqlTokenKind.Punct AndAlso ops.Contains(pList(k - 1).Text) AndAlso IsOperandEnd(pList(k - 2)) Then
-                Dim s As Integer = OperandStart(pList, k - 2)
-                If IsTextConvert(pList, s, k - 2) Then Return True
+                Return OperandKind(pList, OperandStart(pList, k - 2), k - 2, pColumnType)
             End If
             If k + 2 < pList.Count AndAlso pList(k + 1).Kind = SqlTokenKind.Punct AndAlso ops.Contains(pList(k + 1).Text) Then
-                Dim e As Integer = OperandEnd(pList, k + 2)
-                If e > 0 AndAlso IsTextConvert(pList, k + 2, e) Then Return True
+                Return OperandKind(pList, k + 2, OperandEnd(pList, k + 2), pColumnType)
             End If
-            Return False
+            Return ""
         End Function
 #End Region
 #End Region
@@ -1170,154 +1195,154 @@ Namespace onco.data
 
 #Region "SQLite function classes"
     <SqliteFunction(Name:="GETDATE", Arguments:=0, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnGetDate
+    Friend Class SqlFnGetDate
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FormatDate(Date.Now)
         End Function
     End Class
     <SqliteFunction(Name:="GETUTCDATE", Arguments:=0, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnGetUtcDate
+    Friend Class SqlFnGetUtcDate
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FormatDate(Date.UtcNow)
         End Function
     End Class
     <SqliteFunction(Name:="TSQL_CURDATE", Arguments:=0, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnCurDate
+    Friend Class SqlFnCurDate
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return Date.Today.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
         End Function
     End Class
     <SqliteFunction(Name:="LEN", Arguments:=1, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnLen
+    Friend Class SqlFnLen
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FnLen(args(0))
         End Function
     End Class
     <SqliteFunction(Name:="DATEADD", Arguments:=3, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnDateAdd
+    Friend Class SqlFnDateAdd
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FnDateAdd(args(0), args(1), args(2))
         End Function
     End Class
     <SqliteFunction(Name:="DATEDIFF", Arguments:=3, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnDateDiff
+    Friend Class SqlFnDateDiff
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FnDateDiff(args(0), args(1), args(2))
         End Function
     End Class
     <SqliteFunction(Name:="DATEPART", Arguments:=2, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnDatePart
+    Friend Class SqlFnDatePart
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FnDatePart(args(0), args(1))
         End Function
     End Class
     <SqliteFunction(Name:="CHARINDEX", Arguments:=-1, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnCharIndex
+    Friend Class SqlFnCharIndex
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FnCharIndex(args)
         End Function
     End Class
     <SqliteFunction(Name:="TSQL_LEFT", Arguments:=2, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnLeft
+    Friend Class SqlFnLeft
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FnLeftRight(args(0), args(1), True)
         End Function
     End Class
     <SqliteFunction(Name:="TSQL_RIGHT", Arguments:=2, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnRight
+    Friend Class SqlFnRight
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FnLeftRight(args(0), args(1), False)
         End Function
     End Class
     <SqliteFunction(Name:="YEAR", Arguments:=1, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnYear
+    Friend Class SqlFnYear
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FnPart("YEAR", args(0))
         End Function
     End Class
     <SqliteFunction(Name:="MONTH", Arguments:=1, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnMonth
+    Friend Class SqlFnMonth
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FnPart("MONTH", args(0))
         End Function
     End Class
     <SqliteFunction(Name:="DAY", Arguments:=1, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnDay
+    Friend Class SqlFnDay
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FnPart("DAY", args(0))
         End Function
     End Class
     <SqliteFunction(Name:="HOUR", Arguments:=1, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnHour
+    Friend Class SqlFnHour
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FnPart("HOUR", args(0))
         End Function
     End Class
     <SqliteFunction(Name:="MINUTE", Arguments:=1, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnMinute
+    Friend Class SqlFnMinute
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FnPart("MINUTE", args(0))
         End Function
     End Class
     <SqliteFunction(Name:="SECOND", Arguments:=1, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnSecond
+    Friend Class SqlFnSecond
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FnPart("SECOND", args(0))
         End Function
     End Class
     <SqliteFunction(Name:="STR", Arguments:=-1, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnStr
+    Friend Class SqlFnStr
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FnStr(args)
         End Function
     End Class
     <SqliteFunction(Name:="CONCAT", Arguments:=-1, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnConcat
+    Friend Class SqlFnConcat
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FnConcat(args)
         End Function
     End Class
     <SqliteFunction(Name:="TSQL_CONVERT", Arguments:=-1, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnConvert
+    Friend Class SqlFnConvert
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FnConvert(args)
         End Function
     End Class
     <SqliteFunction(Name:="PSQL_CONVERT", Arguments:=2, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnPervasiveConvert
+    Friend Class SqlFnPervasiveConvert
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FnPervasiveConvert(args(0), args(1))
         End Function
     End Class
     <SqliteFunction(Name:="SQL_TYPE_LENGTH", Arguments:=1, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnTypeLength
+    Friend Class SqlFnTypeLength
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FnTypeLength(args(0))
         End Function
     End Class
     <SqliteFunction(Name:="SPACE", Arguments:=1, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnSpace
+    Friend Class SqlFnSpace
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             If IsDBNull(args(0)) Then Return DBNull.Value
@@ -1325,7 +1350,7 @@ Namespace onco.data
         End Function
     End Class
     <SqliteFunction(Name:="REPLICATE", Arguments:=2, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnReplicate
+    Friend Class SqlFnReplicate
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             If IsDBNull(args(0)) OrElse IsDBNull(args(1)) Then Return DBNull.Value
@@ -1333,7 +1358,7 @@ Namespace onco.data
         End Function
     End Class
     <SqliteFunction(Name:="CEILING", Arguments:=1, FuncType:=FunctionType.Scalar)>
-    Public Class SqlFnCeiling
+    Friend Class SqlFnCeiling
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             If IsDBNull(args(0)) Then Return DBNull.Value

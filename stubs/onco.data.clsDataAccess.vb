@@ -28,7 +28,7 @@ Namespace onco.data
 
 #Region "Connections"
         Private ReadOnly m_objCreateLock As New Object
-        Private ReadOnly m_dctTextColumns As New Dictionary(Of String, Dictionary(Of String, Boolean))(StringComparer.OrdinalIgnoreCase)
+        Private ReadOnly m_dctColumnKinds As New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
 
         ''' <summary>True for the names the program uses for the chart database.</summary>
         Private Function IsChart(pDatabase As enumDatabaseRef) As Boolean
@@ -149,34 +149,52 @@ Namespace onco.data
             Return oConn
         End Function
 
-        ''' <summary>Whether a column name holds text in this database (for T-SQL "+" on strings); cached per database.</summary>
-        Private Function TextColumns(pConn As SqliteConnection, pKey As String) As Dictionary(Of String, Boolean)
-            SyncLock m_dctTextColumns
-                Dim dct As Dictionary(Of String, Boolean) = Nothing
-                If m_dctTextColumns.TryGetValue(pKey, dct) Then Return dct
-                dct = New Dictionary(Of String, Boolean)(StringComparer.OrdinalIgnoreCase)
+        ''' <summary>
+        ''' The kind of each column name in this database (TEXT, DATETIME, DATE, TIME or NUMBER; "" when tables disagree), for
+        ''' T-SQL "+" on strings and for date literals; cached per database.
+        ''' </summary>
+        Private Function ColumnKinds(pConn As SqliteConnection, pKey As String) As Dictionary(Of String, String)
+            SyncLock m_dctColumnKinds
+                Using oCmd As SqliteCommand = pConn.CreateCommand
+                    ' Another connection may have changed the tables since: the schema version tells.
+                    oCmd.CommandText = "PRAGMA schema_version"
+                    pKey &= "|" & Convert.ToString(oCmd.ExecuteScalar)
+                End Using
+                Dim dct As Dictionary(Of String, String) = Nothing
+                If m_dctColumnKinds.TryGetValue(pKey, dct) Then Return dct
+                dct = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
                 Using oCmd As SqliteCommand = pConn.CreateCommand
                     oCmd.CommandText = "SELECT c.name, c.type FROM sqlite_master m, pragma_table_info(m.name) c WHERE m.type IN ('table','view')"
                     Using oReader As SqliteDataReader = oCmd.ExecuteReader
                         While oReader.Read
                             Dim strType As String = Convert.ToString(oReader.GetValue(1)).ToUpperInvariant
-                            Dim blnText As Boolean = strType.Contains("CHAR") OrElse strType.Contains("TEXT") OrElse strType.Contains("CLOB")
+                            Dim strKind As String
+                            If strType.Contains("CHAR") OrElse strType.Contains("TEXT") OrElse strType.Contains("CLOB") Then
+                                strKind = "TEXT"
+                            ElseIf strType.Contains("DATETIME") OrElse strType.Contains("TIMESTAMP") Then
+                                strKind = "DATETIME"
+                            ElseIf strType = "DATE" OrElse strType = "TIME" Then
+                                strKind = strType
+                            ElseIf strType = "" Then
+                                strKind = ""
+                            Else
+                                strKind = "NUMBER"
+                            End If
                             Dim strName As String = oReader.GetString(0)
-                            Dim blnOld As Boolean
-                            If dct.TryGetValue(strName, blnOld) Then dct(strName) = blnOld AndAlso blnText Else dct(strName) = blnText
+                            Dim strOld As String = Nothing
+                            If dct.TryGetValue(strName, strOld) Then
+                                If strOld <> strKind Then dct(strName) = ""
+                            Else
+                                dct(strName) = strKind
+                            End If
                         End While
                     End Using
                 End Using
-                m_dctTextColumns(pKey) = dct
+                m_dctColumnKinds(pKey) = dct
                 Return dct
             End SyncLock
         End Function
 
-        Private Sub ForgetTextColumns(pKey As String)
-            SyncLock m_dctTextColumns
-                m_dctTextColumns.Remove(pKey)
-            End SyncLock
-        End Sub
 #End Region
 
 #Region "Running SQL"
@@ -203,13 +221,14 @@ Namespace onco.data
                 Next
             End Sub
 
-            Private Function IsTextColumn(pName As String) As Boolean
-                Dim bln As Boolean
-                Return TextColumns(m_oConn, m_strKey).TryGetValue(pName, bln) AndAlso bln
+            Private Function ColumnKind(pName As String) As String
+                Dim strKind As String = Nothing
+                If ColumnKinds(m_oConn, m_strKey).TryGetValue(pName, strKind) Then Return strKind
+                Return ""
             End Function
 
             Private Function Translate(pTokens As List(Of SqlToken)) As String
-                Return SqlDialect.Translate(pTokens, m_dctVars, AddressOf IsTextColumn, m_strOriginal)
+                Return SqlDialect.Translate(pTokens, m_dctVars, AddressOf ColumnKind, m_strOriginal)
             End Function
 
             Private Sub Run(pNode As SqlNode)
@@ -232,7 +251,6 @@ Namespace onco.data
                     Dim lst As List(Of SqlToken) = CType(pNode, SqlStatementNode).Tokens
                     Dim strSQL As String = Translate(lst)
                     Dim dt As DataTable = Execute(strSQL)
-                    If lst(0).IsWord("CREATE", "ALTER", "DROP") Then ForgetTextColumns(m_strKey)
                     If dt IsNot Nothing AndAlso Result Is Nothing Then Result = dt
                 End If
             End Sub

@@ -834,7 +834,8 @@ Namespace onco.data
 #End Region
 
 #Region "Date literals"
-        Private ReadOnly DateLike As New Regex("^\s*\d{1,4}[-/.]\d{1,2}[-/.]\d{1,4}(?:[ T]+\d{1,2}:\d{2}(?::\d{2}(?:[.,]\d{1,7})?)?(?:\s*[AaPp]\.?[Mm]\.?)?)?\s*$", RegexOptions.Compiled)
+        ' d/M/yy[yy] or yyyy-M-d in any order of the culture, with an optional time (not e.g. an SSN like 123-45-6789).
+        Private ReadOnly DateLike As New Regex("^\s*(?:\d{1,2}[-/.]\d{1,2}[-/.](?:\d{4}|\d{2})|\d{4}[-/.]\d{1,2}[-/.]\d{1,2})(?:[ T]+\d{1,2}:\d{2}(?::\d{2}(?:[.,]\d{1,7})?)?(?:\s*[AaPp]\.?[Mm]\.?)?)?\s*$", RegexOptions.Compiled)
         Private ReadOnly TimeLike As New Regex("^\s*\d{1,2}:\d{2}(?::\d{2}(?:\.\d{1,7})?)?\s*$", RegexOptions.Compiled)
         Private ReadOnly IsoDate As New Regex("^\d{4}-\d{2}-\d{2}(?:[ T]\d{2}:\d{2}(?::\d{2}(?:\.\d{1,7})?)?)?$", RegexOptions.Compiled)
 

@@ -64,7 +64,7 @@ Public Module modDosage
         Return lstRows
     End Function
 
-    ''' <summary>Writes each site's total, fraction count and last treatment into the course's tblDose rows.</summary>
+    ''' <summary>Writes each site's total, fractions (treated days) and last treatment into the course's tblDose rows.</summary>
     Private Sub SaveTotals(pPatientID As Integer, pCourse As clsCourse, pDeliveries As List(Of DataRow))
         Using dtDose As DataTable = clsDataAccess.GetDT(clsDataAccess.enumDatabaseRef.Oncochart, String.Format("SELECT * FROM tblDose WHERE lngStageID = {0}", pCourse.StageID))
             For Each grp In pDeliveries.GroupBy(Function(r) clsSharedMethod.CStrNull(r("Site"), ""))
@@ -79,7 +79,7 @@ Public Module modDosage
                     dtDose.Rows.Add(drDose)
                 End If
                 SetIfChanged(drDose, "dblDoseTotal", dblTotal)
-                SetIfChanged(drDose, "intFractions", grp.Count)
+                SetIfChanged(drDose, "intFractions", grp.Select(Function(r) CDate(r("TxDate")).Date).Distinct.Count)
                 SetIfChanged(drDose, "dteLastTx", grp.Max(Function(r) CDate(r("TxDate"))))
                 If drDose.RowState <> DataRowState.Unchanged Then drDose("dteSysLog") = clsSharedMethod.SysNow
             Next

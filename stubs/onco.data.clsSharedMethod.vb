@@ -356,7 +356,7 @@ Namespace onco.data
             FirstLast
         End Enum
         Public Enum eYesNo
-            Yes
+            Yes = 1
         End Enum
         Public Enum eEMRNodeIDType
             ChildNodeID

@@ -22,8 +22,8 @@ INSERT INTO tblPatient (lngPatientID, strPrimaryID, strSSN, strLastName, strFirs
  (1, 'ARIA001', '123-45-6789', 'Smith', 'Anna'), (2, 'ARIA002', '234-56-7890', 'Jones', 'Bernard'), (4, 'ARIA004', '345-67-8901', 'Davis', 'Daniel');
 INSERT INTO tblStage (lngStageID, lngPatientID, intCourseNumber, strStatus, lngCenterID) VALUES (1, 1, 1, 'A', 1), (2, 2, 1, 'A', 1), (4, 4, 1, 'A', 1);"
 
-    Private Shared Function Start(pCharges As Boolean, pNonDelivered As String) As TestEnv
-        Dim env As New TestEnv(INI.Replace("{charges}", pCharges.ToString).Replace("{nondelivered}", pNonDelivered))
+    Private Shared Function Start(pCharges As Boolean, pNonDelivered As String, Optional pIniExtra As String = "") As TestEnv
+        Dim env As New TestEnv(INI.Replace("{charges}", pCharges.ToString).Replace("{nondelivered}", pNonDelivered).Replace("[garnolio-rv1]", pIniExtra & "[garnolio-rv1]"))
         env.MakeRV("aria.db", "SampleAria.sql")
         clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.Oncochart, CHART)
         GarnoLio.MyGlobals = New clsGlobals(clsGlobals.eProgram.GARNOLIO)
@@ -63,7 +63,7 @@ INSERT INTO tblStage (lngStageID, lngPatientID, intCourseNumber, strStatus, lngC
     Public Sub TodaysNonDeliveredActivityBecomesOneEvent()
         Using env As TestEnv = Start(False, "99205^70")
             env.RunCycle()
-            Const EVENTS As String = "SELECT COUNT(*) FROM tblProcedureLog WHERE lngPatientID = 4 AND lngStageID = 4 AND lngProcedureID = 70 AND strCPT = '99205' AND lngPhysicianID = 1 AND date(dteService) = date('now', 'localtime')"
+            Const EVENTS As String = "SELECT COUNT(*) FROM tblProcedureLog WHERE lngPatientID = 4 AND lngStageID = 4 AND lngProcedureID = 70 AND strCPT = '99205' AND lngPhysicianID = 1 AND lngQuantity = 1 AND date(dteService) = date('now', 'localtime')"
             Assert.Equal(1, Count(env, EVENTS))
             Assert.Equal(1, Count(env, "SELECT COUNT(*) FROM tblTX_CaptureDate WHERE date(dteNonDeliveredProcedures) = date('now', 'localtime')"))
 
@@ -73,6 +73,17 @@ INSERT INTO tblStage (lngStageID, lngPatientID, intCourseNumber, strStatus, lngC
             env.RunCycle()
             Assert.Equal(1, Count(env, EVENTS))
             Assert.Equal(1, Count(env, "SELECT COUNT(*) FROM tblProcedureLog"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InpatientTreatmentDaysGetAnInpatientEventAndLocation()
+        Using env As TestEnv = Start(True, "", "SuspendInpatient=FALSE" & vbLf)
+            ' Jones is an inpatient in the RV; no hospital matches, so each of his treatment days is marked at the course's centre.
+            clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.Oncochart, "INSERT INTO tblInpatientHospital (lngHospitalID, strName, strID) VALUES (5, 'General Hospital', 'GH')")
+            env.RunCycle()
+            Assert.Equal("-2,-1", String.Join(",", env.Chart("SELECT CAST(julianday(date(dteInpatient)) - julianday(date('now', 'localtime')) AS INT) FROM tblInpatientLocation l " &
+                "JOIN tblProcedureLog p ON p.lngProcLogID = l.lngPatientEventLogID AND p.lngProcedureID = 29 WHERE l.lngPatientID = 2 ORDER BY dteInpatient").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))))
         End Using
     End Sub
 

@@ -106,8 +106,9 @@ CREATE VIEW vv_Radiation AS SELECT * FROM Radiation;
 CREATE VIEW vv_ExternalFieldCommon AS SELECT * FROM ExternalFieldCommon;
 CREATE VIEW vv_syTFHFull AS SELECT t.TreatmentFieldHstrySer AS TreatmentRecordSer, t.PatientSer, t.RadiationSer, t.RadiationHstrySer,
     r.RadiationId, t.RadiationType, t.ResourceSer, t.FractionNumber, t.ActualMU AS ActualMeterset, t.PIFlag, t.UserName1,
-    t.TreatmentDateTime, t.TreatmentRecordDateTime, t.HstryDateTime
-    FROM TreatmentFieldHstry t LEFT JOIN Radiation r ON r.RadiationSer = t.RadiationSer;
+    t.TreatmentDateTime, t.TreatmentRecordDateTime, t.HstryDateTime, rh.TreatmentDeliveryType
+    FROM TreatmentFieldHstry t LEFT JOIN Radiation r ON r.RadiationSer = t.RadiationSer
+    LEFT JOIN RadiationHstry rh ON rh.RadiationHstrySer = t.RadiationHstrySer;
 
 -- Data --------------------------------------------------------------------------------------------------------------
 INSERT INTO Patient VALUES

@@ -732,104 +732,104 @@ Namespace onco.data
         ''' and so are the branch names of each family's Aria-shaped or Mosaiq-shaped SQL.
         ''' </summary>
         Public Enum enumDatabaseRef
-            PrognoCIS
-            IMPAC
-            Oncochart
+            PrognoCIS = 0
+            IMPAC = 1
+            Oncochart = 2
             VARIAN_SQL_ARIA = Varis
             VARIAN_SQL_ARIA10 = Varis
             VARIAN_SQL_VARIS = Varis
             Impac_SQL = IMPAC
             LANTIS_SQL = IMPAC
             MOSAIQ = IMPAC
-            Elekta
-            Accuray
-            OncoData
-            TxLogRV1
-            Pervasive
-            NIH
-            Emdeon
-            VARIAN_IMPAC
-            Meditech
-            Varis
+            Elekta = 3
+            Accuray = 4
+            OncoData = 5
+            TxLogRV1 = 6
+            Pervasive = 7
+            NIH = 8
+            Emdeon = 9
+            VARIAN_IMPAC = 10
+            Meditech = 11
+            Varis = 12
             VARIAN_SQL_ARIA11 = Varis
-            ARIAORACLE
-            ONCO
-            treatmentDose
-            avConnect
-            avConnect64
-            Sybase
-            SybaseRV83
-            Sybase16
-            SQLServer
-            MSSQL
-            Oncology
-            tblOncoDB
-            ONCOCHARTReadOnly
+            ARIAORACLE = 13
+            ONCO = 14
+            treatmentDose = 15
+            avConnect = 16
+            avConnect64 = 17
+            Sybase = 18
+            SybaseRV83 = 19
+            Sybase16 = 20
+            SQLServer = 21
+            MSSQL = 22
+            Oncology = 23
+            tblOncoDB = 24
+            ONCOCHARTReadOnly = 25
             Aria = Varis
-            Aria10
-            Aria11
-            Lantis
-            ImpacRx
-            ImpacMed
-            VariansEclipse
+            Aria10 = 26
+            Aria11 = 27
+            Lantis = 28
+            ImpacRx = 29
+            ImpacMed = 30
+            VariansEclipse = 31
             VariansMosaiq = IMPAC
             VariansARIA = Varis
-            RV
-            VariSeed_RaySearch
-            HIE
-            Impac_bridge_SQLServer
-            LANTIS_Bridge
+            RV = 32
+            VariSeed_RaySearch = 33
+            HIE = 34
+            Impac_bridge_SQLServer = 35
+            LANTIS_Bridge = 36
             MOSAIQ_Bridge = IMPAC
             Circadiance = IMPAC
             Varian = Varis
-            Varian_EMR
-            eBilling
-            Circadiance_Web
-            Varian_Web
-            impac_brc
-            impac_icr
-            impac_lcs
-            VarisVision
-            VarisSQL
-            VarisAria
+            Varian_EMR = 37
+            eBilling = 38
+            Circadiance_Web = 39
+            Varian_Web = 40
+            impac_brc = 41
+            impac_icr = 42
+            impac_lcs = 43
+            VarisVision = 44
+            VarisSQL = 45
+            VarisAria = 46
             RadOnc = IMPAC
-            RadOncTX
-            Varis_Web
-            Primary
-            Variansystem
-            VariansystemVSP
-            AriaVSP
-            Varian6
-            ChargeCapture
-            RV10
-            Cliniworks
-            OBFamily
-            ONCOLOG_DAT
-            SQL
-            ImpacNET
-            Sunquest
+            RadOncTX = 47
+            Varis_Web = 48
+            Primary = 49
+            Variansystem = 50
+            VariansystemVSP = 51
+            AriaVSP = 52
+            Varian6 = 53
+            ChargeCapture = 54
+            RV10 = 55
+            Cliniworks = 56
+            OBFamily = 57
+            ONCOLOG_DAT = 58
+            SQL = 59
+            ImpacNET = 60
+            Sunquest = 61
             MosaiqSQL = IMPAC
             RVMOSAIQ = IMPAC
-            RVLANTIS
-            RVMOSAIQ_12
-            OC
-            RVImpac
-            GEMS_ERMS
-            GEMS_ERMS_ESC
-            GEMS_NuMethods
-            RVDatabase
-            VIEWPOINT
-            ARIAMULTI
-            ARIANCI
-            LPConnect
-            VarisVV9
-            MIM
-            VarisVitalV11
-            Main
-            Varian_TempTest
-            Varian_DRAVODEX_AZ
+            RVLANTIS = 62
+            RVMOSAIQ_12 = 63
+            OC = 64
+            RVImpac = 65
+            GEMS_ERMS = 66
+            GEMS_ERMS_ESC = 67
+            GEMS_NuMethods = 68
+            RVDatabase = 69
+            VIEWPOINT = 70
+            ARIAMULTI = 71
+            ARIANCI = 72
+            LPConnect = 73
+            VarisVV9 = 74
+            MIM = 75
+            VarisVitalV11 = 76
+            Main = 77
+            Varian_TempTest = 78
+            Varian_DRAVODEX_AZ = 79
             Varian_DRAVODEX = Varis
-            Varian_DRAVODEX_E
+            Varian_DRAVODEX_E = 80
         End Enum
         Public Enum SQLExecutionType
             NonQuery

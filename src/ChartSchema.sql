@@ -124,6 +124,9 @@ CREATE TABLE IF NOT EXISTS tblSchedule (lngScheduleID INTEGER PRIMARY KEY, lngPa
     blnIsWaiting BIT DEFAULT 0, blnPickedUp BIT DEFAULT 0, blnComplete BIT DEFAULT 0, blnCanceled BIT DEFAULT 0, dteCanceled DATETIME,
     lngCanceledUserID INT, strCancelReason VARCHAR(255), lngCreatedUserID INT, dteCreated DATETIME, lngEditedUserID INT, dteEdited DATETIME);
 CREATE TABLE IF NOT EXISTS tblSchedule_Resource (lngScheduleResourceID INTEGER PRIMARY KEY, lngScheduleID INT, lngResourceID INT, lngProcedureID INT);
+-- A bit is 0 or 1, as on SQL Server (the Impac pull's CancelScheduleRow writes CByte(True), 255).
+CREATE TRIGGER IF NOT EXISTS trgSchedule_CanceledBit AFTER UPDATE OF blnCanceled ON tblSchedule WHEN NEW.blnCanceled NOT IN (0, 1)
+BEGIN UPDATE tblSchedule SET blnCanceled = 1 WHERE lngScheduleID = NEW.lngScheduleID; END;
 
 -- Files --------------------------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tblEMR_Node (lngNodeID INTEGER PRIMARY KEY, strText VARCHAR(100) COLLATE NOCASE, blnIsParent BIT DEFAULT 0,

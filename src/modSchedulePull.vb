@@ -901,7 +901,7 @@ Module modSchedulePull
                 'ignore the first column
                 If dtResource.Rows.Count > 0 Then
                     intRowCount = dtResource.Rows.Count - 1
-                    GarnolioLog(String.Format("Pull schedules from {0} resources.", intRowCount), "", "")
+                    GarnolioLog(String.Format("Pull schedules from {0} resources.", dtResource.Rows.Count), "", "")
                 End If
             End If
 

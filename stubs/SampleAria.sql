@@ -267,3 +267,10 @@ INSERT INTO ActivityCapture VALUES (1207, 1007, 15, 101, 201, 1, 'Active', datet
 INSERT INTO ActInstProcCode VALUES
  (1307, 1007, 921, datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+5 minutes'), NULL, 'rtt1', datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+20 minutes'), 'Active', datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+20 minutes')),
  (1308, 1008, 923, datetime('now', 'localtime', 'start of day'), NULL, 'drgray', datetime('now', 'localtime'), 'Active', datetime('now', 'localtime'));
+
+-- Schedule pull: Smith's appointment 1104 on Linac 1 was deleted in the RV; the pull makes it already cancelled.
+INSERT INTO ActivityInstance VALUES (1104, 911, 1, 'Active', datetime('now', 'localtime', '-2 hours'));
+INSERT INTO ScheduledActivity VALUES
+ (1104, 1104, 1, 'Open', 'Deleted', datetime('now', 'localtime', '+3 days', 'start of day', '+10 hours'), datetime('now', 'localtime', '+3 days', 'start of day', '+10 hours', '+15 minutes'), NULL, NULL, 'Deleted on request', 'UID-1104', datetime('now', 'localtime', '-2 hours'));
+INSERT INTO Attendee VALUES (1104, 201, datetime('now', 'localtime', '-2 hours'));
+INSERT INTO PatientLocation VALUES (1104, 201, datetime('now', 'localtime', '-2 hours'));

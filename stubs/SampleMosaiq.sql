@@ -137,6 +137,9 @@ INSERT INTO Charge VALUES
  (303, 1, 201, 'IMRT TX', date('now', 'localtime', '-1 days'), '09:10:00', datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours', '+10 minutes'), datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours', '+20 minutes'), 501, 1, 801, 0, 1),
  (304, 2, 201, 'IMRT TX', date('now', 'localtime', '-2 days'), '10:15:00', datetime('now', 'localtime', '-2 days', 'start of day', '+10 hours', '+15 minutes'), datetime('now', 'localtime', '-2 days', 'start of day', '+10 hours', '+25 minutes'), 501, 1, 802, 1, 1),
  (305, 2, 201, 'IMRT TX', date('now', 'localtime', '-1 days'), '10:15:00', datetime('now', 'localtime', '-1 days', 'start of day', '+10 hours', '+15 minutes'), datetime('now', 'localtime', '-1 days', 'start of day', '+10 hours', '+25 minutes'), 501, 1, 802, 1, 1);
+-- Charge pull: Miller's complex IMRT of day -2, a code of the sample INI's CalendarOnlyList: only a calendar item is dropped.
+INSERT INTO Charge VALUES
+ (306, 1, 204, 'IMRT COMPLEX', date('now', 'localtime', '-2 days'), '09:10:00', datetime('now', 'localtime', '-2 days', 'start of day', '+9 hours', '+10 minutes'), datetime('now', 'localtime', '-2 days', 'start of day', '+9 hours', '+20 minutes'), 501, 1, 801, 0, 1);
 INSERT INTO Dose_Hst (DHS_ID, CRC, Pat_ID1, CHG_ID, SIT_ID, Site_ID, Course_ID, FLD_ID, FLD_SET_ID, Field_ID, Tx_Date, Tx_Time, Tx_DtTm, Fractions_Tx,
     Modality, Modality_Enum, Energy, Type, Mu, Staff_ID, Machine_ID, MAC_ID, Dose_Ttl_Act, Dose_Tx_Act, Dose_Addtl_Projected, IsInPatient, Inst_ID,
     Edit_Date, Edit_Time, Edit_DtTm, Status) VALUES
@@ -162,3 +165,7 @@ INSERT INTO [Object] VALUES
  (1002, 1, 0, 7, 'Summary', 'Weekly treatment summary', 45, 1, datetime('now', 'localtime', '-1 days', 'start of day', '+16 hours'), datetime('now', 'localtime', '-1 days', 'start of day', '+16 hours')),
  (1003, 2, 0, 3, 'Labs', 'PSA result', 46, 1, datetime('now', 'localtime', '-2 days', 'start of day', '+8 hours'), datetime('now', 'localtime', '-2 days', 'start of day', '+8 hours'));
 INSERT INTO ObjFilenames VALUES (1101, 1001, 1, 'consult_p1.pdf'), (1102, 1001, 2, 'consult_p2.pdf'), (1103, 1002, 1, 'summary_w1.pdf'), (1104, 1003, 1, NULL);
+
+-- Schedule pull: Garcia's appointment 707 on LA2 is suppressed in the RV (edited today); the pull makes it, then cancels it.
+INSERT INTO Schedule VALUES
+ (707, 707, 0, 2, 503, 503, 'IMRT TX', date('now', 'localtime', '+3 days'), '11:00:00', datetime('now', 'localtime', '+3 days', 'start of day', '+11 hours'), '00:15:00', 90000, 'Suppressed on request', 'Scheduled', NULL, 1, date('now', 'localtime', '-1 minutes'), time('now', 'localtime', '-1 minutes'), datetime('now', 'localtime', '-1 minutes'));

@@ -334,7 +334,7 @@ Partial Module modChargePull
 
                                     ElseIf GarnoLio.Settings.CalendarOnlyList <> "" AndAlso GarnoLio.Settings.CalendarOnlyList.Contains(strCPTCode) Then
                                         clsSharedMethod.GarnolioLog(String.Format("{0} Scheduled Only - NOT Billable", strCPTCode.Trim))
-                                        DropCalendarItemOnly(CLngNull(drwTX("PatientId"), 0), strCPTCode, datPrevChargeDate, CIntNull(drwTX("Staff_ID"), 0), clsSettings.eRVFamily.ImpacFamily)
+                                        If DropCalendarItemOnly(CLngNull(drwTX("PatientId"), 0), strCPTCode, datPrevChargeDate, CIntNull(drwTX("Staff_ID"), 0), clsSettings.eRVFamily.ImpacFamily) Then ProcessTx_ImpacFamily(intRVID.ToString, objPat.PrimaryID, intOCChargeID, CIntNull(drwTX("Fractions_Tx")), datPrevChargeDate)
 
                                     ElseIf (objCourse.Status <> clsCourse.eStageStatus.Active) AndAlso (Not GarnoLio.Settings.AllowTxForNonActive) Then
                                         PrintCourseStatusMessage(eCourseStatusType.InvalidStatus, objPat.PrimaryID, objCourse)

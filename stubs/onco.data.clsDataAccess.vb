@@ -771,11 +771,11 @@ Namespace onco.data
             Lantis = 28
             ImpacRx = 29
             ImpacMed = 30
-            VariansEclipse = 31
+            VariansEclipse = IMPAC
             VariansMosaiq = IMPAC
             VariansARIA = Varis
             RV = 32
-            VariSeed_RaySearch = 33
+            VariSeed_RaySearch = IMPAC
             HIE = 34
             Impac_bridge_SQLServer = 35
             LANTIS_Bridge = 36
@@ -786,7 +786,7 @@ Namespace onco.data
             eBilling = 38
             Circadiance_Web = IMPAC
             Varian_Web = 40
-            impac_brc = 41
+            impac_brc = IMPAC
             impac_icr = 42
             impac_lcs = 43
             VarisVision = 44

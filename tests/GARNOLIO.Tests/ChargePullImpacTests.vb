@@ -1,0 +1,67 @@
+''' <summary>The charge pull of the Impac family (MOSAIQ), through the cycle on the sample Mosaiq RV database.</summary>
+Public Class ChargePullImpacTests
+
+    Private Const INI As String = "[garnolio]
+rvdbs=1
+EarliestCaptureDate=1/1/2020
+[garnolio-rv1]
+RVSoftware=MOSAIQ
+ID_Fld_RV=IDENT|IDA
+ID_Fld_OC=strPrimaryID
+ID_Fld_OC_Backup=strSecondaryID
+ProcessTXChargesFromRV=TRUE
+CalendarOnlyList=77386
+[garnolio-rvdb1]
+string=Data Source={dir}/mosaiq.db
+"
+
+    ''' <summary>Miller (MOS001) and Garcia (MOS002) with an active course, Wilson (MOS003) with an inactive one.</summary>
+    Private Const CHART As String = "
+INSERT INTO tblPatient (lngPatientID, strPrimaryID, strSSN, strLastName, strFirstName) VALUES
+ (1, 'MOS001', '456-78-9012', 'Miller', 'Grace'), (2, 'MOS002', '567-89-0123', 'Garcia', 'Hector'), (3, 'MOS003', '', 'Wilson', 'Irene');
+INSERT INTO tblStage (lngStageID, lngPatientID, intCourseNumber, strStatus, lngCenterID) VALUES (1, 1, 1, 'A', 1), (2, 2, 1, 'A', 1), (3, 3, 1, 'I', 1);"
+
+    ''' <summary>Charges of the test's own, edited a minute ago: Miller's treatment of today, and one of Wilson's.</summary>
+    Private Const RV As String = "
+INSERT INTO Charge VALUES
+ (310, 1, 201, 'IMRT TX', date('now', 'localtime'), '00:01:00', datetime('now', 'localtime', 'start of day', '+1 minutes'), datetime('now', 'localtime', '-1 minutes'), 501, 1, 801, 0, 1),
+ (311, 3, 201, 'IMRT TX', date('now', 'localtime'), '00:01:00', datetime('now', 'localtime', 'start of day', '+1 minutes'), datetime('now', 'localtime', '-1 minutes'), 501, 1, 801, 0, 1);"
+
+    Private Shared Function Rows(env As TestEnv, pSQL As String) As String
+        Return String.Join(",", env.Chart(pSQL).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+    End Function
+
+    <Fact>
+    Public Sub MosaiqChargesBecomeTreatmentsAndEventsOnce()
+        Using env As New TestEnv(INI)
+            env.MakeRV("mosaiq.db", "SampleMosaiq.sql", RV)
+            clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.Oncochart, CHART)
+            GarnoLio.MyGlobals = New clsGlobals(clsGlobals.eProgram.GARNOLIO)
+            onco.data.DllDeclarations.MyGlobals = GarnoLio.MyGlobals
+            Const DAY As String = "CAST(julianday(date({0})) - julianday(date('now', 'localtime')) AS INT)"
+            Const TREATED As String = "SELECT lngPatientID || ':' || " & DAY & " FROM tblTreatmentDay WHERE strCPT = '77412' ORDER BY lngPatientID, dteTreatment"
+            Const EVENTS As String = "SELECT lngPatientID || ':' || lngProcedureID || ':' || " & DAY & " FROM tblProcedureLog ORDER BY lngPatientID, lngProcedureID, dteService"
+            env.RunCycle()
+
+            ' Miller: treatments of days -3, -1 and today, a port film (39) of day -3 and, for the calendar-only 77386 of day -2,
+            ' a calendar item (72) without a charge. Garcia's charges are inpatient: each treatment day is marked (29).
+            Assert.Equal("1:-3,1:-1,1:0,2:-2,2:-1", Rows(env, String.Format(TREATED, "dteTreatment")))
+            Dim strEvents As String = "1:1:-3,1:1:-1,1:1:0,1:39:-3,1:72:-2,2:1:-2,2:1:-1,2:29:-2,2:29:-1"
+            Assert.Equal(strEvents, Rows(env, String.Format(EVENTS, "dteService")))
+            Assert.Equal("0", Rows(env, "SELECT COUNT(*) FROM tblBillingLog WHERE strCPT = '77386'"))
+            Assert.Equal("-2,-1", Rows(env, "SELECT " & String.Format(DAY, "l.dteInpatient") & " FROM tblInpatientLocation l JOIN tblProcedureLog p " &
+                                       "ON p.lngProcLogID = l.lngPatientEventLogID AND p.lngProcedureID = 29 WHERE l.lngPatientID = 2 ORDER BY l.dteInpatient"))
+            ' Every charge of an active course is recorded once; Wilson's (inactive course) is not.
+            Const RECORDED As String = "SELECT lngCHG_ID FROM tblIMPAC_ChargeCapture_TX ORDER BY lngCHG_ID"
+            Assert.Equal("301,302,303,304,305,306,310", Rows(env, RECORDED))
+            Assert.Equal("0", Rows(env, "SELECT " & String.Format(DAY, "dteChargeCapture") & " FROM tblTX_CaptureDate WHERE lngRVID = 1"))
+
+            ' The next cycle reads today's charges again (the window starts at the capture date's midnight): none is added.
+            env.RunCycle()
+            Assert.Contains("The charge 310 for RV PatientID 1 was captured by GARNOLIO", env.Log())
+            Assert.Equal(strEvents, Rows(env, String.Format(EVENTS, "dteService")))
+            Assert.Equal("301,302,303,304,305,306,310", Rows(env, RECORDED))
+        End Using
+    End Sub
+
+End Class

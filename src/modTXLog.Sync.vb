@@ -1,64 +1,209 @@
+Imports System.Globalization
 Imports onco.data
 Imports onco.business
 
 Partial Module modTXLog
 
+    ''' <summary>
+    ''' The read query of the TX log for one Impac-family table: the rows edited since the table's capture date, or
+    ''' with TxLog_PatSer set, the rows of that one patient (Pat_ID1; Machine has none). An unknown name gives "".
+    ''' </summary>
     Public Function GetTxLogSQL_ImpacFamily(pTable As String) As String
-        Return ""
+        If GetTxLogKey_ImpacFamily(pTable) = "" Then Return ""
+        Dim strSql As String = String.Format("SELECT * FROM {0} ", pTable)
+        If GarnoLio.Settings.TxLog_PatSer <> "" AndAlso pTable.ToUpper <> "MACHINE" Then
+            Dim lngPatSer As Long
+            Return strSql & String.Format("WHERE Pat_ID1 = {0} ", If(Long.TryParse(GarnoLio.Settings.TxLog_PatSer, lngPatSer), lngPatSer, 0))
+        End If
+        Return strSql & String.Format("WHERE Edit_DtTm >= '{0}' ", GetFormatteddateAndTimeString_ByTable(pTable))
     End Function
 
+    ''' <summary>The table's capture date (dte&lt;Table&gt; of tblTX_CaptureDate) as a yyyy-MM-dd HH:mm:ss literal.</summary>
     Public Function GetFormatteddateAndTimeString_ByTable(pTable As String) As String
-        Return ""
+        Return GarnoLio.LastPullDate(GetTxLogDateEnumFromTableName(pTable)).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
     End Function
 
+    ''' <summary>
+    ''' Insert-or-update of a row read by GetTxLogSQL_VarisFamily into the chart's tblTx_&lt;Table&gt;, keyed by
+    ''' &lt;Table&gt;Ser or, when the row has none, by all its ...Ser columns.
+    ''' </summary>
     Public Function GetOCTxLogInsertUpdateSQL_VarisFamily(pTable As String, pRow As DataRow) As String
+        Dim lstKeys As New List(Of String)
+        If pRow.Table.Columns.Contains(pTable & "Ser") Then
+            lstKeys.Add(pRow.Table.Columns(pTable & "Ser").ColumnName)
+        Else
+            For Each col As DataColumn In pRow.Table.Columns
+                If col.ColumnName.EndsWith("Ser", StringComparison.OrdinalIgnoreCase) Then lstKeys.Add(col.ColumnName)
+            Next
+        End If
+        Return GetTxLogUpsertSQL("tblTx_" & pTable, lstKeys, pRow)
+    End Function
+
+    ''' <summary>Insert-or-update of a row read by GetTxLogSQL_ImpacFamily into the chart's tblTx_Impac_&lt;Table&gt;.</summary>
+    Public Function GetOCTxLogInsertUpdateSQL_ImpacFamily(pTable As String, pRow As DataRow) As String
+        Dim strKey As String = GetTxLogKey_ImpacFamily(pTable)
+        If strKey = "" OrElse Not pRow.Table.Columns.Contains(strKey) Then Return ""
+        Return GetTxLogUpsertSQL("tblTx_Impac_" & pTable, New List(Of String) From {strKey}, pRow)
+    End Function
+
+    Private Function GetTxLogKey_ImpacFamily(pTable As String) As String
+        Select Case pTable.ToUpper
+            Case "PATIENT" : Return "Pat_ID1"
+            Case "FLD_HST" : Return "FHS_ID"
+            Case "MACHINE" : Return "MAC_ID"
+            Case "DOSE_HST" : Return "DHS_ID"
+            Case "SITE" : Return "SIT_ID"
+            Case "TXFIELD" : Return "FLD_ID"
+        End Select
         Return ""
     End Function
 
-    Public Function GetOCTxLogInsertUpdateSQL_ImpacFamily(pTable As String, pRow As DataRow) As String
-        Return ""
+    ''' <summary>
+    ''' IF NOT EXISTS … INSERT … ELSE UPDATE of all the row's columns, keyed by pKeys (plus lngRVID when RVOverlap),
+    ''' the form of the other TX-log statements. The statement is run as text, so the values stand in it as literals.
+    ''' </summary>
+    Private Function GetTxLogUpsertSQL(pMirror As String, pKeys As List(Of String), pRow As DataRow) As String
+        If pKeys.Count = 0 Then Return ""
+        Dim lstCols As New List(Of String), lstValues As New List(Of String), lstSets As New List(Of String), lstWhere As New List(Of String)
+        For Each col As DataColumn In pRow.Table.Columns
+            If lstCols.Contains(col.ColumnName) Then Continue For
+            Dim strValue As String = GetTxLogSQLValue(pRow(col))
+            lstCols.Add(col.ColumnName) : lstValues.Add(strValue) : lstSets.Add(col.ColumnName & "=" & strValue)
+            If pKeys.Contains(col.ColumnName) Then lstWhere.Add(col.ColumnName & "=" & strValue)
+        Next
+        If GarnoLio.Settings.RVOverlap Then
+            lstWhere.Add("lngRVID=" & GarnoLio.Settings.RVUID) : lstCols.Add("lngRVID") : lstValues.Add(CStr(GarnoLio.Settings.RVUID))
+        End If
+        Dim strWhere As String = String.Join(" AND ", lstWhere)
+        Return String.Format("IF NOT EXISTS(SELECT * FROM {0} WHERE {1}) BEGIN " & vbCrLf &
+                             "   INSERT INTO {0} ({2}) VALUES ({3}) END " & vbCrLf &
+                             "ELSE BEGIN " & vbCrLf &
+                             "   UPDATE {0} SET {4} WHERE {1} END ",
+                             pMirror, strWhere, String.Join(",", lstCols), String.Join(",", lstValues), String.Join(",", lstSets))
+    End Function
+
+    Private Function GetTxLogSQLValue(pValue As Object) As String
+        If pValue Is Nothing OrElse IsDBNull(pValue) Then Return "NULL"
+        If TypeOf pValue Is Date Then Return "'" & CDate(pValue).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) & "'"
+        If TypeOf pValue Is Boolean Then Return If(CBool(pValue), "1", "0")
+        If TypeOf pValue Is String OrElse TypeOf pValue Is Char OrElse TypeOf pValue Is Guid Then Return "'" & clsSharedMethod.Clean(pValue.ToString) & "'"
+        Return Convert.ToString(pValue, CultureInfo.InvariantCulture)
     End Function
 
 End Module
 
+''' <summary>
+''' The RV overlap part that every TX-log statement carries (with RVOverlap on: " AND lngRVID = n", ", lngRVID",
+''' ", n"; else empty), and LastUpdate, the running count of statements committed so far for the current table.
+''' </summary>
 Public Class RvOverlapContext
     Public Sub New()
     End Sub
+    ''' <summary>A copy of pOther; Nothing gives an empty context.</summary>
     Public Sub New(pOther As RvOverlapContext)
+        If pOther Is Nothing Then Return
+        SharedWhere = pOther.SharedWhere
+        SharedColumn = pOther.SharedColumn
+        SharedValue = pOther.SharedValue
+        LastUpdate = pOther.LastUpdate
     End Sub
-    Public Property SharedWhere As String
-    Public Property SharedColumn As String
-    Public Property SharedValue As String
+    Public Property SharedWhere As String = ""
+    Public Property SharedColumn As String = ""
+    Public Property SharedValue As String = ""
     Public Property LastUpdate As Integer
 End Class
 
+''' <summary>The table being synched (TableScope) and the overlap context shared by all tables.</summary>
 Public Class TxLogTableState
     Public Sub New()
     End Sub
+    ''' <summary>A copy of pOther (the context stays shared); Nothing gives an empty state.</summary>
     Public Sub New(pOther As TxLogTableState)
+        If pOther Is Nothing Then Return
+        SharedData = pOther.SharedData
+        TableScope = pOther.TableScope
     End Sub
     Public Property SharedData As RvOverlapContext
-    Public Property TableScope As String
+    Public Property TableScope As String = ""
 End Class
 
+''' <summary>
+''' One table's synch: the statement template (Query), the statements built from the RV rows (Clients), the
+''' RadiationHstry keys for the sub-tables (RadHistories) and the newest HstryDateTime read (NewDate). The Process…
+''' methods take one RV row each from ExecuteDataReader.
+''' </summary>
 Public Class TableSyncState
+    ''' <summary>Statements are committed on the way once this many have gathered, as the radiation rows are.</summary>
+    Private Const FLUSHCOUNT As Integer = 10000
+
     Public Sub New()
     End Sub
+    ''' <summary>A copy of pOther with lists of its own; Nothing gives an empty state.</summary>
     Public Sub New(pOther As TableSyncState)
+        If pOther Is Nothing Then Return
+        TableState = pOther.TableState
+        Query = pOther.Query
+        If pOther.Clients IsNot Nothing Then Clients = New List(Of String)(pOther.Clients)
+        If pOther.RadHistories IsNot Nothing Then RadHistories = New List(Of Integer)(pOther.RadHistories)
+        NewDate = pOther.NewDate
     End Sub
+
     Public Sub ProcessPrescription(pReader As clsDataAccess.OCDataReader)
+        AddStatement(pReader, CIntNull(pReader("intPrescriptionSer"), 0), Clean(CStrNull(pReader("strPrescriptionName"), "")),
+                     Clean(CStrNull(pReader("strNotes"), "")), CIntNull(pReader("intNumberOfFractions"), 0),
+                     Clean(CStrNull(pReader("strTechnique"), "")), Clean(CStrNull(pReader("strSite"), "")),
+                     CDateNull(pReader("dteCreationDate"), #1/1/1900#), Clean(CStrNull(pReader("strCreationUserName"), "")),
+                     CDateNull(pReader("dteHstryDateTime"), #1/1/1900#))
     End Sub
+
+    ''' <summary>Also keeps the RadiationHstrySer for the sub-tables (ExternalFieldHstry, ExternalFieldCommonHstry).</summary>
     Public Sub ProcessRadiationHstry(pReader As clsDataAccess.OCDataReader)
+        Dim intRadiationHstrySer As Integer = CIntNull(pReader("intRadiationHstrySer"), 0)
+        AddStatement(pReader, intRadiationHstrySer, CDateNull(pReader("dteTreatmentStartTime"), #1/1/1900#),
+                     CDblNull(pReader("dblTreatmentTime"), 0.0), CIntNull(pReader("intRadiationSer"), 0),
+                     CIntNull(pReader("intFractionNumber"), 0), Clean(CStrNull(pReader("chrRadiationType"), "")),
+                     Clean(CStrNull(pReader("strTreatmentDeliveryType"), "")), CDateNull(pReader("dteHstryDateTime"), #1/1/1900#))
+        RadHistories.Add(intRadiationHstrySer)
     End Sub
+
     Public Sub ProcessRadiationRefPoint(pReader As clsDataAccess.OCDataReader)
+        AddStatement(pReader, CIntNull(pReader("intRadiationSer"), 0), CIntNull(pReader("intRefPointSer"), 0),
+                     CDateNull(pReader("dteHstryDateTime"), #1/1/1900#), CIntNull(pReader("intRTPlanSer"), 0))
     End Sub
+
     Public Sub ProcessRefPoint(pReader As clsDataAccess.OCDataReader)
+        AddStatement(pReader, CIntNull(pReader("intRefPointSer"), 0), Clean(CStrNull(pReader("strRefPointId"), "")),
+                     CDateNull(pReader("dteHstryDateTime"), #1/1/1900#), CIntNull(pReader("intPatientSer"), 0))
     End Sub
+
     Public Sub ProcessRefPointHstry(pReader As clsDataAccess.OCDataReader)
+        AddStatement(pReader, CIntNull(pReader("intRefPointHstrySer"), 0), CDblNull(pReader("dblActualDose"), 0.0),
+                     CIntNull(pReader("intRefPointSer"), 0), CDateNull(pReader("dteHstryDateTime"), #1/1/1900#),
+                     CIntNull(pReader("intRadiationHstrySer"), 0))
     End Sub
+
+    ''' <summary>
+    ''' Keeps the row's HstryDateTime when it is the newest so far and adds Query filled with pValues followed by the
+    ''' overlap condition, column and value; every FLUSHCOUNT statements are committed, LastUpdate counting them.
+    ''' </summary>
+    Private Sub AddStatement(pReader As clsDataAccess.OCDataReader, ParamArray pValues() As Object)
+        Dim dteHstry As Date = CDateNull(pReader("dteHstryDateTime"), #1/1/1900#)
+        If dteHstry > NewDate Then NewDate = dteHstry
+        Dim oShared As RvOverlapContext = TableState.SharedData
+        Dim lstArgs As New List(Of Object)(pValues)
+        lstArgs.AddRange({oShared.SharedWhere, oShared.SharedColumn, oShared.SharedValue})
+        Clients.Add(String.Format(Query, lstArgs.ToArray))
+        If Clients.Count >= FLUSHCOUNT Then
+            oShared.LastUpdate += Clients.Count
+            GarnolioLog_Format("Total queries to be run for {0}: {1} ({2}-{3})", {TableState.TableScope, Clients.Count, (oShared.LastUpdate - Clients.Count + 1), oShared.LastUpdate})
+            GarnoLio.SQLCommitInBatches(clsDataAccess.enumDatabaseRef.treatmentDose, Clients, 100)
+            Clients.Clear()
+        End If
+    End Sub
+
     Public Property TableState As TxLogTableState
-    Public Property Query As String
-    Public Property Clients As List(Of String)
-    Public Property RadHistories As List(Of Integer)
+    Public Property Query As String = ""
+    Public Property Clients As New List(Of String)
+    Public Property RadHistories As New List(Of Integer)
     Public Property NewDate As Date
 End Class

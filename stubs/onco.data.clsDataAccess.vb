@@ -744,7 +744,7 @@ Namespace onco.data
             Elekta = 3
             Accuray = 4
             OncoData = 5
-            TxLogRV1 = 6
+            TxLogRV1 = Varis
             Pervasive = 7
             NIH = 8
             Emdeon = 9

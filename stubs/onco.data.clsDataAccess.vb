@@ -780,11 +780,11 @@ Namespace onco.data
             Impac_bridge_SQLServer = 35
             LANTIS_Bridge = 36
             MOSAIQ_Bridge = IMPAC
-            Circadiance = 39
+            Circadiance_Web = IMPAC
             Varian = Varis
             Varian_EMR = 37
             eBilling = 38
-            Circadiance_Web = IMPAC
+            Circadiance = 39
             Varian_Web = 40
             impac_brc = IMPAC
             impac_icr = 42

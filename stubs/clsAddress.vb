@@ -26,6 +26,7 @@ Namespace onco.data
             m_dtContact = onco.business.ChartSql.Table("SELECT * FROM tblContact WHERE intReferenceType = @p0 AND intReferenceID = @p1 ORDER BY lngContactID",
                                                        m_eOwnerType, m_fnReferenceID())
             m_dtContact.TableName = "tblContact"
+            onco.business.ChartTableDefaults.Apply(m_dtContact, "tblContact")
             m_lstContacts = New clsContactList
             For Each dr As DataRow In m_dtContact.Rows
                 m_lstContacts.Add(New clsContactsView(dr))
@@ -219,6 +220,7 @@ Namespace onco.data
                     m_dtAddress = onco.business.ChartSql.Table("SELECT * FROM tblAddress WHERE lngReferenceType = @p0 AND lngReferenceID = @p1 " &
                                                                "ORDER BY blnPrimaryAddress DESC, lngAddressID", m_intReferenceType, OwnerID())
                     m_dtAddress.TableName = "tblAddress"
+                    onco.business.ChartTableDefaults.Apply(m_dtAddress, "tblAddress")
                 End If
                 Return m_dtAddress
             End Get

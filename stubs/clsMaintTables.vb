@@ -22,6 +22,7 @@ Namespace onco.data
                 Dim dt As DataTable = Nothing
                 If Not m_dctKept.TryGetValue(strKey, dt) Then
                     dt = ReadTable(pTable)
+                    onco.business.ChartTableDefaults.Apply(dt, pTable)
                     m_dctKept(strKey) = dt
                 End If
                 Return dt

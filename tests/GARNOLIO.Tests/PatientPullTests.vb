@@ -55,6 +55,21 @@ Public Class PatientPullTests
     End Sub
 
     <Fact>
+    Public Sub VarisInitialPullTakesAllPatientsInBatchesAndFillsABlankSSN()
+        Using env As New TestEnv(Ini("ARIA", "ID_Fld_RV=PatientId" & vbLf & "PrimaryID=PatientId" & vbLf & "IsInitialPatientPull=TRUE" & vbLf &
+                                     "InitialPullNumberPerBatch=2" & vbLf & "FillBlankSSN=TRUE"))
+            GarnoLio.MyGlobals = New clsGlobals(clsGlobals.eProgram.GARNOLIO)
+            env.MakeRV("rv.db", "SampleAria.sql")
+            env.RunCycle()
+
+            Assert.Equal({"ARIA001 123-45-6789", "ARIA002 234-56-7890", "ARIA003 000-00-0001", "ARIA004 345-67-8901"},
+                         env.Chart("SELECT strPrimaryID || ' ' || strSSN FROM tblPatient ORDER BY strPrimaryID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray)
+            ' The initial pull leaves the capture date alone.
+            Assert.True(IsDBNull(Row(env, "SELECT dtePatientPull FROM tblTX_CaptureDate WHERE lngRVID = 1")(0)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ImpacFamilyPullAddsThePatientsWithContactsAndUpdatesThemAfterAnRVEdit()
         Using env As New TestEnv(Ini("MOSAIQ", "ID_Fld_RV=IDENT|IDA" & vbLf & "PrimaryID=C.IDA" & vbLf & "SecondaryID=C.IDB" & vbLf & "AcctNum=acc.Account_Number"))
             env.MakeRV("rv.db", "SampleMosaiq.sql")

@@ -70,6 +70,21 @@ Public Class PatientPullTests
     End Sub
 
     <Fact>
+    Public Sub VarisPullKeepsTheCaptureDateWhenFifteenPercentFail()
+        Using env As New TestEnv(Ini("ARIA", "ID_Fld_RV=PatientId" & vbLf & "PrimaryID=PatientId"))
+            GarnoLio.MyGlobals = New clsGlobals(clsGlobals.eProgram.GARNOLIO)
+            ' A fifth patient whose SSN cannot be formatted fails: 1 of 5 rows is 20 %.
+            env.MakeRV("rv.db", "SampleAria.sql", "INSERT INTO Patient (PatientSer, PatientId, SSN, Sex, LastName, FirstName, PatientType, HstryDateTime) " &
+                                                  "VALUES (5, 'ARIA005', '12345', 'Male', 'Evans', 'Eric', 'ActivePatient', datetime('now', 'localtime'))")
+            env.RunCycle()
+
+            Assert.Equal(3L, Row(env, "SELECT COUNT(*) FROM tblPatient")(0))
+            Assert.Contains("Failure rate: 20%", env.Log())
+            Assert.True(IsDBNull(Row(env, "SELECT dtePatientPull FROM tblTX_CaptureDate WHERE lngRVID = 1")(0)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ImpacFamilyPullAddsThePatientsWithContactsAndUpdatesThemAfterAnRVEdit()
         Using env As New TestEnv(Ini("MOSAIQ", "ID_Fld_RV=IDENT|IDA" & vbLf & "PrimaryID=C.IDA" & vbLf & "SecondaryID=C.IDB" & vbLf & "AcctNum=acc.Account_Number"))
             env.MakeRV("rv.db", "SampleMosaiq.sql")

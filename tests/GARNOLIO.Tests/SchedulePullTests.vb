@@ -3,6 +3,7 @@ Public Class SchedulePullTests
 
     Private Const INI As String = "[garnolio]
 rvdbs=1
+{garnolio}
 [garnolio-rv1]
 RVSoftware={rv}
 ID_Fld_RV={idfield}
@@ -10,6 +11,7 @@ ID_Fld_OC=strPrimaryID
 ID_Fld_OC_Backup=strSecondaryID
 GetScheduleFromRV=TRUE
 CancelSuppressedSchedules=TRUE
+{rv1}
 [garnolio-rvdb1]
 string=Data Source={dir}/rv.db
 "
@@ -19,9 +21,10 @@ string=Data Source={dir}/rv.db
 INSERT INTO tblPatient (lngPatientID, strPrimaryID, strLastName, strFirstName) VALUES (1, '{id}1', 'One', 'Ann'), (2, '{id}2', 'Two', 'Bob');
 INSERT INTO tblStage (lngStageID, lngPatientID, intCourseNumber, strStatus, lngCenterID) VALUES (1, 1, 1, 'A', 1), (2, 2, 1, 'A', 1);"
 
-    Private Function Start(pRV As String, pIDField As String, pIDPrefix As String, pSample As String, pExtraRV As String) As TestEnv
-        Dim env As New TestEnv(INI.Replace("{rv}", pRV).Replace("{idfield}", pIDField))
-        env.MakeRV("rv.db", pSample, pExtraRV)
+    Private Function Start(pRV As String, pIDField As String, pIDPrefix As String, pSample As String, pExtraRV As String,
+                           Optional pGarnolioKeys As String = "", Optional pRVKeys As String = "") As TestEnv
+        Dim env As New TestEnv(INI.Replace("{rv}", pRV).Replace("{idfield}", pIDField).Replace("{garnolio}", pGarnolioKeys).Replace("{rv1}", pRVKeys))
+        env.MakeRV("rv.db", {pSample, pExtraRV}.Where(Function(x) x <> "").ToArray)
         clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.Oncochart, CHART.Replace("{id}", pIDPrefix))
         GarnoLio.MyGlobals = New clsGlobals(clsGlobals.eProgram.GARNOLIO)
         onco.data.DllDeclarations.MyGlobals = GarnoLio.MyGlobals
@@ -83,6 +86,20 @@ UPDATE PatientLocation SET HstryDateTime = datetime('now', 'localtime') WHERE Sc
             Assert.Equal("1101:6240:0,1102:3720:1,1104:4920:1", Appointments(env, "lngScheduledActivitySer"))
             Assert.Equal("Deleted in RV", CStr(env.Chart("SELECT strCancelReason FROM tblSchedule WHERE lngScheduledActivitySer = 1102").Rows(0)(0)))
             Assert.True(CaptureDate(env) > dteFirst)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub VarisFamilyTakesTheINIResourceWhenNoneIsFlaggedAndPastAppointmentsWhenAllowed()
+        Using env As TestEnv = Start("ARIA", "PatientId", "ARIA00", "SampleAria.sql", "", "ResourceNameInRV0=LA2" & vbCrLf & "ResourceNameInOC0=Linac 2",
+                                     "AllowHistoricSchedule=TRUE")
+            clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.Oncochart, "UPDATE tblResource SET blnPullVarisRes = 0")
+            env.RunCycle()
+
+            ' Jones's treatments of days -2 and -1 and her coming appointment, all on Linac 2 (LA2).
+            Assert.Equal("1003:-2:2,1005:-1:2,1102:2:2", String.Join(",", env.Chart(
+                "SELECT lngScheduledActivitySer || ':' || CAST(julianday(date(dteStart)) - julianday(date('now', 'localtime')) AS INT) || ':' || lngResourceID " &
+                "FROM tblSchedule ORDER BY lngScheduledActivitySer").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))))
         End Using
     End Sub
 

@@ -14,9 +14,11 @@ CREATE TABLE IF NOT EXISTS tblTX_CaptureDate (lngRVID INTEGER PRIMARY KEY,
     dteRadiation DATETIME, dteRadiationRefPoint DATETIME, dtePrescription DATETIME, dteTFHFull DATETIME, dteRadiationHstry DATETIME,
     dteExternalField DATETIME, dteExternalFieldCommonHstry DATETIME, dteExternalFieldHstry DATETIME, dteDoseContribution DATETIME,
     dteDoseConfig DATETIME, dteEnergyMode DATETIME, dteNonDeliveredProcedures DATETIME,
-    dteAdmDept_OCTable DATETIME, dteAdmin_OCTable DATETIME, dteDose_Hst_OCTable DATETIME, dteFld_Hst_OCTable DATETIME,
-    dtePatient_OCTable DATETIME, dteIDENT_OCTable DATETIME, dteMachine_OCTable DATETIME, dteStaff_OCTable DATETIME, dteSite_OCTable DATETIME,
-    dteTxField_OCTable DATETIME);
+    dteAdmDept_OCTable DATETIME DEFAULT '1900-01-01 00:00:00', dteAdmin_OCTable DATETIME DEFAULT '1900-01-01 00:00:00',
+    dteDose_Hst_OCTable DATETIME DEFAULT '1900-01-01 00:00:00', dteFld_Hst_OCTable DATETIME DEFAULT '1900-01-01 00:00:00',
+    dtePatient_OCTable DATETIME DEFAULT '1900-01-01 00:00:00', dteIDENT_OCTable DATETIME DEFAULT '1900-01-01 00:00:00',
+    dteMachine_OCTable DATETIME DEFAULT '1900-01-01 00:00:00', dteStaff_OCTable DATETIME DEFAULT '1900-01-01 00:00:00',
+    dteSite_OCTable DATETIME DEFAULT '1900-01-01 00:00:00', dteTxField_OCTable DATETIME DEFAULT '1900-01-01 00:00:00');
 CREATE TABLE IF NOT EXISTS tblImpac_ImportStatus (lngImportStatusID INTEGER PRIMARY KEY,
     dteAdmDept_Attempt DATETIME, blnAdmDept_Success BIT, dteAdmin_Attempt DATETIME, blnAdmin_Success BIT, dteDose_Hst_Attempt DATETIME,
     blnDose_Hst_Success BIT, dteFld_Hst_Attempt DATETIME, blnFld_Hst_Success BIT, dtePatient_Attempt DATETIME, blnPatient_Success BIT,
@@ -197,6 +199,10 @@ INSERT OR IGNORE INTO tblCPTCode (lngCPTID, strCPT, strDescription) VALUES (1, '
     (6, '99205', 'New patient visit'), (7, '99213', 'Established patient visit');
 -- The sample RV databases' radiation oncologist as a chart physician (the charge pull finds physicians by mnemonic = DoctorId).
 INSERT OR IGNORE INTO tblUser (lngUserID, strFirst, strLast, strMnemonic, blnPhysician) VALUES (1, 'Helen', 'Gray', 'DRGRAY', 1);
+-- The file pull's parent EMR node, "<RVSystem's name> Documents" (modFilePull.GetRVFilePullParentNode); the Impac family
+-- (MOSAIQ, IMPAC, LANTIS) shares the value IMPAC. The document-type nodes go below it.
+INSERT OR IGNORE INTO tblEMR_Node (lngNodeID, strText, blnIsParent, lngParentID, lngParentNodeIDType, lngSpecialty)
+    VALUES (1, 'IMPAC Documents', 1, 0, 1, 3);
 -- The states (name and abbreviation) the patient pull translates RV state names with, and the insurance companies of the
 -- sample RV databases (strExternalID = the RV's payor name).
 INSERT INTO tblStates (strState, strStateAbbr) SELECT column1, column2 FROM (VALUES ('Alabama', 'AL'), ('Alaska', 'AK'), ('Arizona', 'AZ'),

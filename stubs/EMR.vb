@@ -33,12 +33,11 @@ Namespace onco.presentation.EMR
             If pPatient Is Nothing OrElse String.IsNullOrEmpty(pFile) OrElse Not File.Exists(pFile) Then Return 0
             Dim lngPatientID As Long = CLng(clsSharedMethod.CIntNull(pPatient.PatientID, 0))
             If lngPatientID <= 0 Then Return 0
-            If clsDataAccess.GetEOF(clsDataAccess.enumDatabaseRef.Oncochart, "SELECT lngNodeID FROM tblEMR_Node WHERE blnDeleted = 0 AND lngNodeID = " & CLng(pNodeID)) Then Return 0
+            If onco.business.ChartSql.Scalar("SELECT lngNodeID FROM tblEMR_Node WHERE blnDeleted = 0 AND lngNodeID = @p0", pNodeID) Is Nothing Then Return 0
 
-            Dim dtDocs As DataTable = clsDataAccess.GetDT(clsDataAccess.enumDatabaseRef.Oncochart, "SELECT * FROM tblEMR_Document WHERE lngPatientID = " & lngPatientID)
-            For Each oDoc As DataRow In dtDocs.Rows
-                If CStr(oDoc("strSourcePath")) = pFile AndAlso CLng(oDoc("lngNodeID")) = pNodeID Then Return CInt(oDoc("lngDocumentID"))
-            Next
+            Dim objDocID As Object = onco.business.ChartSql.Scalar("SELECT lngDocumentID FROM tblEMR_Document WHERE lngPatientID = @p0 AND lngNodeID = @p1 AND strSourcePath = @p2",
+                                                                   lngPatientID, pNodeID, pFile)
+            If objDocID IsNot Nothing Then Return CInt(objDocID)
 
             ' The copy keeps the file's name; a name already in the folder gets " (n)" added.
             Dim strFolder As String = Path.Combine(clsSharedMethod.IniFolder, "EMR", lngPatientID.ToString)
@@ -52,23 +51,13 @@ Namespace onco.presentation.EMR
             End While
             File.Copy(pFile, strTarget)
 
-            Dim oNew As DataRow = dtDocs.NewRow
-            oNew("lngPatientID") = lngPatientID
-            oNew("lngNodeID") = pNodeID
-            oNew("strTitle") = If(pTitle, "")
-            oNew("dteDocument") = pDocDate
-            oNew("strSourcePath") = pFile
-            oNew("strFilePath") = strTarget
-            oNew("lngPhysicianID") = pPhysicianID
-            oNew("dteSysLog") = Now
-            dtDocs.Rows.Add(oNew)
             Try
-                clsDataAccess.DataTable_RecordChanges(dtDocs, "tblEMR_Document", "lngDocumentID", True, Nothing)
+                Return CInt(onco.business.ChartSql.Insert("INSERT INTO tblEMR_Document (lngPatientID, lngNodeID, strTitle, dteDocument, strSourcePath, strFilePath, lngPhysicianID, dteSysLog) " &
+                                                          "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7)", lngPatientID, pNodeID, If(pTitle, ""), pDocDate, pFile, strTarget, pPhysicianID, Now))
             Catch
                 File.Delete(strTarget)
                 Throw
             End Try
-            Return CInt(oNew("lngDocumentID"))
         End Function
     End Class
 

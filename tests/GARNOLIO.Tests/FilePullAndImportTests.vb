@@ -24,7 +24,8 @@ string=Data Source=rv.db
 ")
             env.MakeRV("rv.db", "SampleMosaiq.sql")
             ' The patients in the chart with a course, and the scanned pages where BuildPatientPath looks for them
-            ' (<root>\<0|1><last digit of Pat_ID1>\<Pat_ID1 as hex>.<Filenum>): Miller's three, Garcia's generic scan.
+            ' (<root>\<0|1><last digit of Pat_ID1>\<Pat_ID1 as hex>.<Filenum>): Miller's three, Garcia's generic scan (in the
+            ' second choice, \1<digit>).
             env.Chart("INSERT INTO tblPatient (lngPatientID, strPrimaryID, strLastName, strFirstName) VALUES (7, 'MOS001', 'Miller', 'Grace'), (8, 'MOS002', 'Garcia', 'Hector');" &
                       "INSERT INTO tblStage (lngPatientID, strStatus, blnActive, lngPhysicianID) VALUES (7, 'A', 1, 1), (8, 'A', 1, 1)")
             Dim strRoot As String = Path.Combine(env.Folder, "docs")
@@ -67,7 +68,7 @@ LastImportTimeStart=23:59:59
 ImportTimeBuffer=0
 ")
             ' A treatment of today, so that the treated patient's demographics are imported again.
-            Dim strRV As String = env.MakeRV("impac.db", "SampleImpac.sql", "INSERT INTO Dose_Hst (CRC, DHS_ID, Pat_ID1, Tx_Date, Edit_Date) VALUES (0, 52, 1002, date('now', 'localtime'), '2024-01-12')")
+            env.MakeRV("impac.db", "SampleImpac.sql", "INSERT INTO Dose_Hst (CRC, DHS_ID, Pat_ID1, Tx_Date, Edit_Date) VALUES (0, 52, 1002, date('now', 'localtime'), '2024-01-12')")
             env.RunCycle()
 
             For Each strTable As String In arrTables

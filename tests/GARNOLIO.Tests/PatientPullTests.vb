@@ -88,11 +88,14 @@ Public Class PatientPullTests
     Public Sub ImpacFamilyPullAddsThePatientsWithContactsAndUpdatesThemAfterAnRVEdit()
         Using env As New TestEnv(Ini("MOSAIQ", "ID_Fld_RV=IDENT|IDA" & vbLf & "PrimaryID=C.IDA" & vbLf & "SecondaryID=C.IDB" & vbLf & "AcctNum=acc.Account_Number"))
             env.MakeRV("rv.db", "SampleMosaiq.sql")
+            ' A chart patient who already has MOS004's SSN keeps MOS004 out.
+            env.Chart("INSERT INTO tblPatient (strPrimaryID, strSSN, strLastName, strFirstName) VALUES ('OTHER', '678-90-1234', 'Moore', 'J')")
             Dim dteStart As Date = Now
             env.RunCycle()
 
             ' MOS003 has a blank SSN and stays out.
-            AssertPulled(env, {"MOS001", "MOS002", "MOS004"}, dteStart)
+            AssertPulled(env, {"MOS001", "MOS002", "OTHER"}, dteStart)
+            Assert.Contains("The SSN provided for 4 is already in use.", env.Log())
             Dim dr As DataRow = Row(env, "SELECT * FROM tblPatient WHERE strPrimaryID = 'MOS001'")
             Assert.Equal({"456-78-9012", "Miller", "Grace", "A", "F", "H-88001", "A-10001", "1", "M"},
                          {dr("strSSN"), dr("strLastName"), dr("strFirstName"), dr("strMiddleName"), dr("strGender"), dr("strSecondaryID"), dr("strAccountNum"), dr("strRVID"), dr("strMaritalStatus")})
@@ -113,7 +116,7 @@ Public Class PatientPullTests
             env.MakeRV("rv.db", "UPDATE Patient SET Last_Name = 'Miller-Stone', Edit_DtTm = datetime('now', 'localtime', '+1 minutes') WHERE Pat_ID1 = 1;")
             env.RunCycle()
 
-            AssertPulled(env, {"MOS001", "MOS002", "MOS004"}, dteStart)
+            AssertPulled(env, {"MOS001", "MOS002", "OTHER"}, dteStart)
             Assert.Equal("Miller-Stone", Row(env, "SELECT strLastName FROM tblPatient WHERE lngPatientID = " & lngID)(0))
             Assert.Equal(1L, Row(env, "SELECT COUNT(*) FROM tblAddress WHERE lngReferenceType = 1 AND lngReferenceID = " & lngID)(0))
             Assert.Equal(1L, Row(env, "SELECT COUNT(*) FROM tblEmergencyContact WHERE lngPatientID = " & lngID)(0))

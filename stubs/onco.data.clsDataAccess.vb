@@ -79,8 +79,7 @@ Namespace onco.data
 
         ''' <summary>
         ''' The connection string with its data source made absolute (a relative one is taken from the INI's folder). A
-        ''' database file that does not exist yet is made from its script: the chart database from ChartSchema.sql beside
-        ''' the program, any other from the .sql file of the same name beside it or beside the program.
+        ''' chart database that does not exist yet is made from ChartSchema.sql beside the program.
         ''' </summary>
         Private Function Prepare(pConnectionString As String, pChart As Boolean) As String
             Dim oBuilder As New DbConnectionStringBuilder
@@ -101,14 +100,8 @@ Namespace onco.data
             If Not File.Exists(strFile) Then
                 SyncLock m_objCreateLock
                     If Not File.Exists(strFile) Then
-                        Dim strScript As String
-                        If pChart Then
-                            strScript = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ChartSchema.sql")
-                        Else
-                            strScript = Path.ChangeExtension(strFile, ".sql")
-                            If Not File.Exists(strScript) Then strScript = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Path.GetFileNameWithoutExtension(strFile) & ".sql")
-                        End If
-                        If Not File.Exists(strScript) Then Throw New FileNotFoundException("SQLite stand-in: the database " & strFile & " does not exist and there is no script " & strScript & " to make it from.", strFile)
+                        Dim strScript As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ChartSchema.sql")
+                        If Not pChart OrElse Not File.Exists(strScript) Then Throw New FileNotFoundException("SQLite stand-in: the database " & strFile & " does not exist.", strFile)
                         CreateDatabase(strConn, strFile, File.ReadAllText(strScript))
                     End If
                 End SyncLock

@@ -23,10 +23,8 @@ Namespace onco.data
 
         Private Sub Load()
             If m_dtContact IsNot Nothing Then Return
-            m_dtContact = onco.business.ChartSql.Table("SELECT * FROM tblContact WHERE intReferenceType = @p0 AND intReferenceID = @p1 ORDER BY lngContactID",
-                                                       m_eOwnerType, m_fnReferenceID())
-            m_dtContact.TableName = "tblContact"
-            onco.business.ChartTableDefaults.Apply(m_dtContact, "tblContact")
+            m_dtContact = onco.business.ChartSql.TableToEdit("tblContact", "SELECT * FROM tblContact WHERE intReferenceType = @p0 AND intReferenceID = @p1 ORDER BY lngContactID",
+                                                             m_eOwnerType, m_fnReferenceID())
             m_lstContacts = New clsContactList
             For Each dr As DataRow In m_dtContact.Rows
                 m_lstContacts.Add(New clsContactsView(dr))
@@ -217,10 +215,8 @@ Namespace onco.data
         Public ReadOnly Property Address As DataTable
             Get
                 If m_dtAddress Is Nothing Then
-                    m_dtAddress = onco.business.ChartSql.Table("SELECT * FROM tblAddress WHERE lngReferenceType = @p0 AND lngReferenceID = @p1 " &
-                                                               "ORDER BY blnPrimaryAddress DESC, lngAddressID", m_intReferenceType, OwnerID())
-                    m_dtAddress.TableName = "tblAddress"
-                    onco.business.ChartTableDefaults.Apply(m_dtAddress, "tblAddress")
+                    m_dtAddress = onco.business.ChartSql.TableToEdit("tblAddress", "SELECT * FROM tblAddress WHERE lngReferenceType = @p0 AND lngReferenceID = @p1 " &
+                                                                     "ORDER BY blnPrimaryAddress DESC, lngAddressID", m_intReferenceType, OwnerID())
                 End If
                 Return m_dtAddress
             End Get

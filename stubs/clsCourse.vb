@@ -47,6 +47,26 @@ Namespace onco.business
             End Using
         End Function
 
+        ''' <summary>
+        ''' Rows of the chart table pTableName read by pSQL, to be edited and saved with DataTable_RecordChanges: the DataTable
+        ''' bears the table's name and its new rows start with the chart's DEFAULT values.
+        ''' </summary>
+        Friend Function TableToEdit(pTableName As String, pSQL As String, ParamArray pArgs() As Object) As DataTable
+            Dim dt As DataTable = Table(pSQL, pArgs)
+            dt.TableName = pTableName
+            For Each dr As DataRow In Table("SELECT name, dflt_value FROM pragma_table_info(@p0) WHERE dflt_value IS NOT NULL", pTableName).Rows
+                Dim oColumn As DataColumn = dt.Columns(CStr(dr("name")))
+                If oColumn Is Nothing Then Continue For
+                Dim strValue As String = CStr(dr("dflt_value")).Trim("'"c)
+                Try
+                    oColumn.DefaultValue = If(oColumn.DataType Is GetType(Boolean), CObj(strValue <> "0"), Convert.ChangeType(strValue, oColumn.DataType, CultureInfo.InvariantCulture))
+                Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException
+                    ' A default the column's type cannot hold (e.g. an expression) is left to the database.
+                End Try
+            Next
+            Return dt
+        End Function
+
         Friend Function Scalar(pSQL As String, ParamArray pArgs() As Object) As Object
             Using cn As SqliteConnection = Open(), cmd As SqliteCommand = Command(cn, pSQL, pArgs)
                 Return cmd.ExecuteScalar()

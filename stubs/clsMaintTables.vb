@@ -21,8 +21,7 @@ Namespace onco.data
             SyncLock m_dctKept
                 Dim dt As DataTable = Nothing
                 If Not m_dctKept.TryGetValue(strKey, dt) Then
-                    dt = ReadTable(pTable)
-                    onco.business.ChartTableDefaults.Apply(dt, pTable)
+                    dt = onco.business.ChartSql.TableToEdit(pTable, "SELECT * FROM " & pTable)
                     m_dctKept(strKey) = dt
                 End If
                 Return dt

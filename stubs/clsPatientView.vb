@@ -7,23 +7,6 @@ Option Explicit On
 Imports System.Globalization
 
 Namespace onco.business
-    ''' <summary>Stand-in only: gives the columns of a table read from the chart the defaults the chart declares for them.</summary>
-    Friend Module ChartTableDefaults
-        ''' <summary>New rows of pTable (read from the chart table pTableName) then start with the chart's DEFAULT values.</summary>
-        Friend Sub Apply(pTable As DataTable, pTableName As String)
-            For Each dr As DataRow In ChartSql.Table("SELECT name, dflt_value FROM pragma_table_info(@p0) WHERE dflt_value IS NOT NULL", pTableName).Rows
-                Dim oColumn As DataColumn = pTable.Columns(CStr(dr("name")))
-                If oColumn Is Nothing Then Continue For
-                Dim strValue As String = CStr(dr("dflt_value")).Trim("'"c)
-                Try
-                    oColumn.DefaultValue = If(oColumn.DataType Is GetType(Boolean), CObj(strValue <> "0"), Convert.ChangeType(strValue, oColumn.DataType, CultureInfo.InvariantCulture))
-                Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException
-                    ' A default the column's type cannot hold (e.g. an expression) is left to the database.
-                End Try
-            Next
-        End Sub
-    End Module
-
     ''' <summary>
     ''' A patient's demographics: one tblPatient row, read when made (a new, unsaved row for ID 0) and written by
     ''' RecordChanges. Its contacts, address, emergency contacts, insurance and courses are read when first used.
@@ -41,9 +24,7 @@ Namespace onco.business
 
         ''' <summary>Stand-in only: the patient pPatientID of tblPatient; 0 (or an ID not there) gives a new patient.</summary>
         Friend Sub New(pPatientID As Integer)
-            m_dtPatient = ChartSql.Table("SELECT * FROM tblPatient WHERE lngPatientID = @p0", pPatientID)
-            m_dtPatient.TableName = "tblPatient"
-            ChartTableDefaults.Apply(m_dtPatient, "tblPatient")
+            m_dtPatient = ChartSql.TableToEdit("tblPatient", "SELECT * FROM tblPatient WHERE lngPatientID = @p0", pPatientID)
             If m_dtPatient.Rows.Count = 0 Then m_dtPatient.Rows.Add(m_dtPatient.NewRow)
         End Sub
 
@@ -449,9 +430,7 @@ Namespace onco.business
 
         Private Sub Load()
             If m_dtContact IsNot Nothing Then Return
-            m_dtContact = ChartSql.Table("SELECT * FROM tblEmergencyContact WHERE lngPatientID = @p0 ORDER BY lngEmergencyContactID", m_fnPatientID())
-            m_dtContact.TableName = "tblEmergencyContact"
-            ChartTableDefaults.Apply(m_dtContact, "tblEmergencyContact")
+            m_dtContact = ChartSql.TableToEdit("tblEmergencyContact", "SELECT * FROM tblEmergencyContact WHERE lngPatientID = @p0 ORDER BY lngEmergencyContactID", m_fnPatientID())
             m_lstContacts = m_dtContact.Rows.Cast(Of DataRow).Select(Function(dr) New clsEmergencyContact(dr)).ToList
         End Sub
 

@@ -61,15 +61,8 @@ Namespace onco.data
         End Property
         ''' <summary>Writes the added and changed contacts to tblContact; added ones get the owner's key, which must exist by now.</summary>
         Public Sub RecordChanges()
-            If m_dtContact Is Nothing OrElse m_dtContact.GetChanges Is Nothing Then Return
-            Dim lngOwner As Long = m_fnReferenceID()
-            For Each dr As DataRow In m_dtContact.Rows
-                If dr.RowState = DataRowState.Added AndAlso CLngNull(dr("intReferenceID"), 0) <= 0 Then
-                    If lngOwner <= 0 Then Throw New InvalidOperationException("A contact cannot be saved before its owner (" & m_eOwnerType.ToString & ") is saved.")
-                    dr("intReferenceID") = lngOwner
-                End If
-            Next
-            clsDataAccess.DataTable_RecordChanges(m_dtContact, "tblContact", "lngContactID", True, Nothing)
+            If m_dtContact Is Nothing Then Return
+            onco.business.ChartSql.SaveOwnedRows(m_dtContact, "lngContactID", "intReferenceID", m_fnReferenceID, "A contact cannot be saved before its owner (" & m_eOwnerType.ToString & ") is saved.")
         End Sub
 
         Public Enum eContactType
@@ -249,16 +242,11 @@ Namespace onco.data
                 If dr.HasVersion(DataRowVersion.Proposed) Then dr.EndEdit()
                 If dr.RowState = DataRowState.Unchanged Then Continue For
                 lstChanged.Add(dr)
-                If dr.RowState <> DataRowState.Added Then Continue For
-                If CIntNull(dr("lngReferenceType"), 0) = 0 Then dr("lngReferenceType") = m_intReferenceType
-                If CLngNull(dr("lngReferenceID"), 0) <= 0 Then
-                    If OwnerID() <= 0 Then Throw New InvalidOperationException("An address cannot be saved before its owner is saved.")
-                    dr("lngReferenceID") = OwnerID()
-                End If
+                If dr.RowState = DataRowState.Added AndAlso CIntNull(dr("lngReferenceType"), 0) = 0 Then dr("lngReferenceType") = m_intReferenceType
             Next
             If lstChanged.Count = 0 Then Return Nothing
             Dim dtSaved As DataTable = m_dtAddress.Clone
-            clsDataAccess.DataTable_RecordChanges(m_dtAddress, "tblAddress", "lngAddressID", True, Nothing)
+            onco.business.ChartSql.SaveOwnedRows(m_dtAddress, "lngAddressID", "lngReferenceID", AddressOf OwnerID, "An address cannot be saved before its owner is saved.")
             For Each dr As DataRow In lstChanged
                 If dr.RowState <> DataRowState.Detached Then dtSaved.ImportRow(dr)
             Next

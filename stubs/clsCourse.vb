@@ -67,6 +67,20 @@ Namespace onco.business
             Return dt
         End Function
 
+        ''' <summary>
+        ''' Writes the added, changed and deleted rows of a TableToEdit table back to the chart. An added row with no owner in
+        ''' pOwnerColumn first gets the owner's key pOwnerID, which the owner must have by then (else pNoOwnerMessage is thrown).
+        ''' </summary>
+        Friend Sub SaveOwnedRows(pTable As DataTable, pKeyColumn As String, pOwnerColumn As String, pOwnerID As Func(Of Long), pNoOwnerMessage As String)
+            For Each dr As DataRow In pTable.Rows
+                If dr.RowState <> DataRowState.Added OrElse CLngNull(dr(pOwnerColumn), 0) > 0 Then Continue For
+                Dim lngOwner As Long = pOwnerID()
+                If lngOwner <= 0 Then Throw New InvalidOperationException(pNoOwnerMessage)
+                dr(pOwnerColumn) = lngOwner
+            Next
+            clsDataAccess.DataTable_RecordChanges(pTable, pTable.TableName, pKeyColumn, True, Nothing)
+        End Sub
+
         Friend Function Scalar(pSQL As String, ParamArray pArgs() As Object) As Object
             Using cn As SqliteConnection = Open(), cmd As SqliteCommand = Command(cn, pSQL, pArgs)
                 Return cmd.ExecuteScalar()

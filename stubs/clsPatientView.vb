@@ -457,16 +457,7 @@ Namespace onco.business
         ''' <summary>Writes the added and changed contacts to tblEmergencyContact, then their phones and addresses.</summary>
         Public Sub RecordChanges()
             If m_dtContact Is Nothing Then Return
-            If m_dtContact.GetChanges IsNot Nothing Then
-                Dim lngPatient As Long = m_fnPatientID()
-                For Each dr As DataRow In m_dtContact.Rows
-                    If dr.RowState = DataRowState.Added AndAlso CLngNull(dr("lngPatientID"), 0) <= 0 Then
-                        If lngPatient <= 0 Then Throw New InvalidOperationException("An emergency contact cannot be saved before its patient is saved.")
-                        dr("lngPatientID") = lngPatient
-                    End If
-                Next
-                clsDataAccess.DataTable_RecordChanges(m_dtContact, "tblEmergencyContact", "lngEmergencyContactID", True, Nothing)
-            End If
+            ChartSql.SaveOwnedRows(m_dtContact, "lngEmergencyContactID", "lngPatientID", m_fnPatientID, "An emergency contact cannot be saved before its patient is saved.")
             For Each oContact As clsEmergencyContact In m_lstContacts
                 oContact.RecordDetails()
             Next

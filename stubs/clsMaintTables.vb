@@ -63,17 +63,6 @@ Namespace onco.data
             End If
             Return (CStrNull(dr("strFirst"), "") & " " & CStrNull(dr("strLast"), "")).Trim
         End Function
-        ''' <summary>A field of the centre's tblCenter row; the type's default when there is no such centre.</summary>
-        Public Shared Function tblCenter_GetValue(Of T)(pCenterID As Long, pField As String) As T
-            Dim dr As DataRow = FirstRow("SELECT * FROM tblCenter WHERE lngCenterID = @p0", pCenterID)
-            If dr Is Nothing Then Return Nothing
-            Return CTNull(Of T)(dr(pField), Nothing)
-        End Function
-        Public Shared Function tblInpatientHospital_FieldValue(pHospitalID As Integer, pField As String) As Object
-            Dim dr As DataRow = FirstRow("SELECT * FROM tblInpatientHospital WHERE lngHospitalID = @p0", pHospitalID)
-            If dr Is Nothing OrElse IsDBNull(dr(pField)) Then Return Nothing
-            Return dr(pField)
-        End Function
         ''' <summary>The tblCenter row of the centre with this abbreviation (strCenterAbbr), Nothing when there is none.</summary>
         Public Shared Function tblCenter_Row(pCenterKey As String) As DataRow
             Return FirstRow("SELECT * FROM tblCenter WHERE strCenterAbbr = @p0", pCenterKey)

@@ -55,8 +55,6 @@ Namespace onco.data
             End Try
         End Sub
     End Class
-    Public Class clsApp
-    End Class
     Public Class clsObjectRetrieval
     End Class
     Public Class clsDatabaseUtilities

@@ -9,10 +9,6 @@ Namespace onco.presentation
     Public Class frmMain
         Inherits System.Windows.Forms.Form
     End Class
-    Public Class clsXML
-    End Class
-    Public Class clsMapping
-    End Class
     Public Class ucMessageCompose
         Public Shared Sub SendONCOCHARTMessage(p1 As String, p2 As Object, p3 As List(Of Integer)) : End Sub
     End Class

@@ -16,8 +16,7 @@ Namespace onco.data
         Public Shared Function GetCenter(pCenterID As Object) As clsCenter
             Dim oCenter As New clsCenter
             oCenter._CenterID = CIntNull(pCenterID, 0)
-            Dim dt As DataTable = onco.business.ChartSql.Table("SELECT * FROM tblCenter WHERE lngCenterID = @p0", oCenter.CenterID)
-            If dt.Rows.Count > 0 Then oCenter.m_drCenter = dt.Rows(0)
+            oCenter.m_drCenter = onco.business.ChartSql.FirstRow("SELECT * FROM tblCenter WHERE lngCenterID = @p0", oCenter.CenterID)
             Return oCenter
         End Function
         ''' <summary>tblCenterOption.strValue of this centre's option, Nothing when unset.</summary>

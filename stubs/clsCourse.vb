@@ -47,6 +47,12 @@ Namespace onco.business
             End Using
         End Function
 
+        ''' <summary>The first row pSQL reads, Nothing when it reads none.</summary>
+        Friend Function FirstRow(pSQL As String, ParamArray pArgs() As Object) As DataRow
+            Dim dt As DataTable = Table(pSQL, pArgs)
+            Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0))
+        End Function
+
         ''' <summary>
         ''' Rows of the chart table pTableName read by pSQL, to be edited and saved with DataTable_RecordChanges: the DataTable
         ''' bears the table's name and its new rows start with the chart's DEFAULT values.

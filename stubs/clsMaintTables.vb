@@ -27,10 +27,6 @@ Namespace onco.data
                 Return dt
             End SyncLock
         End Function
-        Private Shared Function FirstRow(pSQL As String, ParamArray pArgs() As Object) As DataRow
-            Dim dt As DataTable = onco.business.ChartSql.Table(pSQL, pArgs)
-            Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0))
-        End Function
 
         Public Shared ReadOnly Property tblResource_Procedure As DataTable
             Get
@@ -55,7 +51,7 @@ Namespace onco.data
         End Property
         ''' <summary>The user's name from tblUser: "First Last" (FirstMiddleLastAbbr adds the middle initial when there is one).</summary>
         Public Shared Function tblUser_GetName(pUserID As Long, pNameType As clsSharedMethod.eNameType) As String
-            Dim dr As DataRow = FirstRow("SELECT * FROM tblUser WHERE lngUserID = @p0", pUserID)
+            Dim dr As DataRow = onco.business.ChartSql.FirstRow("SELECT * FROM tblUser WHERE lngUserID = @p0", pUserID)
             If dr Is Nothing Then Return ""
             Dim strMiddle As String = If(dr.Table.Columns.Contains("strMiddle"), CStrNull(dr("strMiddle"), "").Trim, "")
             If pNameType = clsSharedMethod.eNameType.FirstMiddleLastAbbr AndAlso strMiddle <> "" Then
@@ -65,7 +61,7 @@ Namespace onco.data
         End Function
         ''' <summary>The tblCenter row of the centre with this abbreviation (strCenterAbbr), Nothing when there is none.</summary>
         Public Shared Function tblCenter_Row(pCenterKey As String) As DataRow
-            Return FirstRow("SELECT * FROM tblCenter WHERE strCenterAbbr = @p0", pCenterKey)
+            Return onco.business.ChartSql.FirstRow("SELECT * FROM tblCenter WHERE strCenterAbbr = @p0", pCenterKey)
         End Function
         Public Shared Sub tblResource_Procedure_RecordChanges()
             clsDataAccess.DataTable_RecordChanges(tblResource_Procedure, "tblResource_Procedure", "lngProcedureID", True, Nothing)

@@ -19,9 +19,8 @@ Namespace onco.data
 
         ''' <summary>The appointment with this lngScheduleID, Nothing when tblSchedule has none.</summary>
         Public Shared Function FindAppointmentByID(p1 As Integer) As clsScheduleManager.clsAppointment
-            Dim dt As DataTable = ChartSql.Table("SELECT * FROM tblSchedule WHERE lngScheduleID = @p0", p1)
-            If dt.Rows.Count = 0 Then Return Nothing
-            Return New clsAppointment(dt.Rows(0))
+            Dim dr As DataRow = ChartSql.FirstRow("SELECT * FROM tblSchedule WHERE lngScheduleID = @p0", p1)
+            Return If(dr Is Nothing, Nothing, New clsAppointment(dr))
         End Function
 
         ''' <summary>A new appointment; it is written to tblSchedule by its RecordChanges.</summary>
@@ -155,8 +154,8 @@ Namespace onco.data
                         tr.Commit()
                     End Using
                     If p5 IsNot Nothing Then
-                        Dim dt As DataTable = ChartSql.Table("SELECT * FROM tblSchedule WHERE lngScheduleID = @p0", m_intScheduleID)
-                        If dt.Rows.Count > 0 Then p5.Add(New KeyValuePair(Of clsAppointment, DataRow)(Me, dt.Rows(0)))
+                        Dim dr As DataRow = ChartSql.FirstRow("SELECT * FROM tblSchedule WHERE lngScheduleID = @p0", m_intScheduleID)
+                        If dr IsNot Nothing Then p5.Add(New KeyValuePair(Of clsAppointment, DataRow)(Me, dr))
                     End If
                     Return True
                 Catch ex As Exception

@@ -22,7 +22,7 @@ Namespace onco.business
         End Function
 
         ''' <summary>Dates are stored as yyyy-MM-dd HH:mm:ss text, booleans and enums as integers.</summary>
-        Friend Function DbValue(pValue As Object) As Object
+        Private Function DbValue(pValue As Object) As Object
             If pValue Is Nothing OrElse IsDBNull(pValue) Then Return DBNull.Value
             If TypeOf pValue Is Date Then Return CDate(pValue).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
             If TypeOf pValue Is Boolean Then Return If(CBool(pValue), 1, 0)
@@ -36,6 +36,13 @@ Namespace onco.business
             For i As Integer = 0 To pArgs.Length - 1
                 cmd.Parameters.AddWithValue("@p" & i, DbValue(pArgs(i)))
             Next
+            Return cmd
+        End Function
+
+        ''' <summary>A command inside pTransaction, on its connection.</summary>
+        Private Function Command(pTransaction As SqliteTransaction, pSQL As String, pArgs() As Object) As SqliteCommand
+            Dim cmd As SqliteCommand = Command(pTransaction.Connection, pSQL, pArgs)
+            cmd.Transaction = pTransaction
             Return cmd
         End Function
 
@@ -99,14 +106,30 @@ Namespace onco.business
             End Using
         End Function
 
+        Friend Function Exec(pTransaction As SqliteTransaction, pSQL As String, ParamArray pArgs() As Object) As Integer
+            Using cmd As SqliteCommand = Command(pTransaction, pSQL, pArgs)
+                Return cmd.ExecuteNonQuery()
+            End Using
+        End Function
+
         ''' <summary>Runs an INSERT and returns the new row's key.</summary>
         Friend Function Insert(pSQL As String, ParamArray pArgs() As Object) As Long
             Using cn As SqliteConnection = Open(), cmd As SqliteCommand = Command(cn, pSQL, pArgs)
-                cmd.ExecuteNonQuery()
-                cmd.CommandText = "SELECT last_insert_rowid()"
-                cmd.Parameters.Clear()
-                Return CLng(cmd.ExecuteScalar())
+                Return InsertedKey(cmd)
             End Using
+        End Function
+
+        Friend Function Insert(pTransaction As SqliteTransaction, pSQL As String, ParamArray pArgs() As Object) As Long
+            Using cmd As SqliteCommand = Command(pTransaction, pSQL, pArgs)
+                Return InsertedKey(cmd)
+            End Using
+        End Function
+
+        Private Function InsertedKey(pInsert As SqliteCommand) As Long
+            pInsert.ExecuteNonQuery()
+            pInsert.CommandText = "SELECT last_insert_rowid()"
+            pInsert.Parameters.Clear()
+            Return CLng(pInsert.ExecuteScalar())
         End Function
 
     End Module

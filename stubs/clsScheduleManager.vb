@@ -118,39 +118,17 @@ Namespace onco.data
                     If m_intScheduleID <= 0 AndAlso CreatedDate = Nothing Then CreatedDate = Now
                     Dim arrValues() As Object = ColumnValues()
                     Using cn As SqliteConnection = ChartSql.Open(), tr As SqliteTransaction = cn.BeginTransaction
-                        Using cmd As SqliteCommand = cn.CreateCommand
-                            cmd.Transaction = tr
-                            For i As Integer = 0 To arrValues.Length - 1
-                                cmd.Parameters.AddWithValue("@p" & i, ChartSql.DbValue(arrValues(i)))
-                            Next
-                            If m_intScheduleID <= 0 Then
-                                cmd.CommandText = String.Format("INSERT INTO tblSchedule ({0}) VALUES ({1})", String.Join(", ", m_arrColumns),
-                                                                String.Join(", ", m_arrColumns.Select(Function(s, i) "@p" & i)))
-                                cmd.ExecuteNonQuery()
-                                cmd.CommandText = "SELECT last_insert_rowid()"
-                                cmd.Parameters.Clear()
-                                m_intScheduleID = CInt(cmd.ExecuteScalar)
-                            Else
-                                cmd.CommandText = String.Format("UPDATE tblSchedule SET {0} WHERE lngScheduleID = @key",
-                                                                String.Join(", ", m_arrColumns.Select(Function(s, i) s & " = @p" & i)))
-                                cmd.Parameters.AddWithValue("@key", m_intScheduleID)
-                                cmd.ExecuteNonQuery()
-                            End If
-                        End Using
-                        Using cmd As SqliteCommand = cn.CreateCommand
-                            cmd.Transaction = tr
-                            cmd.CommandText = "DELETE FROM tblSchedule_Resource WHERE lngScheduleID = @p0"
-                            cmd.Parameters.AddWithValue("@p0", m_intScheduleID)
-                            cmd.ExecuteNonQuery()
-                            cmd.CommandText = "INSERT INTO tblSchedule_Resource (lngScheduleID, lngResourceID, lngProcedureID) VALUES (@p0, @p1, @p2)"
-                            For Each kvp As KeyValuePair(Of Integer, Integer) In m_lstProcedures
-                                cmd.Parameters.Clear()
-                                cmd.Parameters.AddWithValue("@p0", m_intScheduleID)
-                                cmd.Parameters.AddWithValue("@p1", kvp.Key)
-                                cmd.Parameters.AddWithValue("@p2", kvp.Value)
-                                cmd.ExecuteNonQuery()
-                            Next
-                        End Using
+                        If m_intScheduleID <= 0 Then
+                            m_intScheduleID = CInt(ChartSql.Insert(tr, String.Format("INSERT INTO tblSchedule ({0}) VALUES ({1})", String.Join(", ", m_arrColumns),
+                                                                                     String.Join(", ", m_arrColumns.Select(Function(s, i) "@p" & i))), arrValues))
+                        Else
+                            ChartSql.Exec(tr, String.Format("UPDATE tblSchedule SET {0} WHERE lngScheduleID = @p{1}", String.Join(", ", m_arrColumns.Select(Function(s, i) s & " = @p" & i)), m_arrColumns.Length),
+                                          arrValues.Concat({CObj(m_intScheduleID)}).ToArray)
+                        End If
+                        ChartSql.Exec(tr, "DELETE FROM tblSchedule_Resource WHERE lngScheduleID = @p0", m_intScheduleID)
+                        For Each kvp As KeyValuePair(Of Integer, Integer) In m_lstProcedures
+                            ChartSql.Exec(tr, "INSERT INTO tblSchedule_Resource (lngScheduleID, lngResourceID, lngProcedureID) VALUES (@p0, @p1, @p2)", m_intScheduleID, kvp.Key, kvp.Value)
+                        Next
                         tr.Commit()
                     End Using
                     If p5 IsNot Nothing Then

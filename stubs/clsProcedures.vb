@@ -90,7 +90,7 @@ Namespace onco.business
         End Function
         Public ReadOnly Property DataTable_ProcedureLog As DataTable
             Get
-                If m_dtProcedureLog Is Nothing Then m_dtProcedureLog = ChartSql.Table("SELECT * FROM tblProcedureLog WHERE lngStageID = @p0", m_oCourse.StageID)
+                If m_dtProcedureLog Is Nothing Then m_dtProcedureLog = ChartSql.TableToEdit("tblProcedureLog", "SELECT * FROM tblProcedureLog WHERE lngStageID = @p0", m_oCourse.StageID)
                 Return m_dtProcedureLog
             End Get
         End Property
@@ -107,7 +107,7 @@ Namespace onco.business
         End Function
         Public ReadOnly Property DataTable_InpatientLocation As DataTable
             Get
-                If m_dtInpatientLocation Is Nothing Then m_dtInpatientLocation = ChartSql.Table("SELECT * FROM tblInpatientLocation WHERE lngPatientID = @p0", PatientID)
+                If m_dtInpatientLocation Is Nothing Then m_dtInpatientLocation = ChartSql.TableToEdit("tblInpatientLocation", "SELECT * FROM tblInpatientLocation WHERE lngPatientID = @p0", PatientID)
                 Return m_dtInpatientLocation
             End Get
         End Property
@@ -129,7 +129,7 @@ Namespace onco.business
         End Function
         Public ReadOnly Property DataTable_BillingLog As DataTable
             Get
-                If m_dtBillingLog Is Nothing Then m_dtBillingLog = ChartSql.Table("SELECT * FROM tblBillingLog WHERE lngStageID = @p0", m_oCourse.StageID)
+                If m_dtBillingLog Is Nothing Then m_dtBillingLog = ChartSql.TableToEdit("tblBillingLog", "SELECT * FROM tblBillingLog WHERE lngStageID = @p0", m_oCourse.StageID)
                 Return m_dtBillingLog
             End Get
         End Property

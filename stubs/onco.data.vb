@@ -7,7 +7,8 @@ Namespace onco.data
         Public Sub New(pProgram As eProgram) : End Sub
         Public Property Parent As System.Windows.Forms.Form
         Public Property MDI_Client As Object
-        Public ReadOnly Property Path As clsPath
+        ''' <summary>The program's folders.</summary>
+        Public ReadOnly Property Path As New clsPath
         ''' <summary>The program's one global-events object.</summary>
         Public ReadOnly Property GlobalEvents As clsGlobalEvents
             Get
@@ -40,7 +41,12 @@ Namespace onco.data
             GARNOLIO
         End Enum
         Public Class clsPath
+            ''' <summary>The folder of the program's environment: the INI's folder, where its logs are written.</summary>
             Public ReadOnly Property Environment As String
+                Get
+                    Return clsSharedMethod.IniFolder
+                End Get
+            End Property
         End Class
     End Class
     Public Module DllDeclarations

@@ -12,22 +12,36 @@ Partial Module GarnoLio
         If strKey = "" OrElse Not pRow.Table.Columns.Contains(strKey) Then
             Throw New ArgumentException(String.Format("No clone key known for the table {0}.", pTableName))
         End If
+        Return InsertOrUpdateSQL(pTableName, RowValues(pRow), {strKey})
+    End Function
 
-        Dim lstColumns As New List(Of String), lstValues As New List(Of String), lstSets As New List(Of String)
-        For Each oColumn As DataColumn In pRow.Table.Columns
-            Dim strValue As String = CloneSQLValue(pRow(oColumn))
-            lstColumns.Add("[" & oColumn.ColumnName & "]")
+    ''' <summary>The row's values by column name.</summary>
+    Friend Function RowValues(pRow As DataRow) As Dictionary(Of String, Object)
+        Return pRow.Table.Columns.Cast(Of DataColumn).ToDictionary(Function(c) c.ColumnName, Function(c) pRow(c))
+    End Function
+
+    ''' <summary>
+    ''' IF NOT EXISTS … INSERT … ELSE UPDATE: pValues (by column name) as a new row of pTable, or, when the row with the
+    ''' values of the pKeys columns is there, into its other columns. The statement is run as text (often in batches),
+    ''' so the values stand in it as literals.
+    ''' </summary>
+    Friend Function InsertOrUpdateSQL(pTable As String, pValues As Dictionary(Of String, Object), pKeys As IEnumerable(Of String)) As String
+        Dim lstColumns As New List(Of String), lstValues As New List(Of String), lstSets As New List(Of String), lstWhere As New List(Of String)
+        For Each kvp As KeyValuePair(Of String, Object) In pValues
+            Dim strValue As String = SQLLiteral(kvp.Value)
+            lstColumns.Add("[" & kvp.Key & "]")
             lstValues.Add(strValue)
-            If Not String.Equals(oColumn.ColumnName, strKey, StringComparison.OrdinalIgnoreCase) Then
-                lstSets.Add(String.Format("[{0}] = {1}", oColumn.ColumnName, strValue))
+            If pKeys.Contains(kvp.Key, StringComparer.OrdinalIgnoreCase) Then
+                lstWhere.Add(String.Format("[{0}] = {1}", kvp.Key, strValue))
+            Else
+                lstSets.Add(String.Format("[{0}] = {1}", kvp.Key, strValue))
             End If
         Next
 
-        Dim strWhere As String = String.Format("[{0}] = {1}", strKey, CloneSQLValue(pRow(strKey)))
-        Return BuildSQL(String.Format("IF NOT EXISTS(SELECT [{0}] FROM [{1}] WHERE {2}) BEGIN ", strKey, pTableName, strWhere),
-                        String.Format("   INSERT INTO [{0}] ({1}) VALUES ({2}) END ", pTableName, String.Join(",", lstColumns), String.Join(",", lstValues)),
-                        "ELSE BEGIN ",
-                        String.Format("   UPDATE [{0}] SET {1} WHERE {2} END ", pTableName, String.Join(",", lstSets), strWhere))
+        Dim strWhere As String = String.Join(" AND ", lstWhere)
+        Return BuildSQL(String.Format("IF NOT EXISTS(SELECT * FROM [{0}] WHERE {1}) BEGIN ", pTable, strWhere),
+                        String.Format("   INSERT INTO [{0}] ({1}) VALUES ({2}) END ", pTable, String.Join(",", lstColumns), String.Join(",", lstValues)),
+                        If(lstSets.Count = 0, "", String.Format("ELSE BEGIN UPDATE [{0}] SET {1} WHERE {2} END ", pTable, String.Join(",", lstSets), strWhere)))
     End Function
 
     ''' <summary>The ID column that names one row of each Impac table that GetCloneImportSQL_ForTable reads.</summary>
@@ -48,7 +62,7 @@ Partial Module GarnoLio
     End Function
 
     ''' <summary>A value as a SQL literal: NULL, a number in invariant form, a quoted date, 0x bytes, or quoted text with its quotes doubled.</summary>
-    Private Function CloneSQLValue(pValue As Object) As String
+    Private Function SQLLiteral(pValue As Object) As String
         If pValue Is Nothing OrElse IsDBNull(pValue) Then Return "NULL"
         Select Case Type.GetTypeCode(pValue.GetType)
             Case TypeCode.Boolean

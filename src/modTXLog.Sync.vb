@@ -36,14 +36,14 @@ Partial Module modTXLog
                 If col.ColumnName.EndsWith("Ser", StringComparison.OrdinalIgnoreCase) Then lstKeys.Add(col.ColumnName)
             Next
         End If
-        Return GetTxLogUpsertSQL("tblTx_" & pTable, lstKeys, pRow)
+        Return GetTxLogUpsertSQL("tblTx_" & pTable, GarnoLio.RowValues(pRow), lstKeys)
     End Function
 
     ''' <summary>Insert-or-update of a row read by GetTxLogSQL_ImpacFamily into the chart's tblTx_Impac_&lt;Table&gt;.</summary>
     Public Function GetOCTxLogInsertUpdateSQL_ImpacFamily(pTable As String, pRow As DataRow) As String
         Dim strKey As String = GetTxLogKey_ImpacFamily(pTable)
         If strKey = "" OrElse Not pRow.Table.Columns.Contains(strKey) Then Return ""
-        Return GetTxLogUpsertSQL("tblTx_Impac_" & pTable, New List(Of String) From {strKey}, pRow)
+        Return GetTxLogUpsertSQL("tblTx_Impac_" & pTable, GarnoLio.RowValues(pRow), New List(Of String) From {strKey})
     End Function
 
     Private Function GetTxLogKey_ImpacFamily(pTable As String) As String
@@ -59,35 +59,16 @@ Partial Module modTXLog
     End Function
 
     ''' <summary>
-    ''' IF NOT EXISTS … INSERT … ELSE UPDATE of all the row's columns, keyed by pKeys (plus lngRVID when RVOverlap),
-    ''' the form of the other TX-log statements. The statement is run as text, so the values stand in it as literals.
+    ''' The insert-or-update of pValues (by column) into the TX-log mirror pMirror, the row found by pKeys plus, with
+    ''' RVOverlap, this RV's lngRVID, as the other TX-log statements are.
     ''' </summary>
-    Private Function GetTxLogUpsertSQL(pMirror As String, pKeys As List(Of String), pRow As DataRow) As String
+    Friend Function GetTxLogUpsertSQL(pMirror As String, pValues As Dictionary(Of String, Object), pKeys As List(Of String)) As String
         If pKeys.Count = 0 Then Return ""
-        Dim lstCols As New List(Of String), lstValues As New List(Of String), lstSets As New List(Of String), lstWhere As New List(Of String)
-        For Each col As DataColumn In pRow.Table.Columns
-            If lstCols.Contains(col.ColumnName) Then Continue For
-            Dim strValue As String = GetTxLogSQLValue(pRow(col))
-            lstCols.Add(col.ColumnName) : lstValues.Add(strValue) : lstSets.Add(col.ColumnName & "=" & strValue)
-            If pKeys.Contains(col.ColumnName) Then lstWhere.Add(col.ColumnName & "=" & strValue)
-        Next
         If GarnoLio.Settings.RVOverlap Then
-            lstWhere.Add("lngRVID=" & GarnoLio.Settings.RVUID) : lstCols.Add("lngRVID") : lstValues.Add(CStr(GarnoLio.Settings.RVUID))
+            pValues("lngRVID") = GarnoLio.Settings.RVUID
+            pKeys.Add("lngRVID")
         End If
-        Dim strWhere As String = String.Join(" AND ", lstWhere)
-        Return String.Format("IF NOT EXISTS(SELECT * FROM {0} WHERE {1}) BEGIN " & vbCrLf &
-                             "   INSERT INTO {0} ({2}) VALUES ({3}) END " & vbCrLf &
-                             "ELSE BEGIN " & vbCrLf &
-                             "   UPDATE {0} SET {4} WHERE {1} END ",
-                             pMirror, strWhere, String.Join(",", lstCols), String.Join(",", lstValues), String.Join(",", lstSets))
-    End Function
-
-    Private Function GetTxLogSQLValue(pValue As Object) As String
-        If pValue Is Nothing OrElse IsDBNull(pValue) Then Return "NULL"
-        If TypeOf pValue Is Date Then Return "'" & CDate(pValue).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) & "'"
-        If TypeOf pValue Is Boolean Then Return If(CBool(pValue), "1", "0")
-        If TypeOf pValue Is String OrElse TypeOf pValue Is Char OrElse TypeOf pValue Is Guid Then Return "'" & clsSharedMethod.Clean(pValue.ToString) & "'"
-        Return Convert.ToString(pValue, CultureInfo.InvariantCulture)
+        Return GarnoLio.InsertOrUpdateSQL(pMirror, pValues, pKeys)
     End Function
 
 End Module

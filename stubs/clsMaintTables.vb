@@ -49,14 +49,10 @@ Namespace onco.data
                 Return KeptTable("tblPhysicianReferring")
             End Get
         End Property
-        ''' <summary>The user's name from tblUser: "First Last" (FirstMiddleLastAbbr adds the middle initial when there is one).</summary>
+        ''' <summary>The user's name from tblUser: "First Last" whatever the name type (the chart keeps no middle name for users).</summary>
         Public Shared Function tblUser_GetName(pUserID As Long, pNameType As clsSharedMethod.eNameType) As String
             Dim dr As DataRow = onco.business.ChartSql.FirstRow("SELECT * FROM tblUser WHERE lngUserID = @p0", pUserID)
             If dr Is Nothing Then Return ""
-            Dim strMiddle As String = If(dr.Table.Columns.Contains("strMiddle"), CStrNull(dr("strMiddle"), "").Trim, "")
-            If pNameType = clsSharedMethod.eNameType.FirstMiddleLastAbbr AndAlso strMiddle <> "" Then
-                Return String.Format("{0} {1}. {2}", CStrNull(dr("strFirst"), ""), strMiddle.Substring(0, 1), CStrNull(dr("strLast"), "")).Trim
-            End If
             Return (CStrNull(dr("strFirst"), "") & " " & CStrNull(dr("strLast"), "")).Trim
         End Function
         ''' <summary>The tblCenter row of the centre with this abbreviation (strCenterAbbr), Nothing when there is none.</summary>

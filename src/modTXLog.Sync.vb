@@ -78,8 +78,6 @@ End Module
 ''' ", n"; else empty), and LastUpdate, the running count of statements committed so far for the current table.
 ''' </summary>
 Public Class RvOverlapContext
-    Public Sub New()
-    End Sub
     ''' <summary>A copy of pOther; Nothing gives an empty context.</summary>
     Public Sub New(pOther As RvOverlapContext)
         If pOther Is Nothing Then Return
@@ -96,8 +94,6 @@ End Class
 
 ''' <summary>The table being synched (TableScope) and the overlap context shared by all tables.</summary>
 Public Class TxLogTableState
-    Public Sub New()
-    End Sub
     ''' <summary>A copy of pOther (the context stays shared); Nothing gives an empty state.</summary>
     Public Sub New(pOther As TxLogTableState)
         If pOther Is Nothing Then Return
@@ -117,8 +113,6 @@ Public Class TableSyncState
     ''' <summary>Statements are committed on the way once this many have gathered, as the radiation rows are.</summary>
     Private Const FLUSHCOUNT As Integer = 10000
 
-    Public Sub New()
-    End Sub
     ''' <summary>A copy of pOther with lists of its own; Nothing gives an empty state.</summary>
     Public Sub New(pOther As TableSyncState)
         If pOther Is Nothing Then Return

@@ -10,21 +10,9 @@ Partial Module modChargePull
     Public Sub Upd_Tx_CourseWithStageId(pStageID As Integer, pCourseSer As Long)
         Try
             If pStageID <= 0 OrElse pCourseSer <= 0 Then Exit Sub
-            Dim strWhere As String = String.Format("intCourseSer = {0}", pCourseSer)
-            If Settings.RVOverlap Then strWhere &= String.Format(" AND lngRVID = {0}", Settings.RVUID)
-            Using dt As DataTable = clsDataAccess.GetDT(clsDataAccess.enumDatabaseRef.treatmentDose, "SELECT * FROM tblTx11_Course WHERE " & strWhere)
-                Dim dr As DataRow
-                If dt.Rows.Count = 0 Then
-                    dr = dt.NewRow
-                    dr("intCourseSer") = pCourseSer
-                    If Settings.RVOverlap Then dr("lngRVID") = Settings.RVUID
-                    dt.Rows.Add(dr)
-                Else
-                    dr = dt.Rows(0)
-                End If
-                If clsSharedMethod.CIntNull(dr("lngStageID"), 0) <> pStageID Then dr("lngStageID") = pStageID
-                clsDataAccess.DataTable_RecordChanges(clsDataAccess.enumDatabaseRef.treatmentDose, dt, "tblTx11_Course", "intCourseSer")
-            End Using
+            clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.treatmentDose,
+                                     modTXLog.GetTxLogUpsertSQL("tblTx11_Course", New Dictionary(Of String, Object) From {{"intCourseSer", pCourseSer}, {"lngStageID", pStageID}},
+                                                                New List(Of String) From {"intCourseSer"}))
         Catch ex As Exception
             LogError(ex, "modChargePull", "Upd_Tx_CourseWithStageId")
         End Try

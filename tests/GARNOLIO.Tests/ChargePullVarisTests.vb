@@ -60,6 +60,16 @@ INSERT INTO tblStage (lngStageID, lngPatientID, intCourseNumber, strStatus, lngC
     End Sub
 
     <Fact>
+    Public Sub WithRVOverlapTheCourseIsTiedToItsStageInThisRVsMirrorRowOnly()
+        Using env As TestEnv = Start(True, "", "RVOverlap=TRUE" & vbLf)
+            ' Smith's course 11 was mirrored with a stale stage; RV database 2 has a course 11 of its own.
+            clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.Oncochart, "INSERT INTO tblTx11_Course (intCourseSer, lngRVID, lngStageID) VALUES (11, 1, 5), (11, 2, 99)")
+            env.RunCycle()
+            Assert.Equal("11:1:1,11:2:99,12:1:2", String.Join(",", env.Chart("SELECT intCourseSer || ':' || lngRVID || ':' || lngStageID FROM tblTx11_Course ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TodaysNonDeliveredActivityBecomesOneEvent()
         Using env As TestEnv = Start(False, "99205^70")
             env.RunCycle()

@@ -18,7 +18,7 @@ Public Module modDosage
     Public Sub GetCurrentDosage(pPatientID As Integer, pCourse As clsCourse, pRVPatientID As Long, pSite As String, pDate As Date)
         Try
             If pCourse Is Nothing Then Exit Sub
-            Dim lstDeliveries As List(Of DataRow) = ReadDeliveries(pRVPatientID, GarnoLio.Settings).Where(Function(r) CDate(r("TxDate")).Date <= pDate.Date AndAlso (pSite = "" OrElse CStr(r("Site")) = pSite)).ToList
+            Dim lstDeliveries As List(Of DataRow) = ReadDeliveries(pRVPatientID).Where(Function(r) CDate(r("TxDate")).Date <= pDate.Date AndAlso (pSite = "" OrElse CStr(r("Site")) = pSite)).ToList
             SaveTotals(pPatientID, pCourse, lstDeliveries)
             If GarnoLio.Settings.TrackingDailyDose Then SaveDay(pPatientID, pCourse, lstDeliveries.Where(Function(r) CDate(r("TxDate")).Date = pDate.Date).ToList, pDate.Date)
         Catch ex As Exception
@@ -27,19 +27,20 @@ Public Module modDosage
     End Sub
 
     ''' <summary>Records the course's dose to date for each of the patient's sites.</summary>
-    Public Sub ProcessDoses(pRVPatientID As Long, pPat As clsPatient, pCourse As clsCourse, Optional pSettings As clsSettings = Nothing)
+    Public Sub ProcessDoses(pRVPatientID As Long, pPat As clsPatient, pCourse As clsCourse)
         Try
             If pPat Is Nothing OrElse pCourse Is Nothing Then Exit Sub
-            SaveTotals(pPat.PatientID, pCourse, ReadDeliveries(pRVPatientID, If(pSettings, GarnoLio.Settings)))
+            SaveTotals(pPat.PatientID, pCourse, ReadDeliveries(pRVPatientID))
         Catch ex As Exception
             GarnoLio.LogError(ex, "modDosage", "ProcessDoses")
         End Try
     End Sub
 
     ''' <summary>The patient's deliveries in the RV database: Site, TxDate, Dose (one row per delivery and site).</summary>
-    Private Function ReadDeliveries(pRVPatientID As Long, pSettings As clsSettings) As List(Of DataRow)
+    Private Function ReadDeliveries(pRVPatientID As Long) As List(Of DataRow)
+        Dim oSet As clsSettings = GarnoLio.Settings
         Dim strSQL As String
-        If pSettings.RVFamily = clsSettings.eRVFamily.ImpacFamily Then
+        If oSet.RVFamily = clsSettings.eRVFamily.ImpacFamily Then
             strSQL = String.Format(GarnoLio.BuildSQL("SELECT DISTINCT s.Site_Name AS Site, h.Tx_DtTm AS TxDate, s.Dose_Tx AS Dose",
                                                      "FROM   Dose_Hst h JOIN Site s ON s.SIT_ID = h.SIT_ID",
                                                      "WHERE  h.Pat_ID1 = {0}"), pRVPatientID)
@@ -50,14 +51,14 @@ Public Module modDosage
         End If
         GarnoLio.ShowSQL(strSQL)
         Dim lstRows As New List(Of DataRow)
-        Using dt As DataTable = GarnoLio.GetRVDT(strSQL, pSettings)
+        Using dt As DataTable = GarnoLio.GetRVDT(strSQL, oSet)
             If dt Is Nothing Then Return lstRows
             For Each dr As DataRow In dt.Rows
                 If clsSharedMethod.CDateNull(dr("TxDate"), clsSharedMethod.NULLDATE) <= clsSharedMethod.NULLDATE Then Continue For
                 ' RefPointIDFilter keeps only the reference points whose ID contains it.
-                If pSettings.RefPointIDFilter <> "" AndAlso Not clsSharedMethod.CStrNull(dr("Site"), "").ToUpper.Contains(pSettings.RefPointIDFilter) Then Continue For
+                If oSet.RefPointIDFilter <> "" AndAlso Not clsSharedMethod.CStrNull(dr("Site"), "").ToUpper.Contains(oSet.RefPointIDFilter) Then Continue For
                 ' Dose_FilterEmptyFractions drops deliveries that gave no dose.
-                If pSettings.Dose_FilterEmptyFractions AndAlso clsSharedMethod.CDblNull(dr("Dose"), 0) = 0 Then Continue For
+                If oSet.Dose_FilterEmptyFractions AndAlso clsSharedMethod.CDblNull(dr("Dose"), 0) = 0 Then Continue For
                 lstRows.Add(dr)
             Next
         End Using

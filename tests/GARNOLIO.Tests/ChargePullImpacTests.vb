@@ -36,8 +36,6 @@ INSERT INTO Charge VALUES
         Using env As New TestEnv(INI)
             env.MakeRV("mosaiq.db", "SampleMosaiq.sql", RV)
             clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.Oncochart, CHART)
-            GarnoLio.MyGlobals = New clsGlobals(clsGlobals.eProgram.GARNOLIO)
-            onco.data.DllDeclarations.MyGlobals = GarnoLio.MyGlobals
             Const DAY As String = "CAST(julianday(date({0})) - julianday(date('now', 'localtime')) AS INT)"
             Const TREATED As String = "SELECT lngPatientID || ':' || " & DAY & " FROM tblTreatmentDay WHERE strCPT = '77412' ORDER BY lngPatientID, dteTreatment"
             Const EVENTS As String = "SELECT lngPatientID || ':' || lngProcedureID || ':' || " & DAY & " FROM tblProcedureLog ORDER BY lngPatientID, lngProcedureID, dteService"

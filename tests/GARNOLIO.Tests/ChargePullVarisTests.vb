@@ -26,8 +26,6 @@ INSERT INTO tblStage (lngStageID, lngPatientID, intCourseNumber, strStatus, lngC
         Dim env As New TestEnv(INI.Replace("{charges}", pCharges.ToString).Replace("{nondelivered}", pNonDelivered).Replace("[garnolio-rv1]", pIniExtra & "[garnolio-rv1]"))
         env.MakeRV("aria.db", "SampleAria.sql")
         clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.Oncochart, CHART)
-        GarnoLio.MyGlobals = New clsGlobals(clsGlobals.eProgram.GARNOLIO)
-        onco.data.DllDeclarations.MyGlobals = GarnoLio.MyGlobals
         Return env
     End Function
 

@@ -23,7 +23,6 @@ Public Class PatientPullTests
     <Fact>
     Public Sub VarisFamilyPullAddsTheActivePatientsAndUpdatesThemAfterAnRVEdit()
         Using env As New TestEnv(Ini("ARIA", "ID_Fld_RV=PatientId" & vbLf & "PrimaryID=PatientId" & vbLf & "SecondaryID=PatientId2"))
-            GarnoLio.MyGlobals = New clsGlobals(clsGlobals.eProgram.GARNOLIO)
             env.MakeRV("rv.db", "SampleAria.sql")
             Dim dteStart As Date = Now
             env.RunCycle()
@@ -58,7 +57,6 @@ Public Class PatientPullTests
     Public Sub VarisInitialPullTakesAllPatientsInBatchesAndFillsABlankSSN()
         Using env As New TestEnv(Ini("ARIA", "ID_Fld_RV=PatientId" & vbLf & "PrimaryID=PatientId" & vbLf & "IsInitialPatientPull=TRUE" & vbLf &
                                      "InitialPullNumberPerBatch=2" & vbLf & "FillBlankSSN=TRUE"))
-            GarnoLio.MyGlobals = New clsGlobals(clsGlobals.eProgram.GARNOLIO)
             env.MakeRV("rv.db", "SampleAria.sql")
             env.RunCycle()
 
@@ -72,7 +70,6 @@ Public Class PatientPullTests
     <Fact>
     Public Sub VarisPullKeepsTheCaptureDateWhenFifteenPercentFail()
         Using env As New TestEnv(Ini("ARIA", "ID_Fld_RV=PatientId" & vbLf & "PrimaryID=PatientId"))
-            GarnoLio.MyGlobals = New clsGlobals(clsGlobals.eProgram.GARNOLIO)
             ' A fifth patient whose SSN cannot be formatted fails: 1 of 5 rows is 20 %.
             env.MakeRV("rv.db", "SampleAria.sql", "INSERT INTO Patient (PatientSer, PatientId, SSN, Sex, LastName, FirstName, PatientType, HstryDateTime) " &
                                                   "VALUES (5, 'ARIA005', '12345', 'Male', 'Evans', 'Eric', 'ActivePatient', datetime('now', 'localtime'))")

@@ -26,8 +26,6 @@ INSERT INTO tblStage (lngStageID, lngPatientID, intCourseNumber, strStatus, lngC
         Dim env As New TestEnv(INI.Replace("{rv}", pRV).Replace("{idfield}", pIDField).Replace("{garnolio}", pGarnolioKeys).Replace("{rv1}", pRVKeys))
         env.MakeRV("rv.db", {pSample, pExtraRV}.Where(Function(x) x <> "").ToArray)
         clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.Oncochart, CHART.Replace("{id}", pIDPrefix))
-        GarnoLio.MyGlobals = New clsGlobals(clsGlobals.eProgram.GARNOLIO)
-        onco.data.DllDeclarations.MyGlobals = GarnoLio.MyGlobals
         Return env
     End Function
 

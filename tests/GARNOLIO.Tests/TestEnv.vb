@@ -12,12 +12,15 @@ Public Class TestEnv
 
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "garnolio-test-" & Guid.NewGuid.ToString("N"))
 
-    ''' <summary>Writes the INI; "{dir}" in it stands for the test's folder. Then loads the RV databases as the start does.</summary>
+    ''' <summary>Writes the INI; "{dir}" in it stands for the test's folder. Then loads the RV databases and sets the globals as the start does.</summary>
     Public Sub New(pIni As String)
         Directory.CreateDirectory(Folder)
         File.WriteAllText(Path.Combine(Folder, "ONCOchart.ini"), pIni.Replace("{dir}", Folder))
         clsSharedMethod.IniFile = Path.Combine(Folder, "ONCOchart.ini")
         GarnoLio.LoadBridgeSettings()
+        ' The program's globals, shared with the data library, as PreLaunch sets them.
+        GarnoLio.MyGlobals = New clsGlobals(clsGlobals.eProgram.GARNOLIO)
+        onco.data.DllDeclarations.MyGlobals = GarnoLio.MyGlobals
     End Sub
 
     ''' <summary>An RV database file in the folder, from a shipped script (e.g. "SampleAria.sql") and/or SQL of the test.</summary>

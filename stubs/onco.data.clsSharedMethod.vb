@@ -178,31 +178,26 @@ Namespace onco.data
             Return pValue Is Nothing OrElse IsDBNull(pValue)
         End Function
 
-        Public Function CIntNull(pValue As Object, Optional pDefault As Integer = 0) As Integer
+        ''' <summary>pConvert(pValue); pDefault when the value is null, blank or cannot be converted.</summary>
+        Private Function ConvertOr(Of T)(pValue As Object, pDefault As T, pConvert As Func(Of Object, T)) As T
             Try
                 If IsNull(pValue) OrElse CStr(pValue).Trim = "" Then Return pDefault
-                Return CInt(pValue)
+                Return pConvert(pValue)
             Catch
                 Return pDefault
             End Try
+        End Function
+
+        Public Function CIntNull(pValue As Object, Optional pDefault As Integer = 0) As Integer
+            Return ConvertOr(pValue, pDefault, Function(v) CInt(v))
         End Function
 
         Public Function CLngNull(pValue As Object, Optional pDefault As Long = 0) As Long
-            Try
-                If IsNull(pValue) OrElse CStr(pValue).Trim = "" Then Return pDefault
-                Return CLng(pValue)
-            Catch
-                Return pDefault
-            End Try
+            Return ConvertOr(pValue, pDefault, Function(v) CLng(v))
         End Function
 
         Public Function CDblNull(pValue As Object, Optional pDefault As Double = 0) As Double
-            Try
-                If IsNull(pValue) OrElse CStr(pValue).Trim = "" Then Return pDefault
-                Return CDbl(pValue)
-            Catch
-                Return pDefault
-            End Try
+            Return ConvertOr(pValue, pDefault, Function(v) CDbl(v))
         End Function
 
         Public Function CStrNull(pValue As Object, Optional pDefault As String = "") As String
@@ -211,25 +206,20 @@ Namespace onco.data
         End Function
 
         Public Function CDateNull(pValue As Object, Optional pDefault As Date = Nothing) As Date
-            Try
-                If IsNull(pValue) OrElse CStr(pValue).Trim = "" Then Return pDefault
-                Return CDate(pValue)
-            Catch
-                Return pDefault
-            End Try
+            Return ConvertOr(pValue, pDefault, Function(v) CDate(v))
         End Function
 
         Public Function CBoolNull(pValue As Object, Optional pDefault As Boolean = False) As Boolean
-            Try
-                If IsNull(pValue) OrElse CStr(pValue).Trim = "" Then Return pDefault
-                Select Case CStr(pValue).Trim.ToUpper
-                    Case "YES", "Y" : Return True
-                    Case "NO", "N" : Return False
-                End Select
-                Return CBool(pValue)
-            Catch
-                Return pDefault
-            End Try
+            Return ConvertOr(pValue, pDefault, AddressOf ToBoolean)
+        End Function
+
+        ''' <summary>Yes/Y and No/N besides what CBool reads.</summary>
+        Private Function ToBoolean(pValue As Object) As Boolean
+            Select Case CStr(pValue).Trim.ToUpper
+                Case "YES", "Y" : Return True
+                Case "NO", "N" : Return False
+            End Select
+            Return CBool(pValue)
         End Function
 
         Public Function CTNull(Of T)(pValue As Object, pDefault As T) As T

@@ -69,16 +69,11 @@ INSERT INTO PatientLocation VALUES (1105, 201, datetime('now', 'localtime', '-1 
 
             ' The RV moves 1101 to day +4 08:00 and cancels 1102.
             Threading.Thread.Sleep(1100)
-            Using cn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & Path.Combine(env.Folder, "rv.db"))
-                cn.Open()
-                Using cmd As New Mono.Data.Sqlite.SqliteCommand("
+            env.MakeRV("rv.db", "
 UPDATE ScheduledActivity SET ScheduledStartTime = datetime('now', 'localtime', '+4 days', 'start of day', '+8 hours'),
  ScheduledEndTime = datetime('now', 'localtime', '+4 days', 'start of day', '+8 hours', '+15 minutes') WHERE ScheduledActivitySer = 1101;
 UPDATE ScheduledActivity SET ScheduledActivityCode = 'Cancelled', ObjectStatus = 'Deleted' WHERE ScheduledActivitySer = 1102;
-UPDATE PatientLocation SET HstryDateTime = datetime('now', 'localtime') WHERE ScheduledActivitySer IN (1101, 1102);", cn)
-                    cmd.ExecuteNonQuery()
-                End Using
-            End Using
+UPDATE PatientLocation SET HstryDateTime = datetime('now', 'localtime') WHERE ScheduledActivitySer IN (1101, 1102);")
             env.RunCycle()
 
             Assert.Equal("1101:6240:0,1102:3720:1,1104:4920:1", Appointments(env, "lngScheduledActivitySer"))
@@ -118,16 +113,11 @@ INSERT INTO Schedule VALUES (706, 706, 0, 3, 502, 502, 'IMRT TX', date('now', 'l
 
             ' The RV moves 701 to day +4 08:00 and cancels 703.
             Threading.Thread.Sleep(1100)
-            Using cn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & Path.Combine(env.Folder, "rv.db"))
-                cn.Open()
-                Using cmd As New Mono.Data.Sqlite.SqliteCommand("
+            env.MakeRV("rv.db", "
 UPDATE Schedule SET App_DtTm = datetime('now', 'localtime', '+4 days', 'start of day', '+8 hours'), App_Date = date('now', 'localtime', '+4 days'),
  App_Time = '08:00:00' WHERE Sch_Id = 701;
 UPDATE Schedule SET Status = 'CANCELLED', SchStatus_Hist_SD = 'X' WHERE Sch_Id = 703;
-UPDATE Schedule SET Edit_DtTm = datetime('now', 'localtime'), Edit_Date = date('now', 'localtime'), Edit_Time = time('now', 'localtime') WHERE Sch_Id IN (701, 703);", cn)
-                    cmd.ExecuteNonQuery()
-                End Using
-            End Using
+UPDATE Schedule SET Edit_DtTm = datetime('now', 'localtime'), Edit_Date = date('now', 'localtime'), Edit_Time = time('now', 'localtime') WHERE Sch_Id IN (701, 703);")
             env.RunCycle()
 
             Assert.Equal("701:6240:0,702:3720:0,703:2040:1,707:4980:1", Appointments(env, "lngSch_ID"))

@@ -28,9 +28,7 @@ Namespace onco.data
             Return If(IsDBNull(objValue), Nothing, objValue)
         End Function
         Public Function ReadCenterOption(Of T)(pOption As String) As T
-            Dim objValue As Object = ReadCenterOption(pOption)
-            If GetType(T) Is GetType(Boolean) Then Return CType(CObj(CBoolNull(objValue, False)), T)
-            Return CTNull(Of T)(objValue, Nothing)
+            Return CTNull(Of T)(ReadCenterOption(pOption), Nothing)
         End Function
         Public ReadOnly Property BillingMode As eBillingMode
             Get

@@ -104,10 +104,14 @@ Namespace onco.data
             End SyncLock
         End Function
 
+        ''' <summary>An INI flag: TRUE, 1, YES or -1 is on, any other value off, none pDefault.</summary>
+        Private Function IniFlag(pValue As String, pDefault As Boolean) As Boolean
+            If pValue = "" Then Return pDefault
+            Return {"TRUE", "1", "YES", "-1"}.Contains(pValue.ToUpper)
+        End Function
+
         Public Function ReadIniValueBln(pSection As String, pKey As String, pDefault As Boolean, Optional pFile As String = "") As Boolean
-            Dim strValue As String = ReadIniValue(pSection, pKey, "", pFile).ToUpper
-            If strValue = "" Then Return pDefault
-            Return strValue = "TRUE" OrElse strValue = "1" OrElse strValue = "YES" OrElse strValue = "-1"
+            Return IniFlag(ReadIniValue(pSection, pKey, "", pFile), pDefault)
         End Function
 
         Public Sub WriteIniValue(pSection As String, pKey As String, pValue As String, pFile As String)
@@ -136,9 +140,7 @@ Namespace onco.data
         End Function
 
         Public Function ReadBridgeINISetting(pKey As String, Optional pDefault As Boolean = False, Optional pRVID As Integer = -1) As Boolean?
-            Dim strValue As String = ReadBridgeINIValue(pKey, "", pRVID)
-            If strValue = "" Then Return pDefault
-            Return {"TRUE", "1", "YES", "-1"}.Contains(strValue.ToUpper)
+            Return IniFlag(ReadBridgeINIValue(pKey, "", pRVID), pDefault)
         End Function
 #End Region
 

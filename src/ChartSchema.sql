@@ -30,9 +30,6 @@ CREATE TABLE IF NOT EXISTS tblVaris_Capture_CPT (lngCaptureID INTEGER PRIMARY KE
     strCPT VARCHAR(10) COLLATE NOCASE, dteSysLog DATETIME);
 CREATE TABLE IF NOT EXISTS tblVaris_Capture_SessionCPT (lngCaptureID INTEGER PRIMARY KEY, lngSessionSer INT, strCPT VARCHAR(10) COLLATE NOCASE,
     dteSysLog DATETIME);
-CREATE TABLE IF NOT EXISTS tblVaris_CaptureActivityCPT (lngCaptureID INTEGER PRIMARY KEY, lngActivityCaptureSer INT, strCPT VARCHAR(16) COLLATE NOCASE,
-    dteSysLog DATETIME);
-CREATE TABLE IF NOT EXISTS tblVaris_Capture_Session (lngCaptureID INTEGER PRIMARY KEY, lngSession INT, blnSuccess BIT, dteSysLog DATETIME);
 CREATE TABLE IF NOT EXISTS tblGarnoLio_ProcedureMapping (lngMappingID INTEGER PRIMARY KEY, lngOncoChartID INT, lngOriginalID INT, lngRVID INT);
 CREATE TABLE IF NOT EXISTS tblInterfacelog (lngInterfaceLogID INTEGER PRIMARY KEY, strCenterAbbr VARCHAR(10) COLLATE NOCASE, lngBillingID INT,
     strSSN VARCHAR(11), strType VARCHAR(20) COLLATE NOCASE, strEvent VARCHAR(255), lngBillingCo INT, dteSysLog DATETIME);
@@ -41,16 +38,16 @@ CREATE TABLE IF NOT EXISTS tblInterfacelog (lngInterfaceLogID INTEGER PRIMARY KE
 CREATE TABLE IF NOT EXISTS tblPatient (lngPatientID INTEGER PRIMARY KEY, strPrimaryID VARCHAR(20) COLLATE NOCASE,
     strSecondaryID VARCHAR(20) COLLATE NOCASE, strAccountNum VARCHAR(20) COLLATE NOCASE, strRVID VARCHAR(20) COLLATE NOCASE,
     strSSN VARCHAR(11) COLLATE NOCASE, strLastName VARCHAR(50) COLLATE NOCASE, strFirstName VARCHAR(50) COLLATE NOCASE,
-    strMiddleName VARCHAR(50) COLLATE NOCASE, strSuffix VARCHAR(10) COLLATE NOCASE, dteDOB DATETIME, strGender VARCHAR(1) COLLATE NOCASE,
+    strMiddleName VARCHAR(50) COLLATE NOCASE, dteDOB DATETIME, strGender VARCHAR(1) COLLATE NOCASE,
     strMaritalStatus VARCHAR(20) COLLATE NOCASE, strEmploymentStatus VARCHAR(20) COLLATE NOCASE, strDisability VARCHAR(20) COLLATE NOCASE,
-    dteRegistered DATETIME, lngCenterID INT, lngRefPhysicianID INT, lngPhysicianID INT, blnInactive BIT DEFAULT 0, dteSysLog DATETIME);
+    dteRegistered DATETIME, lngCenterID INT, lngRefPhysicianID INT, lngPhysicianID INT, dteSysLog DATETIME);
 CREATE TABLE IF NOT EXISTS tblUser (lngUserID INTEGER PRIMARY KEY, strFirst VARCHAR(50) COLLATE NOCASE, strLast VARCHAR(50) COLLATE NOCASE,
-    strMnemonic VARCHAR(20) COLLATE NOCASE, blnPhysician BIT DEFAULT 0, blnInactive BIT DEFAULT 0);
+    strMnemonic VARCHAR(20) COLLATE NOCASE, blnPhysician BIT DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tblUser_RVLink (lngUserRVLinkID INTEGER PRIMARY KEY, lngUserId INT, lngRVId INT, lngRVFamily INT);
 CREATE TABLE IF NOT EXISTS tblPhysicianReferring (lngRefPhysicianID INTEGER PRIMARY KEY, strLastName VARCHAR(50) COLLATE NOCASE,
     strFirstName VARCHAR(50) COLLATE NOCASE, strMiddleName VARCHAR(50) COLLATE NOCASE, strDegree VARCHAR(20) COLLATE NOCASE,
     strPhoneFax VARCHAR(20), strID VARCHAR(20) COLLATE NOCASE, strGroupFacility VARCHAR(100) COLLATE NOCASE, strNPI VARCHAR(20) COLLATE NOCASE,
-    strMnemonic VARCHAR(20) COLLATE NOCASE, lngSpecialtyCodeID INT, blnInactive BIT DEFAULT 0);
+    strMnemonic VARCHAR(20) COLLATE NOCASE, lngSpecialtyCodeID INT);
 CREATE TABLE IF NOT EXISTS tblPhysicianSpecialtyCode (lngSpecialtyCodeID INTEGER PRIMARY KEY, strDescription VARCHAR(100) COLLATE NOCASE);
 CREATE TABLE IF NOT EXISTS tblAddress (lngAddressID INTEGER PRIMARY KEY, lngReferenceType INT, lngReferenceID INT,
     strAddress1 VARCHAR(100) COLLATE NOCASE, strAddress2 VARCHAR(100) COLLATE NOCASE, strCity VARCHAR(50) COLLATE NOCASE,
@@ -67,16 +64,16 @@ CREATE TABLE IF NOT EXISTS tblInsurance (lngInsuranceID INTEGER PRIMARY KEY, str
     strExternalID VARCHAR(30) COLLATE NOCASE, blnGovernment BIT DEFAULT 0, strAddress1 VARCHAR(100), strCity VARCHAR(50), strState VARCHAR(20),
     strZip VARCHAR(10), strPhone VARCHAR(30), strWorkOther VARCHAR(30), lngCPTCodeSet INT DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tblSubscriber (lngSubscriberID INTEGER PRIMARY KEY, lngPatientID INT, lngLevel INT, lngInsuranceID INT,
-    strSSN VARCHAR(11), strPolicyNum VARCHAR(30) COLLATE NOCASE, strGroupNum VARCHAR(30) COLLATE NOCASE, strGroupName VARCHAR(100),
-    dteDOB DATETIME, strLastName VARCHAR(50), strFirstName VARCHAR(50), strMiddleName VARCHAR(50), strAddress VARCHAR(100), strCity VARCHAR(50),
+    strSSN VARCHAR(11), strPolicyNum VARCHAR(30) COLLATE NOCASE, strGroupNum VARCHAR(30) COLLATE NOCASE,
+    dteDOB DATETIME, strLastName VARCHAR(50), strFirstName VARCHAR(50), strMiddleName VARCHAR(50), strCity VARCHAR(50),
     strStateAbbr VARCHAR(20), strZip VARCHAR(10), strPhone VARCHAR(30), strGender VARCHAR(1), strRelation VARCHAR(30),
-    strEmploymentStatus VARCHAR(30), strEmployerName VARCHAR(100), dteEffective DATETIME, dteExpiration DATETIME, dteVerified DATETIME,
+    strEmploymentStatus VARCHAR(30), strEmployerName VARCHAR(100), dteEffective DATETIME, dteExpiration DATETIME,
     strInsAltPhone VARCHAR(30), strVerificationNotes VARCHAR(255), strSignature VARCHAR(50), strMaritalStatus VARCHAR(20), lngUserID INT,
     dteSysLog DATETIME);
 CREATE TABLE IF NOT EXISTS tblStates (strState VARCHAR(50) COLLATE NOCASE, strStateAbbr VARCHAR(2) COLLATE NOCASE);
 
 -- Courses, treatments and billing ------------------------------------------------------------------------------------
-CREATE TABLE IF NOT EXISTS tblCenter (lngCenterID INTEGER PRIMARY KEY, strCenter VARCHAR(100) COLLATE NOCASE, strCenterAbbr VARCHAR(10) COLLATE NOCASE,
+CREATE TABLE IF NOT EXISTS tblCenter (lngCenterID INTEGER PRIMARY KEY, strCenterAbbr VARCHAR(10) COLLATE NOCASE,
     intRVID INT, lngBillingMode INT DEFAULT 0, lngFacilityType INT DEFAULT 0, blnTomoOnly BIT DEFAULT 0, blnWeeklyManagement BIT DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tblCenterOption (lngCenterOptionID INTEGER PRIMARY KEY, lngCenterID INT, strKey VARCHAR(50) COLLATE NOCASE,
     strValue VARCHAR(255) COLLATE NOCASE);
@@ -97,8 +94,7 @@ CREATE TABLE IF NOT EXISTS tblInpatientLocation (lngInpatientLocationID INTEGER 
 CREATE TABLE IF NOT EXISTS tblInpatientHospital (lngHospitalID INTEGER PRIMARY KEY, strName VARCHAR(100) COLLATE NOCASE, strID VARCHAR(20) COLLATE NOCASE);
 CREATE TABLE IF NOT EXISTS tblTreatmentDelivery (lngTreatmentDeliveryID INTEGER PRIMARY KEY, lngPatientID INT, lngStageID INT,
     dteEffective DATETIME, strCPT VARCHAR(10) COLLATE NOCASE, lngComplexity INT, lngEnergy INT, dteSysLog DATETIME);
-CREATE TABLE IF NOT EXISTS tblCPTCode (lngCPTID INTEGER PRIMARY KEY, strCPT VARCHAR(10) COLLATE NOCASE, strDescription VARCHAR(255) COLLATE NOCASE,
-    lngCodeSet INT DEFAULT 0, blnBrachy BIT DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tblCPTCode (lngCPTID INTEGER PRIMARY KEY, strCPT VARCHAR(10) COLLATE NOCASE, strDescription VARCHAR(255) COLLATE NOCASE);
 -- lngBillMethod: Narratives.eNarrBillMethod (none set: charge only).
 CREATE TABLE IF NOT EXISTS tblNarr_Type (lngNarrTypeID INTEGER PRIMARY KEY, strNarrType VARCHAR(50) COLLATE NOCASE, strDescription VARCHAR(255),
     lngBillMethod INT, lngDefaultProcedureID INT, blnFormDxMapping BIT DEFAULT 0);
@@ -119,7 +115,7 @@ CREATE TABLE IF NOT EXISTS tblResource (lngResourceID INTEGER PRIMARY KEY, lngCe
     strVARISResName VARCHAR(50) COLLATE NOCASE, strIMPACResName VARCHAR(50) COLLATE NOCASE, blnPullVarisRes BIT DEFAULT 0,
     blnPullIMPACRes BIT DEFAULT 0, blnGarnoLioUseStaffID BIT DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tblResource_Procedure (lngProcedureID INTEGER PRIMARY KEY, strDescription VARCHAR(255) COLLATE NOCASE,
-    lngDefaultForeColor INT, lngDefaultBackColor INT, lngActivityID_VARIS INT, lngDuration INT);
+    lngDefaultForeColor INT, lngDefaultBackColor INT, lngActivityID_VARIS INT);
 CREATE TABLE IF NOT EXISTS tblSchedule (lngScheduleID INTEGER PRIMARY KEY, lngPatientID INT, lngStageID INT, lngResourceID INT, lngCenterID INT,
     lngPhysicianID INT, lngProcedureID INT, dteStart DATETIME, dteEnd DATETIME, strNote VARCHAR(255), lngScheduledActivitySer INT,
     lngActivityInstanceSer INT, lngSch_ID INT, lngSch_Set_ID INT, lngOutageID INT, lngSubCategoryID INT, lngSpecialty INT,
@@ -191,7 +187,7 @@ CREATE TABLE IF NOT EXISTS TxField (FLD_ID INTEGER, FLD_SET_ID, Version, Pat_ID1
 -- machines of the sample RV databases (RV name LA1/LA2) flagged for the schedule pull, and the CPT codes the sample
 -- charges use.
 INSERT OR IGNORE INTO tblTX_CaptureDate (lngRVID) VALUES (1), (2), (3), (4), (5), (6), (7), (8), (9);
-INSERT OR IGNORE INTO tblCenter (lngCenterID, strCenter, strCenterAbbr, intRVID) VALUES (1, 'Main Center', 'MAIN', 1);
+INSERT OR IGNORE INTO tblCenter (lngCenterID, strCenterAbbr, intRVID) VALUES (1, 'MAIN', 1);
 INSERT OR IGNORE INTO tblResource (lngResourceID, lngCenterID, strResource, strVARISResName, strIMPACResName, blnPullVarisRes, blnPullIMPACRes,
     blnGarnoLioUseStaffID) VALUES (1, 1, 'Linac 1', 'LA1', 'LA1', 1, 1, 1), (2, 1, 'Linac 2', 'LA2', 'LA2', 1, 1, 1);
 INSERT OR IGNORE INTO tblCPTCode (lngCPTID, strCPT, strDescription) VALUES (1, '77412', 'Radiation treatment delivery'),

@@ -9,12 +9,7 @@ Imports onco.business
 
 Namespace onco.data
     Public Class clsScheduleManager
-        Private Shared ReadOnly m_dctManagers As New Dictionary(Of String, clsScheduleManager)(StringComparer.OrdinalIgnoreCase)
-        ''' <summary>The resource whose calendar this manager holds.</summary>
-        Private ReadOnly m_strResource As String
-
-        Private Sub New(pResource As String)
-            m_strResource = pResource
+        Private Sub New()
         End Sub
 
         ''' <summary>The appointment with this lngScheduleID, Nothing when tblSchedule has none.</summary>
@@ -28,16 +23,9 @@ Namespace onco.data
             Return New clsAppointment(Nothing)
         End Function
 
-        ''' <summary>The schedule manager of one resource's calendar (one per resource key).</summary>
+        ''' <summary>The schedule manager of one resource's calendar; the program only fetches it (appointments are reached through the Shared members).</summary>
         Public Shared Function GetScheduleManager(p1 As String) As clsScheduleManager
-            SyncLock m_dctManagers
-                Dim oManager As clsScheduleManager = Nothing
-                If Not m_dctManagers.TryGetValue(If(p1, ""), oManager) Then
-                    oManager = New clsScheduleManager(If(p1, ""))
-                    m_dctManagers.Add(oManager.m_strResource, oManager)
-                End If
-                Return oManager
-            End SyncLock
+            Return New clsScheduleManager
         End Function
 
         Public Class clsAppointment

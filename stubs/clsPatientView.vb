@@ -267,10 +267,9 @@ Namespace onco.business
         Public ReadOnly Property DataTable_Insurance As DataTable
             Get
                 If m_dtInsurance Is Nothing Then
-                    m_dtInsurance = ChartSql.Table("SELECT s.*, i.strNumber, i.strName, i.blnGovernment, i.strAddress1, i.strState, i.strWorkOther " &
-                                                   "FROM tblSubscriber s LEFT JOIN tblInsurance i ON i.lngInsuranceID = s.lngInsuranceID " &
-                                                   "WHERE s.lngPatientID = @p0 ORDER BY s.lngLevel", PatientID)
-                    m_dtInsurance.TableName = "tblSubscriber"
+                    m_dtInsurance = ChartSql.TableToEdit("tblSubscriber", "SELECT s.*, i.strNumber, i.strName, i.blnGovernment, i.strAddress1, i.strState, i.strWorkOther " &
+                                                         "FROM tblSubscriber s LEFT JOIN tblInsurance i ON i.lngInsuranceID = s.lngInsuranceID " &
+                                                         "WHERE s.lngPatientID = @p0 ORDER BY s.lngLevel", PatientID)
                     With m_dtInsurance.Columns("lngSubscriberID")
                         .AutoIncrementSeed = -1
                         .AutoIncrementStep = -1

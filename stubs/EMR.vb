@@ -6,18 +6,10 @@ Option Explicit On
 
 Namespace onco.presentation.EMR
     Public Class clsEMRNodes
-        Private Shared m_dtNodes As DataTable
-        Private Shared m_strNodesOf As String
-
         ''' <summary>The chart's EMR nodes (tblEMR_Node), read once per chart database and kept: rows the program adds to it stay in it.</summary>
         Public Shared ReadOnly Property DataTable_EMR_Nodes As DataTable
             Get
-                Dim strChart As String = clsSharedMethod.IniFile & "|" & clsDataAccess.GetConnStr(clsDataAccess.enumDatabaseRef.Oncochart)
-                If m_dtNodes Is Nothing OrElse m_strNodesOf <> strChart Then
-                    m_dtNodes = clsDataAccess.GetDT(clsDataAccess.enumDatabaseRef.Oncochart, "SELECT * FROM tblEMR_Node")
-                    m_strNodesOf = strChart
-                End If
-                Return m_dtNodes
+                Return onco.business.ChartSql.Kept("tblEMR_Node", Function() clsDataAccess.GetDT(clsDataAccess.enumDatabaseRef.Oncochart, "SELECT * FROM tblEMR_Node"))
             End Get
         End Property
     End Class

@@ -54,6 +54,32 @@ Namespace onco.business
             End Using
         End Function
 
+        Private ReadOnly m_dctKept As New Dictionary(Of String, DataTable)(StringComparer.OrdinalIgnoreCase)
+
+        ''' <summary>The kept table pName of the chart database in use (whose connection string may be relative to the INI).</summary>
+        Private Function KeptKey(pName As String) As String
+            Return clsSharedMethod.IniFile & "|" & clsDataAccess.GetConnStr(clsDataAccess.enumDatabaseRef.Oncochart) & "|" & pName
+        End Function
+
+        ''' <summary>A table read by pRead once per chart database and kept (rows the program adds to it stay in it) until Forget.</summary>
+        Friend Function Kept(pName As String, pRead As Func(Of DataTable)) As DataTable
+            SyncLock m_dctKept
+                Dim dt As DataTable = Nothing
+                If Not m_dctKept.TryGetValue(KeptKey(pName), dt) Then
+                    dt = pRead()
+                    m_dctKept(KeptKey(pName)) = dt
+                End If
+                Return dt
+            End SyncLock
+        End Function
+
+        ''' <summary>The kept table pName is read again at its next use.</summary>
+        Friend Sub Forget(pName As String)
+            SyncLock m_dctKept
+                m_dctKept.Remove(KeptKey(pName))
+            End SyncLock
+        End Sub
+
         ''' <summary>The first row pSQL reads, Nothing when it reads none.</summary>
         Friend Function FirstRow(pSQL As String, ParamArray pArgs() As Object) As DataRow
             Dim dt As DataTable = Table(pSQL, pArgs)

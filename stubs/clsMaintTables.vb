@@ -8,24 +8,13 @@ Namespace onco.data
     ''' tblResource_Procedure) are read once and kept until refreshed; the look-up tables are read on each use.
     ''' </summary>
     Public Class clsMaintTables
-        Private Shared ReadOnly m_dctKept As New Dictionary(Of String, DataTable)(StringComparer.OrdinalIgnoreCase)
-
         Private Shared Function ReadTable(pTable As String) As DataTable
             Dim dt As DataTable = onco.business.ChartSql.Table("SELECT * FROM " & pTable)
             dt.TableName = pTable
             Return dt
         End Function
-        ''' <summary>The kept copy of a table of the chart database in use (one per chart database).</summary>
         Private Shared Function KeptTable(pTable As String) As DataTable
-            Dim strKey As String = clsDataAccess.GetConnStr(clsDataAccess.enumDatabaseRef.Oncochart) & "|" & pTable
-            SyncLock m_dctKept
-                Dim dt As DataTable = Nothing
-                If Not m_dctKept.TryGetValue(strKey, dt) Then
-                    dt = onco.business.ChartSql.TableToEdit(pTable, "SELECT * FROM " & pTable)
-                    m_dctKept(strKey) = dt
-                End If
-                Return dt
-            End SyncLock
+            Return onco.business.ChartSql.Kept(pTable, Function() onco.business.ChartSql.TableToEdit(pTable, "SELECT * FROM " & pTable))
         End Function
 
         Public Shared ReadOnly Property tblResource_Procedure As DataTable
@@ -64,9 +53,7 @@ Namespace onco.data
         End Sub
         ''' <summary>Reads tblResource_Procedure again at its next use.</summary>
         Public Shared Sub tblResource_Procedure_Refresh()
-            SyncLock m_dctKept
-                m_dctKept.Remove(clsDataAccess.GetConnStr(clsDataAccess.enumDatabaseRef.Oncochart) & "|tblResource_Procedure")
-            End SyncLock
+            onco.business.ChartSql.Forget("tblResource_Procedure")
         End Sub
         Public Shared Sub tblSchedule_Clean() : End Sub
     End Class

@@ -1,5 +1,5 @@
 ' Stand-in for onco.business.clsCourse and clsCourseManager: a patient's courses, one tblStage row each (the vendor library
-' cannot be had here). ChartSql below is the stand-in's own helper: parameterised SQL on the chart database.
+' cannot be had here). ChartSql below is the stand-ins' own helper: parameterised SQL on the chart database.
 Option Strict Off
 Option Explicit On
 
@@ -8,7 +8,10 @@ Imports Mono.Data.Sqlite
 
 Namespace onco.business
 
-    ''' <summary>Stand-in only: parameterised statements (@p0, @p1, …) on the chart database for the business stand-ins.</summary>
+    ''' <summary>
+    ''' Stand-in only: parameterised statements (@p0, @p1, …) on the chart database for the stand-ins, and the chart tables
+    ''' they hand the program to edit (TableToEdit, SaveOwnedRows) or keep (Kept).
+    ''' </summary>
     Friend Module ChartSql
         Friend Function Open() As SqliteConnection
             ' A first read through the data access stand-in creates a missing chart database from its script.

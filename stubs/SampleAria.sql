@@ -9,9 +9,9 @@ CREATE TABLE Patient (PatientSer INTEGER PRIMARY KEY, PatientId VARCHAR(25) COLL
     SSN VARCHAR(11), Sex VARCHAR(16) COLLATE NOCASE, DateOfBirth DATETIME, CreationDate DATETIME, LastName VARCHAR(64) COLLATE NOCASE,
     FirstName VARCHAR(64) COLLATE NOCASE, MiddleName VARCHAR(64) COLLATE NOCASE, NameSuffix VARCHAR(16), PatientType VARCHAR(32) COLLATE NOCASE,
     HomePhone VARCHAR(32), WorkPhone VARCHAR(32), HstryDateTime DATETIME, HstryTaskName VARCHAR(64), HstryUserName VARCHAR(64));
-CREATE TABLE Address (AddressSer INTEGER PRIMARY KEY, AddressType VARCHAR(32), AddressLine1 VARCHAR(64), AddressLine2 VARCHAR(64),
+CREATE TABLE Address (AddressSer INTEGER PRIMARY KEY, AddressLine1 VARCHAR(64), AddressLine2 VARCHAR(64),
     AddressLine3 VARCHAR(64), CityOrTownship VARCHAR(64), StateOrProvince VARCHAR(64), PostalCode VARCHAR(16), Country VARCHAR(64),
-    PhoneNumber1 VARCHAR(32), PhoneNumber2 VARCHAR(32), FaxNumber VARCHAR(32), EMailAddress VARCHAR(64), HstryDateTime DATETIME);
+    PhoneNumber1 VARCHAR(32), PhoneNumber2 VARCHAR(32), EMailAddress VARCHAR(64), HstryDateTime DATETIME);
 CREATE TABLE PatientAddress (PatientSer INT, AddressSer INT, PrimaryFlag BIT, HstryDateTime DATETIME);
 CREATE TABLE Payor (PayorSer INTEGER PRIMARY KEY, CompanyName VARCHAR(64), PlanNumber VARCHAR(32), StreetAddress1 VARCHAR(64),
     StreetAddress2 VARCHAR(64), City VARCHAR(64), State VARCHAR(32), PostalCode VARCHAR(16), Phone VARCHAR(32), EffectiveDate DATETIME,
@@ -23,7 +23,7 @@ CREATE TABLE PatientParticular (PatientSer INT, MaritalStatus VARCHAR(32));
 CREATE TABLE PatientDepartment (PatientSer INT, DepartmentSer INT);
 CREATE TABLE PointOfContact (PatientSer INT, AddressSer INT);
 CREATE TABLE PatientActuals (PatientSer INT, InPatientFlag BIT);
-CREATE TABLE Resource (ResourceSer INTEGER PRIMARY KEY, ResourceType VARCHAR(32), HstryDateTime DATETIME);
+CREATE TABLE Resource (ResourceSer INTEGER PRIMARY KEY, HstryDateTime DATETIME);
 CREATE TABLE ResourceAddress (ResourceSer INT, AddressSer INT);
 CREATE TABLE Doctor (ResourceSer INTEGER PRIMARY KEY, DoctorId VARCHAR(25) COLLATE NOCASE, LastName VARCHAR(64), FirstName VARCHAR(64),
     MiddleName VARCHAR(64), NameSuffix VARCHAR(16), AliasName VARCHAR(64), Specialty VARCHAR(64), OncologistFlag BIT);
@@ -32,7 +32,7 @@ CREATE TABLE Machine (ResourceSer INTEGER PRIMARY KEY, MachineId VARCHAR(25) COL
     MachineSerialNo VARCHAR(32), MachineScale VARCHAR(32), AliasName VARCHAR(64));
 CREATE TABLE Staff (ResourceSer INTEGER PRIMARY KEY, StaffId VARCHAR(25) COLLATE NOCASE, AliasName VARCHAR(64), LastName VARCHAR(64), FirstName VARCHAR(64));
 CREATE TABLE Auxiliary (ResourceSer INTEGER PRIMARY KEY, AuxiliaryId VARCHAR(25) COLLATE NOCASE, AuxiliaryName VARCHAR(64));
-CREATE TABLE Venue (ResourceSer INTEGER PRIMARY KEY, VenueId VARCHAR(25) COLLATE NOCASE, VenueName VARCHAR(64));
+CREATE TABLE Venue (ResourceSer INTEGER PRIMARY KEY, VenueName VARCHAR(64));
 
 -- Courses, plans, sessions and treatment history
 CREATE TABLE Course (CourseSer INTEGER PRIMARY KEY, PatientSer INT, CourseId VARCHAR(16) COLLATE NOCASE, ClinicalStatus VARCHAR(16),
@@ -88,7 +88,7 @@ CREATE TABLE ActivityInstance (ActivityInstanceSer INTEGER PRIMARY KEY, Activity
     HstryDateTime DATETIME);
 CREATE TABLE ScheduledActivity (ScheduledActivitySer INTEGER PRIMARY KEY, ActivityInstanceSer INT, PatientSer INT,
     ScheduledActivityCode VARCHAR(32) COLLATE NOCASE, ObjectStatus VARCHAR(16) COLLATE NOCASE, ScheduledStartTime DATETIME,
-    ScheduledEndTime DATETIME, ActualStartDate DATETIME, ActualEndDate DATETIME, ActivityNote VARCHAR(254), UID VARCHAR(64), HstryDateTime DATETIME);
+    ScheduledEndTime DATETIME, ActualStartDate DATETIME, ActivityNote VARCHAR(254), UID VARCHAR(64), HstryDateTime DATETIME);
 CREATE TABLE ActivitySession (ScheduledActivitySer INT, SessionSer INT);
 CREATE TABLE ActivityCapture (ActivityCaptureSer INTEGER PRIMARY KEY, ActivityInstanceSer INT, CourseSer INT,
     AttendingOncologistSer INT, ResourceSer INT, DepartmentSer INT, ObjectStatus VARCHAR(16), HstryDateTime DATETIME);
@@ -117,11 +117,11 @@ INSERT INTO Patient VALUES
  (3, 'ARIA003', 'MRN1003', '', 'Female', '1970-07-21 00:00:00', '2024-01-08 10:05:00', 'Brown', 'Clara', NULL, NULL, 'ActivePatient', '555-203-1111', NULL, datetime('now', 'localtime', '-10 days'), 'Registration', 'jdoe'),
  (4, 'ARIA004', 'MRN1004', '345-67-8901', 'Male', '1962-01-30 00:00:00', '2024-02-19 08:30:00', 'Davis', 'Daniel', 'K', NULL, 'ActivePatient', '555-204-1111', '555-204-2222', datetime('now', 'localtime', '-5 days'), 'Registration', 'jdoe');
 INSERT INTO Address VALUES
- (11, 'Home', '12 Elm Street', 'Apt 4', NULL, 'Springfield', 'Illinois', '62701', 'USA', '555-201-1111', NULL, NULL, 'anna.smith@example.org', datetime('now', 'localtime', '-20 days')),
- (12, 'Home', '400 Oak Avenue', NULL, NULL, 'Riverton', 'Wyoming', '82501', 'USA', '555-202-1111', NULL, NULL, NULL, datetime('now', 'localtime', '-15 days')),
- (13, 'Home', '9 Birch Road', NULL, NULL, 'Lakeside', 'California', '92040', 'USA', '555-203-1111', NULL, NULL, NULL, datetime('now', 'localtime', '-10 days')),
- (14, 'Home', '77 Pine Lane', 'Unit B', NULL, 'Hillsboro', 'Oregon', '97123', 'USA', '555-204-1111', NULL, NULL, 'dan.davis@example.org', datetime('now', 'localtime', '-5 days')),
- (15, 'Office', '1 Cancer Center Drive', 'Suite 100', NULL, 'Springfield', 'IL', '62702', 'USA', '555-300-1000', NULL, '555-300-1001', NULL, '2023-01-01 00:00:00');
+ (11, '12 Elm Street', 'Apt 4', NULL, 'Springfield', 'Illinois', '62701', 'USA', '555-201-1111', NULL, 'anna.smith@example.org', datetime('now', 'localtime', '-20 days')),
+ (12, '400 Oak Avenue', NULL, NULL, 'Riverton', 'Wyoming', '82501', 'USA', '555-202-1111', NULL, NULL, datetime('now', 'localtime', '-15 days')),
+ (13, '9 Birch Road', NULL, NULL, 'Lakeside', 'California', '92040', 'USA', '555-203-1111', NULL, NULL, datetime('now', 'localtime', '-10 days')),
+ (14, '77 Pine Lane', 'Unit B', NULL, 'Hillsboro', 'Oregon', '97123', 'USA', '555-204-1111', NULL, 'dan.davis@example.org', datetime('now', 'localtime', '-5 days')),
+ (15, '1 Cancer Center Drive', 'Suite 100', NULL, 'Springfield', 'IL', '62702', 'USA', '555-300-1000', NULL, NULL, '2023-01-01 00:00:00');
 INSERT INTO PatientAddress VALUES (1, 11, 1, datetime('now', 'localtime', '-20 days')), (2, 12, 1, datetime('now', 'localtime', '-15 days')),
  (3, 13, 1, datetime('now', 'localtime', '-10 days')), (4, 14, 1, datetime('now', 'localtime', '-5 days'));
 INSERT INTO Payor VALUES (51, 'Medicare Part B', 'MCB-01', 'PO Box 100', NULL, 'Baltimore', 'MD', '21235', '800-633-4227', '2020-01-01 00:00:00', NULL, 'Active'),
@@ -132,8 +132,8 @@ INSERT INTO Employer VALUES (1, 'Retired'), (2, 'Acme Corp');
 INSERT INTO PatientParticular VALUES (1, 'Married'), (2, 'Widowed'), (3, 'Single'), (4, 'Married');
 INSERT INTO PatientDepartment VALUES (1, 1), (2, 1), (3, 1), (4, 1);
 INSERT INTO PatientActuals VALUES (1, 0), (2, 1), (3, 0), (4, 0);
-INSERT INTO Resource VALUES (101, 'Doctor', '2023-01-01 00:00:00'), (102, 'Doctor', '2023-01-01 00:00:00'), (201, 'Machine', '2023-01-01 00:00:00'),
- (202, 'Machine', '2023-01-01 00:00:00'), (301, 'Staff', '2023-01-01 00:00:00'), (401, 'Auxiliary', '2023-01-01 00:00:00');
+INSERT INTO Resource VALUES (101, '2023-01-01 00:00:00'), (102, '2023-01-01 00:00:00'), (201, '2023-01-01 00:00:00'),
+ (202, '2023-01-01 00:00:00'), (301, '2023-01-01 00:00:00'), (401, '2023-01-01 00:00:00');
 INSERT INTO ResourceAddress VALUES (101, 15), (102, 15);
 INSERT INTO Doctor VALUES (101, 'DRGRAY', 'Gray', 'Helen', NULL, NULL, 'Dr. Gray MD', 'Radiation Oncology', 1),
  (102, 'DRWHITE', 'White', 'Peter', 'J', NULL, 'Dr. White DO', 'Internal Medicine', 0);
@@ -222,15 +222,15 @@ INSERT INTO ActivityInstance VALUES
  (1102, 911, 1, 'Active', datetime('now', 'localtime', '-1 hours')),
  (1103, 913, 1, 'Active', datetime('now', 'localtime', '-1 days'));
 INSERT INTO ScheduledActivity VALUES
- (1001, 1001, 1, 'Completed', 'Active', datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours'), datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+15 minutes'), datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+5 minutes'), datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+20 minutes'), NULL, 'UID-1001', datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+20 minutes')),
- (1002, 1002, 1, 'Completed', 'Active', datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours'), datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours', '+15 minutes'), datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours', '+5 minutes'), datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours', '+20 minutes'), NULL, 'UID-1002', datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours', '+20 minutes')),
- (1003, 1003, 2, 'Completed', 'Active', datetime('now', 'localtime', '-2 days', 'start of day', '+10 hours'), datetime('now', 'localtime', '-2 days', 'start of day', '+10 hours', '+15 minutes'), datetime('now', 'localtime', '-2 days', 'start of day', '+10 hours', '+10 minutes'), datetime('now', 'localtime', '-2 days', 'start of day', '+10 hours', '+25 minutes'), NULL, 'UID-1003', datetime('now', 'localtime', '-2 days', 'start of day', '+10 hours', '+25 minutes')),
- (1004, 1004, 1, 'Cancelled', 'Active', datetime('now', 'localtime', '-2 days', 'start of day', '+9 hours'), datetime('now', 'localtime', '-2 days', 'start of day', '+9 hours', '+15 minutes'), NULL, NULL, 'Machine down', 'UID-1004', datetime('now', 'localtime', '-2 days', 'start of day', '+9 hours')),
- (1005, 1005, 2, 'Completed', 'Active', datetime('now', 'localtime', '-1 days', 'start of day', '+10 hours'), datetime('now', 'localtime', '-1 days', 'start of day', '+10 hours', '+15 minutes'), datetime('now', 'localtime', '-1 days', 'start of day', '+10 hours', '+10 minutes'), datetime('now', 'localtime', '-1 days', 'start of day', '+10 hours', '+25 minutes'), NULL, 'UID-1005', datetime('now', 'localtime', '-1 days', 'start of day', '+10 hours', '+25 minutes')),
- (1006, 1006, 1, 'Completed', 'Active', datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+15 minutes'), datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+25 minutes'), datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+15 minutes'), datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+25 minutes'), NULL, 'UID-1006', datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+25 minutes')),
- (1101, 1101, 1, 'Open', 'Active', datetime('now', 'localtime', '+1 days', 'start of day', '+9 hours'), datetime('now', 'localtime', '+1 days', 'start of day', '+9 hours', '+15 minutes'), NULL, NULL, NULL, 'UID-1101', datetime('now', 'localtime', '-1 days')),
- (1102, 1102, 2, 'Open', 'Active', datetime('now', 'localtime', '+2 days', 'start of day', '+14 hours'), datetime('now', 'localtime', '+2 days', 'start of day', '+14 hours', '+15 minutes'), NULL, NULL, 'Moved from 10:00 on request', 'UID-1102', datetime('now', 'localtime', '-1 hours')),
- (1103, 1103, 4, 'Open', 'Active', datetime('now', 'localtime', '+1 days', 'start of day', '+11 hours'), datetime('now', 'localtime', '+1 days', 'start of day', '+12 hours'), NULL, NULL, 'New patient', 'UID-1103', datetime('now', 'localtime', '-1 days'));
+ (1001, 1001, 1, 'Completed', 'Active', datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours'), datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+15 minutes'), datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+5 minutes'), NULL, 'UID-1001', datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+20 minutes')),
+ (1002, 1002, 1, 'Completed', 'Active', datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours'), datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours', '+15 minutes'), datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours', '+5 minutes'), NULL, 'UID-1002', datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours', '+20 minutes')),
+ (1003, 1003, 2, 'Completed', 'Active', datetime('now', 'localtime', '-2 days', 'start of day', '+10 hours'), datetime('now', 'localtime', '-2 days', 'start of day', '+10 hours', '+15 minutes'), datetime('now', 'localtime', '-2 days', 'start of day', '+10 hours', '+10 minutes'), NULL, 'UID-1003', datetime('now', 'localtime', '-2 days', 'start of day', '+10 hours', '+25 minutes')),
+ (1004, 1004, 1, 'Cancelled', 'Active', datetime('now', 'localtime', '-2 days', 'start of day', '+9 hours'), datetime('now', 'localtime', '-2 days', 'start of day', '+9 hours', '+15 minutes'), NULL, 'Machine down', 'UID-1004', datetime('now', 'localtime', '-2 days', 'start of day', '+9 hours')),
+ (1005, 1005, 2, 'Completed', 'Active', datetime('now', 'localtime', '-1 days', 'start of day', '+10 hours'), datetime('now', 'localtime', '-1 days', 'start of day', '+10 hours', '+15 minutes'), datetime('now', 'localtime', '-1 days', 'start of day', '+10 hours', '+10 minutes'), NULL, 'UID-1005', datetime('now', 'localtime', '-1 days', 'start of day', '+10 hours', '+25 minutes')),
+ (1006, 1006, 1, 'Completed', 'Active', datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+15 minutes'), datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+25 minutes'), datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+15 minutes'), NULL, 'UID-1006', datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+25 minutes')),
+ (1101, 1101, 1, 'Open', 'Active', datetime('now', 'localtime', '+1 days', 'start of day', '+9 hours'), datetime('now', 'localtime', '+1 days', 'start of day', '+9 hours', '+15 minutes'), NULL, NULL, 'UID-1101', datetime('now', 'localtime', '-1 days')),
+ (1102, 1102, 2, 'Open', 'Active', datetime('now', 'localtime', '+2 days', 'start of day', '+14 hours'), datetime('now', 'localtime', '+2 days', 'start of day', '+14 hours', '+15 minutes'), NULL, 'Moved from 10:00 on request', 'UID-1102', datetime('now', 'localtime', '-1 hours')),
+ (1103, 1103, 4, 'Open', 'Active', datetime('now', 'localtime', '+1 days', 'start of day', '+11 hours'), datetime('now', 'localtime', '+1 days', 'start of day', '+12 hours'), NULL, 'New patient', 'UID-1103', datetime('now', 'localtime', '-1 days'));
 INSERT INTO ActivitySession VALUES (1001, 501), (1004, 502), (1002, 503), (1003, 504), (1005, 505), (1006, 501);
 INSERT INTO ActivityCapture VALUES
  (1201, 1001, 11, 101, 201, 1, 'Active', datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours', '+20 minutes')),
@@ -260,7 +260,7 @@ INSERT INTO Session VALUES (506, 15, 1, 'Completed', NULL, datetime('now', 'loca
 INSERT INTO ActivityInstance VALUES (1007, 911, 1, 'Active', datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+20 minutes')),
  (1008, 913, 1, 'Active', datetime('now', 'localtime'));
 INSERT INTO ScheduledActivity VALUES
- (1007, 1007, 3, 'Completed', 'Active', datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours'), datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+15 minutes'), datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+5 minutes'), datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+20 minutes'), NULL, 'UID-1007', datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+20 minutes'));
+ (1007, 1007, 3, 'Completed', 'Active', datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours'), datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+15 minutes'), datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+5 minutes'), NULL, 'UID-1007', datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+20 minutes'));
 INSERT INTO ActivitySession VALUES (1007, 506);
 INSERT INTO ActivityCapture VALUES (1207, 1007, 15, 101, 201, 1, 'Active', datetime('now', 'localtime', '-1 days', 'start of day', '+11 hours', '+20 minutes')),
  (1208, 1008, 13, 101, 101, 1, 'Active', datetime('now', 'localtime'));
@@ -271,6 +271,6 @@ INSERT INTO ActInstProcCode VALUES
 -- Schedule pull: Smith's appointment 1104 on Linac 1 was deleted in the RV; the pull makes it already cancelled.
 INSERT INTO ActivityInstance VALUES (1104, 911, 1, 'Active', datetime('now', 'localtime', '-2 hours'));
 INSERT INTO ScheduledActivity VALUES
- (1104, 1104, 1, 'Open', 'Deleted', datetime('now', 'localtime', '+3 days', 'start of day', '+10 hours'), datetime('now', 'localtime', '+3 days', 'start of day', '+10 hours', '+15 minutes'), NULL, NULL, 'Deleted on request', 'UID-1104', datetime('now', 'localtime', '-2 hours'));
+ (1104, 1104, 1, 'Open', 'Deleted', datetime('now', 'localtime', '+3 days', 'start of day', '+10 hours'), datetime('now', 'localtime', '+3 days', 'start of day', '+10 hours', '+15 minutes'), NULL, 'Deleted on request', 'UID-1104', datetime('now', 'localtime', '-2 hours'));
 INSERT INTO Attendee VALUES (1104, 201, datetime('now', 'localtime', '-2 hours'));
 INSERT INTO PatientLocation VALUES (1104, 201, datetime('now', 'localtime', '-2 hours'));

@@ -22,7 +22,7 @@ CREATE TABLE Admin (ADM_ID INTEGER PRIMARY KEY, ADM_Set_ID INT, Pat_ID1 INT, Gen
     Emg_FName VARCHAR(40), Emg_LName VARCHAR(40), Emg_Relate VARCHAR(20), Emg_Adr1 VARCHAR(40), Emg_Adr2 VARCHAR(40), Emg_City VARCHAR(40),
     Emg_State VARCHAR(20), Emg_Postal VARCHAR(10), Emg_Country VARCHAR(20), Emg_Home_Phone VARCHAR(20), Emg_Home_Phone_Ex VARCHAR(6),
     Emg_Work_Phone VARCHAR(20), Emg_Work_Phone_Ex VARCHAR(6), Emg_CellPhone VARCHAR(20), Emg_Fax VARCHAR(20), Emg_Pager VARCHAR(20),
-    Emg_EMail VARCHAR(60), Emg_Occupat VARCHAR(40), Emg_Employer VARCHAR(40),
+    Emg_EMail VARCHAR(60),
     Kin_FName VARCHAR(40), Kin_LName VARCHAR(40), Kin_Relate VARCHAR(20), Kin_Adr1 VARCHAR(40), Kin_Adr2 VARCHAR(40), Kin_City VARCHAR(40),
     Kin_State VARCHAR(20), Kin_Postal VARCHAR(10), Kin_Country VARCHAR(20), Kin_Home_Phone VARCHAR(20), Kin_Home_Phone_Ex VARCHAR(6),
     Kin_Work_Phone VARCHAR(20), Kin_Work_Phone_Ex VARCHAR(6), Kin_CellPhone VARCHAR(20), Kin_Fax VARCHAR(20), Kin_Pager VARCHAR(20),
@@ -38,7 +38,7 @@ CREATE TABLE IDENT (IDENT_ID INTEGER PRIMARY KEY, IDENT_Set_ID INT, Version INT,
 CREATE TABLE AdmDept (ADE_ID INTEGER PRIMARY KEY, ADE_Set_Id INT, Version INT, Pat_ID1 INT, Inst_ID INT, Status INT, Note_Id INT,
     Create_Date DATE, Create_Time TIME, Create_Id INT, Edit_Date DATE, Edit_Time TIME, Edit_Id INT, Reserved VARCHAR(10));
 CREATE TABLE Accounts (ACC_ID INTEGER PRIMARY KEY, Pat_ID1 INT, Account_Number VARCHAR(20), Create_DtTm DATETIME);
-CREATE TABLE Pat_Pay (PPY_ID INTEGER PRIMARY KEY, Pat_ID1 INT, Payer_Name VARCHAR(40));
+CREATE TABLE Pat_Pay (PPY_ID INTEGER PRIMARY KEY, Pat_ID1 INT);
 CREATE TABLE External (External_ID INTEGER PRIMARY KEY, PNP_ID INT, Last_Name VARCHAR(40), First_Name VARCHAR(40), Mdl_Initial VARCHAR(1),
     Suffix VARCHAR(10), Adr1 VARCHAR(40), Adr2 VARCHAR(40), City VARCHAR(40), State_Province VARCHAR(20), Postal VARCHAR(10), Country VARCHAR(20),
     Work_Phone VARCHAR(20), Fax VARCHAR(20), CellPhone VARCHAR(20), Email VARCHAR(60), Specialty VARCHAR(40), Degree VARCHAR(10));
@@ -54,7 +54,7 @@ CREATE TABLE Site (SIT_ID INTEGER PRIMARY KEY, SIT_SET_ID INT, Version INT, Pat_
     Start_Date DATE, Last_Date DATE, Create_Date DATE, Create_Time TIME, Edit_Date DATE, Edit_Time TIME, Edit_DtTm DATETIME, Status INT);
 CREATE TABLE TxField (FLD_ID INTEGER PRIMARY KEY, FLD_SET_ID INT, Version INT, Pat_ID1 INT, Course_ID INT, Site_ID INT, SIT_Set_ID INT,
     Field_ID INT, Field_Name VARCHAR(40), Machine_ID INT, Type VARCHAR(10), Modality VARCHAR(10), Energy INT, Mu FLOAT, Mlc INT, MLC_Points INT,
-    Fractions_Tx INT, Start_Date DATE, Start_Time TIME, Start_DtTm DATETIME, Last_Tx_Date DATE, Last_Tx_Time TIME, Last_Tx_DtTm DATETIME,
+    Fractions_Tx INT, Start_Date DATE, Start_DtTm DATETIME, Last_Tx_Date DATE, Last_Tx_Time TIME, Last_Tx_DtTm DATETIME,
     Create_Date DATE, Create_Time TIME, Edit_Date DATE, Edit_Time TIME, Edit_DtTm DATETIME, Status INT);
 CREATE TABLE CPT (PRS_ID INTEGER PRIMARY KEY, CPT_Code VARCHAR(10), HSP_Code VARCHAR(20) COLLATE NOCASE, Description VARCHAR(60));
 CREATE TABLE Charge (CHG_ID INTEGER PRIMARY KEY, Pat_ID1 INT, PRS_ID INT, HSP_Code VARCHAR(20) COLLATE NOCASE,
@@ -70,7 +70,7 @@ CREATE TABLE Schedule (Sch_Id INTEGER PRIMARY KEY, Sch_Set_Id INT, Version INT, 
     Status VARCHAR(20) COLLATE NOCASE, SchStatus_Hist_SD VARCHAR(2), Suppressed BIT, Edit_Date DATE, Edit_Time TIME, Edit_DtTm DATETIME);
 CREATE TABLE Prompt (Enum INT, Text VARCHAR(40), PGroup VARCHAR(10) COLLATE NOCASE);
 CREATE TABLE [Object] (OBJ_ID INTEGER PRIMARY KEY, Pat_ID1 INT, Version INT, Filenum INT, Plan_Name VARCHAR(40), Plan_Description VARCHAR(254),
-    DocType INT, TotalLines INT, Encounter_DtTm DATETIME, EncounterDtTm DATETIME);
+    DocType INT, TotalLines INT, Encounter_DtTm DATETIME);
 CREATE TABLE ObjFilenames (OFN_ID INTEGER PRIMARY KEY, OBJ_ID INT, PageNumber INT, eSCANFilename VARCHAR(254));
 CREATE VIEW vw_Patient AS SELECT p.Pat_ID1, p.Last_Name, p.First_Name, i.IDA, i.IDB FROM Patient p LEFT JOIN IDENT i ON i.Pat_ID1 = p.Pat_ID1 AND i.Version = 0;
 
@@ -111,7 +111,7 @@ INSERT INTO AdmDept (ADE_ID, ADE_Set_Id, Version, Pat_ID1, Inst_ID, Status, Crea
  (31, 31, 0, 1, 1, 1, '2024-01-10', '2024-01-10'), (32, 32, 0, 2, 1, 1, '2024-02-02', '2024-02-02'),
  (33, 33, 0, 3, 1, 1, '2024-03-05', '2024-03-05'), (34, 34, 0, 4, 1, 1, '2024-04-12', '2024-04-12');
 INSERT INTO Accounts VALUES (41, 1, 'A-10001', '2024-01-10 08:05:00'), (42, 2, 'A-10002', '2024-02-02 10:35:00'), (44, 4, 'A-10004', '2024-04-12 09:50:00');
-INSERT INTO Pat_Pay VALUES (51, 1, 'Medicare'), (52, 2, 'Aetna');
+INSERT INTO Pat_Pay VALUES (51, 1), (52, 2);
 INSERT INTO External VALUES (601, 601, 'Baker', 'Laura', 'M', NULL, '9 Clinic Way', NULL, 'Madison', 'WI', '53705', 'USA', '555-600-1000', '555-600-1001', NULL, 'lbaker@example.org', 'Family Medicine', 'MD');
 INSERT INTO Ext_ID VALUES (601, 'NPI', '1234567893');
 INSERT INTO Staff (Staff_ID, STF_Set_ID, Version, PNP_ID, Initials, User_Name, Code, Last_Name, First_Name, Type, Deleted, Status_inactive, Edit_Date, Status) VALUES
@@ -124,10 +124,10 @@ INSERT INTO Site (SIT_ID, SIT_SET_ID, Version, Pat_ID1, Course_ID, Site_ID, Site
  (91, 91, 0, 1, 1, 1, 'Right breast', 'IMRT', 'X', 6, 200, 5000, 25, 400, 2, date('now', 'localtime', '-3 days'), date('now', 'localtime', '-1 days'), datetime('now', 'localtime', '-1 days'), 1),
  (92, 92, 0, 2, 1, 1, 'Prostate', 'IMRT', 'X', 10, 200, 7800, 39, 400, 2, date('now', 'localtime', '-2 days'), date('now', 'localtime', '-1 days'), datetime('now', 'localtime', '-1 days'), 1);
 INSERT INTO TxField (FLD_ID, FLD_SET_ID, Version, Pat_ID1, Course_ID, Site_ID, SIT_Set_ID, Field_ID, Field_Name, Machine_ID, Type, Modality, Energy,
-    Mu, Mlc, MLC_Points, Fractions_Tx, Start_Date, Start_Time, Start_DtTm, Last_Tx_Date, Last_Tx_Time, Last_Tx_DtTm, Edit_Date, Edit_DtTm, Status) VALUES
- (101, 101, 0, 1, 1, 1, 91, 1, 'RB Med', 801, 'Static', 'X', 6, 110, 1, 40, 2, date('now', 'localtime', '-3 days'), '09:00:00', datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours'), date('now', 'localtime', '-1 days'), '09:10:00', datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours', '+10 minutes'), date('now', 'localtime', '-1 days'), datetime('now', 'localtime', '-1 days'), 1),
- (102, 102, 0, 1, 1, 1, 91, 2, 'RB Lat', 801, 'Static', 'X', 6, 108, 1, 40, 2, date('now', 'localtime', '-3 days'), '09:00:00', datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours'), date('now', 'localtime', '-1 days'), '09:12:00', datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours', '+12 minutes'), date('now', 'localtime', '-1 days'), datetime('now', 'localtime', '-1 days'), 1),
- (103, 103, 0, 2, 1, 1, 92, 1, 'Arc 1', 802, 'Arc', 'X', 10, 450, 1, 120, 2, date('now', 'localtime', '-2 days'), '10:00:00', datetime('now', 'localtime', '-2 days', 'start of day', '+10 hours'), date('now', 'localtime', '-1 days'), '10:15:00', datetime('now', 'localtime', '-1 days', 'start of day', '+10 hours', '+15 minutes'), date('now', 'localtime', '-1 days'), datetime('now', 'localtime', '-1 days'), 1);
+    Mu, Mlc, MLC_Points, Fractions_Tx, Start_Date, Start_DtTm, Last_Tx_Date, Last_Tx_Time, Last_Tx_DtTm, Edit_Date, Edit_DtTm, Status) VALUES
+ (101, 101, 0, 1, 1, 1, 91, 1, 'RB Med', 801, 'Static', 'X', 6, 110, 1, 40, 2, date('now', 'localtime', '-3 days'), datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours'), date('now', 'localtime', '-1 days'), '09:10:00', datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours', '+10 minutes'), date('now', 'localtime', '-1 days'), datetime('now', 'localtime', '-1 days'), 1),
+ (102, 102, 0, 1, 1, 1, 91, 2, 'RB Lat', 801, 'Static', 'X', 6, 108, 1, 40, 2, date('now', 'localtime', '-3 days'), datetime('now', 'localtime', '-3 days', 'start of day', '+9 hours'), date('now', 'localtime', '-1 days'), '09:12:00', datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours', '+12 minutes'), date('now', 'localtime', '-1 days'), datetime('now', 'localtime', '-1 days'), 1),
+ (103, 103, 0, 2, 1, 1, 92, 1, 'Arc 1', 802, 'Arc', 'X', 10, 450, 1, 120, 2, date('now', 'localtime', '-2 days'), datetime('now', 'localtime', '-2 days', 'start of day', '+10 hours'), date('now', 'localtime', '-1 days'), '10:15:00', datetime('now', 'localtime', '-1 days', 'start of day', '+10 hours', '+15 minutes'), date('now', 'localtime', '-1 days'), datetime('now', 'localtime', '-1 days'), 1);
 INSERT INTO CPT VALUES (201, '77412', 'IMRT TX', 'IMRT treatment delivery'), (202, '77417', 'PORT FILM', 'Port film'), (203, '99213', 'FOLLOW UP', 'Follow-up visit'),
  (204, '77386', 'IMRT COMPLEX', 'IMRT delivery complex');
 -- Charges: Miller's treatments of days -3 and -1 and a port film of day -3, Garcia's treatments of days -2 and -1.
@@ -161,9 +161,9 @@ INSERT INTO Schedule VALUES
 -- Documents: scanned pages of two patients (the file pull looks them up under its FilePullRootPath).
 INSERT INTO Prompt VALUES (44, 'Consult Note', 'esc7'), (45, 'Treatment Summary', 'esc7'), (46, 'Lab Report', 'esc7');
 INSERT INTO [Object] VALUES
- (1001, 1, 0, 7, 'Consult', 'Initial consultation', 44, 2, datetime('now', 'localtime', '-4 days', 'start of day', '+11 hours'), datetime('now', 'localtime', '-4 days', 'start of day', '+11 hours')),
- (1002, 1, 0, 7, 'Summary', 'Weekly treatment summary', 45, 1, datetime('now', 'localtime', '-1 days', 'start of day', '+16 hours'), datetime('now', 'localtime', '-1 days', 'start of day', '+16 hours')),
- (1003, 2, 0, 3, 'Labs', 'PSA result', 46, 1, datetime('now', 'localtime', '-2 days', 'start of day', '+8 hours'), datetime('now', 'localtime', '-2 days', 'start of day', '+8 hours'));
+ (1001, 1, 0, 7, 'Consult', 'Initial consultation', 44, 2, datetime('now', 'localtime', '-4 days', 'start of day', '+11 hours')),
+ (1002, 1, 0, 7, 'Summary', 'Weekly treatment summary', 45, 1, datetime('now', 'localtime', '-1 days', 'start of day', '+16 hours')),
+ (1003, 2, 0, 3, 'Labs', 'PSA result', 46, 1, datetime('now', 'localtime', '-2 days', 'start of day', '+8 hours'));
 INSERT INTO ObjFilenames VALUES (1101, 1001, 1, 'consult_p1.pdf'), (1102, 1001, 2, 'consult_p2.pdf'), (1103, 1002, 1, 'summary_w1.pdf'), (1104, 1003, 1, NULL);
 
 -- Schedule pull: Garcia's appointment 707 on LA2 is suppressed in the RV (edited today); the pull makes it, then cancels it.

@@ -45,7 +45,7 @@ INSERT INTO tblStage (lngStageID, lngPatientID, intCourseNumber, strStatus, lngC
         Using env As TestEnv = Start("ARIA", "PatientId", "ARIA00", "SampleAria.sql", "
 INSERT INTO ActivityInstance VALUES (1105, 911, 1, 'Active', datetime('now', 'localtime', '-1 hours'));
 INSERT INTO ScheduledActivity VALUES (1105, 1105, 3, 'Open', 'Active', datetime('now', 'localtime', '+1 days', 'start of day', '+12 hours'),
- datetime('now', 'localtime', '+1 days', 'start of day', '+12 hours', '+15 minutes'), NULL, NULL, NULL, 'UID-1105', datetime('now', 'localtime', '-1 hours'));
+ datetime('now', 'localtime', '+1 days', 'start of day', '+12 hours', '+15 minutes'), NULL, NULL, 'UID-1105', datetime('now', 'localtime', '-1 hours'));
 INSERT INTO PatientLocation VALUES (1105, 201, datetime('now', 'localtime', '-1 hours'));")
             Dim dteStart As Date = Now.AddSeconds(-1)
             Dim lstMessages As New List(Of DataTable)

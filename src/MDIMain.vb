@@ -72,7 +72,6 @@ Public Class MDIMain
             If pWorker.CancellationPending Then Exit For
             oSet.ResetCachedSettings()
             GarnoLio.Settings = oSet
-            GarnoLio.m_intCurrentRVID = oSet.RVID
             clsDataAccess.CurrentRVID = oSet.RVID
             oSet.MyBackgroundWorker = pWorker
             If oSet.Disable Then Continue For
@@ -104,7 +103,6 @@ Public Class MDIMain
             End If
         Next
         GarnoLio.GarnolioStatus = "Cycle finished " & Now.ToString("g") & "; next in " & GarnoLio.Timer_Interval \ 60000 & " min."
-        GarnoLio.m_blnStart = False
     End Sub
 
     Private Shared Sub RunJob(pSet As clsSettings, pJob As String, pSwitch As Boolean, pRoutine As Action)

@@ -27,10 +27,6 @@ INSERT INTO Charge VALUES
  (310, 1, 201, 'IMRT TX', date('now', 'localtime'), '00:01:00', datetime('now', 'localtime', 'start of day', '+1 minutes'), datetime('now', 'localtime', '-1 minutes'), 501, 1, 801, 0, 1),
  (311, 3, 201, 'IMRT TX', date('now', 'localtime'), '00:01:00', datetime('now', 'localtime', 'start of day', '+1 minutes'), datetime('now', 'localtime', '-1 minutes'), 501, 1, 801, 0, 1);"
 
-    Private Shared Function Rows(env As TestEnv, pSQL As String) As String
-        Return String.Join(",", env.Chart(pSQL).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
-    End Function
-
     <Fact>
     Public Sub MosaiqChargesBecomeTreatmentsAndEventsOnce()
         Using env As New TestEnv(INI)
@@ -43,22 +39,22 @@ INSERT INTO Charge VALUES
 
             ' Miller: treatments of days -3, -1 and today, a port film (39) of day -3 and, for the calendar-only 77386 of day -2,
             ' a calendar item (72) without a charge. Garcia's charges are inpatient: each treatment day is marked (29).
-            Assert.Equal("1:-3,1:-1,1:0,2:-2,2:-1", Rows(env, String.Format(TREATED, "dteTreatment")))
+            Assert.Equal("1:-3,1:-1,1:0,2:-2,2:-1", env.ChartList(String.Format(TREATED, "dteTreatment")))
             Dim strEvents As String = "1:1:-3,1:1:-1,1:1:0,1:39:-3,1:72:-2,2:1:-2,2:1:-1,2:29:-2,2:29:-1"
-            Assert.Equal(strEvents, Rows(env, String.Format(EVENTS, "dteService")))
-            Assert.Equal("0", Rows(env, "SELECT COUNT(*) FROM tblBillingLog WHERE strCPT = '77386'"))
-            Assert.Equal("-2,-1", Rows(env, "SELECT " & String.Format(DAY, "l.dteInpatient") & " FROM tblInpatientLocation l JOIN tblProcedureLog p " &
+            Assert.Equal(strEvents, env.ChartList(String.Format(EVENTS, "dteService")))
+            Assert.Equal("0", env.ChartList("SELECT COUNT(*) FROM tblBillingLog WHERE strCPT = '77386'"))
+            Assert.Equal("-2,-1", env.ChartList("SELECT " & String.Format(DAY, "l.dteInpatient") & " FROM tblInpatientLocation l JOIN tblProcedureLog p " &
                                        "ON p.lngProcLogID = l.lngPatientEventLogID AND p.lngProcedureID = 29 WHERE l.lngPatientID = 2 ORDER BY l.dteInpatient"))
             ' Every charge of an active course is recorded once; Wilson's (inactive course) is not.
             Const RECORDED As String = "SELECT lngCHG_ID FROM tblIMPAC_ChargeCapture_TX ORDER BY lngCHG_ID"
-            Assert.Equal("301,302,303,304,305,306,310", Rows(env, RECORDED))
-            Assert.Equal("0", Rows(env, "SELECT " & String.Format(DAY, "dteChargeCapture") & " FROM tblTX_CaptureDate WHERE lngRVID = 1"))
+            Assert.Equal("301,302,303,304,305,306,310", env.ChartList(RECORDED))
+            Assert.Equal("0", env.ChartList("SELECT " & String.Format(DAY, "dteChargeCapture") & " FROM tblTX_CaptureDate WHERE lngRVID = 1"))
 
             ' The next cycle reads today's charges again (the window starts at the capture date's midnight): none is added.
             env.RunCycle()
             Assert.Contains("The charge 310 for RV PatientID 1 was captured by GARNOLIO", env.Log())
-            Assert.Equal(strEvents, Rows(env, String.Format(EVENTS, "dteService")))
-            Assert.Equal("301,302,303,304,305,306,310", Rows(env, RECORDED))
+            Assert.Equal(strEvents, env.ChartList(String.Format(EVENTS, "dteService")))
+            Assert.Equal("301,302,303,304,305,306,310", env.ChartList(RECORDED))
         End Using
     End Sub
 

@@ -39,13 +39,13 @@ INSERT INTO tblStage (lngStageID, lngPatientID, intCourseNumber, strStatus, lngC
             env.RunCycle()
 
             ' Smith: 77385 on days -3 and -1 and a port film on day -3; Jones: 77385 on days -2 and -1; all under Dr Gray.
-            Assert.Equal("1:-3,1:-1,2:-2,2:-1", String.Join(",", env.Chart(
+            Assert.Equal("1:-3,1:-1,2:-2,2:-1", env.ChartList(
                 "SELECT lngPatientID || ':' || CAST(julianday(date(dteTreatment)) - julianday(date('now', 'localtime')) AS INT) AS d FROM tblTreatmentDay " &
-                "WHERE strCPT = '77385' AND lngPhysicianID = 1 ORDER BY lngPatientID, dteTreatment").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))))
-            Assert.Equal("1:4,39:1", String.Join(",", env.Chart("SELECT lngProcedureID || ':' || COUNT(*) FROM tblProcedureLog WHERE lngPhysicianID = 1 GROUP BY lngProcedureID ORDER BY lngProcedureID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))))
+                "WHERE strCPT = '77385' AND lngPhysicianID = 1 ORDER BY lngPatientID, dteTreatment"))
+            Assert.Equal("1:4,39:1", env.ChartList("SELECT lngProcedureID || ':' || COUNT(*) FROM tblProcedureLog WHERE lngPhysicianID = 1 GROUP BY lngProcedureID ORDER BY lngProcedureID"))
             Assert.Equal(5, Count(env, "SELECT COUNT(*) FROM tblProcedureLog"))
             ' Marked once each; the cancelled session (UID-1004) and the unknown patient's (UID-1007) are not.
-            Assert.Equal("UID-1001,UID-1002,UID-1003,UID-1005,UID-1006", String.Join(",", env.Chart("SELECT strUID FROM tblVaris_Capture_CPT ORDER BY strUID").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))))
+            Assert.Equal("UID-1001,UID-1002,UID-1003,UID-1005,UID-1006", env.ChartList("SELECT strUID FROM tblVaris_Capture_CPT ORDER BY strUID"))
             Assert.False(IsDBNull(env.Chart("SELECT dteChargeCapture FROM tblTX_CaptureDate WHERE lngRVID = 1").Rows(0)(0)))
 
             ' Again over the same window: the marked sessions add nothing.
@@ -63,7 +63,7 @@ INSERT INTO tblStage (lngStageID, lngPatientID, intCourseNumber, strStatus, lngC
             ' Smith's course 11 was mirrored with a stale stage; RV database 2 has a course 11 of its own.
             clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.Oncochart, "INSERT INTO tblTx11_Course (intCourseSer, lngRVID, lngStageID) VALUES (11, 1, 5), (11, 2, 99)")
             env.RunCycle()
-            Assert.Equal("11:1:1,11:2:99,12:1:2", String.Join(",", env.Chart("SELECT intCourseSer || ':' || lngRVID || ':' || lngStageID FROM tblTx11_Course ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))))
+            Assert.Equal("11:1:1,11:2:99,12:1:2", env.ChartList("SELECT intCourseSer || ':' || lngRVID || ':' || lngStageID FROM tblTx11_Course ORDER BY 1"))
         End Using
     End Sub
 
@@ -90,8 +90,8 @@ INSERT INTO tblStage (lngStageID, lngPatientID, intCourseNumber, strStatus, lngC
             ' Jones is an inpatient in the RV; no hospital matches, so each of his treatment days is marked at the course's centre.
             clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.Oncochart, "INSERT INTO tblInpatientHospital (lngHospitalID, strName, strID) VALUES (5, 'General Hospital', 'GH')")
             env.RunCycle()
-            Assert.Equal("-2,-1", String.Join(",", env.Chart("SELECT CAST(julianday(date(dteInpatient)) - julianday(date('now', 'localtime')) AS INT) FROM tblInpatientLocation l " &
-                "JOIN tblProcedureLog p ON p.lngProcLogID = l.lngPatientEventLogID AND p.lngProcedureID = 29 WHERE l.lngPatientID = 2 ORDER BY dteInpatient").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))))
+            Assert.Equal("-2,-1", env.ChartList("SELECT CAST(julianday(date(dteInpatient)) - julianday(date('now', 'localtime')) AS INT) FROM tblInpatientLocation l " &
+                "JOIN tblProcedureLog p ON p.lngProcLogID = l.lngPatientEventLogID AND p.lngProcedureID = 29 WHERE l.lngPatientID = 2 ORDER BY dteInpatient"))
         End Using
     End Sub
 

@@ -31,8 +31,8 @@ INSERT INTO tblStage (lngStageID, lngPatientID, intCourseNumber, strStatus, lngC
 
     ''' <summary>"key:start offset in minutes from today 00:00:canceled" of each appointment, by key.</summary>
     Private Shared Function Appointments(env As TestEnv, pKey As String) As String
-        Return String.Join(",", env.Chart(String.Format("SELECT {0} || ':' || CAST(round((julianday(dteStart) - julianday(date('now', 'localtime'))) * 1440) AS INT) || ':' || blnCanceled " &
-                                                        "FROM tblSchedule ORDER BY {0}", pKey)).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+        Return env.ChartList(String.Format("SELECT {0} || ':' || CAST(round((julianday(dteStart) - julianday(date('now', 'localtime'))) * 1440) AS INT) || ':' || blnCanceled " &
+                                           "FROM tblSchedule ORDER BY {0}", pKey))
     End Function
 
     Private Shared Function CaptureDate(env As TestEnv) As Date
@@ -59,7 +59,7 @@ INSERT INTO PatientLocation VALUES (1105, 201, datetime('now', 'localtime', '-1 
 
             ' Coming 1101 (Linac 1) and 1102 (Linac 2) once each, 1104 (deleted in the RV) already cancelled; past ones not.
             Assert.Equal("1101:1980:0,1102:3720:0,1104:4920:1", Appointments(env, "lngScheduledActivitySer"))
-            Assert.Equal("1101:1:1,1102:2:2,1104:1:1", String.Join(",", env.Chart("SELECT s.lngScheduledActivitySer || ':' || s.lngPatientID || ':' || r.lngResourceID FROM tblSchedule s JOIN tblSchedule_Resource r ON r.lngScheduleID = s.lngScheduleID ORDER BY 1").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))))
+            Assert.Equal("1101:1:1,1102:2:2,1104:1:1", env.ChartList("SELECT s.lngScheduledActivitySer || ':' || s.lngPatientID || ':' || r.lngResourceID FROM tblSchedule s JOIN tblSchedule_Resource r ON r.lngScheduleID = s.lngScheduleID ORDER BY 1"))
             Assert.Contains("Could not retrieve the patient mapping id value (strPrimaryID) [Patient Ser 3]", env.Log)
             Assert.Contains("is less than the capture end date", env.Log)
             Dim dteFirst As Date = CaptureDate(env)
@@ -90,9 +90,9 @@ UPDATE PatientLocation SET HstryDateTime = datetime('now', 'localtime') WHERE Sc
             env.RunCycle()
 
             ' Jones's treatments of days -2 and -1 and her coming appointment, all on Linac 2 (LA2).
-            Assert.Equal("1003:-2:2,1005:-1:2,1102:2:2", String.Join(",", env.Chart(
+            Assert.Equal("1003:-2:2,1005:-1:2,1102:2:2", env.ChartList(
                 "SELECT lngScheduledActivitySer || ':' || CAST(julianday(date(dteStart)) - julianday(date('now', 'localtime')) AS INT) || ':' || lngResourceID " &
-                "FROM tblSchedule ORDER BY lngScheduledActivitySer").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))))
+                "FROM tblSchedule ORDER BY lngScheduledActivitySer"))
         End Using
     End Sub
 

@@ -47,6 +47,11 @@ Public Class TestEnv
         Return clsDataAccess.GetDT(clsDataAccess.enumDatabaseRef.Oncochart, pSQL)
     End Function
 
+    ''' <summary>The first column of a chart query's rows, joined by ",".</summary>
+    Public Function ChartList(pSQL As String) As String
+        Return String.Join(",", Chart(pSQL).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+    End Function
+
     Public Function Log() As String
         Return If(File.Exists(clsSharedMethod.LogFile), File.ReadAllText(clsSharedMethod.LogFile), "")
     End Function

@@ -542,6 +542,9 @@ Partial Module modPatientPull
 #End Region
 
 
+    ''' <summary>
+    ''' this is my best effort to attempt to make sure that a state is recorded in an acceptable oncochart format
+    ''' </summary>
     Private Function TranslateStateNameToAbbr(ByVal pStateName As String) As String
         Try
 

@@ -173,10 +173,6 @@ Partial Module modPatientPull
         End Try
 
     End Sub
-    ''' <summary>
-    ''' this is my best effort to attempt to make sure that a state is recorded in an acceptable oncochart format
-    ''' </summary>
-
 
     ''' <summary>
     ''' The ID getter for this  center

@@ -85,7 +85,7 @@ Namespace onco.data
 
     Friend Module SqlDialect
         Private ReadOnly StatementWords As New HashSet(Of String)({"SELECT", "INSERT", "UPDATE", "DELETE", "IF", "BEGIN", "END", "ELSE",
-            "DECLARE", "SET", "CREATE", "DROP", "ALTER", "TRUNCATE", "PRINT", "RETURN", "EXEC", "EXECUTE", "MERGE", "WHILE"}, StringComparer.OrdinalIgnoreCase)
+            "DECLARE", "SET"}, StringComparer.OrdinalIgnoreCase)
         Private ReadOnly TypeWords As New HashSet(Of String)({"VARCHAR", "NVARCHAR", "CHAR", "NCHAR", "VARBINARY", "BINARY", "DATETIME", "DATE",
             "SMALLDATETIME", "DATETIME2", "TIME", "INT", "INTEGER", "BIGINT", "SMALLINT", "TINYINT", "FLOAT", "REAL", "DECIMAL", "NUMERIC", "MONEY",
             "BIT", "TEXT", "NTEXT"}, StringComparer.OrdinalIgnoreCase)
@@ -98,9 +98,6 @@ Namespace onco.data
         ' Words that follow a table reference and so are not its alias.
         Private ReadOnly NotAliasWords As New HashSet(Of String)({"WHERE", "JOIN", "INNER", "LEFT", "RIGHT", "FULL", "CROSS", "OUTER", "ON",
             "GROUP", "ORDER", "UNION", "HAVING", "LIMIT", "EXCEPT", "INTERSECT", "SET", "VALUES", "USING", "NATURAL"}, StringComparer.OrdinalIgnoreCase)
-        ' Functions whose result is text, for the "+" concatenation rule.
-        Private ReadOnly TextFunctions As New HashSet(Of String)({"STR", "CONCAT", "LTRIM", "RTRIM", "TRIM", "UPPER", "LOWER", "SUBSTR",
-            "SUBSTRING", "TSQL_LEFT", "TSQL_RIGHT", "REPLACE", "SPACE", "REPLICATE", "CHAR", "NCHAR"}, StringComparer.OrdinalIgnoreCase)
 
         Friend Const DATEFORMAT As String = "yyyy-MM-dd HH:mm:ss"
 
@@ -125,8 +122,7 @@ Namespace onco.data
                 End If
                 Dim intStart As Integer = i
                 Dim eKind As SqlTokenKind
-                If c = "'"c OrElse ((c = "N"c OrElse c = "n"c) AndAlso i + 1 < n AndAlso pSQL(i + 1) = "'"c) Then
-                    If c <> "'"c Then i += 1 : intStart = i
+                If c = "'"c Then
                     i += 1
                     Dim blnClosed As Boolean = False
                     While i < n
@@ -146,7 +142,6 @@ Namespace onco.data
                     i = j + 1 : eKind = SqlTokenKind.QIdent
                 ElseIf c = "@"c Then
                     i += 1
-                    If i < n AndAlso pSQL(i) = "@"c Then i += 1
                     While i < n AndAlso (Char.IsLetterOrDigit(pSQL(i)) OrElse pSQL(i) = "_"c)
                         i += 1
                     End While
@@ -155,21 +150,15 @@ Namespace onco.data
                     While i < n AndAlso (Char.IsDigit(pSQL(i)) OrElse pSQL(i) = "."c)
                         i += 1
                     End While
-                    If i + 1 < n AndAlso (pSQL(i) = "e"c OrElse pSQL(i) = "E"c) AndAlso (Char.IsDigit(pSQL(i + 1)) OrElse ((pSQL(i + 1) = "-"c OrElse pSQL(i + 1) = "+"c) AndAlso i + 2 < n AndAlso Char.IsDigit(pSQL(i + 2)))) Then
-                        i += 2
-                        While i < n AndAlso Char.IsDigit(pSQL(i))
-                            i += 1
-                        End While
-                    End If
                     eKind = SqlTokenKind.Number
-                ElseIf Char.IsLetter(c) OrElse c = "_"c OrElse c = "#"c Then
-                    While i < n AndAlso (Char.IsLetterOrDigit(pSQL(i)) OrElse pSQL(i) = "_"c OrElse pSQL(i) = "$"c OrElse pSQL(i) = "#"c)
+                ElseIf Char.IsLetter(c) OrElse c = "_"c Then
+                    While i < n AndAlso (Char.IsLetterOrDigit(pSQL(i)) OrElse pSQL(i) = "_"c)
                         i += 1
                     End While
                     eKind = SqlTokenKind.Word
                 Else
                     Dim strTwo As String = If(i + 1 < n, pSQL.Substring(i, 2), "")
-                    If Array.IndexOf({"<=", ">=", "<>", "!=", "||", "!<", "!>", "=="}, strTwo) >= 0 Then i += 2 Else i += 1
+                    If Array.IndexOf({"<=", ">=", "<>", "||"}, strTwo) >= 0 Then i += 2 Else i += 1
                     eKind = SqlTokenKind.Punct
                 End If
                 lst.Add(New SqlToken(eKind, pSQL.Substring(intStart, i - intStart), blnSpace))
@@ -293,7 +282,6 @@ Namespace onco.data
                     Select Case t.Upper
                         Case "BEGIN"
                             m_intPos += 1
-                            If At("TRAN") OrElse At("TRANSACTION") Then Throw Unsupported("BEGIN TRANSACTION")
                             Dim oBlock As New SqlBlockNode
                             Do
                                 SkipSemicolons()
@@ -346,8 +334,6 @@ Namespace onco.data
                             Return New SqlBlockNode
                         Case "ELSE", "END"
                             Throw Unsupported(t.Upper & " without IF/BEGIN")
-                        Case "WHILE", "EXEC", "EXECUTE", "MERGE", "PRINT", "RETURN"
-                            Throw Unsupported(t.Upper)
                     End Select
                 End If
                 Return New SqlStatementNode With {.Tokens = Collect(False)}
@@ -358,7 +344,7 @@ Namespace onco.data
                 Dim lst As New List(Of SqlToken)
                 Dim intDepth As Integer = 0
                 Dim intCase As Integer = 0
-                Dim blnValues As Boolean = False, blnSelect As Boolean = False, blnSet As Boolean = False
+                Dim blnSet As Boolean = False
                 While m_intPos < m_lst.Count
                     Dim t As SqlToken = m_lst(m_intPos)
                     If t.Kind = SqlTokenKind.Punct Then
@@ -374,14 +360,10 @@ Namespace onco.data
                             intCase += 1
                         ElseIf u = "END" AndAlso intCase > 0 Then
                             intCase -= 1
-                        ElseIf intDepth = 0 AndAlso intCase = 0 AndAlso lst.Count > 0 AndAlso StatementWords.Contains(u) AndAlso IsBoundary(lst, u, pCondition, blnValues, blnSelect, blnSet) Then
+                        ElseIf intDepth = 0 AndAlso intCase = 0 AndAlso lst.Count > 0 AndAlso StatementWords.Contains(u) AndAlso IsBoundary(lst, u, pCondition, blnSet) Then
                             Exit While
                         End If
-                        If intDepth = 0 Then
-                            If u = "VALUES" Then blnValues = True
-                            If u = "SELECT" Then blnSelect = True
-                            If u = "SET" Then blnSet = True
-                        End If
+                        If intDepth = 0 AndAlso u = "SET" Then blnSet = True
                     End If
                     lst.Add(t)
                     m_intPos += 1
@@ -390,14 +372,13 @@ Namespace onco.data
                 Return lst
             End Function
 
-            Private Function IsBoundary(pStatement As List(Of SqlToken), pWord As String, pCondition As Boolean, pValues As Boolean, pSelect As Boolean, pSet As Boolean) As Boolean
+            Private Function IsBoundary(pStatement As List(Of SqlToken), pWord As String, pCondition As Boolean, pSet As Boolean) As Boolean
                 If pCondition Then Return True
                 Dim strFirst As String = pStatement(0).Upper
                 Dim oPrev As SqlToken = pStatement(pStatement.Count - 1)
                 Select Case pWord
                     Case "SELECT"
                         If oPrev.IsWord("UNION", "ALL", "EXCEPT", "INTERSECT", "AS") Then Return False
-                        If strFirst = "INSERT" AndAlso Not pValues AndAlso Not pSelect Then Return False
                     Case "SET"
                         If strFirst = "UPDATE" AndAlso Not pSet Then Return False
                     Case "IF"
@@ -406,8 +387,6 @@ Namespace onco.data
                             If oPrev.Kind = SqlTokenKind.Punct AndAlso oPrev.Text <> ")" Then Return False
                             If oPrev.Kind = SqlTokenKind.Word AndAlso ExpressionWords.Contains(oPrev.Text) Then Return False
                         End If
-                    Case "DELETE", "UPDATE"
-                        If oPrev.IsWord("ON") Then Return False
                 End Select
                 Return True
             End Function
@@ -424,21 +403,14 @@ Namespace onco.data
             Dim lst As New List(Of SqlToken)
             For Each t As SqlToken In pTokens
                 If t.Kind = SqlTokenKind.Var Then
-                    Select Case t.Upper
-                        Case "@@IDENTITY"
-                            lst.AddRange({W("last_insert_rowid"), P("("), P(")")})
-                        Case Else
-                            If pVars Is Nothing OrElse Not pVars.ContainsKey(t.Text) Then Throw New SqlNotSupportedException("the variable " & t.Text & " (not declared in the batch)", pOriginal)
-                            lst.Add(LiteralToken(pVars(t.Text), t.Space))
-                    End Select
+                    If Not pVars.ContainsKey(t.Text) Then Throw New SqlNotSupportedException("the variable " & t.Text & " (not declared in the batch)", pOriginal)
+                    lst.Add(LiteralToken(pVars(t.Text), t.Space))
                 Else
                     lst.Add(t)
                 End If
             Next
-            StripOwnerNames(lst)
             RewriteCatalog(lst)
             RewriteValuesAlias(lst)
-            RemoveNoLock(lst)
             RewriteTop(lst, pOriginal)
             lst = RewriteFunctions(lst, pOriginal)
             RewriteConcatenation(lst, pColumnType)
@@ -455,71 +427,25 @@ Namespace onco.data
             Return New SqlToken(SqlTokenKind.Number, Convert.ToString(pValue, CultureInfo.InvariantCulture), pSpace)
         End Function
 
-        ''' <summary>dbo.t, [dbo].[t], db.dbo.t and db..t become t (one database per file here).</summary>
-        Private Sub StripOwnerNames(pList As List(Of SqlToken))
-            Dim i As Integer = 0
-            While i < pList.Count - 1
-                Dim t As SqlToken = pList(i)
-                If (t.Kind = SqlTokenKind.Word OrElse t.Kind = SqlTokenKind.QIdent) AndAlso String.Equals(t.Name, "dbo", StringComparison.OrdinalIgnoreCase) AndAlso pList(i + 1).IsPunct(".") AndAlso i + 2 < pList.Count Then
-                    Dim intFrom As Integer = i
-                    If i >= 2 AndAlso pList(i - 1).IsPunct(".") AndAlso (pList(i - 2).Kind = SqlTokenKind.Word OrElse pList(i - 2).Kind = SqlTokenKind.QIdent) Then intFrom = i - 2
-                    Dim blnSpace As Boolean = pList(intFrom).Space
-                    pList.RemoveRange(intFrom, i + 2 - intFrom)
-                    pList(intFrom) = New SqlToken(pList(intFrom).Kind, pList(intFrom).Text, blnSpace)
-                    i = intFrom
-                ElseIf (t.Kind = SqlTokenKind.Word OrElse t.Kind = SqlTokenKind.QIdent) AndAlso pList(i + 1).IsPunct(".") AndAlso i + 3 < pList.Count AndAlso pList(i + 2).IsPunct(".") AndAlso Not (i > 0 AndAlso pList(i - 1).IsPunct(".")) Then
-                    Dim blnSpace As Boolean = t.Space
-                    pList.RemoveRange(i, 3)
-                    pList(i) = New SqlToken(pList(i).Kind, pList(i).Text, blnSpace)
-                Else
-                    i += 1
-                End If
-            End While
-        End Sub
-
 #Region "Catalog"
-        Private Const SQL_SYS_OBJECTS As String = "SELECT m.name COLLATE NOCASE AS name, m.name COLLATE NOCASE AS object_id, m.name COLLATE NOCASE AS id, " &
-            "CASE m.type WHEN 'table' THEN 'U' WHEN 'view' THEN 'V' ELSE m.type END AS type, CASE m.type WHEN 'table' THEN 'U' WHEN 'view' THEN 'V' ELSE m.type END AS xtype, " &
-            "CASE m.type WHEN 'table' THEN 'USER_TABLE' ELSE 'VIEW' END AS type_desc, 1 AS schema_id FROM sqlite_master m WHERE m.type IN ('table','view')"
-        Private Const SQL_SYS_TABLES As String = "SELECT m.name COLLATE NOCASE AS name, m.name COLLATE NOCASE AS object_id, 'U' AS type, 'USER_TABLE' AS type_desc, 1 AS schema_id FROM sqlite_master m WHERE m.type = 'table'"
-        Private Const SQL_SYS_COLUMNS As String = "SELECT m.name COLLATE NOCASE AS object_id, m.name COLLATE NOCASE AS id, c.name COLLATE NOCASE AS name, c.cid + 1 AS column_id, c.cid + 1 AS colid, " &
-            "c.type AS system_type_name, COALESCE(SQL_TYPE_LENGTH(c.type), 8) AS max_length, COALESCE(SQL_TYPE_LENGTH(c.type), 8) AS length, " &
-            "CASE c.""notnull"" WHEN 1 THEN 0 ELSE 1 END AS is_nullable FROM sqlite_master m, pragma_table_info(m.name) c WHERE m.type IN ('table','view')"
-        Private Const SQL_IS_COLUMNS As String = "SELECT 'main' AS TABLE_CATALOG, 'dbo' AS TABLE_SCHEMA, m.name COLLATE NOCASE AS TABLE_NAME, c.name COLLATE NOCASE AS COLUMN_NAME, " &
-            "c.cid + 1 AS ORDINAL_POSITION, c.dflt_value AS COLUMN_DEFAULT, CASE c.""notnull"" WHEN 1 THEN 'NO' ELSE 'YES' END AS IS_NULLABLE, " &
-            "lower(trim(CASE WHEN instr(c.type, '(') > 0 THEN substr(c.type, 1, instr(c.type, '(') - 1) ELSE c.type END)) AS DATA_TYPE, " &
-            "SQL_TYPE_LENGTH(c.type) AS CHARACTER_MAXIMUM_LENGTH FROM sqlite_master m, pragma_table_info(m.name) c WHERE m.type IN ('table','view')"
-        Private Const SQL_IS_TABLES As String = "SELECT 'main' AS TABLE_CATALOG, 'dbo' AS TABLE_SCHEMA, m.name COLLATE NOCASE AS TABLE_NAME, " &
-            "CASE m.type WHEN 'table' THEN 'BASE TABLE' ELSE 'VIEW' END AS TABLE_TYPE FROM sqlite_master m WHERE m.type IN ('table','view')"
+        ' The catalog views the program reads, with the columns it reads, as subqueries over sqlite_master.
+        Private ReadOnly Catalog As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
+            {"sys.objects", "SELECT m.name COLLATE NOCASE AS name, m.name COLLATE NOCASE AS object_id FROM sqlite_master m WHERE m.type IN ('table','view')"},
+            {"sys.columns", "SELECT m.name COLLATE NOCASE AS object_id, c.name COLLATE NOCASE AS name FROM sqlite_master m, pragma_table_info(m.name) c WHERE m.type IN ('table','view')"},
+            {"INFORMATION_SCHEMA.COLUMNS", "SELECT m.name COLLATE NOCASE AS TABLE_NAME, c.name COLLATE NOCASE AS COLUMN_NAME FROM sqlite_master m, pragma_table_info(m.name) c WHERE m.type IN ('table','view')"}}
 
-        ''' <summary>sys.objects/columns/tables, INFORMATION_SCHEMA.COLUMNS/TABLES and sysobjects/syscolumns become subqueries over sqlite_master.</summary>
+        ''' <summary>sys.objects, sys.columns and INFORMATION_SCHEMA.COLUMNS become subqueries over sqlite_master.</summary>
         Private Sub RewriteCatalog(pList As List(Of SqlToken))
             Dim i As Integer = 0
-            While i < pList.Count
+            While i + 2 < pList.Count
                 Dim t As SqlToken = pList(i)
-                Dim strSub As String = Nothing, strAlias As String = Nothing, intLen As Integer = 0
-                If t.Kind = SqlTokenKind.Word AndAlso Not (i > 0 AndAlso pList(i - 1).IsPunct(".")) Then
-                    If (t.IsWord("sys") OrElse t.IsWord("INFORMATION_SCHEMA")) AndAlso i + 2 < pList.Count AndAlso pList(i + 1).IsPunct(".") Then
-                        Dim strName As String = pList(i + 2).Name.ToUpperInvariant
-                        intLen = 3
-                        strAlias = pList(i + 2).Name
-                        If t.IsWord("sys") Then
-                            If strName = "OBJECTS" OrElse strName = "ALL_OBJECTS" Then strSub = SQL_SYS_OBJECTS
-                            If strName = "TABLES" Then strSub = SQL_SYS_TABLES
-                            If strName = "COLUMNS" OrElse strName = "ALL_COLUMNS" Then strSub = SQL_SYS_COLUMNS
-                        Else
-                            If strName = "COLUMNS" Then strSub = SQL_IS_COLUMNS
-                            If strName = "TABLES" Then strSub = SQL_IS_TABLES
-                        End If
-                    ElseIf t.IsWord("sysobjects") OrElse t.IsWord("syscolumns") Then
-                        intLen = 1 : strAlias = t.Text
-                        strSub = If(t.IsWord("sysobjects"), SQL_SYS_OBJECTS, SQL_SYS_COLUMNS)
-                    End If
-                End If
-                If strSub Is Nothing Then
+                Dim strSub As String = Nothing
+                If t.Kind <> SqlTokenKind.Word OrElse Not pList(i + 1).IsPunct(".") OrElse (i > 0 AndAlso pList(i - 1).IsPunct(".")) OrElse
+                   Not Catalog.TryGetValue(t.Text & "." & pList(i + 2).Name, strSub) Then
                     i += 1 : Continue While
                 End If
-                Dim intNext As Integer = i + intLen
+                Dim strAlias As String = pList(i + 2).Name
+                Dim intNext As Integer = i + 3
                 Dim lstNew As New List(Of SqlToken)
                 If intNext < pList.Count AndAlso pList(intNext).IsPunct(".") Then
                     ' sys.objects.name: a column qualifier, which is the subquery's alias.
@@ -532,7 +458,7 @@ Namespace onco.data
                         ((pList(intNext).Kind = SqlTokenKind.Word OrElse pList(intNext).Kind = SqlTokenKind.QIdent) AndAlso Not NotAliasWords.Contains(pList(intNext).Text)))
                     If Not blnHasAlias Then lstNew.AddRange({W("AS"), W(strAlias)})
                 End If
-                pList.RemoveRange(i, intLen)
+                pList.RemoveRange(i, 3)
                 pList.InsertRange(i, lstNew)
                 i += lstNew.Count
             End While
@@ -565,12 +491,6 @@ Namespace onco.data
             Next
         End Sub
 
-        Private Sub RemoveNoLock(pList As List(Of SqlToken))
-            For i As Integer = pList.Count - 4 To 0 Step -1
-                If pList(i).IsWord("WITH") AndAlso pList(i + 1).IsPunct("(") AndAlso pList(i + 2).IsWord("NOLOCK", "READUNCOMMITTED", "ROWLOCK") AndAlso pList(i + 3).IsPunct(")") Then pList.RemoveRange(i, 4)
-            Next
-        End Sub
-
         ''' <summary>SELECT [DISTINCT] TOP n ... becomes SELECT [DISTINCT] ... LIMIT n, at the end of that SELECT's parentheses.</summary>
         Private Sub RewriteTop(pList As List(Of SqlToken), pOriginal As String)
             For i As Integer = 0 To pList.Count - 1
@@ -578,18 +498,9 @@ Namespace onco.data
                 Dim j As Integer = i + 1
                 If j < pList.Count AndAlso pList(j).IsWord("DISTINCT", "ALL") Then j += 1
                 If j >= pList.Count OrElse Not pList(j).IsWord("TOP") Then Continue For
-                Dim lstLimit As List(Of SqlToken)
-                Dim k As Integer
-                If j + 1 < pList.Count AndAlso pList(j + 1).IsPunct("(") Then
-                    Dim intClose As Integer = FindClose(pList, j + 1)
-                    lstLimit = pList.GetRange(j + 1, intClose - j)
-                    k = intClose + 1
-                ElseIf j + 1 < pList.Count AndAlso pList(j + 1).Kind = SqlTokenKind.Number Then
-                    lstLimit = New List(Of SqlToken) From {pList(j + 1)}
-                    k = j + 2
-                Else
-                    Throw New SqlNotSupportedException("this TOP form", pOriginal)
-                End If
+                If j + 1 >= pList.Count OrElse pList(j + 1).Kind <> SqlTokenKind.Number Then Throw New SqlNotSupportedException("this TOP form", pOriginal)
+                Dim oLimit As SqlToken = pList(j + 1)
+                Dim k As Integer = j + 2
                 If k < pList.Count AndAlso pList(k).IsWord("PERCENT", "WITH") Then Throw New SqlNotSupportedException("TOP ... PERCENT/WITH TIES", pOriginal)
                 Dim intEnd As Integer = pList.Count
                 Dim intDepth As Integer = 0
@@ -602,9 +513,8 @@ Namespace onco.data
                         intDepth -= 1
                     End If
                 Next
-                pList.Insert(intEnd, W("LIMIT"))
-                pList.InsertRange(intEnd + 1, lstLimit.Select(Function(x, idx) New SqlToken(x.Kind, x.Text, idx = 0 OrElse x.Space)))
-                pList.RemoveRange(j, k - j)
+                pList.InsertRange(intEnd, {W("LIMIT"), New SqlToken(oLimit.Kind, oLimit.Text)})
+                pList.RemoveRange(j, 2)
             Next
         End Sub
 
@@ -632,11 +542,7 @@ Namespace onco.data
                         Continue While
                     End If
                 End If
-                If t.IsWord("CURRENT_TIMESTAMP") Then
-                    lstOut.AddRange({New SqlToken(SqlTokenKind.Word, "GETDATE", t.Space), P("("), P(")")})
-                Else
-                    lstOut.Add(t)
-                End If
+                lstOut.Add(t)
                 i += 1
             End While
             Return lstOut
@@ -690,28 +596,20 @@ Namespace onco.data
                     lstOut.AddRange(lstType)
                     lstOut.Add(P(")"))
                     Return lstOut
-                Case "ISNULL"
-                    Return CallTokens("IFNULL", sp, pArgs, pOriginal)
                 Case "IF"
                     ' Pervasive IF(condition, a, b); statement-level IF never reaches here.
                     Return CallTokens("iif", sp, pArgs, pOriginal)
                 Case "LEFT"
                     Return CallTokens("TSQL_LEFT", sp, pArgs, pOriginal)
-                Case "RIGHT"
-                    Return CallTokens("TSQL_RIGHT", sp, pArgs, pOriginal)
-                Case "SUBSTRING"
-                    Return CallTokens("substr", sp, pArgs, pOriginal)
-                Case "NOW", "SYSDATETIME", "CURDATE"
-                    Return CallTokens(If(pName.Upper = "CURDATE", "TSQL_CURDATE", "GETDATE"), sp, pArgs, pOriginal)
-                Case "SCOPE_IDENTITY", "IDENT_CURRENT"
+                Case "NOW"
+                    Return CallTokens("GETDATE", sp, pArgs, pOriginal)
+                Case "SCOPE_IDENTITY"
                     Return New List(Of SqlToken) From {New SqlToken(SqlTokenKind.Word, "last_insert_rowid", sp), P("("), P(")")}
-                Case "NEWID"
-                    Return Tokenize("lower(hex(randomblob(16)))")
-                Case "DATEADD", "DATEDIFF", "DATEPART", "DATENAME"
+                Case "DATEADD"
                     If pArgs.Count >= 2 AndAlso pArgs(0).Count = 1 AndAlso pArgs(0)(0).Kind = SqlTokenKind.Word Then
                         Dim lst As New List(Of List(Of SqlToken)) From {New List(Of SqlToken) From {S(pArgs(0)(0).Upper)}}
                         lst.AddRange(pArgs.Skip(1))
-                        Return CallTokens(If(pName.Upper = "DATENAME", "DATEPART", pName.Upper), sp, lst, pOriginal)
+                        Return CallTokens("DATEADD", sp, lst, pOriginal)
                     End If
                     Return Nothing
             End Select
@@ -733,15 +631,6 @@ Namespace onco.data
             If pList(s).IsPunct(")") Then
                 s = FindOpen(pList, s)
                 If s > 0 AndAlso pList(s - 1).Kind = SqlTokenKind.Word AndAlso Not StatementWords.Contains(pList(s - 1).Text) AndAlso Not ExpressionWords.Contains(pList(s - 1).Text) AndAlso Not pList(s - 1).IsWord("EXISTS", "FROM", "JOIN", "AS") Then s -= 1
-            ElseIf pList(s).IsWord("END") Then
-                Dim intDepth As Integer = 0
-                For k As Integer = s To 0 Step -1
-                    If pList(k).IsWord("END") Then intDepth += 1
-                    If pList(k).IsWord("CASE") Then
-                        intDepth -= 1
-                        If intDepth = 0 Then Return k
-                    End If
-                Next
             End If
             While s >= 2 AndAlso pList(s - 1).IsPunct(".") AndAlso (pList(s - 2).Kind = SqlTokenKind.Word OrElse pList(s - 2).Kind = SqlTokenKind.QIdent)
                 s -= 2
@@ -753,17 +642,6 @@ Namespace onco.data
             If pStart >= pList.Count Then Return -1
             Dim t As SqlToken = pList(pStart)
             If t.IsPunct("(") Then Return FindClose(pList, pStart)
-            If t.IsWord("CASE") Then
-                Dim intDepth As Integer = 0
-                For k As Integer = pStart To pList.Count - 1
-                    If pList(k).IsWord("CASE") Then intDepth += 1
-                    If pList(k).IsWord("END") Then
-                        intDepth -= 1
-                        If intDepth = 0 Then Return k
-                    End If
-                Next
-                Return -1
-            End If
             If t.Kind = SqlTokenKind.Punct Then Return -1
             If t.Kind = SqlTokenKind.Word AndAlso pStart + 1 < pList.Count AndAlso pList(pStart + 1).IsPunct("(") Then Return FindClose(pList, pStart + 1)
             Dim e As Integer = pStart
@@ -787,38 +665,14 @@ Namespace onco.data
                 ' alias.column
                 If pList(pEnd - 1).IsPunct(".") Then Return ColumnKind(pColumnType, pList(pEnd).Name) = "TEXT"
             End If
-            If t.IsPunct("(") Then
-                Dim lstInner As List(Of SqlToken) = pList.GetRange(pStart + 1, pEnd - pStart - 1)
-                If lstInner.Any(Function(x) x.IsPunct("||")) Then Return True
-                If lstInner.Count > 0 AndAlso OperandEnd(lstInner, 0) = lstInner.Count - 1 Then Return IsTextOperand(lstInner, 0, lstInner.Count - 1, pColumnType)
-                Return False
-            End If
-            If t.Kind = SqlTokenKind.Word AndAlso pList(pStart + 1).IsPunct("(") Then
-                Dim lstArgs As List(Of List(Of SqlToken)) = SplitArgs(pList, pStart + 2, pEnd - 1)
-                Select Case t.Upper
-                    Case "TSQL_CONVERT"
-                        Dim strType As String = If(lstArgs.Count > 0 AndAlso lstArgs(0).Count = 1, lstArgs(0)(0).Text.ToUpperInvariant, "")
-                        Return strType.Contains("CHAR") OrElse strType.Contains("TEXT")
-                    Case "PSQL_CONVERT"
-                        Return lstArgs.Count = 2 AndAlso lstArgs(1).Count = 1 AndAlso lstArgs(1)(0).Text.ToUpperInvariant.Contains("CHAR")
-                    Case "CAST"
-                        Dim strAll As String = Render(pList.GetRange(pStart, pEnd - pStart + 1)).ToUpperInvariant
-                        Return Regex.IsMatch(strAll, "\bAS\s+N?(VAR)?CHAR\b|\bAS\s+N?TEXT\b")
-                    Case "IFNULL", "COALESCE", "IIF"
-                        For Each a As List(Of SqlToken) In lstArgs.Skip(If(t.Upper = "IIF", 1, 0))
-                            If a.Count > 0 AndAlso OperandEnd(a, 0) = a.Count - 1 AndAlso IsTextOperand(a, 0, a.Count - 1, pColumnType) Then Return True
-                        Next
-                        Return False
-                    Case Else
-                        Return TextFunctions.Contains(t.Text)
-                End Select
-            End If
-            Return False
+            ' The text functions the program adds to: STR(n) and CAST(x AS VARCHAR(n)).
+            If t.IsWord("STR") Then Return True
+            Return t.IsWord("CAST") AndAlso Regex.IsMatch(Render(pList.GetRange(pStart, pEnd - pStart + 1)).ToUpperInvariant, "\bAS\s+N?(VAR)?CHAR\b|\bAS\s+N?TEXT\b")
         End Function
 
         ''' <summary>
         ''' T-SQL "+" joins strings when one side is text; SQLite's "+" always adds numbers. A "+" becomes "||" when one of its
-        ''' operands is a string literal, a text function or a text column, or when the expression to its left already is text.
+        ''' operands is a string literal, STR(), a CAST to text or a text column, or when the expression to its left already is text.
         ''' </summary>
         Private Sub RewriteConcatenation(pList As List(Of SqlToken), pColumnType As Func(Of String, String))
             For k As Integer = 1 To pList.Count - 2
@@ -895,7 +749,7 @@ Namespace onco.data
 
         '''<summary>The kind of what the literal at k is compared with (=, <>, <, >, <=, >=).</summary>
         Private Function ComparedWith(pList As List(Of SqlToken), k As Integer, pColumnType As Func(Of String, String)) As String
-            Dim ops As String() = {"=", "<>", "!=", "<", ">", "<=", ">="}
+            Dim ops As String() = {"=", "<>", "<", ">", "<=", ">="}
             If k >= 2 AndAlso pList(k - 1).Kind = SqlTokenKind.Punct AndAlso ops.Contains(pList(k - 1).Text) AndAlso IsOperandEnd(pList(k - 2)) Then
                 Return OperandKind(pList, OperandStart(pList, k - 2), k - 2, pColumnType)
             End If

@@ -194,27 +194,17 @@ Namespace onco.data
             Return New SqlToken(SqlTokenKind.Str, Quote(pText))
         End Function
 
-        Private Function FindClose(pList As List(Of SqlToken), pOpen As Integer) As Integer
+        '''<summary>The index of the parenthesis that matches the one at pAt (searching forward from "(", backward from ")").</summary>
+        Private Function FindMatch(pList As List(Of SqlToken), pAt As Integer) As Integer
+            Dim intStep As Integer = If(pList(pAt).IsPunct("("), 1, -1)
             Dim intDepth As Integer = 0
-            For i As Integer = pOpen To pList.Count - 1
-                If pList(i).IsPunct("(") Then intDepth += 1
-                If pList(i).IsPunct(")") Then
-                    intDepth -= 1
-                    If intDepth = 0 Then Return i
-                End If
-            Next
-            Throw New SqlNotSupportedException("unbalanced parentheses", Render(pList))
-        End Function
-
-        Private Function FindOpen(pList As List(Of SqlToken), pClose As Integer) As Integer
-            Dim intDepth As Integer = 0
-            For i As Integer = pClose To 0 Step -1
-                If pList(i).IsPunct(")") Then intDepth += 1
-                If pList(i).IsPunct("(") Then
-                    intDepth -= 1
-                    If intDepth = 0 Then Return i
-                End If
-            Next
+            Dim i As Integer = pAt
+            While i >= 0 AndAlso i < pList.Count
+                If pList(i).IsPunct("(") Then intDepth += intStep
+                If pList(i).IsPunct(")") Then intDepth -= intStep
+                If intDepth = 0 Then Return i
+                i += intStep
+            End While
             Throw New SqlNotSupportedException("unbalanced parentheses", Render(pList))
         End Function
 
@@ -469,11 +459,11 @@ Namespace onco.data
         Private Sub RewriteValuesAlias(pList As List(Of SqlToken))
             For i As Integer = pList.Count - 2 To 0 Step -1
                 If pList(i).IsPunct("(") AndAlso pList(i + 1).IsWord("VALUES") Then
-                    Dim intClose As Integer = FindClose(pList, i)
+                    Dim intClose As Integer = FindMatch(pList, i)
                     Dim m As Integer = intClose + 1
                     If m < pList.Count AndAlso pList(m).IsWord("AS") Then m += 1
                     If m + 1 < pList.Count AndAlso (pList(m).Kind = SqlTokenKind.Word OrElse pList(m).Kind = SqlTokenKind.QIdent) AndAlso pList(m + 1).IsPunct("(") Then
-                        Dim intColClose As Integer = FindClose(pList, m + 1)
+                        Dim intColClose As Integer = FindMatch(pList, m + 1)
                         Dim lstNew As New List(Of SqlToken) From {P("(", pList(i).Space), W("SELECT")}
                         Dim intCol As Integer = 0
                         For Each lstCol As List(Of SqlToken) In SplitArgs(pList, m + 2, intColClose - 1)
@@ -534,7 +524,7 @@ Namespace onco.data
             While i < pList.Count
                 Dim t As SqlToken = pList(i)
                 If t.Kind = SqlTokenKind.Word AndAlso i + 1 < pList.Count AndAlso pList(i + 1).IsPunct("(") AndAlso Not (i > 0 AndAlso pList(i - 1).IsPunct(".")) Then
-                    Dim intClose As Integer = FindClose(pList, i + 1)
+                    Dim intClose As Integer = FindMatch(pList, i + 1)
                     Dim lstNew As List(Of SqlToken) = RewriteCall(t, SplitArgs(pList, i + 2, intClose - 1), pOriginal)
                     If lstNew IsNot Nothing Then
                         lstOut.AddRange(lstNew)
@@ -629,7 +619,7 @@ Namespace onco.data
         Private Function OperandStart(pList As List(Of SqlToken), pEnd As Integer) As Integer
             Dim s As Integer = pEnd
             If pList(s).IsPunct(")") Then
-                s = FindOpen(pList, s)
+                s = FindMatch(pList, s)
                 If s > 0 AndAlso pList(s - 1).Kind = SqlTokenKind.Word AndAlso Not StatementWords.Contains(pList(s - 1).Text) AndAlso Not ExpressionWords.Contains(pList(s - 1).Text) AndAlso Not pList(s - 1).IsWord("EXISTS", "FROM", "JOIN", "AS") Then s -= 1
             End If
             While s >= 2 AndAlso pList(s - 1).IsPunct(".") AndAlso (pList(s - 2).Kind = SqlTokenKind.Word OrElse pList(s - 2).Kind = SqlTokenKind.QIdent)
@@ -641,9 +631,9 @@ Namespace onco.data
         Private Function OperandEnd(pList As List(Of SqlToken), pStart As Integer) As Integer
             If pStart >= pList.Count Then Return -1
             Dim t As SqlToken = pList(pStart)
-            If t.IsPunct("(") Then Return FindClose(pList, pStart)
+            If t.IsPunct("(") Then Return FindMatch(pList, pStart)
             If t.Kind = SqlTokenKind.Punct Then Return -1
-            If t.Kind = SqlTokenKind.Word AndAlso pStart + 1 < pList.Count AndAlso pList(pStart + 1).IsPunct("(") Then Return FindClose(pList, pStart + 1)
+            If t.Kind = SqlTokenKind.Word AndAlso pStart + 1 < pList.Count AndAlso pList(pStart + 1).IsPunct("(") Then Return FindMatch(pList, pStart + 1)
             Dim e As Integer = pStart
             While e + 2 < pList.Count AndAlso pList(e + 1).IsPunct(".") AndAlso (pList(e + 2).Kind = SqlTokenKind.Word OrElse pList(e + 2).Kind = SqlTokenKind.QIdent)
                 e += 2

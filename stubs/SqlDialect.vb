@@ -86,12 +86,10 @@ Namespace onco.data
     Friend Module SqlDialect
         Private ReadOnly StatementWords As New HashSet(Of String)({"SELECT", "INSERT", "UPDATE", "DELETE", "IF", "BEGIN", "END", "ELSE",
             "DECLARE", "SET"}, StringComparer.OrdinalIgnoreCase)
-        Private ReadOnly TypeWords As New HashSet(Of String)({"VARCHAR", "NVARCHAR", "CHAR", "NCHAR", "VARBINARY", "BINARY", "DATETIME", "DATE",
-            "SMALLDATETIME", "DATETIME2", "TIME", "INT", "INTEGER", "BIGINT", "SMALLINT", "TINYINT", "FLOAT", "REAL", "DECIMAL", "NUMERIC", "MONEY",
-            "BIT", "TEXT", "NTEXT"}, StringComparer.OrdinalIgnoreCase)
-        ' Types whose CAST SQLite would get silently wrong (affinity): they go to TSQL_CONVERT.
-        Private ReadOnly CastToConvert As New HashSet(Of String)({"DATETIME", "DATE", "SMALLDATETIME", "DATETIME2", "TIME", "FLOAT", "REAL",
-            "DECIMAL", "NUMERIC", "MONEY", "BIT"}, StringComparer.OrdinalIgnoreCase)
+        ' The types the program's T-SQL CONVERT(type, ...) calls name.
+        Private ReadOnly TypeWords As New HashSet(Of String)({"VARCHAR", "VARBINARY", "DATETIME"}, StringComparer.OrdinalIgnoreCase)
+        ' The CAST types the program uses whose CAST SQLite would get silently wrong (affinity): they go to TSQL_CONVERT.
+        Private ReadOnly CastToConvert As New HashSet(Of String)({"DATETIME", "DATE", "FLOAT"}, StringComparer.OrdinalIgnoreCase)
         ' Words after which "IF(" is the Pervasive function and not a T-SQL statement.
         Private ReadOnly ExpressionWords As New HashSet(Of String)({"SELECT", "DISTINCT", "THEN", "ELSE", "WHEN", "AND", "OR", "NOT", "ON",
             "WHERE", "BY", "IN", "IS", "LIKE", "HAVING", "SET", "VALUES", "RETURN"}, StringComparer.OrdinalIgnoreCase)
@@ -411,9 +409,6 @@ Namespace onco.data
         Friend Function LiteralToken(pValue As Object, Optional pSpace As Boolean = True) As SqlToken
             If pValue Is Nothing OrElse IsDBNull(pValue) Then Return New SqlToken(SqlTokenKind.Word, "NULL", pSpace)
             If TypeOf pValue Is String Then Return New SqlToken(SqlTokenKind.Str, Quote(CStr(pValue)), pSpace)
-            If TypeOf pValue Is Date Then Return New SqlToken(SqlTokenKind.Str, Quote(CDate(pValue).ToString(DATEFORMAT, CultureInfo.InvariantCulture)), pSpace)
-            If TypeOf pValue Is Boolean Then Return New SqlToken(SqlTokenKind.Number, If(CBool(pValue), "1", "0"), pSpace)
-            If TypeOf pValue Is Byte() Then Return New SqlToken(SqlTokenKind.Word, "X'" & BitConverter.ToString(CType(pValue, Byte())).Replace("-", "") & "'", pSpace)
             Return New SqlToken(SqlTokenKind.Number, Convert.ToString(pValue, CultureInfo.InvariantCulture), pSpace)
         End Function
 
@@ -514,7 +509,7 @@ Namespace onco.data
         End Function
 
         Private Function TypeText(pArg As List(Of SqlToken)) As String
-            Return String.Concat(pArg.Select(Function(x) x.Text)).ToUpperInvariant.Replace("MAX", "-1")
+            Return String.Concat(pArg.Select(Function(x) x.Text)).ToUpperInvariant
         End Function
 
         ''' <summary>Rewrites the function calls SQLite lacks or spells otherwise; arguments are rewritten first.</summary>
@@ -590,7 +585,8 @@ Namespace onco.data
                     ' Pervasive IF(condition, a, b); statement-level IF never reaches here.
                     Return CallTokens("iif", sp, pArgs, pOriginal)
                 Case "LEFT"
-                    Return CallTokens("TSQL_LEFT", sp, pArgs, pOriginal)
+                    ' LEFT(s, n) is substr(s, 1, n).
+                    Return CallTokens("substr", sp, {pArgs(0), New List(Of SqlToken) From {New SqlToken(SqlTokenKind.Number, "1")}, pArgs(1)}, pOriginal)
                 Case "NOW"
                     Return CallTokens("GETDATE", sp, pArgs, pOriginal)
                 Case "SCOPE_IDENTITY"
@@ -795,68 +791,19 @@ Namespace onco.data
             Return DBNull.Value
         End Function
 
-        Private Function DatePartOf(pPart As String, pDate As Date) As Long
-            Select Case pPart.ToUpperInvariant
-                Case "YEAR", "YY", "YYYY" : Return pDate.Year
-                Case "QUARTER", "QQ", "Q" : Return (pDate.Month - 1) \ 3 + 1
-                Case "MONTH", "MM", "M" : Return pDate.Month
-                Case "DAYOFYEAR", "DY", "Y" : Return pDate.DayOfYear
-                Case "DAY", "DD", "D" : Return pDate.Day
-                Case "WEEKDAY", "DW", "W" : Return CInt(pDate.DayOfWeek) + 1
-                Case "WEEK", "WK", "WW" : Return CultureInfo.InvariantCulture.Calendar.GetWeekOfYear(pDate, CalendarWeekRule.FirstDay, DayOfWeek.Sunday)
-                Case "HOUR", "HH" : Return pDate.Hour
-                Case "MINUTE", "MI", "N" : Return pDate.Minute
-                Case "SECOND", "SS", "S" : Return pDate.Second
-                Case "MILLISECOND", "MS" : Return pDate.Millisecond
-            End Select
-            Throw New ArgumentException("Unknown date part " & pPart)
-        End Function
-
+        ''' <summary>T-SQL DATEADD(part, n, date) for the parts the program adds (seconds, minutes).</summary>
         Friend Function FnDateAdd(pPart As Object, pNumber As Object, pDate As Object) As Object
             Dim dte As Date? = ToDate(pDate)
             If Not dte.HasValue OrElse IsNull(pNumber) Then Return DBNull.Value
-            Dim dbl As Double = Convert.ToDouble(ToNumber(pNumber), CultureInfo.InvariantCulture)
-            Dim n As Integer = CInt(Math.Truncate(dbl))
-            Dim d As Date = dte.Value
+            Dim n As Integer = CInt(Math.Truncate(Convert.ToDouble(ToNumber(pNumber), CultureInfo.InvariantCulture)))
             Select Case CStr(pPart).ToUpperInvariant
-                Case "YEAR", "YY", "YYYY" : d = d.AddYears(n)
-                Case "QUARTER", "QQ", "Q" : d = d.AddMonths(3 * n)
-                Case "MONTH", "MM", "M" : d = d.AddMonths(n)
-                Case "DAYOFYEAR", "DY", "Y", "DAY", "DD", "D", "WEEKDAY", "DW", "W" : d = d.AddDays(n)
-                Case "WEEK", "WK", "WW" : d = d.AddDays(7 * n)
-                Case "HOUR", "HH" : d = d.AddHours(n)
-                Case "MINUTE", "MI", "N" : d = d.AddMinutes(n)
-                Case "SECOND", "SS", "S" : d = d.AddSeconds(n)
-                Case "MILLISECOND", "MS" : d = d.AddMilliseconds(n)
-                Case Else : Throw New ArgumentException("Unknown date part " & CStr(pPart))
+                Case "MINUTE", "MI", "N" : Return FormatDate(dte.Value.AddMinutes(n))
+                Case "SECOND", "SS", "S" : Return FormatDate(dte.Value.AddSeconds(n))
             End Select
-            Return FormatDate(d)
+            Throw New ArgumentException("Unknown date part " & CStr(pPart))
         End Function
 
-        Friend Function FnDateDiff(pPart As Object, pFrom As Object, pTo As Object) As Object
-            Dim a As Date? = ToDate(pFrom), b As Date? = ToDate(pTo)
-            If Not a.HasValue OrElse Not b.HasValue Then Return DBNull.Value
-            Dim x As Date = a.Value, y As Date = b.Value
-            ' T-SQL counts the boundaries crossed.
-            Select Case CStr(pPart).ToUpperInvariant
-                Case "YEAR", "YY", "YYYY" : Return CLng(y.Year - x.Year)
-                Case "QUARTER", "QQ", "Q" : Return CLng((y.Year - x.Year) * 4 + ((y.Month - 1) \ 3 - (x.Month - 1) \ 3))
-                Case "MONTH", "MM", "M" : Return CLng((y.Year - x.Year) * 12 + y.Month - x.Month)
-                Case "WEEK", "WK", "WW" : Return CLng((y.Date.AddDays(-CInt(y.DayOfWeek)) - x.Date.AddDays(-CInt(x.DayOfWeek))).TotalDays / 7)
-                Case "HOUR", "HH" : Return CLng(Math.Floor((y - x.Date).TotalHours) - Math.Floor((x - x.Date).TotalHours))
-                Case "MINUTE", "MI", "N" : Return CLng((New Date(y.Year, y.Month, y.Day, y.Hour, y.Minute, 0) - New Date(x.Year, x.Month, x.Day, x.Hour, x.Minute, 0)).TotalMinutes)
-                Case "SECOND", "SS", "S" : Return CLng((New Date(y.Year, y.Month, y.Day, y.Hour, y.Minute, y.Second) - New Date(x.Year, x.Month, x.Day, x.Hour, x.Minute, x.Second)).TotalSeconds)
-                Case Else : Return CLng((y.Date - x.Date).TotalDays)
-            End Select
-        End Function
-
-        Friend Function FnDatePart(pPart As Object, pDate As Object) As Object
-            Dim d As Date? = ToDate(pDate)
-            If Not d.HasValue Then Return DBNull.Value
-            Return DatePartOf(CStr(pPart), d.Value)
-        End Function
-
-        ''' <summary>T-SQL CONVERT(type, value[, style]) and CAST(value AS type), on values as the stand-in stores them.</summary>
+        ''' <summary>T-SQL CONVERT(type, value[, style]) and CAST(value AS type) for the types the program converts to, on values as the stand-in stores them.</summary>
         Friend Function FnConvert(pArgs() As Object) As Object
             Dim strType As String = CStr(pArgs(0)).ToUpperInvariant
             Dim oValue As Object = If(pArgs.Length > 1, pArgs(1), DBNull.Value)
@@ -867,21 +814,14 @@ Namespace onco.data
             If m.Success Then intLen = CInt(m.Groups(1).Value)
             Dim strBase As String = Regex.Replace(strType, "\(.*$", "").Trim
             Select Case strBase
-                Case "VARCHAR", "NVARCHAR", "CHAR", "NCHAR", "TEXT", "NTEXT"
+                Case "VARCHAR"
                     ' A style formats a date (stored as text here); without one the value's text is kept.
                     Dim dte As Date? = Nothing
-                    If intStyle >= 0 Then
-                        If TypeOf oValue Is Date Then
-                            dte = CDate(oValue)
-                        ElseIf TypeOf oValue Is String AndAlso (DateLike.IsMatch(CStr(oValue)) OrElse TimeLike.IsMatch(CStr(oValue))) Then
-                            dte = ToDate(oValue)
-                        End If
-                    End If
+                    If intStyle >= 0 AndAlso TypeOf oValue Is String AndAlso (DateLike.IsMatch(CStr(oValue)) OrElse TimeLike.IsMatch(CStr(oValue))) Then dte = ToDate(oValue)
                     Dim strText As String = If(dte.HasValue, FormatStyle(dte.Value, intStyle), ToText(oValue))
-                    If (strBase = "CHAR" OrElse strBase = "NCHAR") AndAlso intLen > 0 Then strText = strText.PadRight(intLen)
                     If intLen > 0 AndAlso strText.Length > intLen Then strText = strText.Substring(0, intLen)
                     Return strText
-                Case "DATETIME", "SMALLDATETIME", "DATETIME2"
+                Case "DATETIME"
                     Dim dte As Date? = ToDate(oValue)
                     If Not dte.HasValue Then Throw New FormatException("Conversion failed when converting '" & ToText(oValue) & "' to datetime.")
                     Return FormatDate(dte.Value)
@@ -889,23 +829,11 @@ Namespace onco.data
                     Dim dte As Date? = ToDate(oValue)
                     If Not dte.HasValue Then Throw New FormatException("Conversion failed when converting '" & ToText(oValue) & "' to date.")
                     Return dte.Value.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
-                Case "TIME"
-                    Dim dte As Date? = ToDate(oValue)
-                    If Not dte.HasValue Then Return DBNull.Value
-                    Return dte.Value.ToString("HH:mm:ss", CultureInfo.InvariantCulture)
-                Case "INT", "INTEGER", "BIGINT", "SMALLINT", "TINYINT"
-                    Dim o As Object = ToNumber(oValue)
-                    If IsNull(o) Then Throw New FormatException("Conversion failed when converting '" & ToText(oValue) & "' to int.")
-                    Return CLng(Math.Truncate(Convert.ToDouble(o, CultureInfo.InvariantCulture)))
-                Case "FLOAT", "REAL", "DECIMAL", "NUMERIC", "MONEY"
+                Case "FLOAT"
                     Dim o As Object = ToNumber(oValue)
                     If IsNull(o) Then Return DBNull.Value
                     Return Convert.ToDouble(o, CultureInfo.InvariantCulture)
-                Case "BIT"
-                    Dim o As Object = ToNumber(oValue)
-                    If IsNull(o) Then Return If(String.Equals(ToText(oValue), "true", StringComparison.OrdinalIgnoreCase), 1L, 0L)
-                    Return If(Convert.ToDouble(o, CultureInfo.InvariantCulture) <> 0, 1L, 0L)
-                Case "VARBINARY", "BINARY"
+                Case "VARBINARY"
                     If TypeOf oValue Is Long Then
                         Dim arr As Byte() = BitConverter.GetBytes(CLng(oValue))
                         Array.Reverse(arr)
@@ -917,103 +845,50 @@ Namespace onco.data
             Return oValue
         End Function
 
+        ''' <summary>The CONVERT styles the program uses: 101 (mm/dd/yyyy), 108 (hh:mi:ss), 121 (yyyy-mm-dd hh:mi:ss.mmm).</summary>
         Private Function FormatStyle(pDate As Date, pStyle As Integer) As String
-            Dim strFormat As String
             Select Case pStyle
-                Case 1 : strFormat = "MM/dd/yy"
-                Case 101 : strFormat = "MM/dd/yyyy"
-                Case 2 : strFormat = "yy.MM.dd"
-                Case 102 : strFormat = "yyyy.MM.dd"
-                Case 3 : strFormat = "dd/MM/yy"
-                Case 103 : strFormat = "dd/MM/yyyy"
-                Case 4 : strFormat = "dd.MM.yy"
-                Case 104 : strFormat = "dd.MM.yyyy"
-                Case 5 : strFormat = "dd-MM-yy"
-                Case 105 : strFormat = "dd-MM-yyyy"
-                Case 8, 108, 24 : strFormat = "HH:mm:ss"
-                Case 10 : strFormat = "MM-dd-yy"
-                Case 110 : strFormat = "MM-dd-yyyy"
-                Case 11 : strFormat = "yy/MM/dd"
-                Case 111 : strFormat = "yyyy/MM/dd"
-                Case 12 : strFormat = "yyMMdd"
-                Case 112 : strFormat = "yyyyMMdd"
-                Case 20, 120 : strFormat = "yyyy-MM-dd HH:mm:ss"
-                Case 21, 121, 25 : strFormat = "yyyy-MM-dd HH:mm:ss.fff"
-                Case 23 : strFormat = "yyyy-MM-dd"
-                Case 126, 127 : strFormat = "yyyy-MM-ddTHH:mm:ss.fff"
-                Case Else : strFormat = "MMM dd yyyy h:mmtt"
+                Case 101 : Return pDate.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture)
+                Case 108 : Return pDate.ToString("HH:mm:ss", CultureInfo.InvariantCulture)
+                Case 121 : Return pDate.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)
             End Select
-            Return pDate.ToString(strFormat, CultureInfo.InvariantCulture)
+            Throw New SqlNotSupportedException("CONVERT style " & pStyle, "")
         End Function
 
-        ''' <summary>Pervasive CONVERT(value, SQL_type).</summary>
+        ''' <summary>Pervasive CONVERT(value, SQL_type) for the types the program converts to.</summary>
         Friend Function FnPervasiveConvert(pValue As Object, pType As Object) As Object
             If IsNull(pValue) Then Return DBNull.Value
             Select Case CStr(pType).ToUpperInvariant
-                Case "SQL_CHAR", "SQL_VARCHAR", "SQL_LONGVARCHAR", "SQL_WCHAR", "SQL_WVARCHAR"
+                Case "SQL_CHAR", "SQL_VARCHAR"
                     Return ToText(pValue)
                 Case "SQL_TIMESTAMP"
                     Dim d As Date? = ToDate(pValue)
                     Return If(d.HasValue, CObj(FormatDate(d.Value)), ToText(pValue))
-                Case "SQL_DATE"
-                    Dim d As Date? = ToDate(pValue)
-                    Return If(d.HasValue, CObj(d.Value.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)), ToText(pValue))
-                Case "SQL_TIME"
-                    Dim d As Date? = ToDate(pValue)
-                    Return If(d.HasValue, CObj(d.Value.ToString("HH:mm:ss", CultureInfo.InvariantCulture)), ToText(pValue))
-                Case "SQL_INTEGER", "SQL_BIGINT", "SQL_SMALLINT", "SQL_TINYINT", "SQL_BIT"
+                Case "SQL_INTEGER"
                     Dim o As Object = ToNumber(pValue)
                     Return If(IsNull(o), o, CObj(CLng(Math.Truncate(Convert.ToDouble(o, CultureInfo.InvariantCulture)))))
-                Case Else
-                    Return ToNumber(pValue)
             End Select
+            Throw New SqlNotSupportedException("CONVERT to " & CStr(pType), "")
         End Function
 
-        Friend Function FnStr(pArgs() As Object) As Object
-            If IsNull(pArgs(0)) Then Return DBNull.Value
-            Dim intLen As Integer = If(pArgs.Length > 1, CInt(pArgs(1)), 10)
-            Dim intDec As Integer = If(pArgs.Length > 2, CInt(pArgs(2)), 0)
-            Dim dbl As Double = Convert.ToDouble(ToNumber(pArgs(0)), CultureInfo.InvariantCulture)
-            Dim strText As String = Math.Round(dbl, intDec, MidpointRounding.AwayFromZero).ToString("F" & intDec, CultureInfo.InvariantCulture)
-            If strText.Length > intLen Then Return New String("*"c, intLen)
-            Return strText.PadLeft(intLen)
-        End Function
-
-        Friend Function FnCharIndex(pArgs() As Object) As Object
-            If IsNull(pArgs(0)) OrElse IsNull(pArgs(1)) Then Return DBNull.Value
-            Dim intStart As Integer = If(pArgs.Length > 2 AndAlso Not IsNull(pArgs(2)), Math.Max(1, CInt(pArgs(2))), 1)
-            Dim strIn As String = ToText(pArgs(1))
-            If intStart > strIn.Length Then Return 0L
-            Return CLng(strIn.IndexOf(ToText(pArgs(0)), intStart - 1, StringComparison.OrdinalIgnoreCase) + 1)
-        End Function
-
-        Friend Function FnLeftRight(pValue As Object, pLength As Object, pLeft As Boolean) As Object
-            If IsNull(pValue) OrElse IsNull(pLength) Then Return DBNull.Value
-            Dim strText As String = ToText(pValue)
-            Dim n As Integer = Math.Max(0, Math.Min(CInt(pLength), strText.Length))
-            Return If(pLeft, strText.Substring(0, n), strText.Substring(strText.Length - n))
-        End Function
-
-        Friend Function FnLen(pValue As Object) As Object
+        ''' <summary>T-SQL STR(n): n rounded to a whole number, right-aligned in 10 characters.</summary>
+        Friend Function FnStr(pValue As Object) As Object
             If IsNull(pValue) Then Return DBNull.Value
-            Return CLng(ToText(pValue).TrimEnd(" "c).Length)
+            Dim dbl As Double = Convert.ToDouble(ToNumber(pValue), CultureInfo.InvariantCulture)
+            Dim strText As String = Math.Round(dbl, MidpointRounding.AwayFromZero).ToString("F0", CultureInfo.InvariantCulture)
+            If strText.Length > 10 Then Return New String("*"c, 10)
+            Return strText.PadLeft(10)
         End Function
 
         Friend Function FnConcat(pArgs() As Object) As Object
             Return String.Concat(pArgs.Select(Function(x) If(IsNull(x), "", ToText(x))))
         End Function
 
-        Friend Function FnTypeLength(pType As Object) As Object
-            If IsNull(pType) Then Return DBNull.Value
-            Dim m As Match = Regex.Match(CStr(pType), "\(\s*(\d+)")
-            If m.Success Then Return CLng(m.Groups(1).Value)
-            Return DBNull.Value
-        End Function
-
-        Friend Function FnPart(pPart As String, pValue As Object) As Object
+        ''' <summary>Pervasive MINUTE(t)/SECOND(t): pPart of the stored date or time.</summary>
+        Friend Function FnPart(pValue As Object, pPart As Func(Of Date, Integer)) As Object
             Dim d As Date? = ToDate(pValue)
             If Not d.HasValue Then Return DBNull.Value
-            Return DatePartOf(pPart, d.Value)
+            Return CLng(pPart(d.Value))
         End Function
 #End Region
 
@@ -1025,11 +900,8 @@ Namespace onco.data
         Friend Sub RegisterFunctions()
             SyncLock m_objLock
                 If m_blnRegistered Then Return
-                For Each t As Type In {GetType(SqlFnGetDate), GetType(SqlFnGetUtcDate), GetType(SqlFnCurDate), GetType(SqlFnLen), GetType(SqlFnDateAdd),
-                                       GetType(SqlFnDateDiff), GetType(SqlFnDatePart), GetType(SqlFnCharIndex), GetType(SqlFnLeft), GetType(SqlFnRight),
-                                       GetType(SqlFnYear), GetType(SqlFnMonth), GetType(SqlFnDay), GetType(SqlFnHour), GetType(SqlFnMinute), GetType(SqlFnSecond),
-                                       GetType(SqlFnStr), GetType(SqlFnConcat), GetType(SqlFnConvert), GetType(SqlFnPervasiveConvert), GetType(SqlFnTypeLength),
-                                       GetType(SqlFnSpace), GetType(SqlFnReplicate), GetType(SqlFnCeiling)}
+                For Each t As Type In {GetType(SqlFnGetDate), GetType(SqlFnDateAdd), GetType(SqlFnMinute), GetType(SqlFnSecond), GetType(SqlFnStr),
+                                       GetType(SqlFnConcat), GetType(SqlFnConvert), GetType(SqlFnPervasiveConvert)}
                     SqliteFunction.RegisterFunction(t)
                 Next
                 m_blnRegistered = True
@@ -1046,27 +918,6 @@ Namespace onco.data
             Return SqlDialect.FormatDate(Date.Now)
         End Function
     End Class
-    <SqliteFunction(Name:="GETUTCDATE", Arguments:=0, FuncType:=FunctionType.Scalar)>
-    Friend Class SqlFnGetUtcDate
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
-            Return SqlDialect.FormatDate(Date.UtcNow)
-        End Function
-    End Class
-    <SqliteFunction(Name:="TSQL_CURDATE", Arguments:=0, FuncType:=FunctionType.Scalar)>
-    Friend Class SqlFnCurDate
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
-            Return Date.Today.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
-        End Function
-    End Class
-    <SqliteFunction(Name:="LEN", Arguments:=1, FuncType:=FunctionType.Scalar)>
-    Friend Class SqlFnLen
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
-            Return SqlDialect.FnLen(args(0))
-        End Function
-    End Class
     <SqliteFunction(Name:="DATEADD", Arguments:=3, FuncType:=FunctionType.Scalar)>
     Friend Class SqlFnDateAdd
         Inherits SqliteFunction
@@ -1074,88 +925,25 @@ Namespace onco.data
             Return SqlDialect.FnDateAdd(args(0), args(1), args(2))
         End Function
     End Class
-    <SqliteFunction(Name:="DATEDIFF", Arguments:=3, FuncType:=FunctionType.Scalar)>
-    Friend Class SqlFnDateDiff
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
-            Return SqlDialect.FnDateDiff(args(0), args(1), args(2))
-        End Function
-    End Class
-    <SqliteFunction(Name:="DATEPART", Arguments:=2, FuncType:=FunctionType.Scalar)>
-    Friend Class SqlFnDatePart
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
-            Return SqlDialect.FnDatePart(args(0), args(1))
-        End Function
-    End Class
-    <SqliteFunction(Name:="CHARINDEX", Arguments:=-1, FuncType:=FunctionType.Scalar)>
-    Friend Class SqlFnCharIndex
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
-            Return SqlDialect.FnCharIndex(args)
-        End Function
-    End Class
-    <SqliteFunction(Name:="TSQL_LEFT", Arguments:=2, FuncType:=FunctionType.Scalar)>
-    Friend Class SqlFnLeft
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
-            Return SqlDialect.FnLeftRight(args(0), args(1), True)
-        End Function
-    End Class
-    <SqliteFunction(Name:="TSQL_RIGHT", Arguments:=2, FuncType:=FunctionType.Scalar)>
-    Friend Class SqlFnRight
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
-            Return SqlDialect.FnLeftRight(args(0), args(1), False)
-        End Function
-    End Class
-    <SqliteFunction(Name:="YEAR", Arguments:=1, FuncType:=FunctionType.Scalar)>
-    Friend Class SqlFnYear
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
-            Return SqlDialect.FnPart("YEAR", args(0))
-        End Function
-    End Class
-    <SqliteFunction(Name:="MONTH", Arguments:=1, FuncType:=FunctionType.Scalar)>
-    Friend Class SqlFnMonth
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
-            Return SqlDialect.FnPart("MONTH", args(0))
-        End Function
-    End Class
-    <SqliteFunction(Name:="DAY", Arguments:=1, FuncType:=FunctionType.Scalar)>
-    Friend Class SqlFnDay
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
-            Return SqlDialect.FnPart("DAY", args(0))
-        End Function
-    End Class
-    <SqliteFunction(Name:="HOUR", Arguments:=1, FuncType:=FunctionType.Scalar)>
-    Friend Class SqlFnHour
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
-            Return SqlDialect.FnPart("HOUR", args(0))
-        End Function
-    End Class
     <SqliteFunction(Name:="MINUTE", Arguments:=1, FuncType:=FunctionType.Scalar)>
     Friend Class SqlFnMinute
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
-            Return SqlDialect.FnPart("MINUTE", args(0))
+            Return SqlDialect.FnPart(args(0), Function(d) d.Minute)
         End Function
     End Class
     <SqliteFunction(Name:="SECOND", Arguments:=1, FuncType:=FunctionType.Scalar)>
     Friend Class SqlFnSecond
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
-            Return SqlDialect.FnPart("SECOND", args(0))
+            Return SqlDialect.FnPart(args(0), Function(d) d.Second)
         End Function
     End Class
-    <SqliteFunction(Name:="STR", Arguments:=-1, FuncType:=FunctionType.Scalar)>
+    <SqliteFunction(Name:="STR", Arguments:=1, FuncType:=FunctionType.Scalar)>
     Friend Class SqlFnStr
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
-            Return SqlDialect.FnStr(args)
+            Return SqlDialect.FnStr(args(0))
         End Function
     End Class
     <SqliteFunction(Name:="CONCAT", Arguments:=-1, FuncType:=FunctionType.Scalar)>
@@ -1177,37 +965,6 @@ Namespace onco.data
         Inherits SqliteFunction
         Public Overrides Function Invoke(args() As Object) As Object
             Return SqlDialect.FnPervasiveConvert(args(0), args(1))
-        End Function
-    End Class
-    <SqliteFunction(Name:="SQL_TYPE_LENGTH", Arguments:=1, FuncType:=FunctionType.Scalar)>
-    Friend Class SqlFnTypeLength
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
-            Return SqlDialect.FnTypeLength(args(0))
-        End Function
-    End Class
-    <SqliteFunction(Name:="SPACE", Arguments:=1, FuncType:=FunctionType.Scalar)>
-    Friend Class SqlFnSpace
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
-            If IsDBNull(args(0)) Then Return DBNull.Value
-            Return New String(" "c, Math.Max(0, CInt(args(0))))
-        End Function
-    End Class
-    <SqliteFunction(Name:="REPLICATE", Arguments:=2, FuncType:=FunctionType.Scalar)>
-    Friend Class SqlFnReplicate
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
-            If IsDBNull(args(0)) OrElse IsDBNull(args(1)) Then Return DBNull.Value
-            Return String.Concat(Enumerable.Repeat(Convert.ToString(args(0), CultureInfo.InvariantCulture), Math.Max(0, CInt(args(1)))))
-        End Function
-    End Class
-    <SqliteFunction(Name:="CEILING", Arguments:=1, FuncType:=FunctionType.Scalar)>
-    Friend Class SqlFnCeiling
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
-            If IsDBNull(args(0)) Then Return DBNull.Value
-            Return Math.Ceiling(Convert.ToDouble(args(0), CultureInfo.InvariantCulture))
         End Function
     End Class
 #End Region

@@ -511,11 +511,9 @@ Namespace onco.data
 
         ''' <summary>The declared length of a text column (VARCHAR(n)); Nothing when the column has none or does not exist.</summary>
         Public Function ColMaxLength(pDatabase As enumDatabaseRef, pTable As String, pField As String) As Integer?
-            Dim strType As String = ColumnType(pDatabase, pTable, pField)
-            If strType Is Nothing Then Return Nothing
-            Dim o As Object = SqlDialect.FnTypeLength(strType)
-            If IsDBNull(o) Then Return Nothing
-            Return CInt(o)
+            Dim m As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(If(ColumnType(pDatabase, pTable, pField), ""), "\(\s*(\d+)")
+            If Not m.Success Then Return Nothing
+            Return CInt(m.Groups(1).Value)
         End Function
 
         Public Function IsRVDatatabase(pDatabase As enumDatabaseRef) As Boolean

@@ -602,11 +602,6 @@ Namespace onco.data
             Return Nothing
         End Function
 
-        Private Function ColumnKind(pColumnType As Func(Of String, String), pName As String) As String
-            If pColumnType Is Nothing Then Return ""
-            Return If(pColumnType(pName), "")
-        End Function
-
 #Region "+ on strings"
         Private Function IsOperandEnd(t As SqlToken) As Boolean
             Return t.Kind <> SqlTokenKind.Punct OrElse t.Text = ")"
@@ -644,12 +639,12 @@ Namespace onco.data
                     Dim d As Double
                     Return Not Double.TryParse(Unquote(t.Text), NumberStyles.Float, CultureInfo.InvariantCulture, d)
                 End If
-                If t.Kind = SqlTokenKind.Word OrElse t.Kind = SqlTokenKind.QIdent Then Return ColumnKind(pColumnType, t.Name) = "TEXT"
+                If t.Kind = SqlTokenKind.Word OrElse t.Kind = SqlTokenKind.QIdent Then Return pColumnType(t.Name) = "TEXT"
                 Return False
             End If
             If pList(pEnd).Kind = SqlTokenKind.Word OrElse pList(pEnd).Kind = SqlTokenKind.QIdent Then
                 ' alias.column
-                If pList(pEnd - 1).IsPunct(".") Then Return ColumnKind(pColumnType, pList(pEnd).Name) = "TEXT"
+                If pList(pEnd - 1).IsPunct(".") Then Return pColumnType(pList(pEnd).Name) = "TEXT"
             End If
             ' The text functions the program adds to: STR(n) and CAST(x AS VARCHAR(n)).
             If t.IsWord("STR") Then Return True
@@ -728,7 +723,7 @@ Namespace onco.data
                 Return ""
             End If
             If pList(pEnd).Kind = SqlTokenKind.Word OrElse pList(pEnd).Kind = SqlTokenKind.QIdent Then
-                If pStart = pEnd OrElse pList(pEnd - 1).IsPunct(".") Then Return ColumnKind(pColumnType, pList(pEnd).Name)
+                If pStart = pEnd OrElse pList(pEnd - 1).IsPunct(".") Then Return pColumnType(pList(pEnd).Name)
             End If
             Return ""
         End Function

@@ -693,28 +693,6 @@ Namespace onco.data
                     Return m_oRecord(pName)
                 End Get
             End Property
-            Default Public ReadOnly Property Item(pIndex As Integer) As Object
-                Get
-                    Return m_oRecord(pIndex)
-                End Get
-            End Property
-            Public ReadOnly Property FieldCount As Integer
-                Get
-                    Return m_oRecord.FieldCount
-                End Get
-            End Property
-            Public Function GetName(pIndex As Integer) As String
-                Return m_oRecord.GetName(pIndex)
-            End Function
-            Public Function GetOrdinal(pName As String) As Integer
-                Return m_oRecord.GetOrdinal(pName)
-            End Function
-            Public Function GetValue(pIndex As Integer) As Object
-                Return m_oRecord.GetValue(pIndex)
-            End Function
-            Public Function IsDBNull(pIndex As Integer) As Boolean
-                Return m_oRecord.IsDBNull(pIndex)
-            End Function
         End Class
 
         ''' <summary>

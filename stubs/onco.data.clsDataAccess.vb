@@ -462,12 +462,6 @@ Namespace onco.data
                 If d.HasValue Then Return d.Value
                 Throw New InvalidCastException("SQLite stand-in: '" & Convert.ToString(pValue) & "' is no date.")
             End If
-            If oType Is GetType(Boolean) AndAlso TypeOf pValue Is String Then
-                Dim dbl As Double
-                If Double.TryParse(CStr(pValue), NumberStyles.Float, CultureInfo.InvariantCulture, dbl) Then Return dbl <> 0
-                Return Boolean.Parse(CStr(pValue))
-            End If
-            If oType.IsEnum Then Return [Enum].ToObject(oType, Convert.ToInt64(pValue, CultureInfo.InvariantCulture))
             If oType Is GetType(String) Then Return If(TypeOf pValue Is Date, SqlDialect.FormatDate(CDate(pValue)), Convert.ToString(pValue, CultureInfo.InvariantCulture))
             Return Convert.ChangeType(pValue, oType, CultureInfo.InvariantCulture)
         End Function
@@ -559,13 +553,13 @@ Namespace onco.data
         End Function
 
         ''' <summary>
-        ''' Writes the added, modified and deleted rows back to pTableName (a "db.dbo." prefix is dropped), matching rows
+        ''' Writes the added and modified rows back to pTableName (a "db.dbo." prefix is dropped), matching rows
         ''' by pKeyField. Only columns the table has are written, less pExclude. An added row with no key of its own (empty,
         ''' 0 or negative, or an AutoIncrement column) gets the new key written back into it. Returns "oldKey=newKey" per row.
         ''' </summary>
         Private Function SaveRows(pRows As IEnumerable(Of DataRow), pTableName As String, pKeyField As String, pExclude As IEnumerable(Of String)) As List(Of String)
             Dim lstResult As New List(Of String)
-            Dim lstRows As List(Of DataRow) = pRows.Where(Function(r) r.RowState = DataRowState.Added OrElse r.RowState = DataRowState.Modified OrElse r.RowState = DataRowState.Deleted).ToList
+            Dim lstRows As List(Of DataRow) = pRows.Where(Function(r) r.RowState = DataRowState.Added OrElse r.RowState = DataRowState.Modified).ToList
             If lstRows.Count = 0 Then Return lstResult
             Dim strTable As String = BareTableName(pTableName)
             Dim hshExclude As New HashSet(Of String)(If(pExclude, New String() {}), StringComparer.OrdinalIgnoreCase)
@@ -639,13 +633,6 @@ Namespace onco.data
                                         oCmd.ExecuteNonQuery()
                                     End If
                                     lstResult.Add(Convert.ToString(oKey, CultureInfo.InvariantCulture) & "=" & Convert.ToString(oRow(strKey), CultureInfo.InvariantCulture))
-                                Case DataRowState.Deleted
-                                    If Not blnRowHasKey OrElse Not blnKeyInTable Then Throw New InvalidOperationException("SQLite stand-in: cannot delete from " & strTable & " without its key " & strKey & ".")
-                                    Dim oKey As Object = oRow(strKey, DataRowVersion.Original)
-                                    oCmd.Parameters.AddWithValue("@key", DbValue(oKey))
-                                    oCmd.CommandText = String.Format("DELETE FROM [{0}] WHERE [{1}] = @key", strTable, strKey)
-                                    oCmd.ExecuteNonQuery()
-                                    lstResult.Add(Convert.ToString(oKey, CultureInfo.InvariantCulture) & "=")
                             End Select
                         End Using
                         lstDone.Add(oRow)

@@ -11,21 +11,20 @@ Namespace ADODB
         Public Property CursorLocation As CursorLocationEnum
         Public Property CursorType As CursorTypeEnum
         Public Property LockType As LockTypeEnum
-        ''' <summary>Stand-in only: the rows the command returned.</summary>
-        Public ReadOnly Property Table As DataTable
+        Private m_dtRows As DataTable
         ''' <summary>Runs the command on its connection's database.</summary>
         Public Sub Open(p1 As CommandClass)
             If p1.ActiveConnection Is Nothing OrElse p1.ActiveConnection.State <> 1 Then Throw New InvalidOperationException("The connection is not open.")
-            _Table = onco.data.clsDataAccess.GetDT_ByConnectionString(p1.ActiveConnection.ConnectionString, p1.CommandText, p1.CommandTimeout)
+            m_dtRows = onco.data.clsDataAccess.GetDT_ByConnectionString(p1.ActiveConnection.ConnectionString, p1.CommandText, p1.CommandTimeout)
         End Sub
         ''' <summary>0 closed, 1 open (adStateClosed/adStateOpen).</summary>
         Public ReadOnly Property State As Object
             Get
-                Return If(_Table Is Nothing, 0, 1)
+                Return If(m_dtRows Is Nothing, 0, 1)
             End Get
         End Property
         Public Sub Close()
-            _Table = Nothing
+            m_dtRows = Nothing
         End Sub
     End Class
     Public Class ConnectionClass

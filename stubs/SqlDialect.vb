@@ -714,10 +714,10 @@ Namespace onco.data
                         Dim lstArgs As List(Of List(Of SqlToken)) = SplitArgs(pList, pStart + 2, pEnd - 1)
                         Dim strType As String = If(lstArgs.Count > 0 AndAlso lstArgs(0).Count = 1, Unquote(lstArgs(0)(0).Text).ToUpperInvariant, "")
                         If strType.Contains("CHAR") Then Return If(lstArgs.Count >= 3, "TEXT", "")
-                        If strType.StartsWith("DATETIME") OrElse strType = "SMALLDATETIME" Then Return "DATETIME"
+                        If strType = "DATETIME" Then Return "DATETIME"
                         If strType = "DATE" Then Return "DATE"
                         Return ""
-                    Case "GETDATE", "GETUTCDATE", "DATEADD"
+                    Case "GETDATE", "DATEADD"
                         Return "DATETIME"
                 End Select
                 Return ""

@@ -42,15 +42,9 @@ Namespace onco.data
             Return False
         End Function
 
-        Private Function IniFolder() As String
-            Dim strIni As String = clsSharedMethod.IniFile
-            If String.IsNullOrEmpty(strIni) Then Return AppDomain.CurrentDomain.BaseDirectory
-            Return Path.GetDirectoryName(Path.GetFullPath(strIni))
-        End Function
-
         Private Function ChartConnectionString() As String
             Dim strConn As String = clsSharedMethod.ReadIniValue("oncochart", "string", "", "")
-            If String.IsNullOrEmpty(strConn) Then strConn = "Data Source=" & Path.Combine(IniFolder(), "oncochart.db")
+            If String.IsNullOrEmpty(strConn) Then strConn = "Data Source=" & Path.Combine(clsSharedMethod.IniFolder, "oncochart.db")
             Return strConn
         End Function
 
@@ -92,7 +86,7 @@ Namespace onco.data
             If strKey Is Nothing Then Throw New InvalidOperationException("SQLite stand-in: the connection string names no SQLite database file (Data Source=...): " & pConnectionString)
             Dim strFile As String = DataSourceOf(pConnectionString)
             If strFile = ":memory:" Then Return pConnectionString
-            If Not Path.IsPathRooted(strFile) Then strFile = Path.GetFullPath(Path.Combine(IniFolder(), strFile))
+            If Not Path.IsPathRooted(strFile) Then strFile = Path.GetFullPath(Path.Combine(clsSharedMethod.IniFolder, strFile))
             oBuilder.Remove(strKey)
             oBuilder("Data Source") = strFile
             Dim strConn As String = oBuilder.ConnectionString

@@ -21,7 +21,7 @@ Namespace onco.data
         ''' <summary>The chart database's name, as the program puts it before ".dbo.table" (the stand-in drops such prefixes).</summary>
         Public ReadOnly Property DatabaseName_Oncochart As String
             Get
-                Dim strFile As String = DataSourceOf(GetConnStr(enumDatabaseRef.Oncochart))
+                Dim strFile As String = DataSourceOf(New DbConnectionStringBuilder With {.ConnectionString = GetConnStr(enumDatabaseRef.Oncochart)})
                 Return If(strFile = "", "ONCOCHART", Path.GetFileNameWithoutExtension(strFile))
             End Get
         End Property
@@ -62,11 +62,10 @@ Namespace onco.data
             Return Nothing
         End Function
 
-        Private Function DataSourceOf(pConnectionString As String) As String
-            Dim oBuilder As New DbConnectionStringBuilder With {.ConnectionString = pConnectionString}
-            Dim strKey As String = DataSourceKey(oBuilder)
+        Private Function DataSourceOf(pBuilder As DbConnectionStringBuilder) As String
+            Dim strKey As String = DataSourceKey(pBuilder)
             If strKey Is Nothing Then Return ""
-            Dim strFile As String = CStr(oBuilder(strKey))
+            Dim strFile As String = CStr(pBuilder(strKey))
             If strFile.StartsWith("file:", StringComparison.OrdinalIgnoreCase) Then strFile = strFile.Substring(5)
             Return strFile
         End Function
@@ -84,7 +83,7 @@ Namespace onco.data
             End Try
             Dim strKey As String = DataSourceKey(oBuilder)
             If strKey Is Nothing Then Throw New InvalidOperationException("SQLite stand-in: the connection string names no SQLite database file (Data Source=...): " & pConnectionString)
-            Dim strFile As String = DataSourceOf(pConnectionString)
+            Dim strFile As String = DataSourceOf(oBuilder)
             If strFile = ":memory:" Then Return pConnectionString
             If Not Path.IsPathRooted(strFile) Then strFile = Path.GetFullPath(Path.Combine(clsSharedMethod.IniFolder, strFile))
             oBuilder.Remove(strKey)

@@ -1,4 +1,4 @@
-' Stand-in helper for onco.data.clsDataAccess (no vendor counterpart): the dialect layer of the SQLite database
+' Stand-in for onco.data.clsDataAccess, its dialect layer (no vendor counterpart of its own) for the SQLite database
 ' stand-in. It turns the SQL Server and Pervasive forms that the program's own statements use into SQLite, runs
 ' T-SQL batches (IF [NOT] EXISTS ... BEGIN ... END ELSE ..., DECLARE/SET @x, several statements in one text) one
 ' statement at a time, and registers the T-SQL/Pervasive functions as SQLite functions.

@@ -314,12 +314,8 @@ Namespace onco.data
                         Case "SET"
                             m_intPos += 1
                             Dim lstSet As List(Of SqlToken) = Collect(False)
-                            If lstSet.Count > 0 AndAlso lstSet(0).Kind = SqlTokenKind.Var Then
-                                If lstSet.Count < 3 OrElse Not lstSet(1).IsPunct("=") Then Throw Unsupported("this SET form")
-                                Return New SqlSetNode With {.VarName = lstSet(0).Text, .Expression = lstSet.GetRange(2, lstSet.Count - 2)}
-                            End If
-                            ' SET NOCOUNT ON and the like: nothing to do here
-                            Return New SqlBlockNode
+                            If lstSet.Count < 3 OrElse lstSet(0).Kind <> SqlTokenKind.Var OrElse Not lstSet(1).IsPunct("=") Then Throw Unsupported("this SET form")
+                            Return New SqlSetNode With {.VarName = lstSet(0).Text, .Expression = lstSet.GetRange(2, lstSet.Count - 2)}
                         Case "ELSE", "END"
                             Throw Unsupported(t.Upper & " without IF/BEGIN")
                     End Select

@@ -193,7 +193,6 @@ Namespace onco.data
             Private ReadOnly m_dctVars As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
             Private m_strOriginal As String
             Public Result As DataTable
-            Public RowsAffected As Integer
 
             Public Sub New(pConn As SqliteConnection, pTrans As SqliteTransaction, pTimeout As Integer, pKey As String)
                 m_oConn = pConn : m_oTrans = pTrans : m_intTimeout = pTimeout : m_strKey = pKey
@@ -265,10 +264,7 @@ Namespace onco.data
                 Using oCmd As SqliteCommand = NewCommand(pSQL)
                     Try
                         Using oReader As SqliteDataReader = oCmd.ExecuteReader
-                            If oReader.FieldCount = 0 Then
-                                RowsAffected += Math.Max(0, oReader.RecordsAffected)
-                                Return Nothing
-                            End If
+                            If oReader.FieldCount = 0 Then Return Nothing
                             Return ReadTable(oReader)
                         End Using
                     Catch ex As SqliteException
@@ -375,7 +371,7 @@ Namespace onco.data
         End Function
 
         ''' <summary>Runs the SQL texts on one connection in one transaction; the first result set, or an empty table.</summary>
-        Private Function RunSQL(pConnectionString As String, pSQL As IEnumerable(Of String), pTimeout As Integer, Optional ByRef pRowsAffected As Integer = 0) As DataTable
+        Private Function RunSQL(pConnectionString As String, pSQL As IEnumerable(Of String), pTimeout As Integer) As DataTable
             Dim oResult As DataTable = Nothing
             Dim strCurrent As String = ""
             Try
@@ -389,7 +385,6 @@ Namespace onco.data
                         Next
                         oTrans.Commit()
                         oResult = oRunner.Result
-                        pRowsAffected = oRunner.RowsAffected
                     End Using
                 End Using
             Catch ex As Exception

@@ -405,7 +405,7 @@ Namespace onco.data
             Return RunSQL(Prepare(pConnectionString, False), {pSQL}, pTimeout)
         End Function
 
-        ''' <summary>Stand-in only: checks that the database of a connection string can be opened (made from its script if needed).</summary>
+        ''' <summary>Stand-in only: checks that the database of a connection string exists and can be opened.</summary>
         Friend Sub CheckConnectionString(pConnectionString As String)
             Using oConn As SqliteConnection = OpenConnection(Prepare(pConnectionString, False))
             End Using

@@ -400,7 +400,7 @@ Namespace onco.data
             Return If(oResult, New DataTable)
         End Function
 
-        ''' <summary>Stand-in only: runs SQL on the database of a connection string (for the Sybase and ADODB stand-ins).</summary>
+        ''' <summary>Stand-in only: runs SQL on the database of a connection string (for GetPervasive_Dt and the Sybase and ADODB stand-ins).</summary>
         Friend Function GetDT_ByConnectionString(pConnectionString As String, pSQL As String, pTimeout As Integer) As DataTable
             Return RunSQL(Prepare(pConnectionString, False), {pSQL}, pTimeout)
         End Function
@@ -510,7 +510,7 @@ Namespace onco.data
         ''' <summary>Runs the SQL on the given connection string (the RV database of pRVID when it is empty).</summary>
         Public Function GetPervasive_Dt(pSQL As String, pDatabase As enumDatabaseRef, pTimeout As Integer, pConnectionString As String, pRVID As Integer) As DataTable
             If String.IsNullOrEmpty(pConnectionString) Then pConnectionString = RVConnectionString(pRVID)
-            Return RunSQL(Prepare(pConnectionString, False), {pSQL}, pTimeout)
+            Return GetDT_ByConnectionString(pConnectionString, pSQL, pTimeout)
         End Function
 
         ''' <summary>Calls pHandler once per row of the query's result.</summary>

@@ -379,20 +379,14 @@ Namespace onco.data
 
 #Region "Statement rewriting"
         ''' <summary>
-        ''' Turns one statement (or an IF condition, or a SET expression) into SQLite. pVars gives the values of the batch's
-        ''' @variables; pColumnType gives the kind of a column name in the database (TEXT, DATETIME, DATE, TIME or NUMBER; "" when
+        ''' Turns one statement (or an IF condition, or a SET expression) into SQLite. pVars holds the batch's @variables, which
+        ''' stay in the text as SQLite parameters; pColumnType gives the kind of a column name in the database (TEXT, DATETIME, DATE, TIME or NUMBER; "" when
         ''' unknown), for "+" on strings and for date literals.
         ''' </summary>
         Friend Function Translate(pTokens As List(Of SqlToken), pVars As IDictionary(Of String, Object), pColumnType As Func(Of String, String), pOriginal As String) As String
-            Dim lst As New List(Of SqlToken)
-            For Each t As SqlToken In pTokens
-                If t.Kind = SqlTokenKind.Var Then
-                    If Not pVars.ContainsKey(t.Text) Then Throw New SqlNotSupportedException("the variable " & t.Text & " (not declared in the batch)", pOriginal)
-                    lst.Add(LiteralToken(pVars(t.Text), t.Space))
-                Else
-                    lst.Add(t)
-                End If
-            Next
+            Dim lst As New List(Of SqlToken)(pTokens)
+            Dim oUndeclared As SqlToken = lst.Find(Function(t) t.Kind = SqlTokenKind.Var AndAlso Not pVars.ContainsKey(t.Text))
+            If oUndeclared IsNot Nothing Then Throw New SqlNotSupportedException("the variable " & oUndeclared.Text & " (not declared in the batch)", pOriginal)
             RewriteCatalog(lst)
             RewriteValuesAlias(lst)
             RewriteTop(lst, pOriginal)
@@ -400,12 +394,6 @@ Namespace onco.data
             RewriteConcatenation(lst, pColumnType)
             NormaliseDateLiterals(lst, pColumnType)
             Return Render(lst)
-        End Function
-
-        Friend Function LiteralToken(pValue As Object, Optional pSpace As Boolean = True) As SqlToken
-            If pValue Is Nothing OrElse IsDBNull(pValue) Then Return New SqlToken(SqlTokenKind.Word, "NULL", pSpace)
-            If TypeOf pValue Is String Then Return New SqlToken(SqlTokenKind.Str, Quote(CStr(pValue)), pSpace)
-            Return New SqlToken(SqlTokenKind.Number, Convert.ToString(pValue, CultureInfo.InvariantCulture), pSpace)
         End Function
 
 #Region "Catalog"

@@ -245,6 +245,10 @@ Namespace onco.data
                 oCmd.Transaction = m_oTrans
                 oCmd.CommandText = pSQL
                 If m_intTimeout > 0 Then oCmd.CommandTimeout = m_intTimeout
+                ' The batch's @variables are the statement's parameters (SQLite skips those it does not use).
+                For Each kv As KeyValuePair(Of String, Object) In m_dctVars
+                    oCmd.Parameters.AddWithValue(kv.Key, If(kv.Value, DBNull.Value))
+                Next
                 Return oCmd
             End Function
 

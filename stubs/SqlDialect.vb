@@ -299,18 +299,11 @@ Namespace onco.data
                             End If
                             Return oIf
                         Case "DECLARE"
+                            ' DECLARE @x type (the one form the program sends): @x starts as NULL.
                             m_intPos += 1
-                            Dim oBlock As New SqlBlockNode
                             Dim lstDecl As List(Of SqlToken) = Collect(False)
-                            ' @a type [= expr] [, @b type [= expr]]: each becomes a SET (NULL when no value)
-                            For Each lstPart As List(Of SqlToken) In SplitArgs(lstDecl, 0, lstDecl.Count - 1)
-                                If lstPart.Count = 0 OrElse lstPart(0).Kind <> SqlTokenKind.Var Then Throw Unsupported("this DECLARE form")
-                                Dim oSet As New SqlSetNode With {.VarName = lstPart(0).Text, .Expression = New List(Of SqlToken) From {W("NULL")}}
-                                Dim intEq As Integer = lstPart.FindIndex(Function(x) x.IsPunct("="))
-                                If intEq > 0 Then oSet.Expression = lstPart.GetRange(intEq + 1, lstPart.Count - intEq - 1)
-                                oBlock.Items.Add(oSet)
-                            Next
-                            Return oBlock
+                            If lstDecl.Count <> 2 OrElse lstDecl(0).Kind <> SqlTokenKind.Var Then Throw Unsupported("this DECLARE form")
+                            Return New SqlSetNode With {.VarName = lstDecl(0).Text, .Expression = New List(Of SqlToken) From {W("NULL")}}
                         Case "SET"
                             m_intPos += 1
                             Dim lstSet As List(Of SqlToken) = Collect(False)

@@ -1,4 +1,4 @@
-''' <summary>The database stand-in, through the program's own code: capture dates of both families, the patient-ID batch.</summary>
+''' <summary>The database stand-in, through the program's own code: capture dates, the patient-ID batch, the patient check.</summary>
 Public Class DatabaseTests
 
     Private Const INI As String = "[garnolio]
@@ -50,6 +50,16 @@ string=Data Source=mosaiq.db
             Assert.Equal(intFirst, GarnoLio.GetPatientIDFromMappingID("P100", "strPrimaryID", "strSecondaryID"))
             Assert.Equal(intSecond, GarnoLio.GetPatientIDFromMappingID("S200", "strPrimaryID", "strSecondaryID"))
             Assert.Equal(0, GarnoLio.GetPatientIDFromMappingID("NOBODY", "strPrimaryID", "strSecondaryID"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IsPatientInOCIsTrueOnceThePatientExists()
+        Using env As New TestEnv(INI)
+            GarnoLio.Settings = GarnoLio.AllSettings(0)
+            Assert.False(GarnoLio.IsPatientInOC("P300"))
+            AddPatient("P300", "")
+            Assert.True(GarnoLio.IsPatientInOC(" P300 "))
         End Using
     End Sub
 

@@ -14,30 +14,17 @@ Namespace onco.business
     ''' </summary>
     Friend Module ChartSql
         Friend Function Open() As SqliteConnection
-            ' A first read through the data access stand-in creates a missing chart database from its script.
-            clsDataAccess.GetEOF(clsDataAccess.enumDatabaseRef.Oncochart, "SELECT 1")
-            Dim oBuilder As New SqliteConnectionStringBuilder(clsDataAccess.GetConnStr(clsDataAccess.enumDatabaseRef.Oncochart))
-            ' A relative data source lies beside the INI, as for the data access stand-in.
-            If Not Path.IsPathRooted(oBuilder.DataSource) Then oBuilder.DataSource = Path.Combine(clsSharedMethod.IniFolder, oBuilder.DataSource)
-            Dim cn As New SqliteConnection(oBuilder.ConnectionString)
+            ' The data access stand-in's chart connection: relative to the INI, made from its script when missing.
+            Dim cn As New SqliteConnection(clsDataAccess.ConnectionFor(clsDataAccess.enumDatabaseRef.Oncochart))
             cn.Open()
             Return cn
-        End Function
-
-        ''' <summary>Dates are stored as yyyy-MM-dd HH:mm:ss text, booleans and enums as integers.</summary>
-        Private Function DbValue(pValue As Object) As Object
-            If pValue Is Nothing OrElse IsDBNull(pValue) Then Return DBNull.Value
-            If TypeOf pValue Is Date Then Return CDate(pValue).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
-            If TypeOf pValue Is Boolean Then Return If(CBool(pValue), 1, 0)
-            If TypeOf pValue Is [Enum] Then Return Convert.ToInt64(pValue)
-            Return pValue
         End Function
 
         Private Function Command(pConnection As SqliteConnection, pSQL As String, pArgs() As Object) As SqliteCommand
             Dim cmd As SqliteCommand = pConnection.CreateCommand()
             cmd.CommandText = pSQL
             For i As Integer = 0 To pArgs.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, DbValue(pArgs(i)))
+                cmd.Parameters.AddWithValue("@p" & i, clsDataAccess.DbValue(pArgs(i)))
             Next
             Return cmd
         End Function
@@ -110,7 +97,7 @@ Namespace onco.business
         End Function
 
         ''' <summary>
-        ''' Writes the added, changed and deleted rows of a TableToEdit table back to the chart. An added row with no owner in
+        ''' Writes the added and changed rows of a TableToEdit table back to the chart. An added row with no owner in
         ''' pOwnerColumn first gets the owner's key pOwnerID, which the owner must have by then (else pNoOwnerMessage is thrown).
         ''' </summary>
         Friend Sub SaveOwnedRows(pTable As DataTable, pKeyColumn As String, pOwnerColumn As String, pOwnerID As Func(Of Long), pNoOwnerMessage As String)

@@ -124,7 +124,7 @@ Namespace onco.data
             End Try
         End Sub
 
-        Private Function ConnectionFor(pDatabase As enumDatabaseRef) As String
+        Friend Function ConnectionFor(pDatabase As enumDatabaseRef) As String
             If IsChart(pDatabase) Then Return Prepare(ChartConnectionString(), True)
             Return Prepare(RVConnectionString(CurrentRVID), False)
         End Function
@@ -529,7 +529,8 @@ Namespace onco.data
         End Sub
 
 #Region "Saving DataTables"
-        Private Function DbValue(pValue As Object) As Object
+        ''' <summary>A value as the chart stores it: dates as yyyy-MM-dd HH:mm:ss text, booleans and enums as integers.</summary>
+        Friend Function DbValue(pValue As Object) As Object
             If pValue Is Nothing OrElse IsDBNull(pValue) Then Return DBNull.Value
             If TypeOf pValue Is Date Then Return SqlDialect.FormatDate(CDate(pValue))
             If TypeOf pValue Is Boolean Then Return If(CBool(pValue), 1L, 0L)

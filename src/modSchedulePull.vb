@@ -1014,6 +1014,7 @@ Module modSchedulePull
                                 strMessage = String.Format("No ID provided for ID: {0}", CLngNull(dr("Pat_ID1"), 0))
                                 GarnolioLog(String.Format("Failed to add Scheduled Activity Item #{0}. {1}", CStrNull(dr("Sch_ID"), ""), strMessage), "", "")
                                 intPatientID = 0
+                                blnValidPatient = False
                             Else
                                 ' Results are cached per mapping ID for this run, including failed
                                 ' ones (zero or less), so each ID is looked up at most once.

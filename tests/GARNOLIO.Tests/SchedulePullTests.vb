@@ -98,16 +98,23 @@ UPDATE PatientLocation SET HstryDateTime = datetime('now', 'localtime') WHERE Sc
 
     <Fact>
     Public Sub ImpacFamilyAppointmentsAreMadeOnceMovedAndCancelled()
-        ' 706: an appointment of patient 3, who is not in the chart.
+        ' 706: an appointment of patient 3, who is not in the chart; 709, between Miller's 708 and 710: of a Pat_ID1 the RV does not hold.
         Using env As TestEnv = Start("MOSAIQ", "IDENT|IDA", "MOS00", "SampleMosaiq.sql", "
 INSERT INTO Schedule VALUES (706, 706, 0, 3, 502, 502, 'IMRT TX', date('now', 'localtime', '+1 days'), '12:00:00', datetime('now', 'localtime', '+1 days', 'start of day', '+12 hours'),
+ '00:15:00', 90000, NULL, 'Scheduled', NULL, 0, date('now', 'localtime'), '07:00:00', datetime('now', 'localtime', '-1 hours')),
+ (708, 708, 0, 1, 502, 502, 'IMRT TX', date('now', 'localtime', '+1 days'), '13:00:00', datetime('now', 'localtime', '+1 days', 'start of day', '+13 hours'),
+ '00:15:00', 90000, NULL, 'Scheduled', NULL, 0, date('now', 'localtime'), '07:00:00', datetime('now', 'localtime', '-1 hours')),
+ (709, 709, 0, 9, 502, 502, 'IMRT TX', date('now', 'localtime', '+1 days'), '14:00:00', datetime('now', 'localtime', '+1 days', 'start of day', '+14 hours'),
+ '00:15:00', 90000, NULL, 'Scheduled', NULL, 0, date('now', 'localtime'), '07:00:00', datetime('now', 'localtime', '-1 hours')),
+ (710, 710, 0, 1, 502, 502, 'IMRT TX', date('now', 'localtime', '+2 days'), '09:00:00', datetime('now', 'localtime', '+2 days', 'start of day', '+9 hours'),
  '00:15:00', 90000, NULL, 'Scheduled', NULL, 0, date('now', 'localtime'), '07:00:00', datetime('now', 'localtime', '-1 hours'));")
             Dim dteStart As Date = Now.AddSeconds(-1)
             env.RunCycle()
 
-            ' 701, 703 and the new slot of 702 once each; 707 (suppressed in the RV) cancelled; 704 (cancelled, never in the chart) not.
-            Assert.Equal("701:1980:0,702:3720:0,703:2040:0,707:4980:1", Appointments(env, "lngSch_ID"))
+            ' 701, 703, 708, 710 and the new slot of 702 once each; 707 (suppressed in the RV) cancelled; 704 (cancelled, never in the chart) not.
+            Assert.Equal("701:1980:0,702:3720:0,703:2040:0,707:4980:1,708:2220:0,710:3420:0", Appointments(env, "lngSch_ID"))
             Assert.Contains("Failed to add Scheduled Activity Item #706", env.Log)
+            Assert.Contains("Failed to add Scheduled Activity Item #709. No ID provided for ID: 9", env.Log)
             Dim dteFirst As Date = CaptureDate(env)
             Assert.True(dteFirst >= dteStart)
 
@@ -120,7 +127,7 @@ UPDATE Schedule SET Status = 'CANCELLED', SchStatus_Hist_SD = 'X' WHERE Sch_Id =
 UPDATE Schedule SET Edit_DtTm = datetime('now', 'localtime'), Edit_Date = date('now', 'localtime'), Edit_Time = time('now', 'localtime') WHERE Sch_Id IN (701, 703);")
             env.RunCycle()
 
-            Assert.Equal("701:6240:0,702:3720:0,703:2040:1,707:4980:1", Appointments(env, "lngSch_ID"))
+            Assert.Equal("701:6240:0,702:3720:0,703:2040:1,707:4980:1,708:2220:0,710:3420:0", Appointments(env, "lngSch_ID"))
             Assert.Equal("Canceled In RV", CStr(env.Chart("SELECT strCancelReason FROM tblSchedule WHERE lngSch_ID = 703").Rows(0)(0)))
             Assert.True(CaptureDate(env) > dteFirst)
         End Using

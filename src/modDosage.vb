@@ -41,9 +41,11 @@ Public Module modDosage
         Dim oSet As clsSettings = GarnoLio.Settings
         Dim strSQL As String
         If oSet.RVFamily = clsSettings.eRVFamily.ImpacFamily Then
-            strSQL = String.Format(GarnoLio.BuildSQL("SELECT DISTINCT s.Site_Name AS Site, h.Tx_DtTm AS TxDate, s.Dose_Tx AS Dose",
+            ' Each field of a day has its own Dose_Hst row: one row per site and treated day, at its last treatment time.
+            strSQL = String.Format(GarnoLio.BuildSQL("SELECT s.Site_Name AS Site, MAX(h.Tx_DtTm) AS TxDate, s.Dose_Tx AS Dose",
                                                      "FROM   Dose_Hst h JOIN Site s ON s.SIT_ID = h.SIT_ID",
-                                                     "WHERE  h.Pat_ID1 = {0}"), pRVPatientID)
+                                                     "WHERE  h.Pat_ID1 = {0}",
+                                                     "GROUP BY s.SIT_ID, s.Site_Name, s.Dose_Tx, CAST(h.Tx_DtTm AS DATE)"), pRVPatientID)
         Else
             strSQL = String.Format(GarnoLio.BuildSQL("SELECT rp.RefPointId AS Site, rph.HstryDateTime AS TxDate, rph.ActualDose AS Dose",
                                                      "FROM   RefPoint rp JOIN RefPointHstry rph ON rph.RefPointSer = rp.RefPointSer",

@@ -21,11 +21,17 @@ INSERT INTO tblPatient (lngPatientID, strPrimaryID, strSSN, strLastName, strFirs
  (1, 'MOS001', '456-78-9012', 'Miller', 'Grace'), (2, 'MOS002', '567-89-0123', 'Garcia', 'Hector'), (3, 'MOS003', '', 'Wilson', 'Irene');
 INSERT INTO tblStage (lngStageID, lngPatientID, intCourseNumber, strStatus, lngCenterID) VALUES (1, 1, 1, 'A', 1), (2, 2, 1, 'A', 1), (3, 3, 1, 'I', 1);"
 
-    ''' <summary>Charges of the test's own, edited a minute ago: Miller's treatment of today, and one of Wilson's.</summary>
+    ''' <summary>
+    ''' Charges of the test's own, edited a minute ago: Miller's treatment of today, two fields on a site of 180 a fraction, and
+    ''' one of Wilson's.
+    ''' </summary>
     Private Const RV As String = "
 INSERT INTO Charge VALUES
  (310, 1, 201, 'IMRT TX', date('now', 'localtime'), '00:01:00', datetime('now', 'localtime', 'start of day', '+1 minutes'), datetime('now', 'localtime', '-1 minutes'), 501, 1, 801, 0, 1),
- (311, 3, 201, 'IMRT TX', date('now', 'localtime'), '00:01:00', datetime('now', 'localtime', 'start of day', '+1 minutes'), datetime('now', 'localtime', '-1 minutes'), 501, 1, 801, 0, 1);"
+ (311, 3, 201, 'IMRT TX', date('now', 'localtime'), '00:01:00', datetime('now', 'localtime', 'start of day', '+1 minutes'), datetime('now', 'localtime', '-1 minutes'), 501, 1, 801, 0, 1);
+INSERT INTO Site (SIT_ID, Pat_ID1, Site_Name, Dose_Tx) VALUES (93, 1, 'Boost', 180);
+INSERT INTO Dose_Hst (DHS_ID, Pat_ID1, CHG_ID, SIT_ID, Tx_DtTm) VALUES (407, 1, 310, 93, datetime('now', 'localtime', 'start of day', '+1 minutes')),
+ (408, 1, 310, 93, datetime('now', 'localtime', 'start of day', '+2 minutes'));"
 
     <Fact>
     Public Sub MosaiqChargesBecomeTreatmentsAndEventsOnce()
@@ -49,6 +55,8 @@ INSERT INTO Charge VALUES
             Const RECORDED As String = "SELECT lngCHG_ID FROM tblIMPAC_ChargeCapture_TX ORDER BY lngCHG_ID"
             Assert.Equal("301,302,303,304,305,306,310", env.ChartList(RECORDED))
             Assert.Equal("0", env.ChartList("SELECT " & String.Format(DAY, "dteChargeCapture") & " FROM tblTX_CaptureDate WHERE lngRVID = 1"))
+            ' The course dose counts each site's treated day once, at the site's dose a fraction, however many fields it had.
+            Assert.Equal("Boost:180.0:1,Right breast:400.0:2", env.ChartList("SELECT strSite || ':' || dblDoseTotal || ':' || intFractions FROM tblDose WHERE lngPatientID = 1 ORDER BY strSite"))
 
             ' The next cycle reads today's charges again (the window starts at the capture date's midnight): none is added.
             env.RunCycle()

@@ -1,6 +1,7 @@
 -- The chart database (ONCOchart): the tables and columns GARNOLIO's jobs use, in plain SQLite.
 -- The data access stand-in makes a missing chart database from this script (oncochart.db beside the INI, or the file of
--- the INI's [oncochart] string). Dates are stored as 'yyyy-MM-dd HH:mm:ss' text, booleans as 0/1.
+-- the INI's [oncochart] string), and gives each BIT column a trigger that keeps it 0 or 1. Dates are stored as
+-- 'yyyy-MM-dd HH:mm:ss' text, booleans as 0/1.
 -- Text columns compare without case, as the chart's SQL Server collation does.
 
 -- Interface bookkeeping ------------------------------------------------------------------------------------------
@@ -44,6 +45,8 @@ CREATE TABLE IF NOT EXISTS tblPatient (lngPatientID INTEGER PRIMARY KEY, strPrim
 CREATE TABLE IF NOT EXISTS tblUser (lngUserID INTEGER PRIMARY KEY, strFirst VARCHAR(50) COLLATE NOCASE, strLast VARCHAR(50) COLLATE NOCASE,
     strMnemonic VARCHAR(20) COLLATE NOCASE, blnPhysician BIT DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tblUser_RVLink (lngUserRVLinkID INTEGER PRIMARY KEY, lngUserId INT, lngRVId INT, lngRVFamily INT);
+-- A chart message (subject and text) to a user: one row per recipient.
+CREATE TABLE IF NOT EXISTS tblMessage (lngMessageID INTEGER PRIMARY KEY, lngUserID INT, strSubject VARCHAR(255), strMessage TEXT);
 CREATE TABLE IF NOT EXISTS tblPhysicianReferring (lngRefPhysicianID INTEGER PRIMARY KEY, strLastName VARCHAR(50) COLLATE NOCASE,
     strFirstName VARCHAR(50) COLLATE NOCASE, strMiddleName VARCHAR(50) COLLATE NOCASE, strDegree VARCHAR(20) COLLATE NOCASE,
     strPhoneFax VARCHAR(20), strID VARCHAR(20) COLLATE NOCASE, strGroupFacility VARCHAR(100) COLLATE NOCASE, strNPI VARCHAR(20) COLLATE NOCASE,
@@ -122,9 +125,6 @@ CREATE TABLE IF NOT EXISTS tblSchedule (lngScheduleID INTEGER PRIMARY KEY, lngPa
     blnIsWaiting BIT DEFAULT 0, blnPickedUp BIT DEFAULT 0, blnComplete BIT DEFAULT 0, blnCanceled BIT DEFAULT 0, dteCanceled DATETIME,
     lngCanceledUserID INT, strCancelReason VARCHAR(255), lngCreatedUserID INT, dteCreated DATETIME, lngEditedUserID INT, dteEdited DATETIME);
 CREATE TABLE IF NOT EXISTS tblSchedule_Resource (lngScheduleResourceID INTEGER PRIMARY KEY, lngScheduleID INT, lngResourceID INT, lngProcedureID INT);
--- A bit is 0 or 1, as on SQL Server (the Impac pull's CancelScheduleRow writes CByte(True), 255).
-CREATE TRIGGER IF NOT EXISTS trgSchedule_CanceledBit AFTER UPDATE OF blnCanceled ON tblSchedule WHEN NEW.blnCanceled NOT IN (0, 1)
-BEGIN UPDATE tblSchedule SET blnCanceled = 1 WHERE lngScheduleID = NEW.lngScheduleID; END;
 
 -- Files --------------------------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tblEMR_Node (lngNodeID INTEGER PRIMARY KEY, strText VARCHAR(100) COLLATE NOCASE, blnIsParent BIT DEFAULT 0,

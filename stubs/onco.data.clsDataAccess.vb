@@ -113,6 +113,7 @@ Namespace onco.data
                             oCmd.Transaction = oTrans
                             oCmd.CommandText = pScript
                             oCmd.ExecuteNonQuery()
+                            AddBitTriggers(oCmd)
                         End Using
                         oTrans.Commit()
                     End Using
@@ -122,6 +123,26 @@ Namespace onco.data
                 If File.Exists(pFile) Then File.Delete(pFile)
                 Throw
             End Try
+        End Sub
+
+        ''' <summary>
+        ''' SQL Server stores any nonzero value in a BIT column as 1 (the program writes Visual Basic's True, -1, and
+        ''' CByte(True), 255): a trigger on each BIT column of the new database does the same after an insert or an update.
+        ''' </summary>
+        Private Sub AddBitTriggers(pCmd As SqliteCommand)
+            Dim lstSQL As New List(Of String)
+            pCmd.CommandText = "SELECT m.name, c.name FROM sqlite_master m, pragma_table_info(m.name) c WHERE m.type = 'table' AND upper(c.type) = 'BIT'"
+            Using oReader As SqliteDataReader = pCmd.ExecuteReader
+                While oReader.Read
+                    For Each strEvent As String In {"INSERT", "UPDATE OF [{1}]"}
+                        lstSQL.Add(String.Format("CREATE TRIGGER [trgBit_{0}_{1}_{2}] AFTER " & strEvent & " ON [{0}] WHEN NEW.[{1}] NOT IN (0, 1) " &
+                                                 "BEGIN UPDATE [{0}] SET [{1}] = 1 WHERE rowid = NEW.rowid; END;", oReader.GetString(0), oReader.GetString(1), strEvent.Split(" "c)(0)))
+                    Next
+                End While
+            End Using
+            If lstSQL.Count = 0 Then Return
+            pCmd.CommandText = String.Join(vbLf, lstSQL)
+            pCmd.ExecuteNonQuery()
         End Sub
 
         Friend Function ConnectionFor(pDatabase As enumDatabaseRef) As String

@@ -10,7 +10,12 @@ Namespace onco.presentation
         Inherits System.Windows.Forms.Form
     End Class
     Public Class ucMessageCompose
-        Public Shared Sub SendONCOCHARTMessage(p1 As String, p2 As Object, p3 As List(Of Integer)) : End Sub
+        ''' <summary>Sends a chart message: it is kept in tblMessage for each recipient user.</summary>
+        Public Shared Sub SendONCOCHARTMessage(pSubject As String, pText As Object, pRecipients As List(Of Integer))
+            For Each intUserID As Integer In pRecipients
+                onco.business.ChartSql.Exec("INSERT INTO tblMessage (lngUserID, strSubject, strMessage) VALUES (@p0, @p1, @p2)", intUserID, pSubject, pText)
+            Next
+        End Sub
     End Class
 
 End Namespace

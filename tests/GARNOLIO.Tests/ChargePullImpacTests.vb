@@ -4,6 +4,7 @@ Public Class ChargePullImpacTests
     Private Const INI As String = "[garnolio]
 rvdbs=1
 EarliestCaptureDate=1/1/2020
+SendInvalidPatientStatusMessageTo=7
 [garnolio-rv1]
 RVSoftware=MOSAIQ
 ID_Fld_RV=IDENT|IDA
@@ -54,6 +55,8 @@ INSERT INTO Dose_Hst (DHS_ID, Pat_ID1, CHG_ID, SIT_ID, Tx_DtTm) VALUES (407, 1, 
             ' Every charge of an active course is recorded once; Wilson's (inactive course) is not.
             Const RECORDED As String = "SELECT lngCHG_ID FROM tblIMPAC_ChargeCapture_TX ORDER BY lngCHG_ID"
             Assert.Equal("301,302,303,304,305,306,310", env.ChartList(RECORDED))
+            ' The recipient of the settings is told of Wilson's treatment, not processed.
+            Assert.Equal("7:GARNOLIO - Treatment Not Processed:1", env.ChartList("SELECT lngUserID || ':' || strSubject || ':' || (strMessage LIKE '%Wilson, Irene (MOS003)%') FROM tblMessage"))
             Assert.Equal("0", env.ChartList("SELECT " & String.Format(DAY, "dteChargeCapture") & " FROM tblTX_CaptureDate WHERE lngRVID = 1"))
             ' The course dose counts each site's treated day once, at the site's dose a fraction, however many fields it had.
             Assert.Equal("Boost:180.0:1,Right breast:400.0:2", env.ChartList("SELECT strSite || ':' || dblDoseTotal || ':' || intFractions FROM tblDose WHERE lngPatientID = 1 ORDER BY strSite"))

@@ -37,7 +37,7 @@ string=Data Source={dir}/aria2.db
     <Fact>
     Public Sub SynchMirrorsTheAriaHistoryAndUpdatesAChangedRow()
         Using env As New TestEnv(INI.Replace("{n}", "1").Replace("{overlap}", "FALSE"))
-            env.MakeRV("aria.db", "SampleAria.sql")
+            env.MakeRV("aria.db", "SampleAria.sql", "UPDATE ExternalFieldCommonHstry SET PIFlag = 1 WHERE RadiationHstrySer = 605")
             clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.Oncochart, "INSERT INTO tblPatient (lngPatientID, strPrimaryID) VALUES (7, 'ARIA002')")
             env.RunCycle()
 
@@ -55,6 +55,8 @@ string=Data Source={dir}/aria2.db
             Assert.Equal(1, Count(env, "tblTx11_RadiationHstry", "intRadiationHstrySer = 601 AND dblTreatmentTime = 0.6 AND intRadiationSer = 81"))
             Assert.Equal(1, Count(env, "tblTx11_TFHFull", "intTreatmentRecordSer = 705 AND strEnergyMode = '6X' AND intRadiationHstrySer = 605"))
             Assert.Equal(1, Count(env, "tblTx11_DoseConfig", "strConfigValue = 'cGy'"))
+            ' A PI field's flag is stored as the chart's BIT keeps it: 1.
+            Assert.Equal(1, Count(env, "tblTx11_ExternalFieldCommonHstry", "intRadiationHstrySer = 605 AND blnPIFlag = 1"))
             ' Each table stores the newest HstryDateTime it read.
             Dim dteNewest As Date = env.Chart("SELECT dteHstryDateTime FROM tblTx11_RadiationHstry").Rows.Cast(Of DataRow).Max(Function(r) CDate(r(0)))
             Assert.Equal(dteNewest, CDate(env.Chart("SELECT dteRadiationHstry FROM tblTX_CaptureDate WHERE lngRVID = 1").Rows(0)(0)))

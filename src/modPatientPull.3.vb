@@ -353,27 +353,7 @@ WHERE p.PatientSer={0} AND pyr.ObjectStatus = 'Active'", lngPatSer)
                 intNextLevel += 1
             Next
 
-            ' GetChanges returns Nothing when no rows were added or modified, and in that case the
-            ' ID remapping is skipped.
-            Dim dtChanges As DataTable = pPat.PatientView.DataTable_Insurance.GetChanges
-            If Not dtChanges Is Nothing Then
-                ' Each returned entry is read as "oldID=newID".
-                Dim sts As List(Of String) = clsDataAccess.DataTable_RecordChanges_ReturnList(pPat.PatientView.DataTable_Insurance, "tblSubscriber", "lngSubscriberID", True, "strNumber", "strName", "blnGovernment", "strAddress1", "strCity", "strState", "strZip", "strPhone", "strWorkOther")
-                For Each row As DataRow In dtChanges.Rows
-                    If row.RowState = DataRowState.Added Then
-                        For Each st As String In sts
-                            Dim stws() As String = st.Split(New Char() {"="c})
-                            ' IDs are compared as text. For example, the entry "-1=52" matches a
-                            ' row whose lngSubscriberID is -1 and sets it to 52. A new ID that is
-                            ' not numeric is stored as 0.
-                            If CStrNull(row("lngSubscriberID"), "") = stws(0) Then
-                                row("lngSubscriberID") = CIntNull(stws(1), 0)
-                                Exit For
-                            End If
-                        Next
-                    End If
-                Next
-            End If
+            RecordInsuranceChanges(pPat)
 
         Catch ex As Exception
             LogError(ex, "modPatientPull", "SaveInsurance_VarisFamily", "", "")
@@ -381,6 +361,31 @@ WHERE p.PatientSer={0} AND pyr.ObjectStatus = 'Active'", lngPatSer)
             ' passed on to the caller.
             Throw ex
         End Try
+    End Sub
+
+    ''' <summary>Saves the patient's added and changed insurance rows to tblSubscriber (both families).</summary>
+    Private Sub RecordInsuranceChanges(ByVal pPat As clsPatient)
+        ' GetChanges returns Nothing when no rows were added or modified, and in that case the
+        ' ID remapping is skipped.
+        Dim dtChanges As DataTable = pPat.PatientView.DataTable_Insurance.GetChanges
+        If Not dtChanges Is Nothing Then
+            ' Each returned entry is read as "oldID=newID".
+            Dim sts As List(Of String) = clsDataAccess.DataTable_RecordChanges_ReturnList(pPat.PatientView.DataTable_Insurance, "tblSubscriber", "lngSubscriberID", True, "strNumber", "strName", "blnGovernment", "strAddress1", "strCity", "strState", "strZip", "strPhone", "strWorkOther")
+            For Each row As DataRow In dtChanges.Rows
+                If row.RowState = DataRowState.Added Then
+                    For Each st As String In sts
+                        Dim stws() As String = st.Split(New Char() {"="c})
+                        ' IDs are compared as text. For example, the entry "-1=52" matches a
+                        ' row whose lngSubscriberID is -1 and sets it to 52. A new ID that is
+                        ' not numeric is stored as 0.
+                        If CStrNull(row("lngSubscriberID"), "") = stws(0) Then
+                            row("lngSubscriberID") = CIntNull(stws(1), 0)
+                            Exit For
+                        End If
+                    Next
+                End If
+            Next
+        End If
     End Sub
 #End Region
 

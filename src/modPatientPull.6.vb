@@ -97,8 +97,60 @@ Partial Module modPatientPull
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The patient's payers (Pat_Pay, by priority) become the insurance levels 1, 2, ... A payer is matched to a chart
+    ''' insurance company as the Varis family does (its name against strExternalID). A payer with no company is logged and
+    ''' skipped, and the next payer takes its level. The row of a level is updated, or added when there is none.
+    ''' </summary>
     Private Sub SaveInsurance_ImpacFamily(ByVal pdr As DataRow, ByVal pPat As onco.presentation.clsPatient)
         Try
+            Dim intNextLevel As Integer = 1
+            Dim strSQL As String = String.Format(GarnoLio.BuildSQL("SELECT pp.Policy_Num, pp.Group_Num, pp.Relationship, pp.Ins_LName, pp.Ins_FName, pyr.Payer_Name",
+                                                                   "FROM   Pat_Pay pp JOIN Payer pyr ON pyr.Payer_ID = pp.Payer_ID",
+                                                                   "WHERE  pp.Pat_ID1 = {0}",
+                                                                   "ORDER BY pp.Priority"), CLngNull(pdr.Item("PatientID"), 0))
+            GarnoLio.ShowSQL(strSQL)
+
+            Using dt As DataTable = GarnoLio.GetRVDT(strSQL, GarnoLio.Settings)
+                For Each row As DataRow In dt.Rows
+                    Dim rows() As DataRow = clsMaintTables.tblInsurance.Select("strExternalID='" & Clean(CStrNull(row("Payer_Name"), "")) & "'")
+                    If rows.Length = 0 Then
+                        GarnolioLog(String.Format("Could not find the insurance, {0}, in oncochart.", CStrNull(row("Payer_Name"), "")), "", "")
+                        Continue For
+                    End If
+
+                    Dim objRow As DataRow = pPat.PatientView.DataTable_Insurance.Select("lngLevel = " & intNextLevel).FirstOrDefault
+                    If objRow Is Nothing Then
+                        objRow = pPat.PatientView.DataTable_Insurance.NewRow
+                        pPat.PatientView.DataTable_Insurance.Rows.Add(objRow)
+                    End If
+                    With objRow
+                        .Item("lngPatientID") = pPat.PatientID
+                        .Item("lngLevel") = intNextLevel
+                        .Item("lngInsuranceID") = rows(0)("lngInsuranceID")
+                        .Item("strNumber") = rows(0)("strNumber")
+                        .Item("strPolicyNum") = CStrNull(row("Policy_Num"), "")
+                        .Item("strGroupNum") = CStrNull(row("Group_Num"), "")
+                        Dim strRelation As String = Relationship_VarisFamily(CStrNull(row("Relationship"), ""))
+                        .Item("strRelation") = strRelation
+                        ' The insured is the patient ("self"), or the one the RV names.
+                        If strRelation = "SEL" Then
+                            .Item("strSSN") = pPat.PatientView.SSN
+                            .Item("dteDOB") = pPat.PatientView.DOB
+                            .Item("strLastName") = pPat.PatientView.LastName
+                            .Item("strFirstName") = pPat.PatientView.FirstName
+                        Else
+                            .Item("strLastName") = CStrNull(row("Ins_LName"), "")
+                            .Item("strFirstName") = CStrNull(row("Ins_FName"), "")
+                        End If
+                        .Item("dteSysLog") = SysDate(clsSharedMethod.eSysDateType.DateAndTime)
+                        .Item("lngUserID") = MyGlobals.UserID
+                    End With
+                    intNextLevel += 1
+                Next
+            End Using
+
+            RecordInsuranceChanges(pPat)
         Catch ex As Exception
             onco.data.clsSharedMethod.GarnolioLog(String.Format("Error in SaveImpacFamilyInsurance:{0}", ex.Message))
             Throw

@@ -38,7 +38,9 @@ CREATE TABLE IDENT (IDENT_ID INTEGER PRIMARY KEY, IDENT_Set_ID INT, Version INT,
 CREATE TABLE AdmDept (ADE_ID INTEGER PRIMARY KEY, ADE_Set_Id INT, Version INT, Pat_ID1 INT, Inst_ID INT, Status INT, Note_Id INT,
     Create_Date DATE, Create_Time TIME, Create_Id INT, Edit_Date DATE, Edit_Time TIME, Edit_Id INT, Reserved VARCHAR(10));
 CREATE TABLE Accounts (ACC_ID INTEGER PRIMARY KEY, Pat_ID1 INT, Account_Number VARCHAR(20), Create_DtTm DATETIME);
-CREATE TABLE Pat_Pay (PPY_ID INTEGER PRIMARY KEY, Pat_ID1 INT);
+CREATE TABLE Pat_Pay (PPY_ID INTEGER PRIMARY KEY, Pat_ID1 INT, Payer_ID INT, Priority INT, Policy_Num VARCHAR(30), Group_Num VARCHAR(30),
+    Relationship VARCHAR(20), Ins_LName VARCHAR(40), Ins_FName VARCHAR(40));
+CREATE TABLE Payer (Payer_ID INTEGER PRIMARY KEY, Payer_Name VARCHAR(64));
 CREATE TABLE External (External_ID INTEGER PRIMARY KEY, PNP_ID INT, Last_Name VARCHAR(40), First_Name VARCHAR(40), Mdl_Initial VARCHAR(1),
     Suffix VARCHAR(10), Adr1 VARCHAR(40), Adr2 VARCHAR(40), City VARCHAR(40), State_Province VARCHAR(20), Postal VARCHAR(10), Country VARCHAR(20),
     Work_Phone VARCHAR(20), Fax VARCHAR(20), CellPhone VARCHAR(20), Email VARCHAR(60), Specialty VARCHAR(40), Degree VARCHAR(10));
@@ -111,7 +113,10 @@ INSERT INTO AdmDept (ADE_ID, ADE_Set_Id, Version, Pat_ID1, Inst_ID, Status, Crea
  (31, 31, 0, 1, 1, 1, '2024-01-10', '2024-01-10'), (32, 32, 0, 2, 1, 1, '2024-02-02', '2024-02-02'),
  (33, 33, 0, 3, 1, 1, '2024-03-05', '2024-03-05'), (34, 34, 0, 4, 1, 1, '2024-04-12', '2024-04-12');
 INSERT INTO Accounts VALUES (41, 1, 'A-10001', '2024-01-10 08:05:00'), (42, 2, 'A-10002', '2024-02-02 10:35:00'), (44, 4, 'A-10004', '2024-04-12 09:50:00');
-INSERT INTO Pat_Pay VALUES (51, 1), (52, 2);
+-- Payers: Miller's own Medicare; Garcia's Blue Shield through his daughter, and a second payer the chart has no company for.
+INSERT INTO Payer VALUES (61, 'Medicare Part B'), (62, 'Blue Shield'), (63, 'Harbor Mutual');
+INSERT INTO Pat_Pay VALUES (51, 1, 61, 1, '1EG4-MIL-0001', 'GRP-M1', 'Self', NULL, NULL), (52, 2, 62, 1, 'BSH-2207781', 'GRP-200', 'Other', 'Garcia', 'Rosa'),
+ (53, 2, 63, 2, 'HM-55120', NULL, 'Self', NULL, NULL);
 INSERT INTO External VALUES (601, 601, 'Baker', 'Laura', 'M', NULL, '9 Clinic Way', NULL, 'Madison', 'WI', '53705', 'USA', '555-600-1000', '555-600-1001', NULL, 'lbaker@example.org', 'Family Medicine', 'MD');
 INSERT INTO Ext_ID VALUES (601, 'NPI', '1234567893');
 INSERT INTO Staff (Staff_ID, STF_Set_ID, Version, PNP_ID, Initials, User_Name, Code, Last_Name, First_Name, Type, Deleted, Status_inactive, Edit_Date, Status) VALUES

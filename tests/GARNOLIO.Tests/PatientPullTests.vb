@@ -109,8 +109,14 @@ Public Class PatientPullTests
             Assert.Equal("Madison", Row(env, "SELECT strCity FROM tblAddress WHERE lngReferenceType = 3 AND lngReferenceID = " & CLng(drEmergency("lngEmergencyContactID")))(0))
             Dim lngRefPhys As Long = CLng(Row(env, "SELECT lngRefPhysicianID FROM tblStage WHERE lngPatientID = " & lngID)(0))
             Assert.Equal("Baker", Row(env, "SELECT strLastName FROM tblPhysicianReferring WHERE lngRefPhysicianID = " & lngRefPhys)(0))
+            ' The payers whose name is a chart company's become the levels, in priority order (Garcia's Harbor Mutual is none).
+            Const INSURANCE As String = "SELECT p.strPrimaryID || ':' || s.lngLevel || ':' || i.strExternalID || ':' || s.strPolicyNum || ':' || s.strRelation || ':' || s.strFirstName " &
+                                        "FROM tblSubscriber s JOIN tblPatient p ON p.lngPatientID = s.lngPatientID JOIN tblInsurance i ON i.lngInsuranceID = s.lngInsuranceID ORDER BY 1"
+            Assert.Equal("MOS001:1:Medicare Part B:1EG4-MIL-0001:SEL:Grace,MOS002:1:Blue Shield:BSH-2207781:OTH:Rosa", env.ChartList(INSURANCE))
+            Assert.Contains("Could not find the insurance, Harbor Mutual, in oncochart.", env.Log())
 
-            env.MakeRV("rv.db", "UPDATE Patient SET Last_Name = 'Miller-Stone', Edit_DtTm = datetime('now', 'localtime', '+1 minutes') WHERE Pat_ID1 = 1;")
+            env.MakeRV("rv.db", "UPDATE Patient SET Last_Name = 'Miller-Stone', Edit_DtTm = datetime('now', 'localtime', '+1 minutes') WHERE Pat_ID1 = 1;" &
+                               "UPDATE Pat_Pay SET Policy_Num = '1EG4-MIL-0002' WHERE PPY_ID = 51;")
             env.RunCycle()
 
             AssertPulled(env, {"MOS001", "MOS002", "OTHER"}, dteStart)
@@ -118,6 +124,7 @@ Public Class PatientPullTests
             Assert.Equal(1L, Row(env, "SELECT COUNT(*) FROM tblAddress WHERE lngReferenceType = 1 AND lngReferenceID = " & lngID)(0))
             Assert.Equal(1L, Row(env, "SELECT COUNT(*) FROM tblEmergencyContact WHERE lngPatientID = " & lngID)(0))
             Assert.Equal(4L, Row(env, "SELECT COUNT(*) FROM tblContact WHERE intReferenceType = 0 AND intReferenceID = " & lngID)(0))
+            Assert.Equal("MOS001:1:Medicare Part B:1EG4-MIL-0002:SEL:Grace,MOS002:1:Blue Shield:BSH-2207781:OTH:Rosa", env.ChartList(INSURANCE))
         End Using
     End Sub
 

@@ -134,10 +134,10 @@ Namespace onco.data
             pCmd.CommandText = "SELECT m.name, c.name FROM sqlite_master m, pragma_table_info(m.name) c WHERE m.type = 'table' AND upper(c.type) = 'BIT'"
             Using oReader As SqliteDataReader = pCmd.ExecuteReader
                 While oReader.Read
-                    For Each strEvent As String In {"INSERT", "UPDATE OF [{1}]"}
-                        lstSQL.Add(String.Format("CREATE TRIGGER [trgBit_{0}_{1}_{2}] AFTER " & strEvent & " ON [{0}] WHEN NEW.[{1}] NOT IN (0, 1) " &
-                                                 "BEGIN UPDATE [{0}] SET [{1}] = 1 WHERE rowid = NEW.rowid; END;", oReader.GetString(0), oReader.GetString(1), strEvent.Split(" "c)(0)))
-                    Next
+                    Dim strTable As String = oReader.GetString(0), strColumn As String = oReader.GetString(1)
+                    Dim strAction As String = String.Format("WHEN NEW.[{1}] NOT IN (0, 1) BEGIN UPDATE [{0}] SET [{1}] = 1 WHERE rowid = NEW.rowid; END;", strTable, strColumn)
+                    lstSQL.Add(String.Format("CREATE TRIGGER [trgBit_{0}_{1}_Insert] AFTER INSERT ON [{0}] ", strTable, strColumn) & strAction)
+                    lstSQL.Add(String.Format("CREATE TRIGGER [trgBit_{0}_{1}_Update] AFTER UPDATE OF [{1}] ON [{0}] ", strTable, strColumn) & strAction)
                 End While
             End Using
             If lstSQL.Count = 0 Then Return

@@ -376,9 +376,9 @@ Partial Module modChargePull
                     Dim lstatus = pCurrentCourse.Status
                     GarnolioLog(String.Format("This patient's current status is {0} and the center does not allow processing of treatments for patients that are not active. Please contact ONCOCHART support in order to change this setting.", AddSpacing(lstatus.ToString, False)))
 
-                    Dim lUsers As List(Of Integer) = Settings.SendInvalidPatientStatusMessageTo
+                    Dim lUsers As New List(Of Integer)(Settings.SendInvalidPatientStatusMessageTo)
 
-                    ' The attending physician is added to the recipients read from settings.
+                    ' The attending physician is added to this message's copy of the recipients read from settings.
                     If Settings.SendInvalidPatientStatusMessageToAttending Then
                         lUsers.Add(pCurrentCourse.PhysicianID)
                     End If

@@ -234,6 +234,7 @@ WHERE p.PatientSer={0} AND pyr.ObjectStatus = 'Active'", lngPatSer)
             dt = GarnoLio.GetRVDT(strSQL, GarnoLio.Settings, 0, 120, False)
 
             ' Levels are given as 1, 2, 3 in the order rows come back from this query.
+            Dim blnHadInsurance As Boolean = pPat.PatientView.DataTable_Insurance.Rows.Count > 0
             For Each row As DataRow In dt.Rows
 
                 'Get the insurance policy number and insurance company ID from oncochart.
@@ -253,10 +254,10 @@ WHERE p.PatientSer={0} AND pyr.ObjectStatus = 'Active'", lngPatSer)
 
                 'Create the Insurance row or get it from the table.
                 objRow = Nothing
-                ' A new row is created only when the patient has no insurance rows yet. Otherwise
-                ' only an existing row at the current level is overwritten. A level with no row
-                ' writes nothing but still uses up that level.
-                If pPat.PatientView.DataTable_Insurance.Rows.Count = 0 Then
+                ' A patient who had no insurance rows before this pull gets a new row for each
+                ' level. Otherwise only an existing row at the current level is overwritten. A level
+                ' with no row writes nothing but still uses up that level.
+                If Not blnHadInsurance Then
                     objRow = pPat.PatientView.DataTable_Insurance.NewRow
                     pPat.PatientView.DataTable_Insurance.Rows.Add(objRow)
                 Else

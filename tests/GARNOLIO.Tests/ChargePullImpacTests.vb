@@ -5,6 +5,7 @@ Public Class ChargePullImpacTests
 rvdbs=1
 EarliestCaptureDate=1/1/2020
 SendInvalidPatientStatusMessageTo=7
+SendInvalidPatientStatusMessageToAttending=TRUE
 [garnolio-rv1]
 RVSoftware=MOSAIQ
 ID_Fld_RV=IDENT|IDA
@@ -16,20 +17,21 @@ CalendarOnlyList=77386
 string=Data Source={dir}/mosaiq.db
 "
 
-    ''' <summary>Miller (MOS001) and Garcia (MOS002) with an active course, Wilson (MOS003) with an inactive one.</summary>
+    ''' <summary>Miller (MOS001) and Garcia (MOS002) with an active course, Wilson (MOS003) with an inactive one, attending 3.</summary>
     Private Const CHART As String = "
 INSERT INTO tblPatient (lngPatientID, strPrimaryID, strSSN, strLastName, strFirstName) VALUES
  (1, 'MOS001', '456-78-9012', 'Miller', 'Grace'), (2, 'MOS002', '567-89-0123', 'Garcia', 'Hector'), (3, 'MOS003', '', 'Wilson', 'Irene');
-INSERT INTO tblStage (lngStageID, lngPatientID, intCourseNumber, strStatus, lngCenterID) VALUES (1, 1, 1, 'A', 1), (2, 2, 1, 'A', 1), (3, 3, 1, 'I', 1);"
+INSERT INTO tblStage (lngStageID, lngPatientID, intCourseNumber, strStatus, lngCenterID, lngPhysicianID) VALUES (1, 1, 1, 'A', 1, 0), (2, 2, 1, 'A', 1, 0), (3, 3, 1, 'I', 1, 3);"
 
     ''' <summary>
     ''' Charges of the test's own, edited a minute ago: Miller's treatment of today, two fields on a site of 180 a fraction, and
-    ''' one of Wilson's.
+    ''' two of Wilson's.
     ''' </summary>
     Private Const RV As String = "
 INSERT INTO Charge VALUES
  (310, 1, 201, 'IMRT TX', date('now', 'localtime'), '00:01:00', datetime('now', 'localtime', 'start of day', '+1 minutes'), datetime('now', 'localtime', '-1 minutes'), 501, 1, 801, 0, 1),
- (311, 3, 201, 'IMRT TX', date('now', 'localtime'), '00:01:00', datetime('now', 'localtime', 'start of day', '+1 minutes'), datetime('now', 'localtime', '-1 minutes'), 501, 1, 801, 0, 1);
+ (311, 3, 201, 'IMRT TX', date('now', 'localtime'), '00:01:00', datetime('now', 'localtime', 'start of day', '+1 minutes'), datetime('now', 'localtime', '-1 minutes'), 501, 1, 801, 0, 1),
+ (312, 3, 201, 'IMRT TX', date('now', 'localtime'), '00:02:00', datetime('now', 'localtime', 'start of day', '+2 minutes'), datetime('now', 'localtime', '-1 minutes'), 501, 1, 801, 0, 1);
 INSERT INTO Site (SIT_ID, Pat_ID1, Site_Name, Dose_Tx) VALUES (93, 1, 'Boost', 180);
 INSERT INTO Dose_Hst (DHS_ID, Pat_ID1, CHG_ID, SIT_ID, Tx_DtTm) VALUES (407, 1, 310, 93, datetime('now', 'localtime', 'start of day', '+1 minutes')),
  (408, 1, 310, 93, datetime('now', 'localtime', 'start of day', '+2 minutes'));"
@@ -55,8 +57,9 @@ INSERT INTO Dose_Hst (DHS_ID, Pat_ID1, CHG_ID, SIT_ID, Tx_DtTm) VALUES (407, 1, 
             ' Every charge of an active course is recorded once; Wilson's (inactive course) is not.
             Const RECORDED As String = "SELECT lngCHG_ID FROM tblIMPAC_ChargeCapture_TX ORDER BY lngCHG_ID"
             Assert.Equal("301,302,303,304,305,306,310", env.ChartList(RECORDED))
-            ' The recipient of the settings is told of Wilson's treatment, not processed.
-            Assert.Equal("7:GARNOLIO - Treatment Not Processed:1", env.ChartList("SELECT lngUserID || ':' || strSubject || ':' || (strMessage LIKE '%Wilson, Irene (MOS003)%') FROM tblMessage"))
+            ' The recipient of the settings and the attending are each told once of each of Wilson's treatments, not processed.
+            Assert.Equal("3:GARNOLIO - Treatment Not Processed:1:2,7:GARNOLIO - Treatment Not Processed:1:2",
+                         env.ChartList("SELECT lngUserID || ':' || strSubject || ':' || (strMessage LIKE '%Wilson, Irene (MOS003)%') || ':' || COUNT(*) FROM tblMessage GROUP BY lngUserID, strSubject, strMessage ORDER BY lngUserID"))
             Assert.Equal("0", env.ChartList("SELECT " & String.Format(DAY, "dteChargeCapture") & " FROM tblTX_CaptureDate WHERE lngRVID = 1"))
             ' The course dose counts each site's treated day once, at the site's dose a fraction, however many fields it had.
             Assert.Equal("Boost:180.0:1,Right breast:400.0:2", env.ChartList("SELECT strSite || ':' || dblDoseTotal || ':' || intFractions FROM tblDose WHERE lngPatientID = 1 ORDER BY strSite"))

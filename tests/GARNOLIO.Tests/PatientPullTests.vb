@@ -23,7 +23,8 @@ Public Class PatientPullTests
     <Fact>
     Public Sub VarisFamilyPullAddsTheActivePatientsAndUpdatesThemAfterAnRVEdit()
         Using env As New TestEnv(Ini("ARIA", "ID_Fld_RV=PatientId" & vbLf & "PrimaryID=PatientId" & vbLf & "SecondaryID=PatientId2"))
-            env.MakeRV("rv.db", "SampleAria.sql")
+            ' ARIA001, new to the chart, has a second payor: it becomes level 2.
+            env.MakeRV("rv.db", "SampleAria.sql", "INSERT INTO PatientPayor VALUES (1, 52, 'QZB-88120-4', 'GRP-9', 'Acme Corp', 'Anna Smith', 'Self', 0, NULL, NULL)")
             Dim dteStart As Date = Now
             env.RunCycle()
 
@@ -38,7 +39,8 @@ Public Class PatientPullTests
             Assert.Equal({"12 Elm Street", "Apt 4", "Springfield", "IL", "62701"},
                          {drAddress("strAddress1"), drAddress("strAddress2"), drAddress("strCity"), drAddress("strState"), drAddress("strZip")})
             Assert.Equal("(555)201-1111", Row(env, "SELECT strPhoneNumber FROM tblContact WHERE strUserCode = 'PRN' AND intReferenceID = " & lngID)(0))
-            Assert.Equal("Medicare Part B", Row(env, "SELECT i.strExternalID FROM tblSubscriber s JOIN tblInsurance i ON i.lngInsuranceID = s.lngInsuranceID WHERE s.lngPatientID = " & lngID)(0))
+            Assert.Equal("1:Medicare Part B:1EG4-TE5-MK72,2:Blue Shield:QZB-88120-4",
+                         env.ChartList("SELECT s.lngLevel || ':' || i.strExternalID || ':' || s.strPolicyNum FROM tblSubscriber s JOIN tblInsurance i ON i.lngInsuranceID = s.lngInsuranceID WHERE s.lngPatientID = " & lngID & " ORDER BY s.lngLevel"))
             Assert.Equal(1L, Row(env, "SELECT COUNT(*) FROM tblStage WHERE lngPatientID = " & lngID)(0))
 
             env.MakeRV("rv.db", "UPDATE Patient SET LastName = 'Smith-Hall', HstryDateTime = datetime('now', 'localtime') WHERE PatientSer = 1;" &

@@ -302,9 +302,9 @@ Partial Module GarnoLio
         ' stores a summary of the successful imported tables per patient.
         Dim strSpecificTxPatientSummary As New List(Of String)
 
-        ' The cut-off is truncated to a date with a strict ">", so the window starts the day after
-        ' yesterday's date. It is not a rolling 24 hours, and it uses the client clock.
-        strSQL = "SELECT DISTINCT Pat_ID1 FROM Dose_Hst WHERE Tx_Date > '" & Format(SysNow(eSysDateType.Client).AddDays(-1), "yyyy-MM-dd") & "' "
+        ' The cut-off is truncated to a date with ">=", so the window starts at yesterday's date and
+        ' takes in the last 24 hours and more. It uses the client clock.
+        strSQL = "SELECT DISTINCT Pat_ID1 FROM Dose_Hst WHERE Tx_Date >= '" & Format(SysNow(eSysDateType.Client).AddDays(-1), "yyyy-MM-dd") & "' "
         GarnolioLog("IMPAC IMPORT TREATED PATIENTS")
 
         ShowSQL(strSQL)
@@ -403,8 +403,12 @@ Partial Module GarnoLio
                 ' Single quotes in the ID are doubled so the value stays inside the string
                 ' literal. Each base query ends at its FROM clause so this WHERE can be appended.
                 dt_ImpactableData = GetRVDT_Impac(strSQL & " WHERE Pat_ID1 = '" & Replace(pstrPatientID, "'", "''") & "'")
+                ' Nothing after repeated deadlocks: the table is left for the next cycle.
+                If dt_ImpactableData Is Nothing Then Continue For
 
-                ' determine if there are any records to insert or update
+                ' determine if there are any records to insert or update; only this table's rows are
+                ' committed below.
+                strUpdateSQL.Clear()
                 For Each objDataRow As DataRow In dt_ImpactableData.Rows
                     strUpdateSQL.Add(GetClone_InsertUpdateStatement_ForTable(objDataRow, strTable))
                 Next

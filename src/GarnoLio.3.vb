@@ -105,7 +105,7 @@ Partial Module GarnoLio
             ' stays, so the next run pulls the same range again. pTableName must match a
             ' dte{0}_OCTable column.
             clsDataAccess.SQLExecCmd(, String.Format("UPDATE tblTX_CaptureDate SET dte{0}_OCTable = '{1}' WHERE lngRVID = {2}",
-                                                     pTableName, look_dteLatestPull, Settings.RVID))
+                                                     pTableName, look_dteLatestPull.ToString("yyyy-MM-ddTHH:mm:ss", Globalization.CultureInfo.InvariantCulture), Settings.RVID))
 
             Return True
 

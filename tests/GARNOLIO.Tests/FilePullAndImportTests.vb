@@ -70,6 +70,9 @@ ImportTimeBuffer=0
             ' A treatment of today, so that the treated patient's demographics are imported again.
             env.MakeRV("impac.db", "SampleImpac.sql", "INSERT INTO Dose_Hst (CRC, DHS_ID, Pat_ID1, Tx_Date, Edit_Date) VALUES (0, 52, 1002, date('now', 'localtime'), '2024-01-12')")
             env.RunCycle()
+            ' The treated patient's tables are each committed with their own rows only.
+            Dim strLog As String = env.Log()
+            Assert.DoesNotContain("Committing Current Batch: 2", strLog.Substring(strLog.IndexOf("IMPAC IMPORT TREATED PATIENTS")))
 
             For Each strTable As String In arrTables
                 Assert.Equal(If(strTable = "Dose_Hst" OrElse strTable = "Patient" OrElse strTable.StartsWith("Ad") OrElse strTable = "Ident", 2L, 1L), Count(env, "SELECT COUNT(*) FROM " & strTable))
@@ -87,6 +90,60 @@ ImportTimeBuffer=0
             For Each strTable As String In arrTables
                 Assert.Equal(1L, Convert.ToInt64(dtStatus.Rows(1)("bln" & strTable & "_Success")))
             Next
+        End Using
+    End Sub
+
+    ''' <summary>With ImportPatIDFilter only the listed patients are cloned, also from the Patient table, which a row enters by its edit or create date.</summary>
+    <Fact>
+    Public Sub ImportPatIDFilterKeepsOtherPatientsOut()
+        Using env As New TestEnv("[garnolio]
+rvdbs=1
+[garnolio-rv1]
+RVSoftware=IMPAC
+ImportOnly=TRUE
+ImportTableNames=Patient
+ImportPatIDFilter=1002
+[garnolio-rvdb1]
+string=Data Source=impac.db
+[garnolio_rvimport]
+FirstImportTimeStart=00:00:00
+LastImportTimeStart=23:59:59
+ImportTimeBuffer=0
+")
+            env.MakeRV("impac.db", "SampleImpac.sql")
+            env.RunCycle()
+
+            Assert.Equal("1002", env.ChartList("SELECT Pat_ID1 FROM Patient"))
+        End Using
+    End Sub
+
+    ''' <summary>Under a day-first culture a table's last import time is stored as a date that reads back the same.</summary>
+    <Fact>
+    Public Sub ImportTimeIsStoredAsADateUnderADayFirstCulture()
+        Using env As New TestEnv("[garnolio]
+rvdbs=1
+[garnolio-rv1]
+RVSoftware=IMPAC
+ImportOnly=TRUE
+ImportTableNames=Staff
+[garnolio-rvdb1]
+string=Data Source=impac.db
+[garnolio_rvimport]
+FirstImportTimeStart=00:00:00
+LastImportTimeStart=23:59:59
+ImportTimeBuffer=0
+")
+            env.MakeRV("impac.db", "SampleImpac.sql")
+            Dim oCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+            Dim dteStart As Date = Now.AddSeconds(-1)
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fi-FI")
+            Try
+                env.RunCycle()
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = oCulture
+            End Try
+
+            Assert.True(CDate(env.Chart("SELECT dteStaff_OCTable FROM tblTX_CaptureDate WHERE lngRVID = 1").Rows(0)(0)) >= dteStart)
         End Using
     End Sub
 

@@ -178,7 +178,7 @@ Partial Module GarnoLio
             dteDate = clsSharedMethod.SysNow(clsSharedMethod.eSysDateType.Server).AddMinutes(-15)
         End If
         clsSharedMethod.GarnolioLog(String.Format("dteDate={0}", dteDate), "", "")
-        Dim strSQL As String = String.Format("UPDATE tblTX_CaptureDate SET {0}='{1}' WHERE lngRVID = {2}", strFld, dteDate, pintRVID)
+        Dim strSQL As String = String.Format("UPDATE tblTX_CaptureDate SET {0}='{1}' WHERE lngRVID = {2}", strFld, dteDate.ToString("yyyy-MM-ddTHH:mm:ss", Globalization.CultureInfo.InvariantCulture), pintRVID)
         clsSharedMethod.GarnolioLog(strSQL, "", "")
 
         clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.Oncochart, strSQL, clsDataAccess.SQLExecutionType.NonQuery, -1, True, False)
@@ -291,6 +291,12 @@ Partial Module GarnoLio
                 Else
                     strSQL = String.Format("SELECT {0} FROM Patient WHERE Pat_ID1={1}", pstrRVIDField, pPatSer)
                 End If
+            ElseIf pstrRVIDField.Contains("|") Then
+                ' "Table|Column" reads Column from Table by the ser, as GetPatientSerFromMappingID
+                ' looks the field up.
+                Dim arrData() As String = pstrRVIDField.Split("|"c)
+                strSQL = String.Format("SELECT {0} FROM {1} WHERE PatientSer={2}", arrData(1), arrData(0), pPatSer)
+                pstrRVIDField = arrData(1)
             Else
                 strSQL = String.Format("SELECT {0} FROM Patient WHERE PatientSer={1}", pstrRVIDField, pPatSer)
             End If

@@ -96,6 +96,33 @@ UPDATE PatientLocation SET HstryDateTime = datetime('now', 'localtime') WHERE Sc
         End Using
     End Sub
 
+    ''' <summary>An ID field given as "Table|Column" is read from that table by the patient's ser.</summary>
+    <Fact>
+    Public Sub VarisFamilyReadsAnIDFieldInTableColumnForm()
+        Using env As TestEnv = Start("ARIA", "Patient|PatientId", "ARIA00", "SampleAria.sql", "")
+            env.RunCycle()
+
+            Assert.Equal("1101,1102,1104", env.ChartList("SELECT lngScheduledActivitySer FROM tblSchedule ORDER BY 1"))
+        End Using
+    End Sub
+
+    ''' <summary>Under a day-first culture the capture date is stored as a date that reads back the same.</summary>
+    <Fact>
+    Public Sub CaptureDateIsStoredAsADateUnderADayFirstCulture()
+        Using env As TestEnv = Start("ARIA", "PatientId", "ARIA00", "SampleAria.sql", "")
+            Dim oCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+            Dim dteStart As Date = Now.AddSeconds(-1)
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fi-FI")
+            Try
+                env.RunCycle()
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = oCulture
+            End Try
+
+            Assert.True(CaptureDate(env) >= dteStart)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ImpacFamilyAppointmentsAreMadeOnceMovedAndCancelled()
         ' 706: an appointment of patient 3, who is not in the chart; 709, between Miller's 708 and 710: of a Pat_ID1 the RV does not hold.

@@ -2074,6 +2074,7 @@ Public Class clsSettings
         m_strCalendarOnlyList = Nothing
         m_strChargePullTest_Pat_ID_InList = Nothing
         m_blnPullMissedForEOTAndI = Nothing
+        m_intChargePullBufferMinutes = Nothing
         m_intTestingPatID = Nothing
         m_blnSuspendInpatient = Nothing
         m_intTimeZoneAdj = Nothing
@@ -2129,6 +2130,7 @@ Public Class clsSettings
         m_blnAllowNULLStartDate = Nothing
         m_blnAssignInpatientLocation = Nothing
         m_blnDose_UsingTxDates = Nothing
+        m_strAccurayDICOMPath = Nothing
         m_strAllowBlock_SkipActivityCategory = Nothing
         m_blnDisable = Nothing
         m_dictBlankNarrativeMapping = Nothing
@@ -2160,6 +2162,7 @@ Public Class clsSettings
         ' RVSystem is resolved, and m_eRV was cleared above, so the next RVSystem read sets it
         ' again.
         m_strAriaTXLogRadiation_Meterset = "MetersetPerGy"
+        m_blnDoctorHasDegreeField = Nothing
         m_strCenterRVIDMap = Nothing
         m_intCenterCount = Nothing
         m_blnSchedulePullAllowHistorical = Nothing

@@ -441,7 +441,8 @@ Public Class clsSettings
 
     Public Property OncochartIDFieldBU() As String
         Get
-            Return CStrNull(GarnoLio.GarnoLioReadINI_RV("ID_Fld_OC_Backup", "strSecondaryID", 0), "")
+            If m_sOCFieldBU Is Nothing Then m_sOCFieldBU = CStrNull(GarnoLio.GarnoLioReadINI_RV("ID_Fld_OC_Backup", "strSecondaryID", 0), "")
+            Return m_sOCFieldBU
         End Get
         Set(ByVal value As String)
             m_sOCFieldBU = value
@@ -459,7 +460,8 @@ Public Class clsSettings
 
     Public Property RVIDFieldBU() As String
         Get
-            Return CStrNull(GarnoLio.GarnoLioReadINI_RV("ID_Fld_RV_Backup", "", 0), "")
+            If m_sRVFieldBU Is Nothing Then m_sRVFieldBU = CStrNull(GarnoLio.GarnoLioReadINI_RV("ID_Fld_RV_Backup", "", 0), "")
+            Return m_sRVFieldBU
         End Get
         Set(ByVal value As String)
             m_sRVFieldBU = value

@@ -58,7 +58,8 @@ Module modFilePull
 
 			Select Case dateras.Length
 				Case 1
-
+					' A single date is the start of a range with no end.
+					dateras = {dateras(0), "9999-12-31"}
 				Case 2
 					GarnolioLog($"Importing files for the encounter date range: {dateras(0)} to {dateras(1)}", "", "")
 
@@ -121,7 +122,8 @@ Module modFilePull
 
 			Select Case dateras.Length
 				Case 1
-
+					' A single date is the start of a range with no end.
+					dateras = {dateras(0), "9999-12-31"}
 				Case 2
 					GarnolioLog($"Importing files for followup patients for the date range: {dateras(0)} to {dateras(1)}", "", "")
 
@@ -185,7 +187,7 @@ Module modFilePull
 					For Each dr As DataRow In rvdt.Rows
 						Dim fpath As String = BuildPatientPath(CLngNull(dr.Item("Pat_ID1"), 0L), dr.Item("HexedPatID"), CIntNull(dr.Item("SequenceFolder"), 0))
 						Dim cpath As String = $"{fpath}\{CStrNull(dr.Item("FileName"), "")}"
-						If cpath <> "" Then
+						If fpath <> "" Then
 							Dim title As String = ""
 							'Test of the file exists
 							If IO.File.Exists(cpath) Then
@@ -285,7 +287,7 @@ Module modFilePull
 	Private Function GetRVChildNodeID(ByVal pNodeText As String, ByVal pParentNodeID As Integer) As Integer
 		Try
 			Dim retId As Integer = 0
-			Dim r() As DataRow = onco.presentation.EMR.clsEMRNodes.DataTable_EMR_Nodes.Select($"strText='{pNodeText}' AND lngParentID={pParentNodeID}")
+			Dim r() As DataRow = onco.presentation.EMR.clsEMRNodes.DataTable_EMR_Nodes.Select($"strText='{pNodeText.Replace("'", "''")}' AND lngParentID={pParentNodeID}")
 			If r.Length > 0 Then
 				retId = CIntNull(r(0).Item("lngNodeID"))
 			Else

@@ -5,12 +5,16 @@ Public Class FilePullAndImportTests
         Return CLng(pEnv.Chart(pSQL).Rows(0)(0))
     End Function
 
-    <Fact>
-    Public Sub FilePullAssignsTheSampleDocumentsToTheirPatientsNodeOnce()
-        Using env As New TestEnv("[garnolio]
+    ''' <summary>
+    ''' The file pull of the Mosaiq sample with the range key pRange (and pRVKeys); the patients in the chart with a course,
+    ''' and the scanned pages where BuildPatientPath looks for them (root\0 or 1 and the last digit of Pat_ID1\Pat_ID1 as
+    ''' hex.Filenum): Miller's three, Garcia's generic scan (in the second choice, \1 and the digit).
+    ''' </summary>
+    Private Shared Function StartFilePull(pRange As String, Optional pRVKeys As String = "", Optional pExtraRV As String = "") As TestEnv
+        Dim env As New TestEnv("[garnolio]
 rvdbs=1
-EncounterDateRange=2000-01-01|2099-12-31
 GenericFileName=scan.pdf
+" & pRange & "
 [garnolio-rv1]
 RVSoftware=MOSAIQ
 ID_Fld_RV=IDENT|IDA
@@ -19,21 +23,24 @@ ID_Fld_OC_Backup=strSecondaryID
 PullPatientFiles=TRUE
 FilePullEncounter=TRUE
 FilePullRootPath={dir}/docs
+" & pRVKeys & "
 [garnolio-rvdb1]
 string=Data Source=rv.db
 ")
-            env.MakeRV("rv.db", "SampleMosaiq.sql")
-            ' The patients in the chart with a course, and the scanned pages where BuildPatientPath looks for them
-            ' (<root>\<0|1><last digit of Pat_ID1>\<Pat_ID1 as hex>.<Filenum>): Miller's three, Garcia's generic scan (in the
-            ' second choice, \1<digit>).
-            env.Chart("INSERT INTO tblPatient (lngPatientID, strPrimaryID, strLastName, strFirstName) VALUES (7, 'MOS001', 'Miller', 'Grace'), (8, 'MOS002', 'Garcia', 'Hector');" &
-                      "INSERT INTO tblStage (lngPatientID, strStatus, blnActive, lngPhysicianID) VALUES (7, 'A', 1, 1), (8, 'A', 1, 1)")
-            Dim strRoot As String = Path.Combine(env.Folder, "docs")
-            For Each strFile As String In {"\01\00000001.007\consult_p1.pdf", "\01\00000001.007\consult_p2.pdf", "\01\00000001.007\summary_w1.pdf", "\12\00000002.003\scan.pdf"}
-                Directory.CreateDirectory(strRoot & strFile.Substring(0, 16))
-                File.WriteAllText(strRoot & strFile, strFile)
-            Next
+        env.MakeRV("rv.db", {"SampleMosaiq.sql", pExtraRV}.Where(Function(x) x <> "").ToArray)
+        env.Chart("INSERT INTO tblPatient (lngPatientID, strPrimaryID, strLastName, strFirstName) VALUES (7, 'MOS001', 'Miller', 'Grace'), (8, 'MOS002', 'Garcia', 'Hector');" &
+                  "INSERT INTO tblStage (lngPatientID, strStatus, blnActive, lngPhysicianID) VALUES (7, 'A', 1, 1), (8, 'A', 1, 1)")
+        Dim strRoot As String = Path.Combine(env.Folder, "docs")
+        For Each strFile As String In {"\01\00000001.007\consult_p1.pdf", "\01\00000001.007\consult_p2.pdf", "\01\00000001.007\summary_w1.pdf", "\12\00000002.003\scan.pdf"}
+            Directory.CreateDirectory(strRoot & strFile.Substring(0, 16))
+            File.WriteAllText(strRoot & strFile, strFile)
+        Next
+        Return env
+    End Function
 
+    <Fact>
+    Public Sub FilePullAssignsTheSampleDocumentsToTheirPatientsNodeOnce()
+        Using env As TestEnv = StartFilePull("EncounterDateRange=2000-01-01|2099-12-31")
             env.RunCycle()
             env.RunCycle()
 
@@ -48,6 +55,21 @@ string=Data Source=rv.db
                 Assert.EndsWith(Path.GetFileName(CStr(dr("strFilePath"))), File.ReadAllText(CStr(dr("strFilePath"))))
             Next
             Assert.Equal(3L, Count(env, "SELECT COUNT(*) FROM tblEMR_Node WHERE lngParentID > 0"))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A range of one date has no end: by encounter, and by follow-up appointment (Miller and Garcia have coming ones).
+    ''' A document type with an apostrophe names its node.
+    ''' </summary>
+    <Theory>
+    <InlineData("EncounterDateRange=2000-01-01", "")>
+    <InlineData("FUDaterange=2000-01-01", "FilePullFollowUp=TRUE")>
+    Public Sub FilePullTakesASingleDateAsTheStartOfTheRange(pRange As String, pRVKeys As String)
+        Using env As TestEnv = StartFilePull(pRange, pRVKeys, "UPDATE Prompt SET Text = 'Doctor''s Lab Report' WHERE Enum = 46")
+            env.RunCycle()
+            Assert.Equal("7 Consult Note,7 Consult Note,7 Treatment Summary,8 Doctor's Lab Report",
+                         env.ChartList("SELECT d.lngPatientID || ' ' || n.strText FROM tblEMR_Document d JOIN tblEMR_Node n ON n.lngNodeID = d.lngNodeID ORDER BY 1"))
         End Using
     End Sub
 

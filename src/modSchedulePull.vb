@@ -794,9 +794,9 @@ Module modSchedulePull
 
                     With mySchedule
 
-                        ' Only "deleted" and "canceled" cancel the appointment; other statuses are
-                        ' ignored.
-                        Select Case CStrNull(drRV("ObjectStatus"), "").ToLower
+                        ' A code starting with "Cancelled", or the status "deleted" or "canceled",
+                        ' cancels the appointment; other statuses are ignored.
+                        Select Case If(CStrNull(drRV("ScheduledActivityCode"), "").StartsWith("Cancelled", StringComparison.OrdinalIgnoreCase), "canceled", CStrNull(drRV("ObjectStatus"), "").ToLower)
 
                             Case "deleted", "canceled"
                                 'Appointment is deleted in RV
@@ -1456,7 +1456,7 @@ AND   sa.ScheduledActivityCode NOT LIKE 'Cancelled%' {3} ", lngResourceKeyRV, st
                         strCheckStatusSQL = "AND pl.ObjectStatus = 'Deleted'"
                     End If
 
-                    strSQL = String.Format("SELECT DISTINCT sa.PatientSer,sa.ScheduledStartTime,sa.ScheduledEndTime,ai.ActivitySer,sa.ScheduledActivitySer,sa.ObjectStatus,COALESCE(sa.ActivityNote,'') AS ActivityNote,ai.ActivityInstanceSer, 
+                    strSQL = String.Format("SELECT DISTINCT sa.PatientSer,sa.ScheduledStartTime,sa.ScheduledEndTime,ai.ActivitySer,sa.ScheduledActivitySer,sa.ObjectStatus,sa.ScheduledActivityCode,COALESCE(sa.ActivityNote,'') AS ActivityNote,ai.ActivityInstanceSer, 
 (SELECT MAX(v) FROM (VALUES (CONVERT(VARCHAR(16),sa.HstryDateTime,121)),(CONVERT(VARCHAR(16),ai.HstryDateTime,121)),(CONVERT(VARCHAR(16),pl.HstryDateTime,121))) AS VALUE(v)) As MaxDate {2} 
 FROM ScheduledActivity sa 
 JOIN ActivityInstance ai ON sa.ActivityInstanceSer=ai.ActivityInstanceSer 
@@ -1473,7 +1473,7 @@ AND COALESCE(sa.PatientSer,'') <> ''
                         strCheckStatusSQL = "AND a.ObjectStatus = 'Deleted'"
                     End If
 
-                    strSQL = String.Format("SELECT DISTINCT sa.PatientSer,sa.ScheduledStartTime,sa.ScheduledEndTime,ai.ActivitySer,sa.ScheduledActivitySer,sa.ObjectStatus,COALESCE(sa.ActivityNote,'') AS ActivityNote,ai.ActivityInstanceSer,
+                    strSQL = String.Format("SELECT DISTINCT sa.PatientSer,sa.ScheduledStartTime,sa.ScheduledEndTime,ai.ActivitySer,sa.ScheduledActivitySer,sa.ObjectStatus,sa.ScheduledActivityCode,COALESCE(sa.ActivityNote,'') AS ActivityNote,ai.ActivityInstanceSer,
 (SELECT MAX(v) FROM (VALUES (CONVERT(VARCHAR(16),sa.HstryDateTime,121)),(CONVERT(VARCHAR(16),ai.HstryDateTime,121)),(CONVERT(VARCHAR(16),a.HstryDateTime,121))) AS VALUE(v)) As MaxDate {2} 
 FROM ScheduledActivity sa 
 JOIN ActivityInstance ai on sa.ActivityInstanceSer = ai.ActivityInstanceSer 

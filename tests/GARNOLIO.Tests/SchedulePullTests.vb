@@ -79,6 +79,13 @@ UPDATE PatientLocation SET HstryDateTime = datetime('now', 'localtime') WHERE Sc
             Assert.Equal("1101:6240:0,1102:3720:1,1104:4920:1", Appointments(env, "lngScheduledActivitySer"))
             Assert.Equal("Deleted in RV", CStr(env.Chart("SELECT strCancelReason FROM tblSchedule WHERE lngScheduledActivitySer = 1102").Rows(0)(0)))
             Assert.True(CaptureDate(env) > dteFirst)
+
+            ' The RV cancels 1101 by its code alone (its status stays Active).
+            Threading.Thread.Sleep(1100)
+            env.MakeRV("rv.db", "UPDATE ScheduledActivity SET ScheduledActivityCode = 'Cancelled' WHERE ScheduledActivitySer = 1101;
+UPDATE PatientLocation SET HstryDateTime = datetime('now', 'localtime') WHERE ScheduledActivitySer = 1101;")
+            env.RunCycle()
+            Assert.Equal("1101:6240:1,1102:3720:1,1104:4920:1", Appointments(env, "lngScheduledActivitySer"))
         End Using
     End Sub
 

@@ -380,6 +380,7 @@ Partial Module modTXLog
                     Else
                         GarnolioLog(String.Format("No {0} rows to add", pTables.Item(loRowNo)), "", "")
                     End If
+                    vImported = True
                 Catch ex As Exception
                     LogError(ex, "modTxLog", "SynchAria11TreatmentLog", "", String.Format("Committing SQL: {0}", loSpecData.TableState.TableScope))
                     vImported = False
@@ -396,7 +397,8 @@ Partial Module modTXLog
                     End If
                 End If
 
-                UpdateDate(GetTxLogDateEnumFromTableName(loSpecData.TableState.TableScope), Settings.RVID, loSpecData.NewDate)
+                ' A table whose statements failed keeps its date, so its rows are read again next time.
+                If vImported Then UpdateDate(GetTxLogDateEnumFromTableName(loSpecData.TableState.TableScope), Settings.RVID, loSpecData.NewDate)
             Next
         Catch ex As Exception
             LogError(ex, "modTxLog", "SynchAria11TreatmentLog", "", "")

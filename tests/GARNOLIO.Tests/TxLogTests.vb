@@ -72,6 +72,28 @@ string=Data Source={dir}/aria2.db
         End Using
     End Sub
 
+    ''' <summary>A table whose statements the chart refuses (here a check of the chart, for one cycle) keeps its capture date,
+    ''' so its rows are synched next time.</summary>
+    <Fact>
+    Public Sub ATableThatFailsToCommitIsSynchedNextTime()
+        Using env As New TestEnv(INI.Replace("{n}", "1").Replace("{overlap}", "FALSE"))
+            env.MakeRV("aria.db", "SampleAria.sql")
+            env.Chart("SELECT 1")
+            Using oConn As New SqliteConnection("Data Source=" & Path.Combine(env.Folder, "oncochart.db"))
+                oConn.Open()
+                Using oCmd As New SqliteCommand("CREATE TRIGGER trgRefused BEFORE INSERT ON tblTx11_RadiationHstry BEGIN SELECT RAISE(ABORT, 'refused'); END", oConn)
+                    oCmd.ExecuteNonQuery()
+                End Using
+            End Using
+            env.RunCycle()
+            Assert.Equal(0, Count(env, "tblTx11_RadiationHstry"))
+
+            clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.Oncochart, "DROP TRIGGER trgRefused")
+            env.RunCycle()
+            Assert.Equal(6, Count(env, "tblTx11_RadiationHstry"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub WithRVOverlapTheSameSerialsOfTwoRVDatabasesStayApart()
         Using env As New TestEnv(INI.Replace("{n}", "2").Replace("{overlap}", "TRUE"))

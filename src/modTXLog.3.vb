@@ -39,7 +39,8 @@ Partial Module modTXLog
                                 ' result is scaled by 100. For example, with Rounding 2 a
                                 ' TotalDoseLimit of 1.8 gives 180. DISTINCT collapses the repeats
                                 ' that the FieldRefPoint, DoseContribution and TreatmentFieldHstry
-                                ' joins create. The constant empty columns give the result the
+                                ' joins create, and it can only order by a selected column: the
+                                ' StatusDate text. The constant empty columns give the result the
                                 ' clinical-concept column set.
                                 strSql = String.Format("SELECT DISTINCT c.CourseSer,c.Intent,p.TreatmentType,p.HstryDateTime,
                 f.FractionPerDay AS FractionsPerDay,f.FractionPerWeek AS FractionsPerWeek,
@@ -64,7 +65,7 @@ JOIN  RefPoint rp ON rp.RefPointSer=frp.RefPointSer
 JOIN  PatientVolume pv ON pv.PatientVolumeSer=rp.PatientVolumeSer 
 JOIN  TreatmentFieldHstry tfh ON tfh.RadiationSer=frp.RadiationSer 
 WHERE p.HstryDateTime>='{0}' 
-ORDER BY p.StatusDate ", strTargetDateTime, GarnoLio.Settings.Rounding)
+ORDER BY StatusDate ", strTargetDateTime, GarnoLio.Settings.Rounding)
 
                             Case Else
                                 ' There is no DISTINCT here, so a plan returns one row per field

@@ -213,7 +213,7 @@ Module modFilePull
 								GarnolioLog($"Could not find the file specified: {cpath}", "", "")
 							End If
 						Else
-							GarnolioLog($"No path found for the patient with the ID:{pPat_ID1} [Hexed ID {CStrNull(dr.Item("HexedPatID"), "")}]", "", "")
+							GarnolioLog($"No path found for the patient with the ID:{pPat_ID1} [Hexed ID {pPat_ID1.ToString("X").PadLeft(8, "0")}]", "", "")
 						End If
 					Next
 				Else

@@ -54,9 +54,11 @@ dtmVari)
                     Dim drVau As DataRow
                     ' Loop through all records (if many)
                     For Each drVau In dt.Rows
-                        ' This is reset for every source row. The phone flags and contacts are
+                        ' This and the phone flags are reset for every source row, so a phone
+                        ' added for one row is not added again for the next. The contacts are
                         ' set up once per call and are not reset here.
                         Dim blnRecord As Boolean = False
+                        blnAddPH = False : blnEditPH = False : blnAddWPN = False : blnEditWPN = False
                         ' Add a new address
                         Dim objpataddress As clsAddress = Nothing
                         Dim ppatadd As DataRowView = Nothing
@@ -167,7 +169,7 @@ dtmVari)
                                 blnRecord = True
                             End If
 
-                            If blnAdd Or (Not blnAdd And CStrNull(drVau("Primary"), "") = "" _
+                            If blnAdd Or (Not blnAdd And CStrNull(drVau("Primary"), "") <> "" _
                         And CBoolNull(.Item("blnPrimaryAddress"), False) <> CBoolNull(drVau("Primary"), False)) Then
                                 PrintAddressUpdateMessage(.Item("blnPrimaryAddress"), drVau("Primary"), "PrimaryAddress", blnAdd)
                                 .Item("blnPrimaryAddress") = CBoolNull(drVau("Primary"), False)

@@ -53,7 +53,7 @@ Partial Module modPatientPull
                     Case "student full-time", "student - full-time", "student/full-time", "full-time student"
                         strEmploymentStatus = "Student - Full-time"
                     Case "student part-time", "student - part-time", "student/part-time", "part-time student"
-                        strEmploymentStatus = "Student - Party-time"
+                        strEmploymentStatus = "Student - Part-time"
                     Case "unknown", "unk", "not available"
                         strEmploymentStatus = "Unknown"
                     Case "part-time"

@@ -43,6 +43,8 @@ Public Class PatientPullTests
                          env.ChartList("SELECT s.lngLevel || ':' || i.strExternalID || ':' || s.strPolicyNum FROM tblSubscriber s JOIN tblInsurance i ON i.lngInsuranceID = s.lngInsuranceID WHERE s.lngPatientID = " & lngID & " ORDER BY s.lngLevel"))
             Assert.Equal(1L, Row(env, "SELECT COUNT(*) FROM tblStage WHERE lngPatientID = " & lngID)(0))
 
+            ' A chart address that lost its primary flag gets it back from the RV's.
+            env.Chart("UPDATE tblAddress SET blnPrimaryAddress = 0 WHERE lngReferenceID = " & lngID)
             env.MakeRV("rv.db", "UPDATE Patient SET LastName = 'Smith-Hall', HstryDateTime = datetime('now', 'localtime') WHERE PatientSer = 1;" &
                                "UPDATE Address SET CityOrTownship = 'Chicago' WHERE AddressSer = 11;" &
                                "UPDATE PatientAddress SET HstryDateTime = datetime('now', 'localtime') WHERE AddressSer = 11;")
@@ -50,7 +52,7 @@ Public Class PatientPullTests
 
             AssertPulled(env, {"ARIA001", "ARIA002", "ARIA004"}, dteStart)
             Assert.Equal("Smith-Hall", Row(env, "SELECT strLastName FROM tblPatient WHERE lngPatientID = " & lngID)(0))
-            Assert.Equal({"Chicago"}, env.Chart("SELECT strCity FROM tblAddress WHERE lngReferenceID = " & lngID).Rows.Cast(Of DataRow).Select(Function(r) r(0)).ToArray)
+            Assert.Equal({"Chicago 1"}, env.Chart("SELECT strCity || ' ' || blnPrimaryAddress FROM tblAddress WHERE lngReferenceID = " & lngID).Rows.Cast(Of DataRow).Select(Function(r) r(0)).ToArray)
             Assert.Equal(1L, Row(env, "SELECT COUNT(*) FROM tblStage WHERE lngPatientID = " & lngID)(0))
         End Using
     End Sub
@@ -80,6 +82,21 @@ Public Class PatientPullTests
             Assert.Equal(3L, Row(env, "SELECT COUNT(*) FROM tblPatient")(0))
             Assert.Contains("Failure rate: 20%", env.Log())
             Assert.True(IsDBNull(Row(env, "SELECT dtePatientPull FROM tblTX_CaptureDate WHERE lngRVID = 1")(0)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub VarisPullAddsOneHomePhoneForSeveralAddressesAndKeepsAPartTimeStudent()
+        Using env As New TestEnv(Ini("ARIA", "ID_Fld_RV=PatientId" & vbLf & "PrimaryID=PatientId"))
+            ' ARIA004, new to the chart, has a second address; its employer text is a part-time student.
+            env.MakeRV("rv.db", "SampleAria.sql", "INSERT INTO Address (AddressSer, AddressLine1, CityOrTownship, HstryDateTime) VALUES (16, '3 Lake Drive', 'Salem', datetime('now', 'localtime'));" &
+                                                  "INSERT INTO PatientAddress VALUES (4, 16, 0, datetime('now', 'localtime')); INSERT INTO Employer VALUES (4, 'Part-time student');")
+            env.RunCycle()
+
+            Dim dr As DataRow = Row(env, "SELECT * FROM tblPatient WHERE strPrimaryID = 'ARIA004'")
+            Assert.Equal("Student - Part-time", dr("strEmploymentStatus"))
+            Assert.Equal(2L, Row(env, "SELECT COUNT(*) FROM tblAddress WHERE lngReferenceID = " & CLng(dr("lngPatientID")))(0))
+            Assert.Equal("(555)204-1111", env.ChartList("SELECT strPhoneNumber FROM tblContact WHERE strUserCode = 'PRN' AND intReferenceID = " & CLng(dr("lngPatientID"))))
         End Using
     End Sub
 

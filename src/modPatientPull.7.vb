@@ -168,7 +168,7 @@ Partial Module modPatientPull
                         pPatientPullSQL = BuildAlternatePullSQL_Mosaiq(pCaptureDate, pInstIDFilter, Settings.IgnoreSSNs)
                     Else
                         '*** Get the required filters ***
-                        Dim pInstFilter As String = IIf(pInstIDFilter <> "", String.Format("AND E.Inst_ID = {0} " & vbCrLf, _
+                        Dim pInstFilter As String = IIf(pInstIDFilter <> "", String.Format("AND E.Inst_ID IN ({0}) " & vbCrLf, _
                             pInstIDFilter), "").ToString
                         ' This variable is reused here to hold the PatID1List restriction first.
                         ' The SSN exclusion is appended to it below, and both land in slot {5}.
@@ -211,8 +211,8 @@ Partial Module modPatientPull
                             "FROM Patient A ",
                             "INNER JOIN Admin B ON A.Pat_ID1 = B.Pat_ID1 ",
                             "INNER JOIN vw_Patient C ON A.Pat_ID1 = C.Pat_ID1 ",
-                            "LEFT JOIN (SELECT TOP 10000 {2} AS AcctNum,acc.Pat_ID1 ",
-                            "           FROM Accounts acc ORDER BY Create_DtTm DESC) D ON A.Pat_ID1=D.Pat_ID1 ",
+                            "LEFT JOIN (SELECT {2} AS AcctNum,acc.Pat_ID1 ",
+                            "           FROM Accounts acc WHERE acc.Create_DtTm = (SELECT MAX(Create_DtTm) FROM Accounts WHERE Pat_ID1 = acc.Pat_ID1)) D ON A.Pat_ID1=D.Pat_ID1 ",
                             "JOIN AdmDept E ON E.Pat_ID1=A.Pat_ID1 ",
                             "WHERE (DATEADD(SS,-1,A.Edit_DtTm) > '{3}' ",
                             "    OR DATEADD(SS,-1,B.Edit_DtTm) > '{3}') ",
@@ -341,7 +341,7 @@ Partial Module modPatientPull
                 pInstFilter = String.Format(" AND {0}.Inst_ID IN ({1}) ", pAdmDeptAlias, pInstIds)
             Else : pInstFilter = ""
             End If
-            Dim pPrimIDFilter As String = If(Settings.RequirePrimaryID AndAlso pPrimary <> "", "AND COALESCE(" & pPrimary & ", '') <> '' " & vbCrLf, "").ToString()
+            Dim pPrimIDFilter As String = If(Settings.RequirePrimaryID AndAlso pPrimaryIDField <> "", "AND COALESCE(" & pPrimary & ", '') <> '' " & vbCrLf, "").ToString()
             Dim pIgnoreIDs As String
             ' Unlike the main Mosaiq query, SSNs are compared after RTRIM here, so trailing blanks
             ' in the column do not defeat the exclusion.
@@ -352,9 +352,10 @@ Partial Module modPatientPull
 
 
             ' Slots: {0} Patient, {1} Admin, {2}-{4} the ID expressions, {5} IDENT, {6}
-            ' vw_Patient, {7} AdmDept, {8} last capture, {9}-{11} optional filters. The IDENT join
-            ' is inner, so patients without an IDENT row are dropped. When both edit times are
-            ' equal, Admin's value is returned.
+            ' vw_Patient, {7} AdmDept, {8} last capture, {9}-{11} optional filters, {12} Accounts
+            ' (the patient's newest account, for an ID kept there). The IDENT join is inner, so
+            ' patients without an IDENT row are dropped. When both edit times are equal, Admin's
+            ' value is returned.
             Dim pAlternatePullSQL As String = String.Format("SELECT " _
                     & "DISTINCT {0}.Pat_ID1 AS PatientID," _
                     & "{0}.Birth_DtTm AS DateOfBirth," _
@@ -376,10 +377,11 @@ Partial Module modPatientPull
                     & "JOIN IDENT {5} ON {0}.Pat_ID1={5}.Pat_Id1 " _
                     & "INNER JOIN vw_Patient {6} ON {0}.Pat_ID1 = {6}.Pat_ID1 " _
                     & "JOIN AdmDept {7} ON {0}.Pat_ID1 = {7}.Pat_ID1 " _
+                    & "LEFT JOIN Accounts {12} ON {0}.Pat_ID1 = {12}.Pat_ID1 AND {12}.Create_DtTm = (SELECT MAX(Create_DtTm) FROM Accounts WHERE Pat_ID1 = {0}.Pat_ID1) " _
                     & "WHERE (DATEADD(SS,-1,{0}.Edit_DtTm) > '{8}' or DATEADD(SS,-1,{1}.Edit_DtTm) > '{8}') " _
                     & "{9} {10} {11} " _
                     & "ORDER BY {0}.Pat_ID1 " _
-                     , pPatientAlias, pAdminAlias, pPrimary, pSecondary, pAcctNum, pIdentAlias, pVwPatientAlias, pAdmDeptAlias, pLastCapture, If(pInstIds <> "", pInstFilter, " "), pIgnoreIDs, pPrimIDFilter)
+                     , pPatientAlias, pAdminAlias, pPrimary, pSecondary, pAcctNum, pIdentAlias, pVwPatientAlias, pAdmDeptAlias, pLastCapture, If(pInstIds <> "", pInstFilter, " "), pIgnoreIDs, pPrimIDFilter, pAcctNumberAlias)
 
 
             Return pAlternatePullSQL

@@ -179,8 +179,12 @@ Partial Module modPatientPull
                     Else
                         mstrSSNfilter = " "
                     End If
+                    ' The Pat_ID1 list and the initial creation date go with the SSN filter, as
+                    ' on the other MOSAIQ 12 path.
+                    If Not Settings.PatID1List = "" Then mstrSSNfilter &= String.Format(" AND {0}.Pat_ID1 IN ({1}) ", PatientAlphaDesig, Settings.PatID1List)
+                    If Settings.InitialPullCreationDate > onco.data.clsSharedMethod.NULLDATE Then mstrSSNfilter &= String.Format(" AND {0}.Create_DtTm >= '{1}' ", AdminAlphaDesig, Settings.InitialPullCreationDate)
 
-                    Dim pstrRequirePrimaryIDSQL As String = If(Settings.RequirePrimaryID AndAlso mstrPrimaryIDFieldSQL <> "",
+                    Dim pstrRequirePrimaryIDSQL As String = If(Settings.RequirePrimaryID AndAlso mstrPrimaryIDField <> "",
                                                            "AND COALESCE(" & mstrPrimaryIDFieldSQL & ", '') <> '' " & vbCrLf,
                                                            "").ToString
 
@@ -201,9 +205,10 @@ Partial Module modPatientPull
                                             "{1}.Emg_CellPhone,{1}.Emg_Work_Phone,{1}.Emg_EMail,{1}.Emg_Relate,{1}.Employed,{1}.Student,{1}.Disabled,COALESCE({1}.Ref_Md_ID,0) AS RefIDNum," &
                                             "COALESCE({1}.Attending_Md_Id,0) AS PhysID,{2} AS PrimID,{3} AS SecondaryID,{4} AS AcctNum " &
                                             "FROM Patient {0} INNER JOIN Admin {1} ON {0}.Pat_ID1 = {1}.Pat_ID1 JOIN IDENT {5} ON {0}.Pat_ID1={5}.Pat_Id1 INNER JOIN vw_Patient {6} ON {0}.Pat_ID1 = {6}.Pat_ID1 JOIN AdmDept {7} ON {0}.Pat_ID1 = {7}.Pat_ID1 " &
+                                            "LEFT JOIN Accounts {11} ON {0}.Pat_ID1 = {11}.Pat_ID1 AND {11}.Create_DtTm = (SELECT MAX(Create_DtTm) FROM Accounts WHERE Pat_ID1 = {0}.Pat_ID1) " &
                                             "WHERE {0}.Pat_ID1 > [[LastID]] {8} {9} {10} ORDER BY {0}.Pat_ID1 ",
                                             PatientAlphaDesig, AdminAlphaDesig, mstrPrimaryIDFieldSQL, mstrSecondaryIDFieldSQL, mstrAcctNumFieldSQL,
-                                            IDENTAlphaDesig, VW_AlphaDesig, ADMDEPTAlphaDesig, pInstIDFilter, mstrSSNfilter, pstrRequirePrimaryIDSQL).Replace("[[LastID]]", "{0}")
+                                            IDENTAlphaDesig, VW_AlphaDesig, ADMDEPTAlphaDesig, pInstIDFilter, mstrSSNfilter, pstrRequirePrimaryIDSQL, ACCOUNTSAlphaDesig).Replace("[[LastID]]", "{0}")
                 Else
                     ' DISTINCT drops rows that the joins repeat with identical values. Slots: {0}
                     ' PrimID field, {1} SecondaryID, {2} AcctNum inside the Accounts subquery, {3}
@@ -229,8 +234,8 @@ Partial Module modPatientPull
                                   "FROM Patient A ",
                                   "INNER JOIN Admin B ON A.Pat_ID1 = B.Pat_ID1 ",
                                   "INNER JOIN vw_Patient C ON A.Pat_ID1 = C.Pat_ID1 ",
-                                  "LEFT JOIN (SELECT TOP 10000 {2} AS AcctNum,acc.Pat_ID1 ",
-                                  "           FROM Accounts acc ORDER BY Create_DtTm DESC) D ON A.Pat_ID1=D.Pat_ID1 ",
+                                  "LEFT JOIN (SELECT {2} AS AcctNum,acc.Pat_ID1 ",
+                                  "           FROM Accounts acc WHERE acc.Create_DtTm = (SELECT MAX(Create_DtTm) FROM Accounts WHERE Pat_ID1 = acc.Pat_ID1)) D ON A.Pat_ID1=D.Pat_ID1 ",
                                   "JOIN AdmDept E ON E.Pat_ID1=A.Pat_ID1 ",
                                   "WHERE A.Pat_ID1 > {3} ",
                                   "{4}{5}{6}ORDER BY A.Pat_ID1"
@@ -416,13 +421,13 @@ Partial Module modPatientPull
                 pstrBuiltSQL = String.Format(pstrSQL, pstrPrimaryIDField, pstrSecondaryIDField, pstrAcctNumField, pintLastPatientID, mstrSSNfilter)
             Case onco.data.clsDataAccess.enumDatabaseRef.RVMOSAIQ_12
                 If Settings.AlternateMosaiqPatientPullQuery Then
-                    ' The alternate template already holds every setting, so only the last patient
-                    ' ID is left to fill.
+                    ' The alternate template already holds every setting (the Pat_ID1 list and
+                    ' creation date with its SSN filter), so only the last patient ID is left to fill.
                     pstrBuiltSQL = String.Format(pstrSQL, pintLastPatientID)
                 Else
-                    ' This template compares Inst_ID with "=", so InstIDFilter must be a single ID
-                    ' on this path.
-                    pstrPatientIDFilter = If(pInstIDFilter <> "", String.Format("AND E.Inst_ID = {0} " & vbCrLf, pInstIDFilter), "")
+                    ' Written in as an IN list, so InstIDFilter may hold several comma-separated
+                    ' IDs here too.
+                    pstrPatientIDFilter = If(pInstIDFilter <> "", String.Format("AND E.Inst_ID IN ({0}) " & vbCrLf, pInstIDFilter), "")
 
                     If Not Settings.PatID1List = "" Then
                         ' This variable carries every extra filter for slot {5}: the Pat_ID1 list,

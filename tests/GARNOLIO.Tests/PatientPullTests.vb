@@ -101,6 +101,36 @@ Public Class PatientPullTests
     End Sub
 
     <Fact>
+    Public Sub ImpacFamilyPullTakesEachPatientsNewestAccountAndSeveralInstitutions()
+        Using env As New TestEnv(Ini("MOSAIQ", "ID_Fld_RV=IDENT|IDA" & vbLf & "PrimaryID=C.IDA" & vbLf & "AcctNum=acc.Account_Number" & vbLf & "InstIDFilter=1,2"))
+            ' Ten thousand newer accounts of other patients, and an older second account of Miller's.
+            env.MakeRV("rv.db", "SampleMosaiq.sql", "WITH RECURSIVE n(i) AS (SELECT 1 UNION ALL SELECT i + 1 FROM n WHERE i < 10000) " &
+                                                    "INSERT INTO Accounts (Pat_ID1, Account_Number, Create_DtTm) SELECT 1000 + i, 'X' || i, datetime('now') FROM n;" &
+                                                    "INSERT INTO Accounts (Pat_ID1, Account_Number, Create_DtTm) VALUES (1, 'A-09999', '2020-01-01 00:00:00');")
+            env.RunCycle()
+
+            Assert.Equal("MOS001:A-10001,MOS002:A-10002,MOS004:A-10004", env.ChartList("SELECT strPrimaryID || ':' || strAccountNum FROM tblPatient ORDER BY strPrimaryID"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImpacAlternateQueryReadsAnAccountIDAndRequiresAPrimaryIDOnlyWhenOneIsSet()
+        Const KEYS As String = "ID_Fld_RV=IDENT|IDA" & vbLf & "AltMosaiqPPQuery=TRUE" & vbLf & "RequirePrimID=TRUE" & vbLf
+        ' The account number kept in the Accounts table (named in the shared section).
+        Using env As New TestEnv(Ini("MOSAIQ", KEYS & "PrimaryID=IDA" & vbLf & "AcctNum=Account_Number" & vbLf & "[garnolio-rv]" & vbLf & "AcctNumTable=Accounts"))
+            env.MakeRV("rv.db", "SampleMosaiq.sql")
+            env.RunCycle()
+            Assert.Equal("MOS001:A-10001,MOS002:A-10002,MOS004:A-10004", env.ChartList("SELECT strPrimaryID || ':' || strAccountNum FROM tblPatient ORDER BY strPrimaryID"))
+        End Using
+        ' The primary ID read from a table of the user's, with no primary ID field: the requirement holds back no one.
+        Using env As New TestEnv(Ini("MOSAIQ", KEYS & "UseUserDefID=TRUE" & vbLf & "PrimaryIDTableAndCol=IDENT|IDA"))
+            env.MakeRV("rv.db", "SampleMosaiq.sql")
+            env.RunCycle()
+            Assert.Equal("MOS001,MOS002,MOS004", env.ChartList("SELECT strPrimaryID FROM tblPatient ORDER BY strPrimaryID"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ImpacFamilyPullAddsThePatientsWithContactsAndUpdatesThemAfterAnRVEdit()
         Using env As New TestEnv(Ini("MOSAIQ", "ID_Fld_RV=IDENT|IDA" & vbLf & "PrimaryID=C.IDA" & vbLf & "SecondaryID=C.IDB" & vbLf & "AcctNum=acc.Account_Number"))
             env.MakeRV("rv.db", "SampleMosaiq.sql")

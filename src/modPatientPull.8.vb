@@ -335,11 +335,11 @@ Partial Module modPatientPull
                             onco.data.clsSharedMethod.GarnolioLog_Format("Failed to process patient {0}", onco.data.clsSharedMethod.CStrNull(oRow("PrimID"), ""))
                         End If
 
-                        ' The cursor moves past each processed patient whether or not processing
-                        ' succeeded, so a failed patient is not retried in this run.
-                        mLastID = onco.data.clsSharedMethod.CIntNull(oRow("PatientID"), 0)
-
                     End If
+
+                    ' The cursor moves past each patient, skipped, failed or processed, so a
+                    ' failed patient is not retried in this run and a batch of skipped ones ends.
+                    mLastID = onco.data.clsSharedMethod.CIntNull(oRow("PatientID"), 0)
 
                 Next
 

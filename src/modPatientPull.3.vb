@@ -218,9 +218,9 @@ Partial Module modPatientPull
 
 
             ' DISTINCT only removes rows that are identical in every selected column. The address
-            ' lines are joined with spaces into one column.
+            ' lines are joined with spaces into one column; a null line counts as blank.
             strSQL = String.Format("SELECT DISTINCT p.SSN,LastName,FirstName,MiddleName, 
-                a.AddressLine1 + ' ' + a.AddressLine2 + ' ' + a.AddressLine3 AS AddressLine1, 
+                RTRIM(COALESCE(a.AddressLine1,'') + ' ' + COALESCE(a.AddressLine2,'') + ' ' + COALESCE(a.AddressLine3,'')) AS AddressLine1, 
                 a.CityOrTownship,a.StateOrProvince,a.PostalCode,HomePhone,WorkPhone,
                 Sex,Relationship,p.PatientSer,pp.PayorSer,p.DateOfBirth, 
                 pp.PolicyNumber, pyr.CompanyName, pp.InsrdGroupNumber, pyr.EffectiveDate, pyr.EndDate 
@@ -377,10 +377,13 @@ WHERE p.PatientSer={0} AND pyr.ObjectStatus = 'Active'", lngPatSer)
                     For Each st As String In sts
                         Dim stws() As String = st.Split(New Char() {"="c})
                         ' IDs are compared as text. For example, the entry "-1=52" matches a
-                        ' row whose lngSubscriberID is -1 and sets it to 52. A new ID that is
-                        ' not numeric is stored as 0.
+                        ' row whose lngSubscriberID is -1, and the patient's own row (not the
+                        ' copy's) that still holds -1 is set to 52. A new ID that is not
+                        ' numeric is stored as 0.
                         If CStrNull(row("lngSubscriberID"), "") = stws(0) Then
-                            row("lngSubscriberID") = CIntNull(stws(1), 0)
+                            For Each drPatient As DataRow In pPat.PatientView.DataTable_Insurance.Select("lngSubscriberID = " & stws(0))
+                                drPatient("lngSubscriberID") = CIntNull(stws(1), 0)
+                            Next
                             Exit For
                         End If
                     Next

@@ -60,8 +60,8 @@ Partial Module modPatientPull
                             "    B.Emg_Home_Phone,B.Emg_CellPhone,B.Emg_Work_Phone,B.Emg_EMail,B.Emg_Relate, ",
                             "    B.Ref_Md_ID as RefIDNum ",
                             "FROM Patient A Inner JOIN Admin B ON A.Pat_ID1 = B.Pat_ID1 ",
-                            "WHERE (A.Edit_Date >= '{0}' AND A.Edit_Time >= '{1}') ",
-                            "OR (B.Edit_Date >= '{0}' AND B.Edit_Time >= '{1}') {2}",
+                            "WHERE (A.Edit_Date > '{0}' OR (A.Edit_Date = '{0}' AND A.Edit_Time >= '{1}')) ",
+                            "OR (B.Edit_Date > '{0}' OR (B.Edit_Date = '{0}' AND B.Edit_Time >= '{1}')) {2}",
                             "Order By A.Pat_ID1"}),
                             pDeltaDate, pDeltaTime, pIgnoreSSNs)
                     Else

@@ -108,7 +108,9 @@ Partial Module modPatientPull
             With strSQL
                 Select Case Settings.RVSystem
                     Case enumDatabaseRef.GEMS_ERMS, enumDatabaseRef.GEMS_ERMS_ESC
-                        .Add("SELECT A.ResourceSer, LastName, FirstName, COALESCE(MiddleName,'') AS MiddleInitial, Specialty, COALESCE(NameSuffix,'') AS NameSuffix, AliasName, COALESCE(PhoneNumber1,'') AS PhoneFax ")
+                        .Add("SELECT A.ResourceSer, LastName, FirstName, COALESCE(MiddleName,'') AS MiddleInitial, Specialty, COALESCE(NameSuffix,'') AS NameSuffix, AliasName, COALESCE(PhoneNumber1,'') AS PhoneFax, ")
+                        ' The address, e-mail and NPI columns that SaveReferringPhysician reads.
+                        .Add("    AddressLine1 Addr, AddressLine2 Addr2, CityOrTownship City, StateOrProvince State, PostalCode Zip, NULL Country, EMailAddress Email, PhoneNumber1 OfficePhone, NULL Ext_Type, NULL ID_Code ")
                         .Add("FROM   PatientDoctor A ")
                         .Add("JOIN   Resource B ON B.ResourceSer=A.ResourceSer ")
                         .Add("JOIN   Doctor C ON C.ResourceSer=A.ResourceSer ")

@@ -314,6 +314,13 @@ Partial Module modPatientPull
 
             ' Both the update and the add paths are persisted by this one call.
             pPatView.EmergencyContacts.RecordChanges()
+            ' The contact's key is returned: the given one on update, the added row's once saved.
+            If intEmergencyContactKey <= 0 Then
+                With pPatView.EmergencyContacts.DataTable_tblEmergencyContact
+                    intEmergencyContactKey = CLngNull(.Rows(.Rows.Count - 1).Item("autkey"), 0)
+                End With
+            End If
+            Return intEmergencyContactKey
 
         Catch ex As Exception
             LogError(ex, "modPatientPull", "RecordEmergencyContactRow", "", "Because of the error the routine is returning -1")

@@ -688,7 +688,7 @@ C.HstryDateTime  >= '{3}')
     Private Sub SaveEmergencyContacts_VarisFamily(pdr As DataRow, pPat As onco.presentation.clsPatient)
         Try
 
-            Dim llngPatID As Long = clsSharedMethod.CLngNull(pdr("PatID"), 0)
+            Dim llngPatID As Long = clsSharedMethod.CLngNull(pdr("Ser"), 0)
             '******
             '** Emergency Contacts
             Dim lstrSQL As String = String.Format("SELECT PatientSer,RelationShip,LastName,FirstName,MiddleName,PhoneNumber1,PhoneNumber2,EMailAddress,AddressLine1,AddressLine2,CityOrTownship,StateOrProvince,PostalCode FROM Patient pat JOIN PointOfContact p on pat.PatientSer=p.PatientSer JOIN Address a ON a.AddressSer=p.AddressSer WHERE pat.PatientSer = {0}", llngPatID)

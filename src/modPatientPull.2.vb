@@ -120,6 +120,7 @@ Partial Module modPatientPull
             ' supplied settings.
             Settings = pSet
             ProcessPatientFromVarisFamily(pdr)
+            Return True
         Catch ex As Exception
             LogError(ex, "modPatientPull", "ProcessPatient_PublicAccessTest", "", "")
             Return False

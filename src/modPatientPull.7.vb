@@ -163,8 +163,8 @@ Partial Module modPatientPull
                 Case clsDataAccess.enumDatabaseRef.MosaiqSQL
                     'Mosaiq exclusion to remove pre-casting
                     If Settings.AlternateMosaiqPatientPullQuery Then
-                        ' The alternate query gets the raw IgnoreSSNs and InstIDFilter settings.
-                        ' The PatID1List restriction is not applied on this path.
+                        ' The alternate query gets the raw IgnoreSSNs and InstIDFilter settings,
+                        ' and applies the PatID1List restriction itself.
                         pPatientPullSQL = BuildAlternatePullSQL_Mosaiq(pCaptureDate, pInstIDFilter, Settings.IgnoreSSNs)
                     Else
                         '*** Get the required filters ***
@@ -349,6 +349,8 @@ Partial Module modPatientPull
                 pIgnoreIDs = "AND RTRIM(" & pPatientAlias & ".SS_Number) NOT IN (" & pIgnoreSSNs & ")"
             Else : pIgnoreIDs = " "
             End If
+            ' The Pat_ID1 list restricts this query as it does the main one.
+            If Settings.PatID1List <> "" Then pIgnoreIDs &= String.Format(" AND {0}.Pat_ID1 IN ({1}) ", pPatientAlias, Settings.PatID1List)
 
 
             ' Slots: {0} Patient, {1} Admin, {2}-{4} the ID expressions, {5} IDENT, {6}

@@ -116,11 +116,11 @@ Public Class PatientPullTests
     <Fact>
     Public Sub ImpacAlternateQueryReadsAnAccountIDAndRequiresAPrimaryIDOnlyWhenOneIsSet()
         Const KEYS As String = "ID_Fld_RV=IDENT|IDA" & vbLf & "AltMosaiqPPQuery=TRUE" & vbLf & "RequirePrimID=TRUE" & vbLf
-        ' The account number kept in the Accounts table (named in the shared section).
-        Using env As New TestEnv(Ini("MOSAIQ", KEYS & "PrimaryID=IDA" & vbLf & "AcctNum=Account_Number" & vbLf & "[garnolio-rv]" & vbLf & "AcctNumTable=Accounts"))
+        ' The account number kept in the Accounts table (named in the shared section); only the listed patients.
+        Using env As New TestEnv(Ini("MOSAIQ", KEYS & "PrimaryID=IDA" & vbLf & "AcctNum=Account_Number" & vbLf & "Pat_ID1List=1,2" & vbLf & "[garnolio-rv]" & vbLf & "AcctNumTable=Accounts"))
             env.MakeRV("rv.db", "SampleMosaiq.sql")
             env.RunCycle()
-            Assert.Equal("MOS001:A-10001,MOS002:A-10002,MOS004:A-10004", env.ChartList("SELECT strPrimaryID || ':' || strAccountNum FROM tblPatient ORDER BY strPrimaryID"))
+            Assert.Equal("MOS001:A-10001,MOS002:A-10002", env.ChartList("SELECT strPrimaryID || ':' || strAccountNum FROM tblPatient ORDER BY strPrimaryID"))
         End Using
         ' The primary ID read from a table of the user's, with no primary ID field: the requirement holds back no one.
         Using env As New TestEnv(Ini("MOSAIQ", KEYS & "UseUserDefID=TRUE" & vbLf & "PrimaryIDTableAndCol=IDENT|IDA"))

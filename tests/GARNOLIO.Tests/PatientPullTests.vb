@@ -43,6 +43,8 @@ Public Class PatientPullTests
                          env.ChartList("SELECT s.lngLevel || ':' || i.strExternalID || ':' || s.strPolicyNum FROM tblSubscriber s JOIN tblInsurance i ON i.lngInsuranceID = s.lngInsuranceID WHERE s.lngPatientID = " & lngID & " ORDER BY s.lngLevel"))
             Assert.Equal(1L, Row(env, "SELECT COUNT(*) FROM tblStage WHERE lngPatientID = " & lngID)(0))
 
+            ' A chart address that lost its primary flag gets it back from the RV's.
+            env.Chart("UPDATE tblAddress SET blnPrimaryAddress = 0 WHERE lngReferenceID = " & lngID)
             env.MakeRV("rv.db", "UPDATE Patient SET LastName = 'Smith-Hall', HstryDateTime = datetime('now', 'localtime') WHERE PatientSer = 1;" &
                                "UPDATE Address SET CityOrTownship = 'Chicago' WHERE AddressSer = 11;" &
                                "UPDATE PatientAddress SET HstryDateTime = datetime('now', 'localtime') WHERE AddressSer = 11;")
@@ -50,7 +52,7 @@ Public Class PatientPullTests
 
             AssertPulled(env, {"ARIA001", "ARIA002", "ARIA004"}, dteStart)
             Assert.Equal("Smith-Hall", Row(env, "SELECT strLastName FROM tblPatient WHERE lngPatientID = " & lngID)(0))
-            Assert.Equal({"Chicago"}, env.Chart("SELECT strCity FROM tblAddress WHERE lngReferenceID = " & lngID).Rows.Cast(Of DataRow).Select(Function(r) r(0)).ToArray)
+            Assert.Equal({"Chicago 1"}, env.Chart("SELECT strCity || ' ' || blnPrimaryAddress FROM tblAddress WHERE lngReferenceID = " & lngID).Rows.Cast(Of DataRow).Select(Function(r) r(0)).ToArray)
             Assert.Equal(1L, Row(env, "SELECT COUNT(*) FROM tblStage WHERE lngPatientID = " & lngID)(0))
         End Using
     End Sub
@@ -80,6 +82,65 @@ Public Class PatientPullTests
             Assert.Equal(3L, Row(env, "SELECT COUNT(*) FROM tblPatient")(0))
             Assert.Contains("Failure rate: 20%", env.Log())
             Assert.True(IsDBNull(Row(env, "SELECT dtePatientPull FROM tblTX_CaptureDate WHERE lngRVID = 1")(0)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub VarisPullAddsOneHomePhoneForSeveralAddressesAndKeepsAPartTimeStudent()
+        Using env As New TestEnv(Ini("ARIA", "ID_Fld_RV=PatientId" & vbLf & "PrimaryID=PatientId"))
+            ' ARIA004, new to the chart, has a second address; its employer text is a part-time student.
+            env.MakeRV("rv.db", "SampleAria.sql", "INSERT INTO Address (AddressSer, AddressLine1, CityOrTownship, HstryDateTime) VALUES (16, '3 Lake Drive', 'Salem', datetime('now', 'localtime'));" &
+                                                  "INSERT INTO PatientAddress VALUES (4, 16, 0, datetime('now', 'localtime')); INSERT INTO Employer VALUES (4, 'Part-time student');")
+            env.RunCycle()
+
+            Dim dr As DataRow = Row(env, "SELECT * FROM tblPatient WHERE strPrimaryID = 'ARIA004'")
+            Assert.Equal("Student - Part-time", dr("strEmploymentStatus"))
+            Assert.Equal(2L, Row(env, "SELECT COUNT(*) FROM tblAddress WHERE lngReferenceID = " & CLng(dr("lngPatientID")))(0))
+            Assert.Equal("(555)204-1111", env.ChartList("SELECT strPhoneNumber FROM tblContact WHERE strUserCode = 'PRN' AND intReferenceID = " & CLng(dr("lngPatientID"))))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImpacFamilyPullTakesEachPatientsNewestAccountAndSeveralInstitutions()
+        Using env As New TestEnv(Ini("MOSAIQ", "ID_Fld_RV=IDENT|IDA" & vbLf & "PrimaryID=C.IDA" & vbLf & "AcctNum=acc.Account_Number" & vbLf & "InstIDFilter=1,2"))
+            ' Ten thousand newer accounts of other patients, and an older second account of Miller's.
+            env.MakeRV("rv.db", "SampleMosaiq.sql", "WITH RECURSIVE n(i) AS (SELECT 1 UNION ALL SELECT i + 1 FROM n WHERE i < 10000) " &
+                                                    "INSERT INTO Accounts (Pat_ID1, Account_Number, Create_DtTm) SELECT 1000 + i, 'X' || i, datetime('now') FROM n;" &
+                                                    "INSERT INTO Accounts (Pat_ID1, Account_Number, Create_DtTm) VALUES (1, 'A-09999', '2020-01-01 00:00:00');")
+            env.RunCycle()
+
+            Assert.Equal("MOS001:A-10001,MOS002:A-10002,MOS004:A-10004", env.ChartList("SELECT strPrimaryID || ':' || strAccountNum FROM tblPatient ORDER BY strPrimaryID"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImpacAlternateQueryReadsAnAccountIDAndRequiresAPrimaryIDOnlyWhenOneIsSet()
+        Const KEYS As String = "ID_Fld_RV=IDENT|IDA" & vbLf & "AltMosaiqPPQuery=TRUE" & vbLf & "RequirePrimID=TRUE" & vbLf
+        ' The account number kept in the Accounts table (named in the shared section); only the listed patients.
+        Using env As New TestEnv(Ini("MOSAIQ", KEYS & "PrimaryID=IDA" & vbLf & "AcctNum=Account_Number" & vbLf & "Pat_ID1List=1,2" & vbLf & "[garnolio-rv]" & vbLf & "AcctNumTable=Accounts"))
+            env.MakeRV("rv.db", "SampleMosaiq.sql")
+            env.RunCycle()
+            Assert.Equal("MOS001:A-10001,MOS002:A-10002", env.ChartList("SELECT strPrimaryID || ':' || strAccountNum FROM tblPatient ORDER BY strPrimaryID"))
+        End Using
+        ' The primary ID read from a table of the user's, with no primary ID field: the requirement holds back no one.
+        Using env As New TestEnv(Ini("MOSAIQ", KEYS & "UseUserDefID=TRUE" & vbLf & "PrimaryIDTableAndCol=IDENT|IDA"))
+            env.MakeRV("rv.db", "SampleMosaiq.sql")
+            env.RunCycle()
+            Assert.Equal("MOS001,MOS002,MOS004", env.ChartList("SELECT strPrimaryID FROM tblPatient ORDER BY strPrimaryID"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImpacInitialPullGoesPastABatchOfBlankSSNs()
+        Using env As New TestEnv(Ini("MOSAIQ", "ID_Fld_RV=IDENT|IDA" & vbLf & "PrimaryID=C.IDA" & vbLf & "IsInitialPatientPull=TRUE" & vbLf & "InitialPullNumberPerBatch=1"))
+            ' Wilson (3), with a blank SSN, is the only patient: a batch of his own.
+            env.MakeRV("rv.db", "SampleMosaiq.sql", "DELETE FROM Patient WHERE Pat_ID1 <> 3")
+            Dim oWorker As New ComponentModel.BackgroundWorker With {.WorkerSupportsCancellation = True}
+            Dim oRun As Threading.Tasks.Task = Threading.Tasks.Task.Run(Sub() MDIMain.RunCycle(oWorker))
+            Dim blnEnded As Boolean = oRun.Wait(60000)
+            oWorker.CancelAsync()
+            oRun.Wait()
+            Assert.True(blnEnded, "the initial pull did not end")
         End Using
     End Sub
 

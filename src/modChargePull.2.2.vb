@@ -21,7 +21,7 @@ Partial Module modChargePull
             Select Case Settings.RVSystem
                 Case enumDatabaseRef.Impac_bridge_SQLServer
                     ' Date and time are formatted separately because the WHERE tests Proc_Date and
-                    ' Proc_Time as separate columns. In the first SELECT, a row on the start date
+                    ' Proc_Time as separate columns. In both SELECTs, a row on the start date
                     ' must be at or after the start time, and a row on the end date at or before
                     ' the end time.
                     Dim strADO_PullStartDate_yyyyMMdd As String = Format(pdteStart, "yyyy-MM-dd")
@@ -38,8 +38,8 @@ Partial Module modChargePull
                                            "AND (((Proc_Date = '{0}'AND Proc_Time >= '{1}') OR Proc_Date > '{0}') AND ((Proc_Date = '{2}' AND Proc_Time <= '{3}') OR Proc_Date < '{2}')) " &
                                            "AND cg.CPT_Code IN ({4}) UNION SELECT DISTINCT cg.HSP_Code,cg.CHG_ID, cg.Pat_ID1 AS PatientId, c.CPT_Code, -1 AS Fractions_Tx," &
                                            "(Concat(Concat(Convert(cg.Proc_Date, SQL_CHAR), ' '), Convert(cg.Proc_Time, SQL_CHAR))) AS dteDate,cg.Staff_ID,1 as Qty " &
-                                           "FROM Charge cg, CPT c WHERE cg.PRS_ID = c.PRS_ID AND (((Proc_Date = '{0}' AND Proc_Time >= '{1}') OR Proc_Date >= '{0}') AND ((Proc_Date = '{2}' AND Proc_Time <= '{3}') " &
-                                           "OR Proc_Date <= '{2}')) AND CPT_Code IN ({4}) ORDER BY cg.Pat_ID1,dteDate ",
+                                           "FROM Charge cg, CPT c WHERE cg.PRS_ID = c.PRS_ID AND (((Proc_Date = '{0}' AND Proc_Time >= '{1}') OR Proc_Date > '{0}') AND ((Proc_Date = '{2}' AND Proc_Time <= '{3}') " &
+                                           "OR Proc_Date < '{2}')) AND CPT_Code IN ({4}) ORDER BY cg.Pat_ID1,dteDate ",
                                            strADO_PullStartDate_yyyyMMdd, strADO_PullStartTime_HHmmss, strADO_PullEndDate_yyyyMMdd, strADO_PullEndTime_HHmmss,
                                            strCPTList)
                 Case enumDatabaseRef.LANTIS_Bridge
@@ -85,7 +85,7 @@ Partial Module modChargePull
                         Case "2"
 
                             strADO_PullStartDate_yyyyMMdd = Format(pdteStart, "yyyy-MM-dd")
-                            strADO_PullEndDate_yyyyMMdd = Format(pdteEnd, "yyyy-MM-dd")
+                            strADO_PullEndDate_yyyyMMdd = Format(pdteEnd, "yyyy-MM-dd HH:mm:ss")
                             strSysDate_yyyyMMdd = Format(clsSharedMethod.SysDate(clsSharedMethod.eSysDateType.Server), "yyyy-MM-dd")
                             ' IMRT Tx charges are reported as CPT 77418 because that HSP_Code has
                             ' no approved CPT code of its own.
@@ -96,7 +96,7 @@ Partial Module modChargePull
                             lstSQL.Add("FROM   Charge cg ")
                             lstSQL.Add("LEFT   JOIN CPT c ON c.HSP_Code=cg.HSP_Code ")
                             lstSQL.Add("WHERE  CONCAT(CONCAT(CONVERT(cg.Proc_Date,SQL_CHAR),' '),CONVERT(cg.Proc_Time,SQL_CHAR)) >= '{0}' ")
-                            lstSQL.Add("AND    CONCAT(CONCAT(CONVERT(cg.Proc_Date,SQL_CHAR),' '),CONVERT(cg.Proc_Time,SQL_CHAR)) >= '{1}' ")
+                            lstSQL.Add("AND    CONCAT(CONCAT(CONVERT(cg.Proc_Date,SQL_CHAR),' '),CONVERT(cg.Proc_Time,SQL_CHAR)) <= '{1}' ")
                             lstSQL.Add("AND   (c.CPT_Code IN ({3}) ")
                             ' The IMRT identifier is lowercased in .NET and HSP_Code with LOWER(),
                             ' so the match ignores case.
@@ -125,7 +125,7 @@ Partial Module modChargePull
                                                    "LEFT JOIN CPT c ON cg.HSP_Code=c.HSP_Code " &
                                                    "LEFT JOIN Dose_Hst dh ON cg.CHG_ID=dh.CHG_ID " &
                                                    "WHERE cg.Proc_Date >='{0}' AND   " &
-                                                   "cg.Proc_Date <='{1}' AND   " &
+                                                   "cg.Proc_Date <'{1}' AND   " &
                                                    "(c.CPT_Code IN ({2}) OR c.HSP_Code='IMRT Tx') {3}" &
                                                    "ORDER BY cg.Pat_ID1,cg.Proc_Date,cg.Proc_Time ",
                                                    strADO_PullStartDate_yyyyMMdd,
@@ -223,8 +223,8 @@ Partial Module modChargePull
                                                "FROM Dose_Hst d,TxField t WHERE d.FLD_ID = t.FLD_ID " &
                                                "AND d.Pat_ID1 = t.Pat_ID1 AND d.Fractions_Tx > 0 AND " &
                                                "(d.Tx_Date >='{0}' AND " &
-                                               "d.Tx_Date <'{1}') AND " &
-                                               "d.Tx_Time >='{2}' " &
+                                               "d.Tx_Date <='{1}') AND " &
+                                               "(d.Tx_Date >'{0}' OR d.Tx_Time >='{2}') " &
                                                "ORDER BY PatientID, Tx_Date,Tx_Time ",
                                                strADO_PullStartDate_yyyyMMdd, strADO_PullEndDate_yyyyMMdd, strADO_PullStartTime_HHmmss)
                         Return strSQL
@@ -244,7 +244,7 @@ Partial Module modChargePull
                                            "FROM Dose_Hst d WHERE Fractions_Tx > 0 AND " &
                                            "(Tx_Date >= '{0}' AND " &
                                            "Tx_Date <   '{1}') AND " &
-                                           "CONVERT(Tx_Time,SQL_VARCHAR) >='{2}' ORDER BY PatientId, Tx_Date ",
+                                           "(Tx_Date > '{0}' OR CONVERT(Tx_Time,SQL_VARCHAR) >='{2}') ORDER BY PatientId, Tx_Date ",
                                            strADO_PullStartDate_yyyyMMdd, strADO_PullEndDate_yyyyMMdd, strADO_PullStartTime_HHmmss)
                     Return strSQL
 

@@ -166,7 +166,7 @@ Partial Module modChargePull
                     ' fraction. For example, 25 × 2.0 gives 50.0. The largest total comes first.
                     mSQL = String.Format("SELECT MAX(Fractions_Tx) * MAX(s.Dose_Tx) AS TtlDose,Site_Name" &
                        " FROM Dose_Hst d,Site s" &
-                       " WHERE d.Course_Id=s.Courese_Id" &
+                       " WHERE d.Course_Id=s.Course_Id" &
                        " AND   d.Pat_Id1=s.Pat_Id1" &
                        " AND s.Pat_Id1={0}" &
                        " GROUP BY Site_Name" &
@@ -372,7 +372,6 @@ Partial Module modChargePull
                                         If Not GetAriaTreatmentRecords(mPat, CIntNull(drChargeData("PatientSer"), 0), mLastPullDate, mPullEndDate, mCourse) Then
                                             mResultOK = False
                                         Else
-                                            mResultOK = True
                                             ' Doses are processed only after the treatment records
                                             ' were read without failure.
                                             modDosage.ProcessDoses(CIntNull(drChargeData("PatientSer"), 0), mPat, mCourse)

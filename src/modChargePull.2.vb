@@ -141,11 +141,11 @@ Partial Module modChargePull
 
                                         ' Center and physician come from each recorded row,
                                         ' falling back to the course's values when the row gives
-                                        ' none.
+                                        ' none. Only the OPI query returns DoctorId and CourseSer.
                                         varCenter = get_VarisFamilyCenterID(CIntNull(RVRecord("DepartmentSer"), 0), pCourse.CenterID)
                                         PrintCenterWTMSettingsTestingMessage(varCenter)
                                         varRadOnc = CIntNull(RVRecord("Staff_ID"), 0)
-                                        DoctorSer = get_VarisFamilyOncochartPhysicianID(CIntNull(RVRecord("Staff_ID"), 0), CStrNull(RVRecord("DoctorId"), ""), pCourse.PhysicianID)
+                                        DoctorSer = get_VarisFamilyOncochartPhysicianID(CIntNull(RVRecord("Staff_ID"), 0), CStrNull(If(RVRecord.Table.Columns.Contains("DoctorId"), RVRecord("DoctorId"), ""), ""), pCourse.PhysicianID)
 
                                         Select Case CPTCode
                                             Case "77417" 'PORT
@@ -153,7 +153,7 @@ Partial Module modChargePull
                                             Case "77280" 'BLOCK
                                                 If Settings.AllowBlock Then blnSuccess = CheckBlock_VarisFamily(TreatmentSessionSer, DoctorSer, pPat, pPatSer, pSessionSer, pCourse)
                                             Case "77401", "77402", "77403", "77404", "77406", "77407", "77408", "77409", "77411", "77412", "77413", "77414", "77416", "77418", "0073T" 'TDD-> HDR/BRT
-                                                blnSuccess = CheckTx_VarisFamily(TreatmentSessionSer, CPTCode, pSessionSer, varCenter, DoctorSer, pPat, pPatSer, CLngNull(RVRecord("CourseSer"), 0), pCourse)
+                                                blnSuccess = CheckTx_VarisFamily(TreatmentSessionSer, CPTCode, pSessionSer, varCenter, DoctorSer, pPat, pPatSer, CLngNull(If(RVRecord.Table.Columns.Contains("CourseSer"), RVRecord("CourseSer"), pCourseSer), 0), pCourse)
 
                                             Case Else
                                                 ' ParseCPTCode is cleared for each row so an earlier

@@ -255,7 +255,7 @@ Partial Module modChargePull
                 Call pCourse.Procedures.AddPatientEvent(pEventDate, clsProcedures.eProcedureLookupID.Electron, "77321", 1, 0, clsProcedures.eCPTValidationLevel.None, False, 0, 0, pCourse.PhysicianID, True, "", "", "", 1, False, False, 0, MyGlobals.UserID, pPat.PatientView.AccountNum, False, Nothing, "")
                 Call pCourse.Procedures.AddPatientEvent(pEventDate, clsProcedures.eProcedureLookupID.ElectronLine, "", 1, 0, clsProcedures.eCPTValidationLevel.None, False, 0, mNarrSer, pCourse.PhysicianID, True, "", "", "", 1, False, False, 0, MyGlobals.UserID, pPat.PatientView.AccountNum, False, Nothing, "")
 
-            ElseIf (pCourse.Procedures.GetProcCount(clsProcedures.eProcedureLookupID.ElectronLine, Nothing, Nothing, Nothing, Nothing)) = 0 Then
+            ElseIf (pCourse.Procedures.GetProcCountOnDay(clsProcedures.eProcedureLookupID.ElectronLine, pEventDate, 0, 0, False)) = 0 Then
                 GarnolioLog(String.Format("Mark daily electron use for patient: {0}", pPat.PrimaryID), "", "")
                 Call pCourse.Procedures.AddPatientEvent(pEventDate, clsProcedures.eProcedureLookupID.ElectronLine, "", 1, 0, clsProcedures.eCPTValidationLevel.None, False, 0, mNarrSer, pCourse.PhysicianID, True, "", "", "", 1, False, False, 0, MyGlobals.UserID, pPat.PatientView.AccountNum, False, Nothing, "")
             End If
@@ -302,8 +302,7 @@ Partial Module modChargePull
             Dim mHospital As String = pPat.PatientView.InsCO
             Dim mLocationAgainstCenter As Boolean = False
 
-            ' When the session date is already marked inpatient, the hospital lookup is skipped,
-            ' but the inpatient event and location row below are still written.
+            ' When the session date is already marked inpatient, nothing more is written.
             If pCourse.Procedures.GetTreatmentInpatient(pSessiondate) = False Then
 
                 ' With no inpatient hospitals defined, this exits before any event is added, so
@@ -325,6 +324,7 @@ Partial Module modChargePull
                     ' The fallback is the course's center ID, so 0 only remains when the course
                     ' has no center either.
                     lngHospitalID = pCourse.CenterID
+                    mLocationAgainstCenter = True
                 End If
 
 
@@ -337,9 +337,11 @@ Partial Module modChargePull
                     End If
                 Else
                     GarnolioLog(String.Format("A location to mark this patient ({0}) as in-patient could not be found. The patient will not be marked as in-patient.", pPat.PrimaryID), "", "")
+                    Exit Sub
                 End If
             Else
-                GarnolioLog(String.Format("", "", ""), "", "")
+                GarnolioLog(String.Format("Inpatient already marked on {0}", pSessiondate.ToShortDateString), "", "")
+                Exit Sub
             End If
 
             'Mark them as inpatient

@@ -133,7 +133,7 @@ Partial Module modChargePull
 
     Private Function IsTreatmentSaved_VarisFamily(ByVal pActivityCaptureSer As Long, ByVal pCPT As String, Optional ByVal pRVTxCount As Integer = 1) As Boolean
         Try
-            If CheckForActivitySessionCPTTable() Then
+            If Not CheckForActivitySessionCPTTable() Then
                 Return True
             Else
                 Dim blnExists As Boolean = False
@@ -141,7 +141,7 @@ Partial Module modChargePull
 
                 With lstSQL
 
-                    .Add("IF NOT EXISTS(SELECT * FROM tblVaris_CaptureActivityCPT WHERE lngActivityCaptureSer={0} AND strCPT='{1}') ")
+                    .Add("IF EXISTS(SELECT * FROM tblVaris_CaptureActivityCPT WHERE lngActivityCaptureSer={0} AND strCPT='{1}') ")
                     .Add("BEGIN ")
                     .Add("    SELECT 1 AS blnExists ")
                     .Add("END ")
@@ -244,7 +244,7 @@ Partial Module modChargePull
                     Case enumRVSystem.Aria_11
                         .Add("SELECT DISTINCT c.PatientSer,p.PatientId,GETDATE() as PullDate,c.CourseSer                        ")
                         .Add("FROM Course c                                                                                     ")
-                        .Add("JOIN vv_TreatmentFiledHstry t ON t.CourseSer=c.CourseSer                                          ")
+                        .Add("JOIN vv_TreatmentFieldHstry t ON t.CourseSer=c.CourseSer                                          ")
                         .Add("JOIN vv_Session s ON s.CourseSer=c.CourseSer                                                      ")
                         .Add("JOIN Patient p ON p.PatientSer=c.PatientSer                                                       ")
                         .Add("WHERE CONVERT(DateTime,TreatmentDateTime) > '{0}'                                                 ")
@@ -293,7 +293,7 @@ Partial Module modChargePull
                             .Add("                                                                                                       ")
                             .Add("SELECT ProcedureCode as strCPT,e.CourseSer,a.PatientSer,g.FromDateOfService AS TreatmentDate,          ")
                             .Add("       c.SessionSer,a.ActivityInstanceSer,b.DepartmentSer,AttendingOncologistSer,i.DoctorId,           ")
-                            .Add("	     j.PatientId                                                                                     ")
+                            .Add("	     j.PatientId,e.ActivityCaptureSer                                                                ")
                             .Add("FROM   ScheduledActivity a                                                                             ")
                             .Add("JOIN   ActivityInstance  b ON a.ActivityInstanceSer=b.ActivityInstanceSer                              ")
                             .Add("JOIN   ActivitySession   c ON a.ScheduledActivitySer=c.ScheduledActivitySer                            ")
@@ -352,7 +352,7 @@ Partial Module modChargePull
                             strSQL = String.Format(Join(.ToArray, vbNewLine),
                                                    pdteStart.AddMinutes(Settings.ChargePullBufferMinutes),
                                                    GetFullCPTList(),
-                                                   CStrNull(IIf(patientSers <> "", "", ""), ""))
+                                                   CStrNull(IIf(patientSers <> "", String.Format("= '{0}'", Replace(patientSers, "'", "''")), "IS NOT NULL"), ""))
 
                         End If
 
@@ -397,7 +397,7 @@ Partial Module modChargePull
                                                "JOIN vv_TreatmentFieldHstry t ON t.CourseSer = c.CourseSer " & _
                                                "JOIN vv_Session s ON s.CourseSer = c.CourseSer " & _
                                                "WHERE c.PatientSer = {0} " & _
-                                               "AND t.TreatmentFieldHstry > '{1}' AND t.TreatmentFieldHstry <= '{2}' " & _
+                                               "AND t.TreatmentDateTime > '{1}' AND t.TreatmentDateTime <= '{2}' " & _
                                                "AND s.HstryDateTime > '{1}' AND s.HstryDateTime <= '{2}' " & _
                                                "GROUP BY s.SessionSer " & vbNewLine & "ORDER BY TreatDate ", pPatSer, pStartDate.AddMinutes(-5), pEndDate)
                     Case Else
@@ -596,14 +596,15 @@ Partial Module modChargePull
             If blnSpecialCase Then
                 strCPT = "77418"
             Else
-                ' Below 6 gives 77401, 6 to 10 gives 77413, and 11 to 19 gives 77414.
+                ' Below 6 gives 77401, 6 to 10 gives 77413, 11 to 19 gives 77414, and 20 or more
+                ' gives 77416.
                 If pEnergy < 6 Then
                     strCPT = "77401"
                 ElseIf pEnergy >= 6 And pEnergy <= 10 Then
                     strCPT = "77413"
                 ElseIf pEnergy > 10 And pEnergy <= 19 Then
                     strCPT = "77414"
-                ElseIf pEnergy > 20 Then
+                ElseIf pEnergy >= 20 Then
                     strCPT = "77416"
                 End If
             End If

@@ -145,6 +145,7 @@ Partial Module modChargePull
                                         varCenter = get_VarisFamilyCenterID(CIntNull(RVRecord("DepartmentSer"), 0), pCourse.CenterID)
                                         PrintCenterWTMSettingsTestingMessage(varCenter)
                                         varRadOnc = CIntNull(RVRecord("Staff_ID"), 0)
+                                        blnSuccess = False
                                         DoctorSer = get_VarisFamilyOncochartPhysicianID(CIntNull(RVRecord("Staff_ID"), 0), CStrNull(If(RVRecord.Table.Columns.Contains("DoctorId"), RVRecord("DoctorId"), ""), ""), pCourse.PhysicianID)
 
                                         Select Case CPTCode
@@ -186,6 +187,8 @@ Partial Module modChargePull
                                                 End If
 
                                         End Select
+                                        ' Each billed code is saved with its session, so it is not billed again.
+                                        If blnSuccess Then SaveSessionCPT_VarisFamily(pSessionSer, CPTCode)
 
                                     End If
 
@@ -202,9 +205,8 @@ Partial Module modChargePull
                 ' aligned. For example "77417" is 5 characters and gets a second tab, while "77417
                 ' Additional CPT" does not.
                 If logFound.Length <= 7 Then logFound += vbTab
-                ' In the recorded-codes branch, blnSuccess and CPTCode keep only the last row's
-                ' values. With several rows, the last row alone decides whether the session is
-                ' marked and which CPT is saved.
+                ' In the recorded-codes branch, blnSuccess is the last checked row's result, and
+                ' each billed row's code has already been saved above.
                 If blnSuccess Then
                     GarnolioLog(String.Format("Saving to session {0} CPT Code : {1}", "", ""), "", "")
                     SaveSessionCPT_VarisFamily(pSessionSer, CPTCode)

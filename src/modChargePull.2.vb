@@ -141,11 +141,12 @@ Partial Module modChargePull
 
                                         ' Center and physician come from each recorded row,
                                         ' falling back to the course's values when the row gives
-                                        ' none.
+                                        ' none. Only the OPI query returns DoctorId and CourseSer.
                                         varCenter = get_VarisFamilyCenterID(CIntNull(RVRecord("DepartmentSer"), 0), pCourse.CenterID)
                                         PrintCenterWTMSettingsTestingMessage(varCenter)
                                         varRadOnc = CIntNull(RVRecord("Staff_ID"), 0)
-                                        DoctorSer = get_VarisFamilyOncochartPhysicianID(CIntNull(RVRecord("Staff_ID"), 0), CStrNull(RVRecord("DoctorId"), ""), pCourse.PhysicianID)
+                                        blnSuccess = False
+                                        DoctorSer = get_VarisFamilyOncochartPhysicianID(CIntNull(RVRecord("Staff_ID"), 0), CStrNull(If(RVRecord.Table.Columns.Contains("DoctorId"), RVRecord("DoctorId"), ""), ""), pCourse.PhysicianID)
 
                                         Select Case CPTCode
                                             Case "77417" 'PORT
@@ -153,7 +154,7 @@ Partial Module modChargePull
                                             Case "77280" 'BLOCK
                                                 If Settings.AllowBlock Then blnSuccess = CheckBlock_VarisFamily(TreatmentSessionSer, DoctorSer, pPat, pPatSer, pSessionSer, pCourse)
                                             Case "77401", "77402", "77403", "77404", "77406", "77407", "77408", "77409", "77411", "77412", "77413", "77414", "77416", "77418", "0073T" 'TDD-> HDR/BRT
-                                                blnSuccess = CheckTx_VarisFamily(TreatmentSessionSer, CPTCode, pSessionSer, varCenter, DoctorSer, pPat, pPatSer, CLngNull(RVRecord("CourseSer"), 0), pCourse)
+                                                blnSuccess = CheckTx_VarisFamily(TreatmentSessionSer, CPTCode, pSessionSer, varCenter, DoctorSer, pPat, pPatSer, CLngNull(If(RVRecord.Table.Columns.Contains("CourseSer"), RVRecord("CourseSer"), pCourseSer), 0), pCourse)
 
                                             Case Else
                                                 ' ParseCPTCode is cleared for each row so an earlier
@@ -186,6 +187,8 @@ Partial Module modChargePull
                                                 End If
 
                                         End Select
+                                        ' Each billed code is saved with its session, so it is not billed again.
+                                        If blnSuccess Then SaveSessionCPT_VarisFamily(pSessionSer, CPTCode)
 
                                     End If
 
@@ -202,9 +205,8 @@ Partial Module modChargePull
                 ' aligned. For example "77417" is 5 characters and gets a second tab, while "77417
                 ' Additional CPT" does not.
                 If logFound.Length <= 7 Then logFound += vbTab
-                ' In the recorded-codes branch, blnSuccess and CPTCode keep only the last row's
-                ' values. With several rows, the last row alone decides whether the session is
-                ' marked and which CPT is saved.
+                ' In the recorded-codes branch, blnSuccess is the last checked row's result, and
+                ' each billed row's code has already been saved above.
                 If blnSuccess Then
                     GarnolioLog(String.Format("Saving to session {0} CPT Code : {1}", "", ""), "", "")
                     SaveSessionCPT_VarisFamily(pSessionSer, CPTCode)

@@ -102,8 +102,9 @@ Partial Module modChargePull
                 If mCurrentCourse.Status = clsCourse.eStageStatus.Discontinued Or (mCurrentCourse.Status <> clsCourse.eStageStatus.Active And (Not pAllowTxForNonActive)) Then
                     ' For the testing patient with PullMissedForEOTAndI set, the whole table is
                     ' run again from the first row with non-active courses allowed. The result of
-                    ' that run is discarded and this call returns False.
-                    If GarnoLio.Settings.TestingPatID = CIntNull(mDrPatientTreatment("PatientSer"), 0) And GarnoLio.Settings.PullMissedForEOTAndI Then
+                    ' that run is discarded and this call returns False. The run again does not
+                    ' start another one.
+                    If Not pAllowTxForNonActive AndAlso GarnoLio.Settings.TestingPatID = CIntNull(mDrPatientTreatment("PatientSer"), 0) And GarnoLio.Settings.PullMissedForEOTAndI Then
                         ProcessAriaCharges(pDt, pStartDate, pEndDate, pEarliestCharge, True)
                         Return False
                     End If
@@ -113,7 +114,7 @@ Partial Module modChargePull
                 ElseIf mCurrentCourse.EOTDaily Then
                     ' Same restart as the status check above, applied to a course flagged
                     ' EOTDaily.
-                    If GarnoLio.Settings.TestingPatID = CIntNull(mDrPatientTreatment("PatientSer"), 0) And GarnoLio.Settings.PullMissedForEOTAndI Then
+                    If Not pAllowTxForNonActive AndAlso GarnoLio.Settings.TestingPatID = CIntNull(mDrPatientTreatment("PatientSer"), 0) And GarnoLio.Settings.PullMissedForEOTAndI Then
                         ProcessAriaCharges(pDt, pStartDate, pEndDate, pEarliestCharge, True)
                         Return False
                     End If

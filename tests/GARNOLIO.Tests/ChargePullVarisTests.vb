@@ -67,6 +67,18 @@ INSERT INTO tblStage (lngStageID, lngPatientID, intCourseNumber, strStatus, lngC
         End Using
     End Sub
 
+    <Theory>
+    <InlineData("strStatus = 'D'")>
+    <InlineData("dteEOT = date('now', 'localtime', '-9 days')")>
+    Public Sub TheTestingPatientsDiscontinuedOrEndedCourseRunsThePullAgainOnce(pStage As String)
+        Using env As TestEnv = Start(True, "", "[garnolio-rv]" & vbLf & "TestingPatID=1" & vbLf & "PullMissedForEOTAndI=TRUE" & vbLf)
+            ' Smith (the testing patient) has a discontinued or ended course: the pull runs once more with non-active courses allowed.
+            clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.Oncochart, "UPDATE tblStage SET " & pStage & " WHERE lngPatientID = 1")
+            env.RunCycle()
+            Assert.Equal("2:2", env.ChartList("SELECT lngPatientID || ':' || COUNT(*) FROM tblTreatmentDay GROUP BY lngPatientID"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub TodaysNonDeliveredActivityBecomesOneEvent()
         Using env As TestEnv = Start(False, "99205^70")

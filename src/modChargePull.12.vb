@@ -273,7 +273,8 @@ Partial Module modChargePull
          Using RVData As DataTable = GetRVDT(strSQL, GarnoLio.Settings, 0, 120, False)
             ' Any plan setup whose ID contains "IMRT" (case-sensitive) makes the whole count 1,
             ' so the IMRT plan counts as one area.
-            If GarnoLio.Settings.FieldsByPlanSetupID Then
+            ' Only the Mosaiq query selects PlanSetupId.
+            If GarnoLio.Settings.FieldsByPlanSetupID AndAlso RVData.Columns.Contains("PlanSetupId") Then
                For Each RWData As DataRow In RVData.Rows
                   If CStrNull(RWData("PlanSetupId"), "").Contains("IMRT") Then
                      outValue = 1
@@ -352,11 +353,11 @@ Partial Module modChargePull
                      strSQLStatement = String.Format("SELECT COUNT(d.FLD_ID) as [Ports] FROM Dose_Hst d JOIN TxField t ON d.FLD_ID = t.FLD_ID WHERE d.Pat_ID1 = {0} AND d.Tx_DtTm >= '{1}' AND d.Tx_DtTm < '{2}' AND NOT t.Last_Tx_DtTm IS NULL", pintPat_ID1, strTxDateStart, strTxDateStop)
                   Case Else
                      ' Here strTxDateStart holds the day after and strTxDateStop the day
-                     ' before, and they serve as the upper and lower bounds. For day D the
-                     ' window is after midnight of D-1 and before midnight of D+1.
+                     ' itself, and they serve as the upper and lower bounds. For day D the
+                     ' window is from midnight of D up to midnight of D+1.
                      strTxDateStart = Format(DateAdd(DateInterval.Day, 1, pdteTxDate), "yyyy-MM-dd")
-                     strTxDateStop = Format(DateAdd(DateInterval.Day, -1, pdteTxDate), "yyyy-MM-dd")
-                     strSQLStatement = String.Format("SELECT COUNT(*) as [Ports] FROM TxField WHERE   Pat_ID1 = {0} AND Start_DtTm < '{1}' AND Start_DtTm > '{2}' ", pintPat_ID1, strTxDateStart, strTxDateStop)
+                     strTxDateStop = Format(pdteTxDate, "yyyy-MM-dd")
+                     strSQLStatement = String.Format("SELECT COUNT(*) as [Ports] FROM TxField WHERE   Pat_ID1 = {0} AND Start_DtTm < '{1}' AND Start_DtTm >= '{2}' ", pintPat_ID1, strTxDateStart, strTxDateStop)
                End Select
             Case clsDataAccess.enumDatabaseRef.ImpacMed
                strTxDateStart = Format(pdteTxDate, "yyyy-MM-dd")
@@ -405,9 +406,11 @@ Partial Module modChargePull
             Case clsDataAccess.enumDatabaseRef.VariansEclipse
                Select Case GarnoLio.Settings.MosaiqVersion
                   Case "2.3", "2.4", "2.6"
-                     strSQL = "SELECT Max(d.Energy) AS Energy FROM Dose_Hst d WHERE d.Pat_ID1 = " & pintPatSer & " AND d.Tx_DtTm >= '" & pdteEntry.ToShortDateString & "' AND d.Tx_DtTm < '" & pdteEntry.AddDays(1).ToShortDateString & "' GROUP by d.Pat_ID1, d.Tx_DtTm"
+                     ' One row for the patient: the highest energy of the whole day.
+                     strSQL = "SELECT Max(d.Energy) AS Energy FROM Dose_Hst d WHERE d.Pat_ID1 = " & pintPatSer & " AND d.Tx_DtTm >= '" & pdteEntry.ToShortDateString & "' AND d.Tx_DtTm < '" & pdteEntry.AddDays(1).ToShortDateString & "' GROUP by d.Pat_ID1"
                   Case Else
-                     strSQL = "SELECT Max(d.Energy) AS Energy FROM Dose_Hst d WHERE d.Pat_ID1 = " & pintPatSer & " AND (d.Tx_DtTm = '" & Format(pdteEntry, "yyyy-MM-dd") & "') GROUP by d.Pat_ID1, d.Tx_DtTm"
+                     ' The day runs from its midnight up to the next, whatever the treatments' times of day.
+                     strSQL = "SELECT Max(d.Energy) AS Energy FROM Dose_Hst d WHERE d.Pat_ID1 = " & pintPatSer & " AND (d.Tx_DtTm >= '" & Format(pdteEntry, "yyyy-MM-dd") & "' AND d.Tx_DtTm < '" & Format(pdteEntry.AddDays(1), "yyyy-MM-dd") & "') GROUP by d.Pat_ID1"
                End Select
             Case clsDataAccess.enumDatabaseRef.ImpacMed
                strSQL = "SELECT Max(d.Energy) AS Energy FROM Dose_Hst d WHERE d.Pat_ID1 = " & pintPatSer & " AND Tx_Date <'" & Format(pdteEntry.AddDays(1), "yyyy-MM-dd") & "' AND Tx_Date >='" & Format(pdteEntry, "yyyy-MM-dd") & "' AND CONVERT(Tx_Time,SQL_VARCHAR) >='" & Format(pdteEntry, "HH:mm:ss") & "' "
@@ -490,7 +493,7 @@ Partial Module modChargePull
 
          Dim strSQL As New List(Of String)
          For x As Integer = 0 To NumSessions - 1
-            TreatDate = TreatDate.AddDays(x)
+            If x > 0 Then TreatDate = TreatDate.AddDays(1)
             ' Each serial is its base plus the current millisecond times 111, so 5 ms gives
             ' 100555. SessionSer ranges from 100000 to 210889 and AISer from 200000 to 310889.
             ' The two reads of Now can differ.

@@ -72,4 +72,17 @@ INSERT INTO Dose_Hst (DHS_ID, Pat_ID1, CHG_ID, SIT_ID, Tx_DtTm) VALUES (407, 1, 
         End Using
     End Sub
 
+    <Fact>
+    Public Sub CalculatedCodesTakeTheDaysHighestEnergy()
+        Using env As New TestEnv(INI.Replace("CalendarOnlyList=77386", "CalculateCharges=TRUE"))
+            ' Miller's field of 18 MV after the two of 6 MV on day -1.
+            env.MakeRV("mosaiq.db", "SampleMosaiq.sql", "INSERT INTO Dose_Hst (DHS_ID, Pat_ID1, CHG_ID, FLD_ID, Tx_DtTm, Fractions_Tx, Energy) " &
+                       "VALUES (409, 1, 303, 102, datetime('now', 'localtime', '-1 days', 'start of day', '+9 hours', '+12 minutes'), 2, 18);")
+            clsDataAccess.SQLExecCmd(clsDataAccess.enumDatabaseRef.Oncochart, CHART)
+            env.RunCycle()
+            Assert.Equal("-3:77413,-1:77414", env.ChartList("SELECT CAST(julianday(date(dteTreatment)) - julianday(date('now', 'localtime')) AS INT) || ':' || strCPT " &
+                                                             "FROM tblTreatmentDay WHERE lngPatientID = 1 ORDER BY dteTreatment"))
+        End Using
+    End Sub
+
 End Class

@@ -332,7 +332,8 @@ Partial Module modChargePull
 
                                         PrintCourseStatusMessage(eCourseStatusType.EOT, objPat.PrimaryID, objCourse)
 
-                                    ElseIf GarnoLio.Settings.CalendarOnlyList <> "" AndAlso GarnoLio.Settings.CalendarOnlyList.Contains(strCPTCode) Then
+                                    ' The list's codes are matched whole, so neither an empty code nor a part of a listed code matches.
+                                    ElseIf GarnoLio.Settings.CalendarOnlyList <> "" AndAlso GarnoLio.Settings.CalendarOnlyList.Split(" ,;|".ToCharArray, StringSplitOptions.RemoveEmptyEntries).Contains(strCPTCode) Then
                                         clsSharedMethod.GarnolioLog(String.Format("{0} Scheduled Only - NOT Billable", strCPTCode.Trim))
                                         If DropCalendarItemOnly(CLngNull(drwTX("PatientId"), 0), strCPTCode, datPrevChargeDate, CIntNull(drwTX("Staff_ID"), 0), clsSettings.eRVFamily.ImpacFamily) Then ProcessTx_ImpacFamily(intRVID.ToString, objPat.PrimaryID, intOCChargeID, CIntNull(drwTX("Fractions_Tx")), datPrevChargeDate)
 

@@ -189,11 +189,13 @@ Partial Module modChargePull
                                         Case "77417"
                                             If (GarnoLio.Settings.AllowPort) Then
                                                 blnSuccess = CheckPort_VarisFamily(dteAdminDate, lngClinicianID, pPat, pPatSer, pCourse)
+                                                If blnSuccess Then SaveTreatment_Varis(pSessionSer, strCPTCode)
                                             End If
                                             Continue For
                                         Case "77280"
                                             If (GarnoLio.Settings.AllowBlock) Then
                                                 blnSuccess = CheckBlock_VarisFamily(dteAdminDate, lngClinicianID, pPat, pPatSer, pCourse)
+                                                If blnSuccess Then SaveTreatment_Varis(pSessionSer, strCPTCode)
                                             End If
                                             Continue For
                                         Case "77401", "77402", _
@@ -213,6 +215,7 @@ Partial Module modChargePull
                                                 "77386", "G6015", _
                                                 "G6016"
                                             blnSuccess = CheckTx_VarisFamily(dteAdminDate, strCPTCode, pSessionSer, lngCenterID, lngClinicianID, pPat, pPatSer, pCourse, 0)
+                                            If blnSuccess Then SaveTreatment_Varis(pSessionSer, strCPTCode)
                                             Continue For
 
                                     End Select
@@ -231,6 +234,7 @@ Partial Module modChargePull
                                                                  MyGlobals.UserID, "", False, Nothing, "", -1, -1, False, False, "", "", 0).lngBillLogID > 0 Then
                                             strAdditionCPT = String.Format("{0} Additional CPT", strCPTCode)
                                             blnSuccess = True
+                                            SaveTreatment_Varis(pSessionSer, strCPTCode)
                                         Else
                                             strAdditionCPT = String.Format("{0} Additional CPT. An error occurred submitting the charge.", strCPTCode)
                                             blnSuccess = False
@@ -252,13 +256,13 @@ Partial Module modChargePull
             If (strAdditionCPT.Length <= 7) Then
                 strAdditionCPT &= vbTab
             End If
-            ' In the database path blnSuccess and strCPTCode hold only the last row that reached a
-            ' check. The session is saved with that row's code and result, even when earlier rows
-            ' billed or failed. Rows skipped for date or marking leave both unchanged. If no rows
-            ' come back, nothing is saved.
+            ' In the database path each billed row has already been saved with its own code, so
+            ' here blnSuccess and strCPTCode hold only the last row that reached a check, for the
+            ' log. Rows skipped for date or marking leave both unchanged. If no rows come back,
+            ' nothing is saved.
             If (blnSuccess) Then
                 GarnolioLog(String.Format("SUCCESS: Primary ID: {0} {1}Session Start Date: {2}{1}{3}" & vbCrLf & "Saving to session {4} CPT Code : {5}", pPat.PrimaryID, vbTab, dteAdminDate, strAdditionCPT, pSessionSer, strCPTCode), "", "")
-                SaveTreatment_Varis(pSessionSer, strCPTCode)
+                If GarnoLio.Settings.CalculateCharges Then SaveTreatment_Varis(pSessionSer, strCPTCode)
             End If
 
         Catch ex As Exception

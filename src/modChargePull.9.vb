@@ -438,8 +438,9 @@ Partial Module modChargePull
                                                 "ORDER BY TreatDate ", pPatSer, pStartDate.AddMinutes(-5), pEndDate)
                     Case clsDataAccess.enumDatabaseRef.Varian_DRAVODEX
                         ' A session qualifies only when both its treatment time and its own
-                        ' history time fall inside the window.
-                        lstrSQL = String.Format("SELECT s.SessionSer, MIN(t.TreatmentDateTime) AS TreatDate FROM Course c JOIN vv_TreatmentFieldHstry t ON t.CourseSer = c.CourseSer JOIN vv_Session s ON s.CourseSer = c.CourseSer WHERE c.PatientSer = {0} AND t.TreatmentDateTime > '{1}' AND t.TreatmentDateTime <= '{2}' AND s.HstryDateTime > '{1}' AND s.HstryDateTime <= '{2}' GROUP BY s.SessionSer " & vbCrLf &
+                        ' history time fall inside the window; its date is its own earliest
+                        ' treatment time.
+                        lstrSQL = String.Format("SELECT s.SessionSer, MIN(t.TreatmentDateTime) AS TreatDate FROM Course c JOIN vv_TreatmentFieldHstry t ON t.CourseSer = c.CourseSer JOIN vv_Session s ON s.CourseSer = c.CourseSer AND s.SessionSer = t.SessionSer WHERE c.PatientSer = {0} AND t.TreatmentDateTime > '{1}' AND t.TreatmentDateTime <= '{2}' AND s.HstryDateTime > '{1}' AND s.HstryDateTime <= '{2}' GROUP BY s.SessionSer " & vbCrLf &
                                                 "ORDER BY TreatDate ", pPatSer, pStartDate.AddMinutes(-5), pEndDate)
                     ' Varian_DRAVODEX_AZ and Varian_DRAVODEX_E land here, unlike in
                     ' GetSQL_VarisFamilyPatientsWithCharges where they share a query with
@@ -510,8 +511,9 @@ Partial Module modChargePull
                     Using ldtFractions As DataTable = clsSharedMethod.GetDistinctValues(ldtFieldEnergy, "FractionNumber")
                         'If we only have one fraction
                         If ldtFractions.Rows.Count = 1 Then
-                            ' With a single fraction the first row is taken as it stands.
+                            ' With a single fraction the first row is taken as it stands, with its field count.
                             ldrowFieldEnergy = ldtFieldEnergy.Rows(0) 'We only have one row so might as well take it
+                            lintCurrentFieldCount = clsSharedMethod.CIntNull(ldrowFieldEnergy.Item("FieldCount"), 0)
                         Else
                             'There was more than one fraction on the same day so find one with the most fields
                             For Each ldrowEnergy As DataRow In ldtFieldEnergy.Rows

@@ -302,7 +302,7 @@ Partial Module modChargePull
                             Dim lngBillID As Integer = clsSharedMethod.CIntNull(drTreatments(0)("lngBillID"), 0)
                             Dim drBillCodes() As DataRow = pCourse.Procedures.DataTable_BillingLog.Select("lngBillingLogID = " & lngBillID)
                             If drBillCodes.Length > 0 Then
-                                Dim strCpt As String = clsSharedMethod.CStrNull(drBillCodes(0)("strCPT"), "").Substring(0, 5)
+                                Dim strCpt As String = Left(clsSharedMethod.CStrNull(drBillCodes(0)("strCPT"), ""), 5)
                                 ' The second session counts as BID only when the earlier billed
                                 ' code and the incoming code resolve to the same modality. If they
                                 ' differ, TreatDay still runs, but with the BID flag False.

@@ -184,6 +184,7 @@ Partial Friend Module modChargePull
                                         intStageID = GetCurrentCourseStageID(patVarian, False)
                                         If intStageID <= 0 Then
                                             GarnolioLog("No Stage ID found. Continuing to next record.", "", "")
+                                            intPatCount = intPatCount + 1
                                             Continue For 'Next patient
                                         Else
                                             'Get the course object based on the stage id
@@ -206,15 +207,15 @@ Partial Friend Module modChargePull
                                                 If currentCourse.EOTDaily Then
                                                     PrintCourseStatusMessage("eot", patVarian.PrimaryID, clsCourse.eStageStatus.Complete, currentCourse.EOTDate)
                                                 Else
-                                                    ' The flag is set again for each patient that
-                                                    ' reaches this call. The last such patient decides
-                                                    ' whether the capture date advances.
+                                                    ' A patient without treatment records leaves the
+                                                    ' flag as the earlier patients set it, so it does
+                                                    ' not keep the capture date from advancing past
+                                                    ' the charges they pulled.
                                                     If GetAriaTreatmentRecords(patVarian, _
                                                                                clsSharedMethod.CLngNull(drRV.Item("PatientSer"), 0), _
                                                                                dtmLastPullDate, _
                                                                                dtmSysDate, _
                                                                                currentCourse) = False Then
-                                                        blnChargesFound = False
                                                     Else
                                                         blnChargesFound = True
                                                         ' Doses are processed only after treatment records

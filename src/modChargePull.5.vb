@@ -183,7 +183,7 @@ Partial Module modChargePull
                 strResult = strBase
             End If
 
-            Return strBase
+            Return strResult
 
         Catch ex As Exception
             ' The error is logged under the name GetCPTInStringList and then rethrown.

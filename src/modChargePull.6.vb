@@ -51,13 +51,14 @@ Partial Module modChargePull
             Dim intReturn As Integer = 0
             With lstSQL
                 ' Counts joined session-field rows per history row and keeps the largest count. No
-                ' rows returns 0.
-                .Add("SELECT MAX(COUNT(*)) AS AreaCount ")
+                ' rows returns 0. The counts are taken in a subquery, as an aggregate cannot hold
+                ' another.
+                .Add("SELECT MAX(AreaCount) AS AreaCount FROM (SELECT COUNT(*) AS AreaCount ")
                 .Add("FROM   TreatmentFieldHstry t ")
                 .Add("JOIN   SessionField f ON f.RadiationSer=t.RadiationSer ")
                 .Add("WHERE  t.SessionSer={0} ")
                 .Add("AND    t.SessionSer=f.SessionSer ")
-                .Add("GROUP  BY t.TreatmentFieldHstrySer ")
+                .Add("GROUP  BY t.TreatmentFieldHstrySer) c ")
                 strSQL = String.Format(Join(.ToArray, vbCrLf), pSessionSer)
                 ShowSQL(strSQL)
                 intReturn = CIntNull(GetFieldValue_RV("AreaCount", strSQL, Settings), 0)
@@ -110,13 +111,14 @@ Partial Module modChargePull
                 Case 8
                     'This uses the Tx Field table
                     'Note, this doesn't check for names, such as there is in "things to not bill"
+                    ' From midnight of the day up to midnight of the next.
                     strLT = Format(DateAdd(DateInterval.Day, 1, pdteTxDate), "yyyy-MM-dd")
-                    strGT = Format(DateAdd(DateInterval.Day, -1, pdteTxDate), "yyyy-MM-dd")
+                    strGT = Format(pdteTxDate, "yyyy-MM-dd")
 
                     strSQL = String.Format("SELECT COUNT(*) as [Ports]" &
                                "FROM TxField " &
                                "WHERE   Pat_ID1 = {0} " &
-                               "AND Start_DtTm < '{1}' AND Start_DtTm > '{2}' ", pintPat_ID1, strLT, strGT)
+                               "AND Start_DtTm < '{1}' AND Start_DtTm >= '{2}' ", pintPat_ID1, strLT, strGT)
 
                 Case 7
                     'This uses the DoseHst table and its date/times are slightly different
@@ -188,9 +190,8 @@ Partial Module modChargePull
             Dim lstSQL As New List(Of String)
 
             For intD As Integer = 0 To intDatesToInsert - 1
-                ' AddDays adds to the date already moved, so the five rows land 0, 1, 3, 6 and 10
-                ' days after 2013-08-19: 08-19, 08-20, 08-22, 08-25 and 08-29.
-                dteRadOnc = dteRadOnc.AddDays(intD)
+                ' The five rows land on five days in a row from 2013-08-19: 08-19 to 08-23.
+                If intD > 0 Then dteRadOnc = dteRadOnc.AddDays(1)
                 ' The serial is 100000 plus the current millisecond times 111. For example,
                 ' millisecond 250 gives 127750, so values run from 100000 to 210889. Rows built
                 ' within the same millisecond get the same serial.
@@ -198,8 +199,8 @@ Partial Module modChargePull
 
                 lngActivityInstanceSer = 200000 + CIntNull((Math.Round(CDec(Now.Millisecond), 0) * 100), 0) + CIntNull((Math.Round(CDec(Now.Millisecond), 0) * 10), 0) + CIntNull(Math.Round(CDec(Now.Millisecond), 0), 0)
 
-                ' TreatmentDate goes in unquoted, as the date's default string form.
-                lstSQL.Add(String.Format("SELECT '{0}' AS strCPT,{1} as CourseSer,{2} AS PatientSer,{3} AS TreatmentDate,
+                ' TreatmentDate goes in quoted, as the date's default string form.
+                lstSQL.Add(String.Format("SELECT '{0}' AS strCPT,{1} as CourseSer,{2} AS PatientSer,'{3}' AS TreatmentDate,
         {4} AS SessionSer, {5} AS ActivityInstanceSer,{6} AS DepartmentSer,
         {7} AS AttendingOncologistSer, '{8}' AS DoctorId,'{9}' AS PatientId ", strCPT, lngCourseSer, lngPatSer, dteRadOnc, lngSessionSer, lngActivityInstanceSer, lngDepartmentSer, lngAttOncSer, strDrID, strPtID))
             Next

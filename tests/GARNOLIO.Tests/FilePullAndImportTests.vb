@@ -5,6 +5,23 @@ Public Class FilePullAndImportTests
         Return CLng(pEnv.Chart(pSQL).Rows(0)(0))
     End Function
 
+    ''' <summary>The INI of one Impac database that runs the table import alone, of the tables (and keys) in pTables.</summary>
+    Private Shared Function ImportIni(pTables As String) As String
+        Return "[garnolio]
+rvdbs=1
+[garnolio-rv1]
+RVSoftware=IMPAC
+ImportOnly=TRUE
+ImportTableNames=" & pTables & "
+[garnolio-rvdb1]
+string=Data Source=impac.db
+[garnolio_rvimport]
+FirstImportTimeStart=00:00:00
+LastImportTimeStart=23:59:59
+ImportTimeBuffer=0
+"
+    End Function
+
     ''' <summary>
     ''' The file pull of the Mosaiq sample with the range key pRange (and pRVKeys); the patients in the chart with a course,
     ''' and the scanned pages where BuildPatientPath looks for them (root\0 or 1 and the last digit of Pat_ID1\Pat_ID1 as
@@ -76,19 +93,7 @@ string=Data Source=rv.db
     <Fact>
     Public Sub ImpacImportClonesTheTablesUpdatesAChangedRowAndLogsTheStatus()
         Dim arrTables As String() = {"AdmDept", "Admin", "Dose_Hst", "Fld_Hst", "Patient", "Ident", "Machine", "Staff", "Site", "TxField"}
-        Using env As New TestEnv("[garnolio]
-rvdbs=1
-[garnolio-rv1]
-RVSoftware=IMPAC
-ImportOnly=TRUE
-ImportTableNames=" & String.Join(",", arrTables) & "
-[garnolio-rvdb1]
-string=Data Source=impac.db
-[garnolio_rvimport]
-FirstImportTimeStart=00:00:00
-LastImportTimeStart=23:59:59
-ImportTimeBuffer=0
-")
+        Using env As New TestEnv(ImportIni(String.Join(",", arrTables)))
             ' A treatment of today, so that the treated patient's demographics are imported again.
             env.MakeRV("impac.db", "SampleImpac.sql", "INSERT INTO Dose_Hst (CRC, DHS_ID, Pat_ID1, Tx_Date, Edit_Date) VALUES (0, 52, 1002, date('now', 'localtime'), '2024-01-12')")
             env.RunCycle()
@@ -118,20 +123,7 @@ ImportTimeBuffer=0
     ''' <summary>With ImportPatIDFilter only the listed patients are cloned, also from the Patient table, which a row enters by its edit or create date.</summary>
     <Fact>
     Public Sub ImportPatIDFilterKeepsOtherPatientsOut()
-        Using env As New TestEnv("[garnolio]
-rvdbs=1
-[garnolio-rv1]
-RVSoftware=IMPAC
-ImportOnly=TRUE
-ImportTableNames=Patient
-ImportPatIDFilter=1002
-[garnolio-rvdb1]
-string=Data Source=impac.db
-[garnolio_rvimport]
-FirstImportTimeStart=00:00:00
-LastImportTimeStart=23:59:59
-ImportTimeBuffer=0
-")
+        Using env As New TestEnv(ImportIni("Patient" & vbLf & "ImportPatIDFilter=1002"))
             env.MakeRV("impac.db", "SampleImpac.sql")
             env.RunCycle()
 
@@ -142,28 +134,10 @@ ImportTimeBuffer=0
     ''' <summary>Under a day-first culture a table's last import time is stored as a date that reads back the same.</summary>
     <Fact>
     Public Sub ImportTimeIsStoredAsADateUnderADayFirstCulture()
-        Using env As New TestEnv("[garnolio]
-rvdbs=1
-[garnolio-rv1]
-RVSoftware=IMPAC
-ImportOnly=TRUE
-ImportTableNames=Staff
-[garnolio-rvdb1]
-string=Data Source=impac.db
-[garnolio_rvimport]
-FirstImportTimeStart=00:00:00
-LastImportTimeStart=23:59:59
-ImportTimeBuffer=0
-")
+        Using env As New TestEnv(ImportIni("Staff"))
             env.MakeRV("impac.db", "SampleImpac.sql")
-            Dim oCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
             Dim dteStart As Date = Now.AddSeconds(-1)
-            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fi-FI")
-            Try
-                env.RunCycle()
-            Finally
-                Threading.Thread.CurrentThread.CurrentCulture = oCulture
-            End Try
+            env.RunCycle("fi-FI")
 
             Assert.True(CDate(env.Chart("SELECT dteStaff_OCTable FROM tblTX_CaptureDate WHERE lngRVID = 1").Rows(0)(0)) >= dteStart)
         End Using

@@ -117,14 +117,8 @@ UPDATE PatientLocation SET HstryDateTime = datetime('now', 'localtime') WHERE Sc
     <Fact>
     Public Sub CaptureDateIsStoredAsADateUnderADayFirstCulture()
         Using env As TestEnv = Start("ARIA", "PatientId", "ARIA00", "SampleAria.sql", "")
-            Dim oCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
             Dim dteStart As Date = Now.AddSeconds(-1)
-            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fi-FI")
-            Try
-                env.RunCycle()
-            Finally
-                Threading.Thread.CurrentThread.CurrentCulture = oCulture
-            End Try
+            env.RunCycle("fi-FI")
 
             Assert.True(CaptureDate(env) >= dteStart)
         End Using

@@ -43,6 +43,17 @@ Public Class TestEnv
         MDIMain.RunCycle(New BackgroundWorker With {.WorkerSupportsCancellation = True})
     End Sub
 
+    ''' <summary>Runs the cycle once under the culture named pCulture, then restores the thread's own.</summary>
+    Public Sub RunCycle(pCulture As String)
+        Dim oCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(pCulture)
+        Try
+            RunCycle()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = oCulture
+        End Try
+    End Sub
+
     Public Function Chart(pSQL As String) As DataTable
         Return clsDataAccess.GetDT(clsDataAccess.enumDatabaseRef.Oncochart, pSQL)
     End Function

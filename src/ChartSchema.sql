@@ -170,7 +170,7 @@ CREATE TABLE IF NOT EXISTS tblTx11_ExternalFieldCommonHstry (intRadiationHstrySe
     blnPIFlag BIT, lngRVID INT);
 
 -- Clones of Impac tables (GarnoLio.StartImpacTableImport writes them; ImpacUsesOCTables reads them): the columns of the
--- import's select lists (garnolio.4.vb GetCloneImportSQL_ForTable), untyped as the rows arrive.
+-- import's select lists (GarnoLio.ASEAndINI.vb GetCloneImportSQL_ForTable), untyped as the rows arrive.
 CREATE TABLE IF NOT EXISTS AdmDept (ADE_ID INTEGER, ADE_Set_Id, Version, Create_Date, Create_Time, Create_Id, Edit_Date, Edit_Time, Edit_Id, Note_Id, Status, Pat_Id1 INTEGER, Inst_Id, Reserved);
 CREATE TABLE IF NOT EXISTS Admin (ADM_ID INTEGER, ADM_Set_ID, Pat_ID1 INTEGER, Create_Date, Create_Time, Create_ID, Edit_Date, Edit_Time, Edit_ID, Status, Note_ID, In_Out, Birth_Place, Race, Gender, Marital, Pat_Adr1, Pat_Adr2, Pat_City, Pat_State, Pat_Postal, Pat_Country, Pat_Home_Phone, Pat_Home_Phone_Ex, Pat_Fax, Pat_Pager, Pat_CellPhone, Pat_EMail, Pat_Work_Phone, Pat_Work_Phone_Ex, Pat_County, Pat_Cens_Trc, Pat_Cens_ID, Pat_Emp_Stat, Pat_Occupat, Accnt_Sts, Adm_MD_ID, Attending_Md_Id, Pri_Md_ID, Ref_Md_ID, Consult_Date);
 CREATE TABLE IF NOT EXISTS Dose_Hst (CRC, DHS_ID INTEGER, Pat_ID1 INTEGER, Course_ID, Site_ID, Create_Date, Create_Time, Create_ID, Edit_Date, Edit_Time, Edit_ID, Status, Inst_ID, Note_ID, SIT_ID, FLD_SET_ID, FLD_ID, Field_ID, Tx_Date, Tx_Time, Fractions_Tx, Mu, Mu_Cgray, Verified, Modality, Energy, Type, PIAcqDevice, Fx_Number_InEffect, Dose_Ttl_Cum_Act, Dose_Ttl_Act, Dose_Tx_Act, Dose_Addtl_Projected, Cum_Addtl_Projected, Staff_ID, Staff_ID2, Machine_ID, Notes, PCI_ID, PTC_ID, CHG_ID, PrevDelivered, MAC_ID, SIS_ID);

@@ -1,6 +1,6 @@
 -- Sample Impac RV database (the Pervasive "classic" flavour), for the Impac table import (GarnoLio.StartImpacTableImport)
 -- of the sample INI's RV database 3 (RVSoftware=IMPAC, ImportOnly=TRUE). Each table has the columns that the clone
--- import's select lists name (garnolio.4.vb GetCloneImportSQL_ForTable): dates and times in split *_Date/*_Time columns,
+-- import's select lists name (GarnoLio.ASEAndINI.vb GetCloneImportSQL_ForTable): dates and times in split *_Date/*_Time columns,
 -- '0000-00-00' for an empty date. A few rows: two patients, one of them treated, one staff member, one machine.
 
 CREATE TABLE AdmDept (ADE_ID INTEGER, ADE_Set_Id, Version, Create_Date, Create_Time, Create_Id, Edit_Date, Edit_Time, Edit_Id, Note_Id, Status, Pat_Id1 INTEGER, Inst_Id, Reserved);

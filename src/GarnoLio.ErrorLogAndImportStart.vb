@@ -160,13 +160,13 @@ Partial Module GarnoLio
         End If
 
         If blnUsingTempAuditLog Then
-            Tmp_AuditLog(Join(aryError.ToArray, " ").Replace("|", vbCrLf))
+            WriteAuditLogFile(Join(aryError.ToArray, " ").Replace("|", vbCrLf))
         Else
             GarnolioLog(Join(aryError.ToArray, " ").Replace("|", vbCrLf))
         End If
     End Sub
 
-    Public Sub Tmp_AuditLog(ByVal p_strOrigMsg As String, _
+    Public Sub WriteAuditLogFile(ByVal p_strOrigMsg As String, _
                     Optional ByVal p_strSSN As String = "", _
                     Optional ByVal p_strPatID As String = "")
 

@@ -16,7 +16,6 @@ Partial Module GarnoLio
     ''' </summary>
     Public Function GetRVDT_Impac(ByVal pSQL As String, Optional ByVal pDeadLockRun As Int32 = 0) As DataTable
         Dim dt As DataTable
-        Dim dtReturn As DataTable = Nothing
 
         ' Other RV systems are rejected before any query is sent.
         If Settings.RVSystem <> enumDatabaseRef.Impac Then
@@ -27,8 +26,7 @@ Partial Module GarnoLio
         pSQL = pSQL.Replace("|", "")
 
         Try
-            dtReturn = GetPervasive_Dt(pSQL, Settings.RVSystem, Settings.CommandTimeout, Settings.ConnectionString, Settings.RVID)
-            dt = dtReturn
+            dt = GetPervasive_Dt(pSQL, Settings.RVSystem, Settings.CommandTimeout, Settings.ConnectionString, Settings.RVID)
         Catch ex As Exception
             ' check for deadlock
             If ex.Message.Contains("deadlock") Then

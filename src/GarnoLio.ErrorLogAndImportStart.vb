@@ -31,7 +31,7 @@ Partial Module GarnoLio
             ' check for deadlock
             If ex.Message.Contains("deadlock") Then
                 ' restart up to three times if we have a deadlock issue
-                If pDeadLockRun < 3 Then
+                If pDeadLockRun < MAXDEADLOCKRETRY Then
                     ' Deadlock detection is an ordinal, case-sensitive match on the message text,
                     ' so only messages containing lowercase "deadlock" are retried.
                     pDeadLockRun += 1
@@ -39,8 +39,8 @@ Partial Module GarnoLio
                     ' "2 more times."; on the third it reads "0 more times." and adds the exit
                     ' notice.
                     GarnolioLog(String.Format("Error occurred GetRVDT:{0} GARNOLIO will wait {1}s and attempt to run the query again {2} more time{3}{4}", _
-                                            ex.Message, DEFAULTDEADLOCKWAIT, 3 - pDeadLockRun, CStrNull(IIf(3 - pDeadLockRun = 1, ".", "s."), ""), _
-                                            CStrNull(IIf(3 - pDeadLockRun = 0, " If the routine is not successful it will exit and pick up the data when the database is available on the next cycle.", ""), "")))
+                                            ex.Message, DEFAULTDEADLOCKWAIT, MAXDEADLOCKRETRY - pDeadLockRun, CStrNull(IIf(MAXDEADLOCKRETRY - pDeadLockRun = 1, ".", "s."), ""), _
+                                            CStrNull(IIf(MAXDEADLOCKRETRY - pDeadLockRun = 0, " If the routine is not successful it will exit and pick up the data when the database is available on the next cycle.", ""), "")))
                     Wait(DEFAULTDEADLOCKWAIT)
                     ' Recursion carries the raised count, so a query runs at most four times: the
                     ' first attempt plus three retries. The "|" characters are already gone from

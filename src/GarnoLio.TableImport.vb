@@ -22,7 +22,7 @@ Partial Module GarnoLio
 
             drStatus = dtStatuses.NewRow
             ' All attempts in this row share this one timestamp.
-            Dim look_dte As DateTime = clsSharedMethod.SysNow(clsSharedMethod.eSysDateType.sysDT)
+            Dim dteAttempt As DateTime = clsSharedMethod.SysNow(clsSharedMethod.eSysDateType.sysDT)
             ' An empty dictionary adds no row, so nothing new is recorded.
             If pdictStatuses.Count > 0 Then
                 For Each kvp In pdictStatuses
@@ -30,34 +30,34 @@ Partial Module GarnoLio
                     ' listed keep empty columns.
                     Select Case kvp.Key.ToLower
                         Case "admdept"
-                            drStatus("dteAdmDept_Attempt") = look_dte
+                            drStatus("dteAdmDept_Attempt") = dteAttempt
                             drStatus("blnAdmDept_Success") = clsSharedMethod.CBit(kvp.Value)
                         Case "admin"
-                            drStatus("dteAdmin_Attempt") = look_dte
+                            drStatus("dteAdmin_Attempt") = dteAttempt
                             drStatus("blnAdmin_Success") = clsSharedMethod.CBit(kvp.Value)
                         Case "dose_hst"
-                            drStatus("dteDose_Hst_Attempt") = look_dte
+                            drStatus("dteDose_Hst_Attempt") = dteAttempt
                             drStatus("blnDose_Hst_Success") = clsSharedMethod.CBit(kvp.Value)
                         Case "fld_hst"
-                            drStatus("dteFld_Hst_Attempt") = look_dte
+                            drStatus("dteFld_Hst_Attempt") = dteAttempt
                             drStatus("blnFld_Hst_Success") = clsSharedMethod.CBit(kvp.Value)
                         Case "patient"
-                            drStatus("dtePatient_Attempt") = look_dte
+                            drStatus("dtePatient_Attempt") = dteAttempt
                             drStatus("blnPatient_Success") = clsSharedMethod.CBit(kvp.Value)
                         Case "ident"
-                            drStatus("dteIdent_Attempt") = look_dte
+                            drStatus("dteIdent_Attempt") = dteAttempt
                             drStatus("blnIdent_Success") = clsSharedMethod.CBit(kvp.Value)
                         Case "machine"
-                            drStatus("dteMachine_Attempt") = look_dte
+                            drStatus("dteMachine_Attempt") = dteAttempt
                             drStatus("blnMachine_Success") = clsSharedMethod.CBit(kvp.Value)
                         Case "staff"
-                            drStatus("dteStaff_Attempt") = look_dte
+                            drStatus("dteStaff_Attempt") = dteAttempt
                             drStatus("blnStaff_Success") = clsSharedMethod.CBit(kvp.Value)
                         Case "site"
-                            drStatus("dteSite_Attempt") = look_dte
+                            drStatus("dteSite_Attempt") = dteAttempt
                             drStatus("blnSite_Success") = clsSharedMethod.CBit(kvp.Value)
                         Case "txfield"
-                            drStatus("dteTxField_Attempt") = look_dte
+                            drStatus("dteTxField_Attempt") = dteAttempt
                             drStatus("blnTxField_Success") = clsSharedMethod.CBit(kvp.Value)
                     End Select
                 Next
@@ -81,11 +81,11 @@ Partial Module GarnoLio
         Try
             ' Captured before the read, so the stored pull time is never later than the data
             ' actually read.
-            Dim look_dteLatestPull As DateTime = clsSharedMethod.SysNow(clsSharedMethod.eSysDateType.sysDT)
+            Dim dteLatestPull As DateTime = clsSharedMethod.SysNow(clsSharedMethod.eSysDateType.sysDT)
 
-            Dim altered_dte As DateTime = GetCloneImportDate(pTableName, p_blnAMSynch, Settings.RVID)
+            Dim dteImportFrom As DateTime = GetCloneImportDate(pTableName, p_blnAMSynch, Settings.RVID)
 
-            Dim cloneSQL As String = GetCloneImportSQL_ForTable(pTableName, altered_dte, Settings.RVID)
+            Dim cloneSQL As String = GetCloneImportSQL_ForTable(pTableName, dteImportFrom, Settings.RVID)
 
             Dim lst_sql_inserts As New List(Of String)
 
@@ -105,7 +105,7 @@ Partial Module GarnoLio
             ' stays, so the next run pulls the same range again. pTableName must match a
             ' dte{0}_OCTable column.
             clsDataAccess.SQLExecCmd(, String.Format("UPDATE tblTX_CaptureDate SET dte{0}_OCTable = '{1}' WHERE lngRVID = {2}",
-                                                     pTableName, look_dteLatestPull.ToString("yyyy-MM-ddTHH:mm:ss", Globalization.CultureInfo.InvariantCulture), Settings.RVID))
+                                                     pTableName, dteLatestPull.ToString("yyyy-MM-ddTHH:mm:ss", Globalization.CultureInfo.InvariantCulture), Settings.RVID))
 
             Return True
 

@@ -385,14 +385,14 @@ Partial Module GarnoLio
                                     "Sequence,CONVERT(Notes,SQL_VARCHAR) AS Notes FROM TxField "
 
                     Case Else
-                        Dim sTmpReason As String = ""
+                        Dim sReason As String = ""
                         If strTable.Trim = "" Then
-                            sTmpReason = "No table name provided"
+                            sReason = "No table name provided"
                         Else
-                            sTmpReason = String.Format("No handling specified for the table {0}.", strTable)
+                            sReason = String.Format("No handling specified for the table {0}.", strTable)
                         End If
 
-                        GarnolioLog(sTmpReason)
+                        GarnolioLog(sReason)
 
                         ' Blank or unhandled names are logged and skipped without querying.
                         Continue For

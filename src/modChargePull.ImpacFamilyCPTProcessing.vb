@@ -292,7 +292,7 @@ Partial Friend Module modChargePull
             Select Case Narratives.NarrMethods.GetNarrBillMethod("PORT", "PORT")
                 Case Narratives.eNarrBillMethod.ChargeAndNarrative, Narratives.eNarrBillMethod.ChargeOnly
                     pCourse.Procedures.AddPatientEvent(pDate, _
-                                                       39, _
+                                                       clsProcedures.eProcedureLookupID.Ports, _
                                                        "77417", _
                                                        pQty, _
                                                        0, _
@@ -332,7 +332,7 @@ Partial Friend Module modChargePull
             Select Case Narratives.NarrMethods.GetNarrBillMethod("SIM", "BLK")
                 Case Narratives.eNarrBillMethod.ChargeAndNarrative, Narratives.eNarrBillMethod.ChargeOnly
                     pCourse.Procedures.AddPatientEvent(pDate, _
-                                                       47, _
+                                                       clsProcedures.eProcedureLookupID.Blocks, _
                                                        "77280", _
                                                        pQty, _
                                                        0, _
@@ -417,7 +417,7 @@ Partial Friend Module modChargePull
                 ' The inpatient event is added first because the location row below stores its
                 ' lngPatEventLogKey.
                 NewPE = .AddPatientEvent(pDate, _
-                                         29, _
+                                         clsProcedures.eProcedureLookupID.InpatientCaseStart, _
                                          blnIPLocation:=True)
 
                 Dim newRow As DataRow = .DataTable_InpatientLocation.NewRow()

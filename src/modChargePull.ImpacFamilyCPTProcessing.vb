@@ -30,7 +30,6 @@ Partial Friend Module modChargePull
             Dim strMessage As String = ""
             Dim lngCenterID As Integer = 0
             Dim ocStaffKey As Integer = 0
-            Dim thePat As clsPatient
 
             If pQty < 1 Then
                 ' Leaving the TX CPT at 0 here would break it, since its quantity is initialized
@@ -41,8 +40,6 @@ Partial Friend Module modChargePull
             If pFractions < 1 Then
                 pFractions = 1 'Default to 1 if we do not have a quanitity as we cannot charge for 0 and consecutively our lines charge multipley by qty.
             End If
-
-            thePat = pPat
 
             GarnolioLog(String.Format("ProcessCPTCode_ImpacFamily: Provided the pRVStaffKey:" & pRVStaffKey), "", "")
             If pRVStaffKey <> 0 Then
@@ -99,7 +96,7 @@ Partial Friend Module modChargePull
                             ' Success depends only on AddPatientEvent returning a bill log ID
                             ' greater than 0.
                             blnSuccess = (pCourse.Procedures.AddPatientEvent(dteProcessDate:=pDate, _
-                                                                             lngProcedureID:=CInt(result.Value.Procedure), _
+                                                                             lngProcedureID:=result.Value.Procedure, _
                                                                              strCPT:=pCPT, _
                                                                              lngQty:=pQty, _
                                                                              lngUDPID:=result.Value.UserDefinedProcedureID, _
@@ -133,7 +130,7 @@ Partial Friend Module modChargePull
                         Dim result As structAdditionalCPTProcedure? = GetAdditionalCPTProcedureID(pCPT, Settings)
                         If result.HasValue Then
                             blnSuccess = (pCourse.Procedures.AddPatientEvent(dteProcessDate:=pDate, _
-                                                                             lngProcedureID:=CInt(result.Value.Procedure), _
+                                                                             lngProcedureID:=result.Value.Procedure, _
                                                                              strCPT:=pCPT, _
                                                                              lngQty:=pQty, _
                                                                              lngUDPID:=result.Value.UserDefinedProcedureID, _
@@ -161,7 +158,7 @@ Partial Friend Module modChargePull
                     Dim result As structAdditionalCPTProcedure? = GetAdditionalCPTProcedureID(pCPT, Settings)
                     If result.HasValue Then
                         blnSuccess = (pCourse.Procedures.AddPatientEvent(dteProcessDate:=pDate, _
-                                                                         lngProcedureID:=CInt(result.Value.Procedure), _
+                                                                         lngProcedureID:=result.Value.Procedure, _
                                                                          strCPT:=pCPT, _
                                                                          lngQty:=pQty, _
                                                                          lngUDPID:=result.Value.UserDefinedProcedureID, _
@@ -194,9 +191,8 @@ Partial Friend Module modChargePull
             If Not blnSuccess Then
                 ' Converting to a short date string and back removes any time of day before
                 ' logging.
-                GarnolioLog(String.Format("[FAILURE]There was a problem processing this CPT. Values: PrimaryID-{0} TxDate-{1} CPT-{2}", thePat.PrimaryID, CDateNull(pDate.ToShortDateString), pCPT))
+                GarnolioLog(String.Format("[FAILURE]There was a problem processing this CPT. Values: PrimaryID-{0} TxDate-{1} CPT-{2}", pPat.PrimaryID, CDateNull(pDate.ToShortDateString), pCPT))
             End If
-            thePat = Nothing
         Catch ex As Exception
             LogError(ex, "modChargePull", "ProcessCPTCode_ImpacFamily")
             ' Errors are logged and rethrown here. The Check helpers below instead log and return
@@ -368,30 +364,30 @@ Partial Friend Module modChargePull
             Return False
         End If
 
-        Dim strStagerID As String = ""
+        Dim strSQL As String = ""
 
         ' The query depends on the RV system. Only LCS with OC tables quotes Pat_ID1 as text, and
         ' an unrecognised system always reports not in-patient.
         Select Case GarnoLio.Settings.RVSystem
             Case clsDataAccess.enumDatabaseRef.impac_brc
-                strStagerID = "SELECT " & _
+                strSQL = "SELECT " & _
                          "IsInPatient " & _
                          "FROM Admin " & _
                          "WHERE Pat_ID1=" & pPatientID
             Case clsDataAccess.enumDatabaseRef.impac_icr
                 'ICR uses a Negative Pat_ID1, don't put the "'" in the where clause.
-                strStagerID = "SELECT " & _
+                strSQL = "SELECT " & _
                             "In_Out AS IsInPatient " & _
                             "FROM Admin " & _
                             "WHERE Pat_ID1=" & pPatientID
             Case clsDataAccess.enumDatabaseRef.impac_lcs
                 If GarnoLio.Settings.ImpacUsesOCTables Then
-                    strStagerID = "SELECT " & _
+                    strSQL = "SELECT " & _
                                 "In_Out AS IsInPatient " & _
                                 "FROM Admin " & _
                                 "WHERE Pat_ID1='" & pPatientID & "'"
                 Else
-                    strStagerID = "SELECT " & _
+                    strSQL = "SELECT " & _
                             "In_Out AS IsInPatient " & _
                             "FROM Admin " & _
                             "WHERE Pat_ID1=" & pPatientID
@@ -400,8 +396,7 @@ Partial Friend Module modChargePull
                 Return False
         End Select
 
-        Dim result As Boolean = GetFieldValue_RV(Of Boolean)("IsInPatient", strStagerID, Settings, False)
-        Return result
+        Return GetFieldValue_RV(Of Boolean)("IsInPatient", strSQL, Settings, False)
     End Function
 
     Private Sub CheckAndMarkInpatient_ImpacFamily(ByVal pCourse As clsCourse, ByVal pDate As Date)

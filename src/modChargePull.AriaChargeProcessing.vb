@@ -20,7 +20,7 @@ Partial Module modChargePull
             Dim mChargesFoundForDateRange As Boolean
 
             Dim mIntUserID As Integer
-            Dim mIntCourseID As Integer
+            Dim mIntCenterID As Integer
             Dim mIntStageID As Integer
             Dim mPatient As onco.presentation.clsPatient = Nothing
             Dim mCurrentCourse As onco.business.clsCourse = Nothing
@@ -44,7 +44,7 @@ Partial Module modChargePull
                 ' Every per-row value is reset here so a skipped row never reuses the patient,
                 ' course, CPT or flags of the row before it.
                 mIntUserID = 0
-                mIntCourseID = 0
+                mIntCenterID = 0
                 mIntStageID = 0
                 mPatient = Nothing
                 mCurrentCourse = Nothing
@@ -160,9 +160,8 @@ Partial Module modChargePull
                 PrintVarisFamilyChargePullHeader(mLngSessionSerID, mStrUID, mStrCPT, mDteTreatment)
 
                 'Get the center ID.
-                mIntCourseID = VarisFamilyCenterID(CIntNull(mDrPatientTreatment("DepartmentSer"), 0), mCurrentCourse.CenterID)
-                ' mIntCourseID holds the center ID returned above. It is what CheckTx_VarisFamily
-                ' and AddPatientEvent receive as the center.
+                mIntCenterID = VarisFamilyCenterID(CIntNull(mDrPatientTreatment("DepartmentSer"), 0), mCurrentCourse.CenterID)
+                ' CheckTx_VarisFamily and AddPatientEvent receive it as the center.
                 mIntUserID = VarisFamilyOncochartPhysicianID(CIntNull(mDrPatientTreatment("AttendingOncologistSer"), 0), CStrNull(mDrPatientTreatment("DoctorId"), ""), mCurrentCourse.PhysicianID)
 
                 'OK. We want to capture this charge. The rest of the process is adding it.
@@ -239,7 +238,7 @@ Partial Module modChargePull
                         "G6010", "G6011", "G6012", "G6013", "G6014", "77385", "77386", "G6015", "G6016", "77771", "77772"
 
                         GarnolioLog(String.Format("Tx - {0} - PhysId {1} ", mStrCPT, mIntUserID.ToString), "", "")
-                        mChargesFoundForDepartment = CheckTx_VarisFamily(mDteTreatment, mStrCPT, mLngSessionSerID, mIntCourseID, mIntUserID, mPatient,
+                        mChargesFoundForDepartment = CheckTx_VarisFamily(mDteTreatment, mStrCPT, mLngSessionSerID, mIntCenterID, mIntUserID, mPatient,
                                                                         CLngNull(mDrPatientTreatment("PatientSer"), 0), mCurrentCourse, mLngCourseSerID)
                         mBlnHasKV = mChargesFoundForDepartment
 
@@ -247,7 +246,7 @@ Partial Module modChargePull
                         'Proton tx
                         If GarnoLio.Settings.AllowProton OrElse GarnoLio.Settings.CaptureAdditionalCPTs.Contains(mStrCPT) Then
                             GarnolioLog(String.Format("Tx Proton - {0} - PhysId {1} ", mStrCPT, mIntUserID.ToString), "", "")
-                            mChargesFoundForDepartment = CheckTx_VarisFamily(mDteTreatment, mStrCPT, mLngSessionSerID, mIntCourseID, mIntUserID, mPatient,
+                            mChargesFoundForDepartment = CheckTx_VarisFamily(mDteTreatment, mStrCPT, mLngSessionSerID, mIntCenterID, mIntUserID, mPatient,
                                                                             CLngNull(mDrPatientTreatment("PatientSer"), 0), mCurrentCourse, mLngCourseSerID)
                             mBlnHasKV = mChargesFoundForDepartment
                         End If
@@ -269,7 +268,7 @@ Partial Module modChargePull
                                 If mBlank.NarrativeForm = "" Then
                                     GarnolioLog("BlankNarrativeMapping: Form not found for " & mStrCPT & ", adding event instead of narrative...", "", "")
                                     mCurrentCourse.Procedures.AddPatientEvent(mDteTreatment, mUserDefinedID.Value.Procedure, mStrCPT, 1, mUserDefinedID.Value.UserDefinedProcedureID,
-                                        0, False, 0, 0, mIntUserID, True, "", "", "", -1, False, False, mIntCourseID, GarnoLio.MyGlobals.UserID, "", False, Nothing, "", -1, -1, False, False, "", "", 0)
+                                        0, False, 0, 0, mIntUserID, True, "", "", "", -1, False, False, mIntCenterID, GarnoLio.MyGlobals.UserID, "", False, Nothing, "", -1, -1, False, False, "", "", 0)
                                 Else
                                     ' A mapping with procedure 0 falls back to the user-defined
                                     ' procedure for this CPT.
@@ -289,15 +288,15 @@ Partial Module modChargePull
                                             ' FindCPTOnDay_Aria searches pDt, so a 77290 or 77014
                                             ' only counts if it is in this same pull.
                                             GarnolioLog("Found 77290 on " & mDteTreatment.ToShortDateString & " so 77334 will use Immobilization Device (135) instead of Blocks (130).", "", "")
-                                            CreateBlankNarr(mPatient.SSN, mBlank.NarrativeType, "IMMO", CDate(mDteTreatment).Date, mCurrentCourse.CourseNumber, 135, mIntUserID, 0, 1, GarnoLio.Settings.BlankNarrReadyForPhys)
+                                            CreateBlankNarr(mPatient.SSN, mBlank.NarrativeType, "IMMO", mDteTreatment.Date, mCurrentCourse.CourseNumber, 135, mIntUserID, 0, 1, GarnoLio.Settings.BlankNarrReadyForPhys)
                                         Else
-                                            CreateBlankNarr(mPatient.SSN, mBlank.NarrativeType, mBlank.NarrativeForm, CDate(mDteTreatment).Date, mCurrentCourse.CourseNumber, mBlank.Procedure, mIntUserID, 0, 1, GarnoLio.Settings.BlankNarrReadyForPhys)
+                                            CreateBlankNarr(mPatient.SSN, mBlank.NarrativeType, mBlank.NarrativeForm, mDteTreatment.Date, mCurrentCourse.CourseNumber, mBlank.Procedure, mIntUserID, 0, 1, GarnoLio.Settings.BlankNarrReadyForPhys)
                                         End If
                                     End If
                                 End If
                             Else
                                 mCurrentCourse.Procedures.AddPatientEvent(mDteTreatment, mUserDefinedID.Value.Procedure, mStrCPT, 1, mUserDefinedID.Value.UserDefinedProcedureID, 0, False, 0, 0, mIntUserID,
-                                    True, "", "", "", -1, False, False, mIntCourseID, GarnoLio.MyGlobals.UserID, "", False, Nothing, "", -1, -1, False, False, "", "", 0)
+                                    True, "", "", "", -1, False, False, mIntCenterID, GarnoLio.MyGlobals.UserID, "", False, Nothing, "", -1, -1, False, False, "", "", 0)
                             End If
                             ' Set even when the narrative was skipped as a same-day duplicate, so
                             ' the row is still marked and not retried.

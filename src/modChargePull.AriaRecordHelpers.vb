@@ -65,14 +65,14 @@ Partial Module modChargePull
 
     Private Function GetPatientFromPatientRow(pDr As DataRow, Optional pblnAutoRetain As Boolean = True) As clsPatient
         Try
-            Dim lintPatSer As Integer
-            lintPatSer = GetPatientIDFromMappingID(clsSharedMethod.CStrNull(pDr(Settings.RVIDField), ""),
+            Dim lintPatientID As Integer
+            lintPatientID = GetPatientIDFromMappingID(clsSharedMethod.CStrNull(pDr(Settings.RVIDField), ""),
                                                    Settings.OncochartIDField,
                                                    Settings.OncochartIDFieldBU)
 
             ' A mapped ID of zero or less means there is no patient to bill, and the caller gets
             ' Nothing.
-            If lintPatSer <= 0 Then
+            If lintPatientID <= 0 Then
                 clsSharedMethod.GarnolioLog(
                     String.Format("Unable to find patient for Ser [{0}]", clsSharedMethod.CLngNull(pDr("PatientSer"), 0L)),
                     "",
@@ -80,9 +80,7 @@ Partial Module modChargePull
                 Return Nothing
             End If
 
-            Dim oPatient As clsPatient = clsPatient.GetPatient(lintPatSer, pblnAutoRetain)
-
-            Return oPatient
+            Return clsPatient.GetPatient(lintPatientID, pblnAutoRetain)
 
         Catch ex As Exception
             LogError(ex, "modChargePull", "GetPatientFromPatientRow", "", "")
@@ -97,11 +95,11 @@ Partial Module modChargePull
 
     Public Function GetPatientRecord_VarisFamily(pPatientSer As Long) As DataRow
         Try
-            Using Params As DataTable = GetRVDT(String.Format("SELECT * FROM Patient WHERE PatientSer={0}", pPatientSer),
+            Using dt As DataTable = GetRVDT(String.Format("SELECT * FROM Patient WHERE PatientSer={0}", pPatientSer),
                                             Settings, 0, 120, False)
-                If Params IsNot Nothing Then
-                    If Params.Rows.Count > 0 Then
-                        Return Params.Rows(0)
+                If dt IsNot Nothing Then
+                    If dt.Rows.Count > 0 Then
+                        Return dt.Rows(0)
                     Else
                         clsSharedMethod.GarnolioLog("Patient not found with the provided parameters. {Rows=0}", "", "")
                         Return Nothing
@@ -132,12 +130,12 @@ Partial Module modChargePull
 
             Dim lblnResult As Boolean = True
 
-            Using params = GetRVDT(GetChargeCaptureSessionsString_VarisFamily(pPatSer, pStartDate, pEndDate), Settings, 0, 120, False)
+            Using dt = GetRVDT(GetChargeCaptureSessionsString_VarisFamily(pPatSer, pStartDate, pEndDate), Settings, 0, 120, False)
 
-                If params IsNot Nothing Then
-                    If params.Rows.Count > 0 Then
+                If dt IsNot Nothing Then
+                    If dt.Rows.Count > 0 Then
 
-                        For Each dr As DataRow In params.Rows
+                        For Each dr As DataRow In dt.Rows
 
                             ' Checked before each session, so sessions billed before a cancel stay
                             ' billed.

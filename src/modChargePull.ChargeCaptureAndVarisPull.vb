@@ -71,7 +71,7 @@ Partial Module modChargePull
 
             ' A charge ID of 0 or less means there is no source ID, so the match falls back to
             ' patient and treatment date. Style 101 gives MM/dd/yyyy to match Format.
-            If CLngNull(pCHG_ID, 0) <= 0 Then
+            If pCHG_ID <= 0 Then
                 mSQL = String.Format("SELECT lngCHG_ID " & vbCrLf & _
                       "FROM   tblImpac_ChargeCapture_TX " & vbCrLf & _
                       "WHERE  CONVERT(VARCHAR(10),dteDate,101) ='{0}' " & vbCrLf & _
@@ -119,7 +119,7 @@ Partial Module modChargePull
         Try
             Dim mSQL As String = ""
 
-            If CLngNull(pCHG_ID, 0) <= 0 Then
+            If pCHG_ID <= 0 Then
                 mSQL = String.Format("SELECT * " & vbCrLf & _
           "FROM   tblImpac_ChargeCapture_TX " & vbCrLf & _
           "WHERE  CONVERT(VARCHAR(10),dteDate,101) ='{0}' " & vbCrLf & _

@@ -4,7 +4,6 @@ Imports ADODB
 Imports onco.data
 Imports onco.business
 Imports onco.presentation
-Imports ONCO.DATA.ShardMethods
 Imports onco.data.clsDataAccess
 Imports onco.data.components
 Imports onco.data.clsSharedMethod

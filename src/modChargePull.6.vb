@@ -235,7 +235,7 @@ Partial Module modChargePull
 
             ' The length of this list sets how many rows are built. Both serial lists are sized
             ' from it, so adding a date extends them too.
-            Dim dteSessions As List(Of Date) = LoadThisStupidDateList()
+            Dim dteSessions As List(Of Date) = LoadTestingTreatmentDates()
             intDatesToInsert = dteSessions.Count
 
             Dim lstLatSessions As New List(Of Long)
@@ -295,7 +295,7 @@ Partial Module modChargePull
     ''' <summary>
     ''' Fifteen fixed treatment dates, each at 07:00.
     ''' </summary>
-    Private Function LoadThisStupidDateList() As List(Of Date)
+    Private Function LoadTestingTreatmentDates() As List(Of Date)
         Dim L As New List(Of Date)
         L.Add(CDateNull("2013-08-27 07:00:00", #1/1/1900#))
         L.Add(CDateNull("2013-08-28 07:00:00", #1/1/1900#))

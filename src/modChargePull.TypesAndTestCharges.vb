@@ -50,7 +50,7 @@ Partial Module modChargePull
 
             Dim mysql As New List(Of String)
 
-            Dim DateList As List(Of Date) = LoadThisStupidDateList()
+            Dim DateList As List(Of Date) = LoadTestingTreatmentDates()
             klkm = DateList.Count
 
 
@@ -123,7 +123,7 @@ Partial Module modChargePull
     ''' <summary>
     ''' There are 15 dates, each at 07:00. The list length sets how many charge rows are built.
     ''' </summary>
-    Private Function LoadThisStupidDateList() As List(Of Date)
+    Private Function LoadTestingTreatmentDates() As List(Of Date)
         Dim retv As New List(Of Date)
         retv.Add(CDateNull("2013-08-27 07:00:00", #1/1/1900#))
         retv.Add(CDateNull("2013-08-28 07:00:00", #1/1/1900#))

@@ -36,31 +36,29 @@ Partial Module modChargePull
             Dim CourseSerVal As Long = 103351
             Dim PatientSerVal As Long = 16372
             Dim TXDateVal As Date = CDateNull("2013-08-27", #1/1/1900#)
-            Dim SessionCountVal As Date = Nothing   'Initializing to Nothing here, but it actually gets set in a list or array
             Dim SessionSerVal As Long = 0
             Dim SessionInstanceSerVal As Long = 0
             Dim ActivityCaptureSerVal As Long = 0
             Dim DepartmentSerVal As Long = 0
-            Dim OncologistSerVal As Long = 0
             Dim AttendingOncologistSerVal As Long = 1
             Dim AttendingOncologistSerValUsed As Long = 1133
             Dim DoctorIDVal As String = "TESTDR"
             Dim PatientIDVal As String = "E000000001"
-            Dim klkm As Integer = 0
+            Dim DateCount As Integer = 0
 
             Dim mysql As New List(Of String)
 
             Dim DateList As List(Of Date) = LoadTestingTreatmentDates()
-            klkm = DateList.Count
+            DateCount = DateList.Count
 
 
             Dim ActivityInstanceSerList As New List(Of Long)
             Dim ActivityInstanceSerStart As Long = 3002760L
-            For pair As Integer = 0 To klkm - 1
+            For index As Integer = 0 To DateCount - 1
                 ' Only even, non-zero indexes get an instance number, and every other row gets 0.
                 ' With 15 dates, indexes 2, 4, … 14 get 3002762 … 3002774.
-                If (pair > 0) And (pair Mod 2 = 0) Then
-                    ActivityInstanceSerList.Add(ActivityInstanceSerStart + pair)
+                If (index > 0) And (index Mod 2 = 0) Then
+                    ActivityInstanceSerList.Add(ActivityInstanceSerStart + index)
                 Else
                     ActivityInstanceSerList.Add(0)
                 End If
@@ -83,13 +81,10 @@ Partial Module modChargePull
                 InsertMissingPatient(PatientIDVal)
             End If
 
-            For rev As Integer = 0 To klkm - 1
-                SessionInstanceSerVal = ActivityInstanceSerList(rev)
-                ' This value is written out as ActivityCaptureSer ({10}), not as an oncologist.
-                OncologistSerVal = ActivityCaptureSerList(rev)
-                ' This holds the treatment date for this row and is written out as TreatmentDate
-                ' ({3}).
-                SessionCountVal = DateList(rev)
+            For index As Integer = 0 To DateCount - 1
+                SessionInstanceSerVal = ActivityInstanceSerList(index)
+                ActivityCaptureSerVal = ActivityCaptureSerList(index)
+                TXDateVal = DateList(index)
                 ' Each term repeats the current millisecond, so the result is 200000 + 111 × ms.
                 ' For example, ms = 5 gives 200555, and the range is 200000 to 310889.
                 DepartmentSerVal = 200000 + CIntNull(Math.Round(DateAndTime.Now.Millisecond, 0) * 100, 0) +
@@ -99,8 +94,8 @@ Partial Module modChargePull
                 mysql.Add(String.Format("SELECT '{0}' AS strCPT,{1} as CourseSer,{2} AS PatientSer,CAST('{3}' AS DATETIME) AS TreatmentDate,
         {4} AS SessionSer, {5} AS ActivityInstanceSer,{6} AS DepartmentSer,
         {7} AS AttendingOncologistSer, '{8}' AS DoctorId,'{9}' AS PatientId,{10} AS ActivityCaptureSer ",
-                                        CPTVal, CourseSerVal, PatientSerVal, SessionCountVal, SessionInstanceSerVal, DepartmentSerVal, AttendingOncologistSerVal,
-                                        AttendingOncologistSerValUsed, DoctorIDVal, PatientIDVal, OncologistSerVal))
+                                        CPTVal, CourseSerVal, PatientSerVal, TXDateVal, SessionInstanceSerVal, DepartmentSerVal, AttendingOncologistSerVal,
+                                        AttendingOncologistSerValUsed, DoctorIDVal, PatientIDVal, ActivityCaptureSerVal))
             Next
 
             ' UNION drops identical rows, but each row has its own date and capture number, so

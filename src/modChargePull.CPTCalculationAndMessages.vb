@@ -13,13 +13,13 @@ Partial Module modChargePull
     Public Function CalculateAria11CPT(pPatSer As Integer, pTreatDate As Date, pPat As onco.presentation.clsPatient, pCourse As clsCourse) As String
         Try
             CalculateAria11CPT = ""
-            Dim lngImrtCount As Integer = CheckIMRTDosimetry(pPat.PatientID, pCourse.StageID, pTreatDate)
+            Dim intIMRTFormID As Integer = CheckIMRTDosimetry(pPat.PatientID, pCourse.StageID, pTreatDate)
 
-            ' A non-zero IMRT dosimetry count takes the IMRT mapping and skips the field and
+            ' A non-zero IMRT plan form ID takes the IMRT mapping and skips the field and
             ' energy query entirely. The charting-system override is still applied before
             ' returning.
-            If lngImrtCount <> 0 Then
-                CalculateAria11CPT = MapIMRTCPT(pPat.PatientView, pTreatDate, lngImrtCount)
+            If intIMRTFormID <> 0 Then
+                CalculateAria11CPT = MapIMRTCPT(pPat.PatientView, pTreatDate, intIMRTFormID)
                 CalculateAria11CPT = GetCPTFromONCOCHARTModality(pPat, CalculateAria11CPT, pCourse)
                 Exit Function
             End If
@@ -223,7 +223,7 @@ Partial Module modChargePull
     End Function
     Private Function GetCPTFromONCOCHARTModality(pPat As onco.presentation.clsPatient, pstrCPT As String, pCourse As clsCourse) As String
         Try
-            Dim strResourceID_RV As String = ""
+            Dim strStoredCPT As String = ""
             ' The most recent tblTreatmentDelivery row for this patient and stage wins over the
             ' calculated code, whatever the treatment date.
             Dim strSQL As String = String.Format("SELECT TOP 1 strCPT FROM tblTreatmentDelivery " &
@@ -232,12 +232,12 @@ Partial Module modChargePull
                                                  pCourse.PatientID, pCourse.StageID)
             ShowSQL(strSQL)
 
-            strResourceID_RV = GetFieldValue(Of String)("strCPT", enumDatabaseRef.ONCOCHART, strSQL)
+            strStoredCPT = GetFieldValue(Of String)("strCPT", enumDatabaseRef.ONCOCHART, strSQL)
 
-            If strResourceID_RV <> "" Then
-                If strResourceID_RV <> pstrCPT Then
-                    GarnolioLog(String.Format("CheckModality: The calculated value of {0} does not match with {1}. Returning {1}", pstrCPT, strResourceID_RV))
-                    GetCPTFromONCOCHARTModality = strResourceID_RV
+            If strStoredCPT <> "" Then
+                If strStoredCPT <> pstrCPT Then
+                    GarnolioLog(String.Format("CheckModality: The calculated value of {0} does not match with {1}. Returning {1}", pstrCPT, strStoredCPT))
+                    GetCPTFromONCOCHARTModality = strStoredCPT
                 Else
                     GarnolioLog(String.Format("CheckModality: Match ({0})", pstrCPT))
                     GetCPTFromONCOCHARTModality = pstrCPT

@@ -125,7 +125,7 @@ Partial Module modChargePull
 
                 ' Loop through all charges
                 Dim intCounter As Integer = 1
-                Dim datPrevChargeDate As Date
+                Dim datChargeDate As Date
 
                 For Each drwTX As DataRow In dt.Rows
 
@@ -151,11 +151,11 @@ Partial Module modChargePull
                     Dim blnPatientInpatient As Boolean
                     ' SILENT TIER 0 Migration - END 121006
 
-                    datPrevChargeDate = CDateNull(drwTX("dteDate"), #1/1/1900#)
+                    datChargeDate = CDateNull(drwTX("dteDate"), #1/1/1900#)
 
                     ' Rows dated before the earliest capture date are skipped without being
                     ' queued.
-                    If datPrevChargeDate < datEarliestChargeCaptureDate Then
+                    If datChargeDate < datEarliestChargeCaptureDate Then
                         clsSharedMethod.GarnolioLog(String.Format("The earliest capture date exceeds the date for the charge being pulled. [CHG_ID {0}]", CIntNull(drwTX("CHG_ID"))))
                         Continue For
                     End If
@@ -241,11 +241,11 @@ Partial Module modChargePull
                                     ' A nonzero Rx ID marks the treatment as IMRT, and MapIMRTCPT
                                     ' then picks the code instead of the field and energy
                                     ' calculation.
-                                    intRxID = CheckIMRTDosimetry(intOCID, intStageID, datPrevChargeDate)
+                                    intRxID = CheckIMRTDosimetry(intOCID, intStageID, datChargeDate)
                                     blnIMRT = (intRxID <> 0)
 
                                     If (blnIMRT) Then
-                                        strCPTCode = MapIMRTCPT(objPat.PatientView, datPrevChargeDate, intRxID)
+                                        strCPTCode = MapIMRTCPT(objPat.PatientView, datChargeDate, intRxID)
                                     End If
 
                                 End If
@@ -255,13 +255,13 @@ Partial Module modChargePull
                                     Dim intMaxFields, intMaxEnergy, intAreas As Integer
 
                                     ' Find the maximum number of beams / fields at the beginning of a session for a given day
-                                    intMaxFields = CalcCharges_ImpacFamily_MaxFields(intRVID, datPrevChargeDate)
+                                    intMaxFields = CalcCharges_ImpacFamily_MaxFields(intRVID, datChargeDate)
 
                                     ' Find the maximum energy used during the fields on a given day
-                                    intMaxEnergy = CalcCharges_ImpacFamily_MaxEnergy(intRVID, datPrevChargeDate)
+                                    intMaxEnergy = CalcCharges_ImpacFamily_MaxEnergy(intRVID, datChargeDate)
 
                                     ' Get the numbeer of areas known from  the unique number of groups for that capture
-                                    intAreas = CalcCharges_ImpacFamily_Areas(intRVID, datPrevChargeDate)
+                                    intAreas = CalcCharges_ImpacFamily_Areas(intRVID, datChargeDate)
 
                                     ' Now calculate a TX code based on the presence of the EMR data and controls over that code
                                     strCPTCode = GetCalculatedCPTCode(intAreas, intMaxFields, intMaxEnergy, "")
@@ -324,7 +324,7 @@ Partial Module modChargePull
                                     End If
 
                                     ' SILENT TIER 0 Migration - BEGIN - 021010
-                                    If ChargeExists_ImpacFamily(objPat, objCourse, CLng(intOCChargeID), datPrevChargeDate, strCPTCode, intRVID) Then
+                                    If ChargeExists_ImpacFamily(objPat, objCourse, intOCChargeID, datChargeDate, strCPTCode, intRVID) Then
 
                                         ' It's already imported so no further processing, just get out.
 
@@ -335,7 +335,7 @@ Partial Module modChargePull
                                     ' The list's codes are matched whole, so neither an empty code nor a part of a listed code matches.
                                     ElseIf GarnoLio.Settings.CalendarOnlyList <> "" AndAlso GarnoLio.Settings.CalendarOnlyList.Split(" ,;|".ToCharArray, StringSplitOptions.RemoveEmptyEntries).Contains(strCPTCode) Then
                                         clsSharedMethod.GarnolioLog(String.Format("{0} Scheduled Only - NOT Billable", strCPTCode.Trim))
-                                        If DropCalendarItemOnly(CLngNull(drwTX("PatientId"), 0), strCPTCode, datPrevChargeDate, CIntNull(drwTX("Staff_ID"), 0), clsSettings.eRVFamily.ImpacFamily) Then ProcessTx_ImpacFamily(intRVID.ToString, objPat.PrimaryID, intOCChargeID, CIntNull(drwTX("Fractions_Tx")), datPrevChargeDate)
+                                        If DropCalendarItemOnly(CLngNull(drwTX("PatientId"), 0), strCPTCode, datChargeDate, CIntNull(drwTX("Staff_ID"), 0), clsSettings.eRVFamily.ImpacFamily) Then ProcessTx_ImpacFamily(intRVID.ToString, objPat.PrimaryID, intOCChargeID, CIntNull(drwTX("Fractions_Tx")), datChargeDate)
 
                                     ElseIf (objCourse.Status <> clsCourse.eStageStatus.Active) AndAlso (Not GarnoLio.Settings.AllowTxForNonActive) Then
                                         PrintCourseStatusMessage(eCourseStatusType.InvalidStatus, objPat.PrimaryID, objCourse)
@@ -343,12 +343,12 @@ Partial Module modChargePull
                                     Else
                                         ' The charge doesn't exist yet.
 
-                                        intDailyTxCounter = GetRVTreatmentCountOnDay(intRVID, datPrevChargeDate, strCPTCode, CStrNull(IIf(strHSPCode.ToLower <> "imrt tx", "", strHSPCode)))
+                                        intDailyTxCounter = GetRVTreatmentCountOnDay(intRVID, datChargeDate, strCPTCode, CStrNull(IIf(strHSPCode.ToLower <> "imrt tx", "", strHSPCode)))
 
                                         Dim treatmentdata As New strctChargeData
                                         treatmentdata.PatientRVID = CIntNull(drwTX("PatientId"))
                                         treatmentdata.ChargeID = intOCChargeID
-                                        treatmentdata.ChargeDate = datPrevChargeDate
+                                        treatmentdata.ChargeDate = datChargeDate
                                         treatmentdata.StaffRVID = CIntNull(drwTX("Staff_ID"))
                                         treatmentdata.Fractions = CIntNull(drwTX("Fractions_Tx"))
                                         treatmentdata.Quantity = CIntNull(drwTX("Qty"))

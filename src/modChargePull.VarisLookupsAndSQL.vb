@@ -347,7 +347,7 @@ Partial Module modChargePull
                             If Not Settings.AllowNULLStartDate Then
                                 .AppendLine("AND sa.ActualStartDate IS NOT NULL")
                             End If
-                            If Not CStr(Settings.VarianDeptID) = "" Then
+                            If Not Settings.VarianDeptID = "" Then
                                 ' The filter is added only when VarianDeptID is set, but the value
                                 ' inserted is read from the INI through GarnolioReadINI_RV.
                                 .AppendLine("AND ai.DepartmentSer = " & GarnolioReadINI_RV("VarianDeptID", "", 0))
@@ -407,7 +407,7 @@ Partial Module modChargePull
                             If Not Settings.AllowNULLStartDate Then
                                 .AppendLine("AND sa.ActualStartDate IS NOT NULL")
                             End If
-                            If Not CStr(Settings.VarianDeptID) = "" Then
+                            If Not Settings.VarianDeptID = "" Then
                                 .AppendLine("AND ai.DepartmentSer = " & GarnolioReadINI_RV("VarianDeptID", "", 0))
                             End If
                             .AppendLine("ORDER BY sa.PatientSer, sa.ActualStartDate")

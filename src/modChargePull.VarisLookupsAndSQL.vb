@@ -113,7 +113,7 @@ Partial Module modChargePull
 
                 'Add the patient event
                 Dim lstuPatientEventStructure As clsProcedures.strctPatientEventStructure = pCourse.Procedures.AddPatientEvent(pSessiondate,
-                                                                       29,
+                                                                       clsProcedures.eProcedureLookupID.InpatientCaseStart,
                                                                        "",
                                                                        1,
                                                                        0,

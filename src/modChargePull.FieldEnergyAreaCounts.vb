@@ -352,12 +352,10 @@ Partial Module modChargePull
                      ' next. Only fields with a recorded last treatment time count.
                      strSQLStatement = String.Format("SELECT COUNT(d.FLD_ID) as [Ports] FROM Dose_Hst d JOIN TxField t ON d.FLD_ID = t.FLD_ID WHERE d.Pat_ID1 = {0} AND d.Tx_DtTm >= '{1}' AND d.Tx_DtTm < '{2}' AND NOT t.Last_Tx_DtTm IS NULL", pintPat_ID1, strTxDateStart, strTxDateStop)
                   Case Else
-                     ' Here strTxDateStart holds the day after and strTxDateStop the day
-                     ' itself, and they serve as the upper and lower bounds. For day D the
-                     ' window is from midnight of D up to midnight of D+1.
-                     strTxDateStart = Format(DateAdd(DateInterval.Day, 1, pdteTxDate), "yyyy-MM-dd")
-                     strTxDateStop = Format(pdteTxDate, "yyyy-MM-dd")
-                     strSQLStatement = String.Format("SELECT COUNT(*) as [Ports] FROM TxField WHERE   Pat_ID1 = {0} AND Start_DtTm < '{1}' AND Start_DtTm >= '{2}' ", pintPat_ID1, strTxDateStart, strTxDateStop)
+                     ' For day D the window is from midnight of D up to midnight of D+1.
+                     strTxDateStop = Format(DateAdd(DateInterval.Day, 1, pdteTxDate), "yyyy-MM-dd")
+                     strTxDateStart = Format(pdteTxDate, "yyyy-MM-dd")
+                     strSQLStatement = String.Format("SELECT COUNT(*) as [Ports] FROM TxField WHERE   Pat_ID1 = {0} AND Start_DtTm < '{1}' AND Start_DtTm >= '{2}' ", pintPat_ID1, strTxDateStop, strTxDateStart)
                End Select
             Case clsDataAccess.enumDatabaseRef.ImpacMed
                strTxDateStart = Format(pdteTxDate, "yyyy-MM-dd")

@@ -174,8 +174,8 @@ Partial Module modChargePull
                     iEnergy = 12
             End Select
 
-            clsSharedMethod.GarnolioLog(String.Format("Energy: {0}", clsSharedMethod.CStrNull(iEnergy.ToString, "")), "", "")
-            clsSharedMethod.GarnolioLog(String.Format("Complexity: {0}", clsSharedMethod.CStrNull(iComplexity.ToString, "")), "", "")
+            clsSharedMethod.GarnolioLog(String.Format("Energy: {0}", iEnergy.ToString), "", "")
+            clsSharedMethod.GarnolioLog(String.Format("Complexity: {0}", iComplexity.ToString), "", "")
 
             ' Both dates get the same SysNow value. Single quotes in the code are doubled so the
             ' SQL string literal stays closed.

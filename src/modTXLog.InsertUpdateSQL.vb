@@ -5,8 +5,8 @@ Imports System.Data
 Imports System.Math
 Imports System.Enum
 
-Imports Onco.BusinessLayer
-Imports Onco.PresentationLayer
+Imports onco.business
+Imports onco.presentation
 
 Partial Module modTXLog
 

@@ -205,7 +205,6 @@ Module modSchedulePull
         Dim pat As clsPatient
         Dim strSQL_Resource As String
         Dim dctSchedule As New Dictionary(Of Long, structProcessSchedule)
-        Dim structMyScheduleResource As structScheduleResource
         Dim lstCancels As New List(Of structCancelSchedule)
         Dim lngScheduleID As Long
 
@@ -858,7 +857,6 @@ Module modSchedulePull
         Dim lngScheduleSetID As Long
         Dim lngScheduleNumber As Long
         Dim strScheduleNotes As String
-        Dim drCenter As DataRow
         Dim lngOCScheduleID As Long
         Dim mySchedule As clsScheduleManager.clsAppointment
 

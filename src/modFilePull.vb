@@ -53,8 +53,6 @@ Module modFilePull
 			End If
 			'Split the results in case needed
 			Dim dateras() As String = Settings.EncounterDateRange.Split("|")
-			Dim min_dt As Date = Nothing
-			Dim max_dt As Date = Nothing
 
 			Select Case dateras.Length
 				Case 1
@@ -117,8 +115,6 @@ Module modFilePull
 			End If
 			'Split the results in case needed
 			Dim dateras() As String = daterange.Split("|")
-			Dim min_dt As Date = Nothing
-			Dim max_dt As Date = Nothing
 
 			Select Case dateras.Length
 				Case 1

@@ -105,7 +105,7 @@ Public Class TxLogTableState
 End Class
 
 ''' <summary>
-''' One table's synch: the statement template (Query), the statements built from the RV rows (Clients), the
+''' One table's synch: the statement template (Query), the statements built from the RV rows (Statements), the
 ''' RadiationHstry keys for the sub-tables (RadHistories) and the newest HstryDateTime read (NewDate). The Process…
 ''' methods take one RV row each from ExecuteDataReader.
 ''' </summary>
@@ -118,7 +118,7 @@ Public Class TableSyncState
         If pOther Is Nothing Then Return
         TableState = pOther.TableState
         Query = pOther.Query
-        If pOther.Clients IsNot Nothing Then Clients = New List(Of String)(pOther.Clients)
+        If pOther.Statements IsNot Nothing Then Statements = New List(Of String)(pOther.Statements)
         If pOther.RadHistories IsNot Nothing Then RadHistories = New List(Of Integer)(pOther.RadHistories)
         NewDate = pOther.NewDate
     End Sub
@@ -167,18 +167,18 @@ Public Class TableSyncState
         Dim oShared As RvOverlapContext = TableState.SharedData
         Dim lstArgs As New List(Of Object)(pValues)
         lstArgs.AddRange({oShared.SharedWhere, oShared.SharedColumn, oShared.SharedValue})
-        Clients.Add(String.Format(Query, lstArgs.ToArray))
-        If Clients.Count >= FLUSHCOUNT Then
-            oShared.LastUpdate += Clients.Count
-            GarnolioLog_Format("Total queries to be run for {0}: {1} ({2}-{3})", {TableState.TableScope, Clients.Count, (oShared.LastUpdate - Clients.Count + 1), oShared.LastUpdate})
-            GarnoLio.SQLCommitInBatches(clsDataAccess.enumDatabaseRef.treatmentDose, Clients, 100)
-            Clients.Clear()
+        Statements.Add(String.Format(Query, lstArgs.ToArray))
+        If Statements.Count >= FLUSHCOUNT Then
+            oShared.LastUpdate += Statements.Count
+            GarnolioLog_Format("Total queries to be run for {0}: {1} ({2}-{3})", {TableState.TableScope, Statements.Count, (oShared.LastUpdate - Statements.Count + 1), oShared.LastUpdate})
+            GarnoLio.SQLCommitInBatches(clsDataAccess.enumDatabaseRef.treatmentDose, Statements, 100)
+            Statements.Clear()
         End If
     End Sub
 
     Public Property TableState As TxLogTableState
     Public Property Query As String = ""
-    Public Property Clients As New List(Of String)
+    Public Property Statements As New List(Of String)
     Public Property RadHistories As New List(Of Integer)
     Public Property NewDate As Date
 End Class

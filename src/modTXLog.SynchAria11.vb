@@ -61,7 +61,7 @@ Partial Module modTXLog
 
                 Dim loSQL As String = ""
 
-                loSpecData.Clients = New List(Of String)
+                loSpecData.Statements = New List(Of String)
                 Dim loRads As New List(Of Integer)
                 loSpecData.RadHistories = New List(Of Integer)
 
@@ -93,7 +93,7 @@ Partial Module modTXLog
                                     If CDateNull(vDR("dteHstryDateTime"), #1/1/1900#) > loSpecData.NewDate Then
                                         loSpecData.NewDate = CDateNull(vDR("dteHstryDateTime"), #1/1/1900#)
                                     End If
-                                    loSpecData.Clients.Add(String.Format(loSpecData.Query, _
+                                    loSpecData.Statements.Add(String.Format(loSpecData.Query, _
                                                                          CIntNull(vDR("intCourseSer"), 0), CIntNull(vDR("intPatientSer"), 0), Clean(CStrNull(vDR("strCourseId"), "")), CDateNull(vDR("dteHstryDateTime"), #1/1/1900#), _
                                                                          Clean(CStrNull(vDR("strClinicalStatus"), "")), CDateNull(vDR("dteCompletedDateTime"), #1/1/1900#), loSpecData.TableState.SharedData.SharedWhere, loSpecData.TableState.SharedData.SharedColumn, loSpecData.TableState.SharedData.SharedValue))
                                 Next
@@ -117,7 +117,7 @@ Partial Module modTXLog
                                     If CDateNull(vDR("dteHstryDateTime"), #1/1/1900#) > loSpecData.NewDate Then
                                         loSpecData.NewDate = CDateNull(vDR("dteHstryDateTime"), #1/1/1900#)
                                     End If
-                                    loSpecData.Clients.Add(String.Format(loSpecData.Query, _
+                                    loSpecData.Statements.Add(String.Format(loSpecData.Query, _
                                                                          CIntNull(vDR("intRefPointSer"), 0), CIntNull(vDR("intRTPlanSer"), 0), CIntNull(vDR("blnPrimaryFlag"), 0), _
                                                                          CDateNull(vDR("dteHstryDateTime"), #1/1/1900#), loSpecData.TableState.SharedData.SharedWhere, loSpecData.TableState.SharedData.SharedColumn, loSpecData.TableState.SharedData.SharedValue))
                                 Next
@@ -139,7 +139,7 @@ Partial Module modTXLog
                         Using vDT As DataTable = GetRVDT(loSQL, Settings, 0, 120, False)
                             If vDT.Rows.Count > 0 Then
                                 For Each vDR As DataRow In vDT.Rows
-                                    loSpecData.Clients.Add(String.Format(loSpecData.Query, _
+                                    loSpecData.Statements.Add(String.Format(loSpecData.Query, _
                                                                          CIntNull(vDR("intEnergyModeSer"), 0), CIntNull(vDR("intResourceSer"), 0), _
                                                                          Clean(CStrNull(vDR("chrRadiationType"), "")), Clean(CStrNull(vDR("strEnergy"), "")), loSpecData.TableState.SharedData.SharedWhere, loSpecData.TableState.SharedData.SharedColumn, loSpecData.TableState.SharedData.SharedValue))
                                 Next
@@ -158,7 +158,7 @@ Partial Module modTXLog
                         Using vDT As DataTable = GetRVDT(loSQL, Settings, 0, 120, False)
                             If vDT.Rows.Count > 0 Then
                                 For Each vDR As DataRow In vDT.Rows
-                                    loSpecData.Clients.Add(String.Format(loSpecData.Query, _
+                                    loSpecData.Statements.Add(String.Format(loSpecData.Query, _
                                                                          CIntNull(vDR("intResourceSer"), 0), Clean(CStrNull(vDR("strMachineId"), "")), Clean(CStrNull(vDR("strMachineScale"), "")), _
                                                                          loSpecData.TableState.SharedData.SharedWhere, loSpecData.TableState.SharedData.SharedColumn, loSpecData.TableState.SharedData.SharedValue))
                                 Next
@@ -182,7 +182,7 @@ Partial Module modTXLog
                                         If CDateNull(vDR("dteHstryDateTime"), #1/1/1900#) > loSpecData.NewDate Then
                                             loSpecData.NewDate = CDateNull(vDR("dteHstryDateTime"), #1/1/1900#)
                                         End If
-                                        loSpecData.Clients.Add(String.Format(loSpecData.Query, _
+                                        loSpecData.Statements.Add(String.Format(loSpecData.Query, _
                                                 CIntNull(vDR("intPatientSer"), 0), CDateNull(vDR("dteHstryDateTime"), #1/1/1900#), pMRNCSID, loSpecData.TableState.SharedData.SharedWhere, loSpecData.TableState.SharedData.SharedColumn, loSpecData.TableState.SharedData.SharedValue))
                                     End If
                                 Next
@@ -209,7 +209,7 @@ Partial Module modTXLog
                                     If CDateNull(vDR("dteHstryDateTime"), #1/1/1900#) > loSpecData.NewDate Then
                                         loSpecData.NewDate = CDateNull(vDR("dteHstryDateTime"), #1/1/1900#)
                                     End If
-                                    loSpecData.Clients.Add(String.Format(loSpecData.Query, _
+                                    loSpecData.Statements.Add(String.Format(loSpecData.Query, _
                                                                          CIntNull(vDR("intPlanSetupSer"), 0), CIntNull(vDR("intCourseSer"), 0), _
                                                                          Clean(CStrNull(vDR("strHstryTaskName"), "")), Clean(CStrNull(vDR("strStatus"), "")), _
                                                                          CIntNull(vDR("intRTPlanSer"), 0), CStrNull(vDR("dteHstryDateTime"), ""), _
@@ -254,18 +254,18 @@ Partial Module modTXLog
                                     If CDateNull(vDR("dteHstryDateTime"), #1/1/1900#) > loSpecData.NewDate Then
                                         loSpecData.NewDate = CDateNull(vDR("dteHstryDateTime"), #1/1/1900#)
                                     End If
-                                    loSpecData.Clients.Add(String.Format(loSpecData.Query, _
+                                    loSpecData.Statements.Add(String.Format(loSpecData.Query, _
                                                                          CIntNull(vDR("intRadiationSer"), 0), Clean(CStrNull(vDR("strRadiationId"), "")), CDateNull(vDR("dteHstryDateTime"), #1/1/1900#), _
                                                                          CIntNull(vDR("intResourceSer"), 0), CIntNull(vDR("intRadiationNumber"), 0), CIntNull(vDR("intRadiationOrder"), 0), CIntNull(vDR("intPlanSetupSer"), 0), _
                                                                          loSpecData.TableState.SharedData.SharedWhere, loSpecData.TableState.SharedData.SharedColumn, loSpecData.TableState.SharedData.SharedValue))
                                     Dim lngRID As Integer = CIntNull(vDR("intRadiationSer"), 0)
                                     loRads.Add(lngRID)
 
-                                    If loSpecData.Clients.Count >= 10000 Then
-                                        loSpecData.TableState.SharedData.LastUpdate += loSpecData.Clients.Count
-                                        GarnolioLog_Format("Total queries to be run for {0}: {1} ({2}-{3})", {loSpecData.TableState.TableScope, loSpecData.Clients.Count, (loSpecData.TableState.SharedData.LastUpdate - loSpecData.Clients.Count + 1), loSpecData.TableState.SharedData.LastUpdate})
-                                        SQLCommitInBatches(clsDataAccess.enumDatabaseRef.treatmentDose, loSpecData.Clients, 100)
-                                        loSpecData.Clients.Clear()
+                                    If loSpecData.Statements.Count >= 10000 Then
+                                        loSpecData.TableState.SharedData.LastUpdate += loSpecData.Statements.Count
+                                        GarnolioLog_Format("Total queries to be run for {0}: {1} ({2}-{3})", {loSpecData.TableState.TableScope, loSpecData.Statements.Count, (loSpecData.TableState.SharedData.LastUpdate - loSpecData.Statements.Count + 1), loSpecData.TableState.SharedData.LastUpdate})
+                                        SQLCommitInBatches(clsDataAccess.enumDatabaseRef.treatmentDose, loSpecData.Statements, 100)
+                                        loSpecData.Statements.Clear()
                                     End If
                                 Next
                             End If
@@ -365,18 +365,18 @@ Partial Module modTXLog
                                                                     CIntNull(vDR("intRadiationHstrySer"), 0), CIntNull(vDR("intRadiationSer"), 0), CIntNull(vDR("intPatientSer"), 0), CIntNull(vDR("intResourceSer"), 0), CIntNull(vDR("intTreatmentRecordSer"), 0), _
                                                                     CDateNull(vDR("dteTreatmentRecordDateTime"), #1/1/1900#), CDateNull(vDR("dteHstryDateTime"), #1/1/1900#), Clean(CStrNull(vDR("UserName1"), "")), Clean(CStrNull(vDR("EnergyMode"), "")), _
                                                                     loSpecData.TableState.SharedData.SharedWhere, loSpecData.TableState.SharedData.SharedColumn, loSpecData.TableState.SharedData.SharedValue)
-                                    loSpecData.Clients.Add(loSQLTmp)
+                                    loSpecData.Statements.Add(loSQLTmp)
                                 Next
                             End If
                         End Using
                 End Select
                 Try
-                    If loSpecData.Clients.Count >= 100 Then
-                        Dim lstrOverlapNote As String = If(loSpecData.TableState.SharedData.LastUpdate > 0, String.Format(" ({0} - {1})", loSpecData.TableState.SharedData.LastUpdate + 1, loSpecData.TableState.SharedData.LastUpdate + loSpecData.Clients.Count), "")
-                        GarnolioLog_Format("Total queries to be run for {0}: {1}{2}", {loSpecData.TableState.TableScope, loSpecData.Clients.Count, lstrOverlapNote})
-                        SQLCommitInBatches(clsDataAccess.enumDatabaseRef.treatmentDose, loSpecData.Clients, 100)
-                    ElseIf loSpecData.Clients.Count < 100 AndAlso loSpecData.Clients.Count > 0 Then
-                        SQLExecCmd(clsDataAccess.enumDatabaseRef.treatmentDose, loSpecData.Clients, clsDataAccess.SQLExecutionType.NonQuery, -1, False)
+                    If loSpecData.Statements.Count >= 100 Then
+                        Dim lstrOverlapNote As String = If(loSpecData.TableState.SharedData.LastUpdate > 0, String.Format(" ({0} - {1})", loSpecData.TableState.SharedData.LastUpdate + 1, loSpecData.TableState.SharedData.LastUpdate + loSpecData.Statements.Count), "")
+                        GarnolioLog_Format("Total queries to be run for {0}: {1}{2}", {loSpecData.TableState.TableScope, loSpecData.Statements.Count, lstrOverlapNote})
+                        SQLCommitInBatches(clsDataAccess.enumDatabaseRef.treatmentDose, loSpecData.Statements, 100)
+                    ElseIf loSpecData.Statements.Count < 100 AndAlso loSpecData.Statements.Count > 0 Then
+                        SQLExecCmd(clsDataAccess.enumDatabaseRef.treatmentDose, loSpecData.Statements, clsDataAccess.SQLExecutionType.NonQuery, -1, False)
                     Else
                         GarnolioLog(String.Format("No {0} rows to add", pTables.Item(loRowNo)), "", "")
                     End If

@@ -115,8 +115,8 @@ Partial Friend Module modTXLog
       Dim strExistsSQLField As String = ""
       Dim strExistsSQLFields As String = ""
       Dim strExistsSQLValue As String = ""
-      Dim pstrExternalField_Fields As String = ""
-      Dim pstrExternalField_Values As String = ""
+      Dim strExternalFieldSQL As String = ""
+      Dim strExternalFieldCommonSQL As String = ""
 
       ' With overlap on, every statement also carries the source system id. For example, RVUID 3
       ' gives " AND lngRVID = 3" in the exists and update filters, ", lngRVID" in the insert
@@ -135,12 +135,12 @@ Partial Friend Module modTXLog
          Case "radiation"
             ' This is an insert-or-update for each serial. {2} is the overlap condition, {3} the
             ' extra column and {4} its value.
-            pstrExternalField_Fields = "IF NOT EXISTS(SELECT intRadiationSer FROM tblTx11_ExternalField WHERE intRadiationSer={0}{2}) BEGIN " & vbCrLf &
+            strExternalFieldSQL = "IF NOT EXISTS(SELECT intRadiationSer FROM tblTx11_ExternalField WHERE intRadiationSer={0}{2}) BEGIN " & vbCrLf &
                                 "   INSERT INTO tblTx11_ExternalField (intRadiationSer,dblGantryRtn{3}) VALUES ({0},{1}{4}) END " & vbCrLf &
                                 "ELSE BEGIN " & vbCrLf &
                                 "   UPDATE tblTx11_ExternalField SET dblGantryRtn={1} WHERE intRadiationSer={0}{2} END "
 
-            pstrExternalField_Values = "IF NOT EXISTS(SELECT intEnergyModeSer,intRadiationSer FROM tblTx11_ExternalFieldCommon WHERE intRadiationSer={0}{4}) BEGIN " & vbCrLf &
+            strExternalFieldCommonSQL = "IF NOT EXISTS(SELECT intEnergyModeSer,intRadiationSer FROM tblTx11_ExternalFieldCommon WHERE intRadiationSer={0}{4}) BEGIN " & vbCrLf &
              "   INSERT INTO tblTx11_ExternalFieldCommon (intRadiationSer,intEnergyModeSer,dblMetersetPerGy,dblTreatmentTime{5}) " & vbCrLf &
              "   VALUES ({0},{1},{2},{3}{6}) END " & vbCrLf &
              "ELSE BEGIN " & vbCrLf &
@@ -150,7 +150,7 @@ Partial Friend Module modTXLog
                Items.Add(pk)
                ' Keys are sent 100 at a time so each source query's IN list stays bounded.
                If Items.Count = 100 Then
-                  ProcessSubTableRadiation(pstrExternalField_Fields, pstrExternalField_Values, lstSQLToRun, Items, strExtraConditions, strExistsSQLFields, strExistsSQLValue)
+                  ProcessSubTableRadiation(strExternalFieldSQL, strExternalFieldCommonSQL, lstSQLToRun, Items, strExtraConditions, strExistsSQLFields, strExistsSQLValue)
                   Items.Clear()
                   ' A flush is only checked after each 100-key batch. Each key can add one
                   ' statement per source table, so the count can pass 10000 and is tested with >=
@@ -169,20 +169,20 @@ Partial Friend Module modTXLog
             ' These are the leftover keys when the count is not a multiple of 100. For example,
             ' 250 keys give batches of 100, 100 and 50.
             If Items.Count > 0 Then
-               ProcessSubTableRadiation(pstrExternalField_Fields, pstrExternalField_Values, lstSQLToRun, Items, strExtraConditions, strExistsSQLFields, strExistsSQLValue)
+               ProcessSubTableRadiation(strExternalFieldSQL, strExternalFieldCommonSQL, lstSQLToRun, Items, strExtraConditions, strExistsSQLFields, strExistsSQLValue)
             End If
 
          Case "radiationhstry"
             ' {0}-{7} are the serial and field values, and {8}-{10} are the overlap condition,
             ' column and value.
-            pstrExternalField_Fields = "IF NOT EXISTS(SELECT intRadiationHstrySer FROM tblTx11_ExternalFieldHstry WHERE intRadiationHstrySer={0}{8}) BEGIN " & vbCrLf &
+            strExternalFieldSQL = "IF NOT EXISTS(SELECT intRadiationHstrySer FROM tblTx11_ExternalFieldHstry WHERE intRadiationHstrySer={0}{8}) BEGIN " & vbCrLf &
                                   "   INSERT INTO tblTx11_ExternalFieldHstry (intRadiationHstrySer,strTechnique,intDoseRate,dblStopAngle,dblCollX1,dblCollY1,dblCollX2,dblCollY2{9}) " & vbCrLf &
                                   "   VALUES ({0},'{1}',{2},{3},{4},{5},{6},{7}{10}) END " & vbCrLf &
                                   "ELSE BEGIN " & vbCrLf &
                                   "   UPDATE tblTx11_ExternalFieldHstry SET strTechnique='{1}',intDoseRate={2},dblStopAngle={3},dblCollX1={4},dblCollY1={5},dblCollX2={6},dblCollY2={7} WHERE intRadiationHstrySer={0}{8} END "
 
             ' {5}-{7} are the overlap condition, column and value.
-            pstrExternalField_Values = "IF NOT EXISTS(SELECT intRadiationHstrySer FROM tblTx11_ExternalFieldCommonHstry WHERE intRadiationHstrySer={0}{5}) BEGIN " & vbCrLf &
+            strExternalFieldCommonSQL = "IF NOT EXISTS(SELECT intRadiationHstrySer FROM tblTx11_ExternalFieldCommonHstry WHERE intRadiationHstrySer={0}{5}) BEGIN " & vbCrLf &
              "   INSERT INTO tblTx11_ExternalFieldCommonHstry (intNominalEnergy,intActualMeterset,blnPFFlag,blnPIFlag,intRadiationHstrySer{6}) " & vbCrLf &
              "   VALUES ({1},{2},{3},{4},{0}{7}) END " & vbCrLf &
              "ELSE BEGIN " & vbCrLf &
@@ -192,7 +192,7 @@ Partial Friend Module modTXLog
             For Each pk As Integer In lstPrimaryKeys
                Items.Add(pk)
                If Items.Count = 100 Then
-                  ProcessSubTableRadiationHistory(pstrExternalField_Fields, pstrExternalField_Values, lstSQLToRun, Items, strExtraConditions, strExistsSQLFields, strExistsSQLValue)
+                  ProcessSubTableRadiationHistory(strExternalFieldSQL, strExternalFieldCommonSQL, lstSQLToRun, Items, strExtraConditions, strExistsSQLFields, strExistsSQLValue)
                   Items.Clear()
                   If lstSQLToRun.Count >= 10000 Then
                      intEndSectionRecord += lstSQLToRun.Count
@@ -203,7 +203,7 @@ Partial Friend Module modTXLog
                End If
             Next
             If Items.Count > 0 Then
-               ProcessSubTableRadiationHistory(pstrExternalField_Fields, pstrExternalField_Values, lstSQLToRun, Items, strExtraConditions, strExistsSQLFields, strExistsSQLValue)
+               ProcessSubTableRadiationHistory(strExternalFieldSQL, strExternalFieldCommonSQL, lstSQLToRun, Items, strExtraConditions, strExistsSQLFields, strExistsSQLValue)
             End If
 
 

@@ -111,7 +111,7 @@ End Class
 ''' </summary>
 Public Class TableSyncState
     ''' <summary>Statements are committed on the way once this many have gathered, as the radiation rows are.</summary>
-    Private Const FLUSHCOUNT As Integer = 10000
+    Friend Const FLUSHCOUNT As Integer = 10000
 
     ''' <summary>A copy of pOther with lists of its own; Nothing gives an empty state.</summary>
     Public Sub New(pOther As TableSyncState)

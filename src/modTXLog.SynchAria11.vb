@@ -261,7 +261,7 @@ Partial Module modTXLog
                                     Dim lngRID As Integer = CIntNull(vDR("intRadiationSer"), 0)
                                     loRads.Add(lngRID)
 
-                                    If loSpecData.Statements.Count >= 10000 Then
+                                    If loSpecData.Statements.Count >= TableSyncState.FLUSHCOUNT Then
                                         loSpecData.TableState.SharedData.LastUpdate += loSpecData.Statements.Count
                                         GarnolioLog_Format("Total queries to be run for {0}: {1} ({2}-{3})", {loSpecData.TableState.TableScope, loSpecData.Statements.Count, (loSpecData.TableState.SharedData.LastUpdate - loSpecData.Statements.Count + 1), loSpecData.TableState.SharedData.LastUpdate})
                                         SQLCommitInBatches(clsDataAccess.enumDatabaseRef.treatmentDose, loSpecData.Statements, 100)

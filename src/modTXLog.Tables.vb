@@ -155,7 +155,7 @@ Partial Friend Module modTXLog
                   ' A flush is only checked after each 100-key batch. Each key can add one
                   ' statement per source table, so the count can pass 10000 and is tested with >=
                   ' rather than =.
-                  If lstSQLToRun.Count >= 10000 Then
+                  If lstSQLToRun.Count >= TableSyncState.FLUSHCOUNT Then
                      ' This is a running total so the log shows which statements this flush
                      ' covers. For example, a first flush of 10200 logs (1-10200) and a following
                      ' flush of 10050 logs (10201-20250).
@@ -194,7 +194,7 @@ Partial Friend Module modTXLog
                If Items.Count = 100 Then
                   ProcessSubTableRadiationHistory(strExternalFieldSQL, strExternalFieldCommonSQL, lstSQLToRun, Items, strExtraConditions, strExistsSQLFields, strExistsSQLValue)
                   Items.Clear()
-                  If lstSQLToRun.Count >= 10000 Then
+                  If lstSQLToRun.Count >= TableSyncState.FLUSHCOUNT Then
                      intEndSectionRecord += lstSQLToRun.Count
                      clsSharedMethod.GarnolioLog_Format("Total queries to be run for ExternalField tables for {0}: {1} ({2}-{3})", pParentTable, lstSQLToRun.Count, intEndSectionRecord - lstSQLToRun.Count + 1, intEndSectionRecord)
                      GarnoLio.SQLCommitInBatches(clsDataAccess.enumDatabaseRef.OncoData, lstSQLToRun, 100)

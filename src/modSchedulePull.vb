@@ -288,7 +288,7 @@ Module modSchedulePull
                     lngResourceKeyRV = GetStaffKeyRV(strINIResourceName)
                     ' Zero means no RV Machine row matched the INI name, so this resource is
                     ' skipped.
-                    If CLngNull(lngResourceKeyRV, 0) = 0 Then Continue For
+                    If lngResourceKeyRV = 0 Then Continue For
 
                     strINIResourceKey_OC = GetINIResourceName(ePullIdentifier.OC, i)
                     If strINIResourceKey_OC = "" Then Continue For
@@ -924,7 +924,7 @@ Module modSchedulePull
                     If strINIResourceName = "" Then Continue For
 
                     lngResourceKeyRV = GetStaffKeyRV(strINIResourceName)
-                    If CIntNull(lngResourceKeyRV, 0) = 0 Then Continue For
+                    If lngResourceKeyRV = 0 Then Continue For
 
                     strINIResourceKey_OC = GetINIResourceName(ePullIdentifier.OC, i)
                     If strINIResourceKey_OC = "" Then Continue For
@@ -1176,7 +1176,7 @@ Module modSchedulePull
 
                                                     'The code assumes that we are pulling one resource per patient
                                                     'Future functionality will have to add additional records
-                                                    .ResourceID = CIntNull(intResourceKeyOC, 0)
+                                                    .ResourceID = intResourceKeyOC
                                                     ' On this path the center comes from the patient's
                                                     ' current course, not from the resource.
                                                     .CenterID = patPat.CurrentCourse.CenterID

@@ -1832,10 +1832,10 @@ AND sa.ScheduledActivityCode LIKE 'Cancelled%' {3} ", lngResourceKeyRV, strCaptu
                               pScheduledActivitySer, _
                               If(Settings.RVOverlap AndAlso pintCenterID > 0, " AND lngCenterID = " & pintCenterID, ""))
 
-            Dim intCount = GetFieldValue(Of Integer)("lngScheduleID", enumDatabaseRef.OncoChart, strSQL)
+            Dim intScheduleID = GetFieldValue(Of Integer)("lngScheduleID", enumDatabaseRef.OncoChart, strSQL)
 
             'Return to call
-            Return intCount
+            Return intScheduleID
 
         Catch ex As Exception
             LogError(ex, "modSchedulePull", "GetOCScheduleID_FromAriaScheduleID", "", "")

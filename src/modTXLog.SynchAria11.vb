@@ -361,11 +361,10 @@ Partial Module modTXLog
                                     If CDateNull(vDR("dteHstryDateTime"), #1/1/1900#) > loSpecData.NewDate Then
                                         loSpecData.NewDate = CDateNull(vDR("dteHstryDateTime"), #1/1/1900#)
                                     End If
-                                    Dim loSQLTmp As String = String.Format(loSpecData.Query, _
+                                    loSpecData.Statements.Add(String.Format(loSpecData.Query, _
                                                                     CIntNull(vDR("intRadiationHstrySer"), 0), CIntNull(vDR("intRadiationSer"), 0), CIntNull(vDR("intPatientSer"), 0), CIntNull(vDR("intResourceSer"), 0), CIntNull(vDR("intTreatmentRecordSer"), 0), _
                                                                     CDateNull(vDR("dteTreatmentRecordDateTime"), #1/1/1900#), CDateNull(vDR("dteHstryDateTime"), #1/1/1900#), Clean(CStrNull(vDR("UserName1"), "")), Clean(CStrNull(vDR("EnergyMode"), "")), _
-                                                                    loSpecData.TableState.SharedData.SharedWhere, loSpecData.TableState.SharedData.SharedColumn, loSpecData.TableState.SharedData.SharedValue)
-                                    loSpecData.Statements.Add(loSQLTmp)
+                                                                    loSpecData.TableState.SharedData.SharedWhere, loSpecData.TableState.SharedData.SharedColumn, loSpecData.TableState.SharedData.SharedValue))
                                 Next
                             End If
                         End Using

@@ -112,7 +112,6 @@ Partial Friend Module modTXLog
       End If
       Dim lstSQLToRun As New List(Of String)
       Dim strExtraConditions As String = ""
-      Dim strExistsSQLField As String = ""
       Dim strExistsSQLFields As String = ""
       Dim strExistsSQLValue As String = ""
       Dim strExternalFieldSQL As String = ""

@@ -92,16 +92,16 @@ Public Class RvOverlapContext
     Public Property LastUpdate As Integer
 End Class
 
-''' <summary>The table being synched (TableScope) and the overlap context shared by all tables.</summary>
+''' <summary>The table being synched (TableName) and the overlap context shared by all tables.</summary>
 Public Class TxLogTableState
     ''' <summary>A copy of pOther (the context stays shared); Nothing gives an empty state.</summary>
     Public Sub New(pOther As TxLogTableState)
         If pOther Is Nothing Then Return
         SharedData = pOther.SharedData
-        TableScope = pOther.TableScope
+        TableName = pOther.TableName
     End Sub
     Public Property SharedData As RvOverlapContext
-    Public Property TableScope As String = ""
+    Public Property TableName As String = ""
 End Class
 
 ''' <summary>
@@ -170,7 +170,7 @@ Public Class TableSyncState
         Statements.Add(String.Format(Query, lstArgs.ToArray))
         If Statements.Count >= FLUSHCOUNT Then
             oShared.LastUpdate += Statements.Count
-            GarnolioLog_Format("Total queries to be run for {0}: {1} ({2}-{3})", {TableState.TableScope, Statements.Count, (oShared.LastUpdate - Statements.Count + 1), oShared.LastUpdate})
+            GarnolioLog_Format("Total queries to be run for {0}: {1} ({2}-{3})", {TableState.TableName, Statements.Count, (oShared.LastUpdate - Statements.Count + 1), oShared.LastUpdate})
             GarnoLio.SQLCommitInBatches(clsDataAccess.enumDatabaseRef.treatmentDose, Statements, 100)
             Statements.Clear()
         End If

@@ -53,7 +53,7 @@ Partial Module modTXLog
             For Each pTable As String In pTables
                 loTable = New TxLogTableState(loTable)
                 loTable.SharedData = loShared
-                loTable.TableScope = pTable
+                loTable.TableName = pTable
 
                 loSpecData = New TableSyncState(loSpecData)
                 loSpecData.TableState = loTable
@@ -65,14 +65,14 @@ Partial Module modTXLog
                 Dim loRads As New List(Of Integer)
                 loSpecData.RadHistories = New List(Of Integer)
 
-                Dim loLastDate As Date = LastPullDate(GetTxLogDateEnumFromTableName(loSpecData.TableState.TableScope))
+                Dim loLastDate As Date = LastPullDate(GetTxLogDateEnumFromTableName(loSpecData.TableState.TableName))
 
                 loSpecData.TableState.SharedData.LastUpdate = 0
 
-                loRowNo = pTables.IndexOf(loSpecData.TableState.TableScope)
-                GarnolioLog("Processing TX Log Table: " & loSpecData.TableState.TableScope, "", "")
+                loRowNo = pTables.IndexOf(loSpecData.TableState.TableName)
+                GarnolioLog("Processing TX Log Table: " & loSpecData.TableState.TableName, "", "")
                 loSpecData.NewDate = Nothing
-                Select Case loSpecData.TableState.TableScope.ToLower
+                Select Case loSpecData.TableState.TableName.ToLower
                     Case "course"
                         loSQL = BuildSQL("SELECT  CourseSer AS intCourseSer,PatientSer as intPatientSer,CourseId as strCourseId, ", _
                                          vbTab & "       HstryDateTime as dteHstryDateTime,ClinicalStatus as strClinicalStatus, ", _
@@ -263,7 +263,7 @@ Partial Module modTXLog
 
                                     If loSpecData.Statements.Count >= TableSyncState.FLUSHCOUNT Then
                                         loSpecData.TableState.SharedData.LastUpdate += loSpecData.Statements.Count
-                                        GarnolioLog_Format("Total queries to be run for {0}: {1} ({2}-{3})", {loSpecData.TableState.TableScope, loSpecData.Statements.Count, (loSpecData.TableState.SharedData.LastUpdate - loSpecData.Statements.Count + 1), loSpecData.TableState.SharedData.LastUpdate})
+                                        GarnolioLog_Format("Total queries to be run for {0}: {1} ({2}-{3})", {loSpecData.TableState.TableName, loSpecData.Statements.Count, (loSpecData.TableState.SharedData.LastUpdate - loSpecData.Statements.Count + 1), loSpecData.TableState.SharedData.LastUpdate})
                                         SQLCommitInBatches(clsDataAccess.enumDatabaseRef.treatmentDose, loSpecData.Statements, 100)
                                         loSpecData.Statements.Clear()
                                     End If
@@ -372,7 +372,7 @@ Partial Module modTXLog
                 Try
                     If loSpecData.Statements.Count >= 100 Then
                         Dim lstrOverlapNote As String = If(loSpecData.TableState.SharedData.LastUpdate > 0, String.Format(" ({0} - {1})", loSpecData.TableState.SharedData.LastUpdate + 1, loSpecData.TableState.SharedData.LastUpdate + loSpecData.Statements.Count), "")
-                        GarnolioLog_Format("Total queries to be run for {0}: {1}{2}", {loSpecData.TableState.TableScope, loSpecData.Statements.Count, lstrOverlapNote})
+                        GarnolioLog_Format("Total queries to be run for {0}: {1}{2}", {loSpecData.TableState.TableName, loSpecData.Statements.Count, lstrOverlapNote})
                         SQLCommitInBatches(clsDataAccess.enumDatabaseRef.treatmentDose, loSpecData.Statements, 100)
                     ElseIf loSpecData.Statements.Count < 100 AndAlso loSpecData.Statements.Count > 0 Then
                         SQLExecCmd(clsDataAccess.enumDatabaseRef.treatmentDose, loSpecData.Statements, clsDataAccess.SQLExecutionType.NonQuery, -1, False)
@@ -381,15 +381,15 @@ Partial Module modTXLog
                     End If
                     vImported = True
                 Catch ex As Exception
-                    LogError(ex, "modTxLog", "SynchAria11TreatmentLog", "", String.Format("Committing SQL: {0}", loSpecData.TableState.TableScope))
+                    LogError(ex, "modTxLog", "SynchAria11TreatmentLog", "", String.Format("Committing SQL: {0}", loSpecData.TableState.TableName))
                     vImported = False
                 End Try
-                If loSpecData.TableState.TableScope.ToLower = "radiation" Then
+                If loSpecData.TableState.TableName.ToLower = "radiation" Then
                     If loRads.Count > 0 Then
                         ' process unsigned records
                         ProcessSubTable("radiation", loRads)
                     End If
-                ElseIf loSpecData.TableState.TableScope.ToLower = "radiationhstry" Then
+                ElseIf loSpecData.TableState.TableName.ToLower = "radiationhstry" Then
                     If loSpecData.RadHistories.Count > 0 Then
                         ' process unsigned records
                         ProcessSubTable("radiationhstry", loSpecData.RadHistories)
@@ -397,7 +397,7 @@ Partial Module modTXLog
                 End If
 
                 ' A table whose statements failed keeps its date, so its rows are read again next time.
-                If vImported Then UpdateDate(GetTxLogDateEnumFromTableName(loSpecData.TableState.TableScope), Settings.RVID, loSpecData.NewDate)
+                If vImported Then UpdateDate(GetTxLogDateEnumFromTableName(loSpecData.TableState.TableName), Settings.RVID, loSpecData.NewDate)
             Next
         Catch ex As Exception
             LogError(ex, "modTxLog", "SynchAria11TreatmentLog", "", "")

@@ -205,7 +205,6 @@ Module modSchedulePull
         Dim pat As clsPatient
         Dim strSQL_Resource As String
         Dim dctSchedule As New Dictionary(Of Long, structProcessSchedule)
-        Dim structMyScheduleResource As structScheduleResource
         Dim lstCancels As New List(Of structCancelSchedule)
         Dim lngScheduleID As Long
 
@@ -289,7 +288,7 @@ Module modSchedulePull
                     lngResourceKeyRV = GetStaffKeyRV(strINIResourceName)
                     ' Zero means no RV Machine row matched the INI name, so this resource is
                     ' skipped.
-                    If CLngNull(lngResourceKeyRV, 0) = 0 Then Continue For
+                    If lngResourceKeyRV = 0 Then Continue For
 
                     strINIResourceKey_OC = GetINIResourceName(ePullIdentifier.OC, i)
                     If strINIResourceKey_OC = "" Then Continue For
@@ -858,7 +857,6 @@ Module modSchedulePull
         Dim lngScheduleSetID As Long
         Dim lngScheduleNumber As Long
         Dim strScheduleNotes As String
-        Dim drCenter As DataRow
         Dim lngOCScheduleID As Long
         Dim mySchedule As clsScheduleManager.clsAppointment
 
@@ -926,7 +924,7 @@ Module modSchedulePull
                     If strINIResourceName = "" Then Continue For
 
                     lngResourceKeyRV = GetStaffKeyRV(strINIResourceName)
-                    If CIntNull(lngResourceKeyRV, 0) = 0 Then Continue For
+                    If lngResourceKeyRV = 0 Then Continue For
 
                     strINIResourceKey_OC = GetINIResourceName(ePullIdentifier.OC, i)
                     If strINIResourceKey_OC = "" Then Continue For
@@ -1178,7 +1176,7 @@ Module modSchedulePull
 
                                                     'The code assumes that we are pulling one resource per patient
                                                     'Future functionality will have to add additional records
-                                                    .ResourceID = CIntNull(intResourceKeyOC, 0)
+                                                    .ResourceID = intResourceKeyOC
                                                     ' On this path the center comes from the patient's
                                                     ' current course, not from the resource.
                                                     .CenterID = patPat.CurrentCourse.CenterID
@@ -1834,10 +1832,10 @@ AND sa.ScheduledActivityCode LIKE 'Cancelled%' {3} ", lngResourceKeyRV, strCaptu
                               pScheduledActivitySer, _
                               If(Settings.RVOverlap AndAlso pintCenterID > 0, " AND lngCenterID = " & pintCenterID, ""))
 
-            Dim intCount = GetFieldValue(Of Integer)("lngScheduleID", enumDatabaseRef.OncoChart, strSQL)
+            Dim intScheduleID = GetFieldValue(Of Integer)("lngScheduleID", enumDatabaseRef.OncoChart, strSQL)
 
             'Return to call
-            Return intCount
+            Return intScheduleID
 
         Catch ex As Exception
             LogError(ex, "modSchedulePull", "GetOCScheduleID_FromAriaScheduleID", "", "")

@@ -311,7 +311,7 @@ Partial Module modPatientPull
     Private Function GetPatientPullSQL_VarisFamily(pCaptureDate As Date) As String
         Try
 
-            Dim strpatientIgnoreDeth As String = ""
+            Dim strIgnoreSSNs As String = ""
             Dim primaryid As String = GarnoLio.Settings.RVPrimaryIDField
             Dim secondaryid As String = GarnoLio.Settings.RVSecondaryIDField
             Dim acctnum As String = GarnoLio.Settings.RVAcctNumField
@@ -320,9 +320,9 @@ Partial Module modPatientPull
             ' IgnoreSSNs is pasted as-is inside NOT IN (...), so the setting must already be a
             ' valid SQL value list.
             If GarnoLio.Settings.IgnoreSSNs <> "" Then
-                strpatientIgnoreDeth = String.Format(" AND SSN NOT IN ({0}) ", GarnoLio.Settings.IgnoreSSNs)
+                strIgnoreSSNs = String.Format(" AND SSN NOT IN ({0}) ", GarnoLio.Settings.IgnoreSSNs)
             Else
-                strpatientIgnoreDeth = ""
+                strIgnoreSSNs = ""
             End If
 
             ' This condition must be built before blank field names are swapped for ''. Otherwise
@@ -354,7 +354,7 @@ WHERE A.PatientType = 'ActivePatient'
 AND (A.HstryDateTime  >= '{3}' OR 
 AB.HstryDateTime >= '{3}' OR 
 C.HstryDateTime  >= '{3}') 
-{4}{5} ORDER BY Ser ", primaryid, secondaryid, acctnum, pCaptureDate, strpatientIgnoreDeth, strPrimaryIDCondition, GarnoLio.Settings.RVIDField)
+{4}{5} ORDER BY Ser ", primaryid, secondaryid, acctnum, pCaptureDate, strIgnoreSSNs, strPrimaryIDCondition, GarnoLio.Settings.RVIDField)
             GarnoLio.ShowSQL(strSal)
             GetPatientPullSQL_VarisFamily = strSal
         Catch ex As Exception
@@ -366,7 +366,7 @@ C.HstryDateTime  >= '{3}')
     Private Sub InitialPatientPull_VarisFamily()
 
         Try
-            Dim strpatientIgnoreDeth As String = ""
+            Dim strIgnoreSSNs As String = ""
             Dim primaryid As String = GarnoLio.Settings.RVPrimaryIDField
             Dim secondaryid As String = GarnoLio.Settings.RVSecondaryIDField
             Dim acctnum As String = GarnoLio.Settings.RVAcctNumField
@@ -374,12 +374,12 @@ C.HstryDateTime  >= '{3}')
             Dim strSal As String = ""
             Dim incVal As Integer = GarnoLio.Settings.InitialPullNumberPerBatch
             Dim creationDateCriteria As String
-            Dim dactSer As Integer
+            Dim lastPatientSer As Integer
 
             If GarnoLio.Settings.IgnoreSSNs <> "" Then
-                strpatientIgnoreDeth = String.Format(" AND SSN NOT IN ({0}) ", GarnoLio.Settings.IgnoreSSNs)
+                strIgnoreSSNs = String.Format(" AND SSN NOT IN ({0}) ", GarnoLio.Settings.IgnoreSSNs)
             Else
-                strpatientIgnoreDeth = ""
+                strIgnoreSSNs = ""
             End If
 
 
@@ -417,10 +417,10 @@ C.HstryDateTime  >= '{3}')
                 "WHERE A.PatientType = 'ActivePatient' AND A.PatientSer > {3} {4} {5} {6} ORDER BY Ser"
 
             ' Batches are paged by serial. Each query takes the next TOP incVal rows with
-            ' PatientSer above the last serial seen, ordered by Ser. dactSer starts at 0. For
+            ' PatientSer above the last serial seen, ordered by Ser. lastPatientSer starts at 0. For
             ' example, with a batch of 500 and serials 1 to 1200, the batches end at 500, 1000 and
             ' 1200, and the fourth query returns nothing, which ends the loop.
-            Dim sql As String = String.Format(strSal, primaryid, secondaryid, acctnum, dactSer, strpatientIgnoreDeth, strPrimaryIDCondition, creationDateCriteria, rvid)
+            Dim sql As String = String.Format(strSal, primaryid, secondaryid, acctnum, lastPatientSer, strIgnoreSSNs, strPrimaryIDCondition, creationDateCriteria, rvid)
             GarnoLio.ShowSQL(sql)
 
             'Get the data table
@@ -461,7 +461,7 @@ C.HstryDateTime  >= '{3}')
                     End If
 
                     'set last patient serial
-                    dactSer = clsSharedMethod.CIntNull(ldr("Ser"), 0)
+                    lastPatientSer = clsSharedMethod.CIntNull(ldr("Ser"), 0)
                 Next
 
                 'Log all the patients that failed to get pulled in
@@ -476,7 +476,7 @@ C.HstryDateTime  >= '{3}')
                     Exit Do
                 End If
 
-                sql = String.Format(strSal, primaryid, secondaryid, acctnum, dactSer, strpatientIgnoreDeth, strPrimaryIDCondition, creationDateCriteria, rvid)
+                sql = String.Format(strSal, primaryid, secondaryid, acctnum, lastPatientSer, strIgnoreSSNs, strPrimaryIDCondition, creationDateCriteria, rvid)
                 GarnoLio.ShowSQL(sql)
 
                 dt = GarnoLio.GetRVDT(sql, GarnoLio.Settings, 0, 120, False)

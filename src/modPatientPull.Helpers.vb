@@ -217,7 +217,7 @@ Partial Module modPatientPull
 
         Catch ex As Exception
             LogError(ex, "modPatientPull", "GetContactKey", "", "Because of the error the routine is returning -1")
-            Return CLng(-1)
+            Return -1
         End Try
     End Function
 
@@ -230,7 +230,7 @@ Partial Module modPatientPull
 
         Catch ex As Exception
             LogError(ex, "modPatientPull", "IsEmergencyContactAddressInOncochart", "", "Because of the error the routine is returning -1")
-            Return CLng(-1)
+            Return -1
         End Try
     End Function
 

@@ -38,7 +38,7 @@ Partial Module modPatientPull
             If CenterCount > 1 Then
                 If Settings.RVSystem = enumDatabaseRef.OBFamily Then
                     l_lngCenterID = 0
-                    l_lngInsID = CIntNull(GetInstIDFromPatRVKey(CStrNull(pdr.Item("PatientID"))), 0)
+                    l_lngInsID = GetInstIDFromPatRVKey(CStrNull(pdr.Item("PatientID")))
                     'Determine the CenterID by checking the Institution ID and match it against the Impac OBFamily lookup table (Settings.Site)
                     l_lngCenterID = GetCenterIDFromInstID(l_lngInsID)
                 End If

@@ -186,7 +186,7 @@ Partial Module modPatientPull
 
                     Dim pstrRequirePrimaryIDSQL As String = If(Settings.RequirePrimaryID AndAlso mstrPrimaryIDField <> "",
                                                            "AND COALESCE(" & mstrPrimaryIDFieldSQL & ", '') <> '' " & vbCrLf,
-                                                           "").ToString
+                                                           "")
 
                     ' The patient alias is {0} here, so the last-ID slot is held back as
                     ' [[LastID]] and turned into {0} afterwards. The builder then fills it with a

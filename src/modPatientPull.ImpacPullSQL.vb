@@ -341,7 +341,7 @@ Partial Module modPatientPull
                 pInstFilter = String.Format(" AND {0}.Inst_ID IN ({1}) ", pAdmDeptAlias, pInstIds)
             Else : pInstFilter = ""
             End If
-            Dim pPrimIDFilter As String = If(Settings.RequirePrimaryID AndAlso pPrimaryIDField <> "", "AND COALESCE(" & pPrimary & ", '') <> '' " & vbCrLf, "").ToString()
+            Dim pPrimIDFilter As String = If(Settings.RequirePrimaryID AndAlso pPrimaryIDField <> "", "AND COALESCE(" & pPrimary & ", '') <> '' " & vbCrLf, "")
             Dim pIgnoreIDs As String
             ' Unlike the main Mosaiq query, SSNs are compared after RTRIM here, so trailing blanks
             ' in the column do not defeat the exclusion.

@@ -525,7 +525,7 @@ C.HstryDateTime  >= '{3}')
             If CenterCount > 1 Then
                 'Get the correct center id if there is more than one center mapped
                 If GarnoLio.Settings.RVSystem = onco.data.clsDataAccess.enumDatabaseRef.Varis Then
-                    Dim lid = clsSharedMethod.CIntNull(modPatientPull.GetInstIDFromPatRVKey(llngVaid.ToString), 0)
+                    Dim lid = modPatientPull.GetInstIDFromPatRVKey(llngVaid.ToString)
                     center = modPatientPull.GetCenterIDFromInstID(lid)
                 End If
             End If
@@ -581,7 +581,7 @@ C.HstryDateTime  >= '{3}')
                 Dim lstrEmployStsCd As String = GetEmploymentStatus_VarisFamily(llngVaid)
                 ' Disability is derived from the employment code, so the employment status must be
                 ' fetched first.
-                Dim lstrDisability As String = GetDisability_VarisFamily(clsSharedMethod.CStrNull(lstrEmployStsCd, ""))
+                Dim lstrDisability As String = GetDisability_VarisFamily(lstrEmployStsCd)
                 .MaritalStatus = lstrMartialStsCd
                 .EmploymentStatus = lstrEmployStsCd
                 .Disability = lstrDisability

@@ -331,7 +331,7 @@ Partial Module modPatientPull
                         onco.data.clsSharedMethod.GarnolioLog_Format("Start Pull for patient {0}", onco.data.clsSharedMethod.CStrNull(oRow("PrimID"), ""))
                         mintProcessResult = ProcessPatient_ImpacFamily(oRow)
                         ' A failure is only logged; the pull goes on with the next patient.
-                        If mintProcessResult <> 0 Then
+                        If mintProcessResult <> eProcessPatientResult.Success Then
                             onco.data.clsSharedMethod.GarnolioLog_Format("Failed to process patient {0}", onco.data.clsSharedMethod.CStrNull(oRow("PrimID"), ""))
                         End If
 

@@ -102,7 +102,7 @@ Partial Module modPatientPull
         Try
             Dim strLine As String()
             Dim strMap As String()
-            Dim Temp As New Generic.Dictionary(Of Int32, String)
+            Dim newCenterMap As New Generic.Dictionary(Of Int32, String)
 
             ' Expected map format is "id:value" pairs joined by "|", e.g. "1:AAA|2:BBB" gives {1:
             ' "AAA", 2: "BBB"}.
@@ -122,11 +122,11 @@ Partial Module modPatientPull
                 strMap = strLine(intCounter).Split(CChar(":"))
                 Dim ID As Int32 = CIntNull(strMap(0), 0)
                 Dim Value As String = CStrNull(strMap(1), "")
-                Temp.Add(ID, Value)
+                newCenterMap.Add(ID, Value)
             Next
-            ' The map is built in Temp and assigned only at the end, so a bad entry leaves the
+            ' The map is built in newCenterMap and assigned only at the end, so a bad entry leaves the
             ' previous CenterMap in place.
-            CenterMap = Temp
+            CenterMap = newCenterMap
         Catch ex As Exception
             Throw
         End Try

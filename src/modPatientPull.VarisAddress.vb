@@ -326,20 +326,20 @@ dtmVari)
     ''' is set.
     ''' </summary>
     Private Sub PrintContactUpdateMessage(ByVal pObjOrig As Object, ByVal pObjNew As Object, ByVal pstrProperty As String, ByVal pAdd As Boolean, ByVal pEdit As Boolean)
-        Dim pstr As String = ""
+        Dim strNewPhone As String = ""
         If pstrProperty.ToLower.Contains("home phone") Or pstrProperty.ToLower.Contains("work phone") Then
-            pstr = ParsePhoneNumber(CStrNull(pObjNew, ""))
+            strNewPhone = ParsePhoneNumber(CStrNull(pObjNew, ""))
         End If
         If pAdd Then
             GarnolioLog(String.Format("Adding the value {0} to the property {1}",
-                                        pstr, pstrProperty), "", "")
+                                        strNewPhone, pstrProperty), "", "")
         ElseIf pEdit Then
             If CStrNull(pObjOrig, "") <> "" Then
                 GarnolioLog(String.Format("Updating the existing property {0} from {1} to {2}.",
-                                            pstrProperty, CStrNull(pObjOrig, ""), pstr), "", "")
+                                            pstrProperty, CStrNull(pObjOrig, ""), strNewPhone), "", "")
             Else
                 GarnolioLog(String.Format("Updating the existing property {0}, added the value {1}.",
-                                            pstrProperty, pstr), "", "")
+                                            pstrProperty, strNewPhone), "", "")
             End If
 
         End If

@@ -371,18 +371,18 @@ WHERE p.PatientSer={0} AND pyr.ObjectStatus = 'Active'", lngPatSer)
         Dim dtChanges As DataTable = pPat.PatientView.DataTable_Insurance.GetChanges
         If Not dtChanges Is Nothing Then
             ' Each returned entry is read as "oldID=newID".
-            Dim sts As List(Of String) = clsDataAccess.DataTable_RecordChanges_ReturnList(pPat.PatientView.DataTable_Insurance, "tblSubscriber", "lngSubscriberID", True, "strNumber", "strName", "blnGovernment", "strAddress1", "strCity", "strState", "strZip", "strPhone", "strWorkOther")
+            Dim lstIDPairs As List(Of String) = clsDataAccess.DataTable_RecordChanges_ReturnList(pPat.PatientView.DataTable_Insurance, "tblSubscriber", "lngSubscriberID", True, "strNumber", "strName", "blnGovernment", "strAddress1", "strCity", "strState", "strZip", "strPhone", "strWorkOther")
             For Each row As DataRow In dtChanges.Rows
                 If row.RowState = DataRowState.Added Then
-                    For Each st As String In sts
-                        Dim stws() As String = st.Split(New Char() {"="c})
+                    For Each strIDPair As String In lstIDPairs
+                        Dim strIDs() As String = strIDPair.Split(New Char() {"="c})
                         ' IDs are compared as text. For example, the entry "-1=52" matches a
                         ' row whose lngSubscriberID is -1, and the patient's own row (not the
                         ' copy's) that still holds -1 is set to 52. A new ID that is not
                         ' numeric is stored as 0.
-                        If CStrNull(row("lngSubscriberID"), "") = stws(0) Then
-                            For Each drPatient As DataRow In pPat.PatientView.DataTable_Insurance.Select("lngSubscriberID = " & stws(0))
-                                drPatient("lngSubscriberID") = CIntNull(stws(1), 0)
+                        If CStrNull(row("lngSubscriberID"), "") = strIDs(0) Then
+                            For Each drPatient As DataRow In pPat.PatientView.DataTable_Insurance.Select("lngSubscriberID = " & strIDs(0))
+                                drPatient("lngSubscriberID") = CIntNull(strIDs(1), 0)
                             Next
                             Exit For
                         End If

@@ -699,7 +699,8 @@ Namespace onco.data
         ''' <summary>
         ''' The names of one family's RV software share one value, so each RV name that clsSettings.GetRVSystem accepts reaches
         ''' GetRVDT: the Varis family (ARIA, ARIA10, ARIA11, ARIA15, VARIS) is Varis, the Impac family (IMPAC, LANTIS, MOSAIQ) is IMPAC,
-        ''' and so are the branch names of each family's Aria-shaped or Mosaiq-shaped SQL.
+        ''' and so are the branch names of each family's Aria-shaped or Mosaiq-shaped SQL. The initial patient pull's names
+        ''' stand for the same systems as the delta pull's: RVMOSAIQ is ImpacNET, RVLANTIS is Sunquest, RVMOSAIQ_12 is MosaiqSQL.
         ''' </summary>
         Public Enum enumDatabaseRef
             PrognoCIS = 0
@@ -779,9 +780,9 @@ Namespace onco.data
             ImpacNET = 60
             Sunquest = 61
             MosaiqSQL = IMPAC
-            RVMOSAIQ = IMPAC
-            RVLANTIS = 62
-            RVMOSAIQ_12 = 63
+            RVMOSAIQ = ImpacNET
+            RVLANTIS = Sunquest
+            RVMOSAIQ_12 = MosaiqSQL
             OC = 64
             RVImpac = 65
             GEMS_ERMS = 66

@@ -133,14 +133,15 @@ Public Class PatientPullTests
     <Fact>
     Public Sub ImpacInitialPullGoesPastABatchOfBlankSSNs()
         Using env As New TestEnv(Ini("MOSAIQ", "ID_Fld_RV=IDENT|IDA" & vbLf & "PrimaryID=C.IDA" & vbLf & "IsInitialPatientPull=TRUE" & vbLf & "InitialPullNumberPerBatch=1"))
-            ' Wilson (3), with a blank SSN, is the only patient: a batch of his own.
-            env.MakeRV("rv.db", "SampleMosaiq.sql", "DELETE FROM Patient WHERE Pat_ID1 <> 3")
+            ' Wilson (3), with a blank SSN, is a batch of his own; Moore (4), with an SSN, comes in the next.
+            env.MakeRV("rv.db", "SampleMosaiq.sql", "DELETE FROM Patient WHERE Pat_ID1 < 3")
             Dim oWorker As New ComponentModel.BackgroundWorker With {.WorkerSupportsCancellation = True}
             Dim oRun As Threading.Tasks.Task = Threading.Tasks.Task.Run(Sub() MDIMain.RunCycle(oWorker))
             Dim blnEnded As Boolean = oRun.Wait(60000)
             oWorker.CancelAsync()
             oRun.Wait()
             Assert.True(blnEnded, "the initial pull did not end")
+            Assert.Equal("MOS004", env.ChartList("SELECT strPrimaryID FROM tblPatient"))
         End Using
     End Sub
 
